@@ -97,9 +97,9 @@ Public NotInheritable Class Core
       Dim env_cfiles As String = Environment.GetEnvironmentVariable("CommonProgramFiles")
       _windowsSystemDir = System.Environment.GetFolderPath(Environment.SpecialFolder.System)
       ' Takes the drive root of the system folder, so "C:\Windows\system32" gives "C:\Program
-      ' Files\Common Files". This value is only logged and compared, never used as the folder to
-      ' check.
-      Dim default_cfiles As String = Path.Combine(_windowsSystemDir.Substring(0, 3), "Program Files\Common Files")
+      ' Files\Common Files"; an empty system folder gives an empty root. This value is only logged
+      ' and compared, never used as the folder to check.
+      Dim default_cfiles As String = Path.Combine(Left(_windowsSystemDir, 3), "Program Files\Common Files")
       _commonFilesDir = GetStringFromLocalMachine("SOFTWARE\Microsoft\Windows\CurrentVersion", "CommonFilesDir")
       _gui.Log("PROGRAM_FILES         (Env)  = " + programFiles)
       _gui.Log("CommonProgramFiles    (Reg)  = " + _commonFilesDir)

@@ -1,5 +1,5 @@
 Imports EH
-Imports LORBENO.Actors
+Imports IDEP.Actors
 Imports System.Globalization
 
 Namespace ActorX
@@ -194,7 +194,7 @@ Namespace ActorX
                 ' modes take the selected row and its position, and a null selection leaves
                 ' DataRow unset.
                 If showMode = Mode.Add Then
-                    If TypeOf Me Is LORBENO.Actors.LineListActor AndAlso Not ListView Is Nothing Then _
+                    If TypeOf Me Is IDEP.Actors.LineListActor AndAlso Not ListView Is Nothing Then _
                         ListView.MoveLast()
                     spawnedActor.DataRow = NewRow()
                 ElseIf Not selection Is Nothing Then

@@ -2,7 +2,6 @@
 
 Imports CN8.Schemas
 Imports Culture.EU
-Imports EH = Jalvedor.ErrorHandling
 Imports Gui.Controls.ProgressBarProvider
 Imports IDEP.Context
 

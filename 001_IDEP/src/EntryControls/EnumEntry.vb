@@ -286,7 +286,7 @@ Public Class EnumEntry
           hiliteLength = _typed.Length
           If hiliteLength > firstCol.Length Then hiliteLength = firstCol.Length
         End If
-        hiliteWidth = Utility.TextWidth(firstCol.Substring(0, hiliteLength), e.Font, e.Graphics)
+        hiliteWidth = Strings.Utility.TextWidth(firstCol.Substring(0, hiliteLength), e.Font, e.Graphics)
         e.Graphics.FillRectangle(SystemBrushes.Highlight, e.Bounds.X, e.Bounds.Y, hiliteWidth, e.Bounds.Height)
         e.Graphics.DrawString(firstCol.Substring(0, hiliteLength), e.Font, SystemBrushes.HighlightText, CSng(e.Bounds.Left), CSng(e.Bounds.Top))
       End If
@@ -605,7 +605,7 @@ Public Class EnumEntry
     Get
       If _charWidth = -1 Then
         Dim g As Graphics = combofield.CreateGraphics
-        _charWidth = Utility.TextWidth("WWWWWWWWWW", combofield.Font, g) / 10.0F
+        _charWidth = Strings.Utility.TextWidth("WWWWWWWWWW", combofield.Font, g) / 10.0F
         g.Dispose()
       End If
       Return _charWidth
@@ -637,7 +637,7 @@ Public Class EnumEntry
         ' moves the highlight boundary.
         For i As Integer = _firstField.Length To 0 Step -1
           s = _firstField.Substring(0, i)
-          If Utility.TextWidth(s, cboField.Font, g) < x + 4 Then
+          If Strings.Utility.TextWidth(s, cboField.Font, g) < x + 4 Then
             _typed = s
             Exit For
           Else : If i = 0 Then _typed = String.Empty

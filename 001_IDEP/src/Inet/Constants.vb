@@ -1,6 +1,6 @@
 Imports System
-Imports Inet.Logging
-Imports Inet.EH
+Imports Logging
+Imports EH
 
 
 Namespace Inet

@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Threading
 Imports System.Net.Sockets
 Imports System.Globalization
-Imports Inet.Logging
+Imports Logging
 
 
 Namespace Inet

@@ -3,8 +3,8 @@ Imports System.IO
 Imports System.Text
 Imports System.Globalization
 Imports System.Diagnostics
-Imports Inet.Logging
-Imports Inet.EH
+Imports Logging
+Imports EH
 
 
 Namespace Inet

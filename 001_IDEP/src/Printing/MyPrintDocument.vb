@@ -9,9 +9,6 @@ Imports System.IO
 
 Namespace Printing
 
-    Public Delegate Function GetData(ByVal document As MyPrintDocument, ByVal recordIndex As Integer) As Boolean
-    Public Delegate Function ShowProgress(ByVal percent As Integer, ByVal msg As String) As Boolean
-
     Public Class MyPrintDocument
         Inherits PrintDocument
 

@@ -1,4 +1,4 @@
-Imports Stemming.Culture.EU
+Imports Culture.EU
 
 Namespace Stemming
     ''' <remarks>

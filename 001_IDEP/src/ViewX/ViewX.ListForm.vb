@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports EH.Handler
-Imports LORBENO.Actors
+Imports IDEP.Actors
 Imports ActorX
 Imports Gui.Controls
 Imports Gui.Grid

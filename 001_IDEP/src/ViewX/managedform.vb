@@ -248,7 +248,7 @@ Namespace ViewX
 
 		Protected Sub SetImage()
 			If Not (_contextName Is Nothing) Then
-				Dim bmp As Image = LORBENO.Deployment.Image(_contextName)
+				Dim bmp As Image = IDEP.Deployment.Image(_contextName)
 				If Not (bmp Is Nothing) Then
 					For Each ctl As Control In Me.PanelContents.Controls
 						Dim listGrid As Grid.ListGrid = TryCast(ctl, Grid.ListGrid)
@@ -497,7 +497,7 @@ Namespace ViewX
 		''' Menu and actor are activated before the base raises Activated. The focus saved in
 		''' OnDeactivate is put back afterwards.
 		''' </summary>
-		Protected Overrides Sub OnActivated(ByVal e As EventArgs)
+		Protected Overrides Sub OnActivated(ByVal e As System.EventArgs)
 			ActivateActor()
 			MyBase.OnActivated(e)
 			RestoreFocus()
@@ -514,7 +514,7 @@ Namespace ViewX
 			End If
 		End Sub
 
-		Protected Overrides Sub OnClosed(ByVal e As EventArgs)
+		Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
 			Try
 				' _closed is set before hiding, so OnLayout skips the layout pass that Visible =
 				' False triggers.
@@ -726,7 +726,7 @@ Namespace ViewX
 			End If
 		End Sub
 
-		Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+		Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
 			' In the designer nothing here runs, not even base OnLoad.
 			If Not Me.DesignMode Then
 				If ManagedForm._enterAsTab Then

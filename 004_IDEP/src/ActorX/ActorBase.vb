@@ -1,6 +1,5 @@
 Imports System.Data
 Imports System.Windows.Forms
-Imports EH = ErrorHandling
 Imports Jalvedor.Database
 Imports ViewX
 Imports MenuHandling

@@ -139,7 +139,7 @@ Public Class MapiClient
         _startupDirectory = Environment.CurrentDirectory
         ' The main window must already exist when this runs; its handle is the parent window for
         ' every MAPI call.
-        _hwnd = LORBENO.Main.MainWindow.Handle
+        _hwnd = IDEP.Main.MainWindow.Handle
     End Sub
     ''' <summary>
     ''' Cleans up the object instance.

@@ -1,7 +1,3 @@
-Imports EH = Revolutions.ErrorHandler
-Imports ViewX = Revolutions.Views.ViewManagement
-Imports Jalvedor = Revolutions.WinDb
-Imports ActorX = Revolutions.Actors
 
 Namespace IDEP.Actors
 
@@ -71,7 +67,7 @@ Namespace IDEP.Actors
     ''' </summary>
     ''' <param name="state">The event causing the update. This is used to target the update.</param>
     Protected Overrides Sub OnUpdate(ByVal state As ViewX.UpdateState)
-      If state = Revolutions.Views.ViewManagement.UpdateState.ForceUpdate Then
+      If state = ViewX.UpdateState.ForceUpdate Then
         View.Text = Localisation.ResourceManager.GetCaption(Me.Name, "Title")
       End If
     End Sub
@@ -212,7 +208,7 @@ Namespace IDEP.Actors
     End Sub
 
     Protected Overrides Sub OnUpdate(ByVal state As ViewX.UpdateState)
-      If state = Revolutions.Views.ViewManagement.UpdateState.ForceUpdate Then
+      If state = ViewX.UpdateState.ForceUpdate Then
         Me.View.Text = String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1}", _
           Me.View.DefaultText, Formatters.FormatPsi(Rows.Utility.GetString(Me.DataRow, Me.PromptFieldName)))
       End If
@@ -550,7 +546,7 @@ Namespace IDEP.Actors
     ''' Creates the ColumnStyles for this ListActor. Overriden to apply formatters.
     ''' </summary>
     ''' <returns>The column styles used for drwing the grid and overriding smart formatters.</returns>
-    Protected Overrides Function CreateColumnStyles() As Revolutions.Gui.Grid.ColumnStyles
+    Protected Overrides Function CreateColumnStyles() As Gui.Grid.ColumnStyles
       Dim style As New Gui.Grid.ColumnStyles(_TABLENAME)
       With style
         .AddL(_ORDERFIELD, New Gui.Grid.LookupFunction(AddressOf Formatters.FormatPsi))
@@ -568,7 +564,7 @@ Namespace IDEP.Actors
     End Function
 
     Protected Overrides Sub OnUpdate(ByVal state As ViewX.UpdateState)
-      If state = Revolutions.Views.ViewManagement.UpdateState.ForceUpdate Then
+      If state = ViewX.UpdateState.ForceUpdate Then
         Me.View.Text = Localisation.ResourceManager.GetCaption(Me.Name, "Title")
         ' Keeps the grid selection on the open declarant after a refresh.
         Me.ListView.Grid.FindAndSelect(Formatters.FormatPsi(Context.PsiContext.CurrentId), True, Nothing)

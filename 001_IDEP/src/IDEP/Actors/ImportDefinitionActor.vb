@@ -1,6 +1,6 @@
 Imports actors = IDEP.Actors
-Imports ghm = IDEP.Menus.MenuHandling
-Imports vs = IDEP.Views.ViewX
+Imports ghm = MenuHandling
+Imports vs = ViewX
 
 Namespace IDEP.Actors
 

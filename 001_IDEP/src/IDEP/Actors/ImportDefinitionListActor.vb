@@ -1,4 +1,4 @@
-Imports menus = IDEP.Menus.MenuHandling
+Imports menus = MenuHandling
 
 
 Namespace IDEP.Actors

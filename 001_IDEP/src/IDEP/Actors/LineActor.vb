@@ -3,7 +3,7 @@ Imports ADODB
 Imports IDEP.FieldSets
 Imports IDEP.Views
 Imports IDEP.Prompting
-Imports IDEP.Gui.Grid
+Imports Gui.Grid
 Imports Jalvedor.Database
 Imports ActorX
 Imports ViewX

@@ -252,7 +252,7 @@ Namespace IDEP.Actors
 
             Select Case state
 
-                Case ViewX.UpdateState.Initial, ViewX.UpdateState.Refresh
+                Case ViewX.UpdateState.Activating, ViewX.UpdateState.Updating
 
                     Dim hasData As Boolean = (DataSet.Tables(0).Rows.Count <> 0)
                     Menu("TotalsByReference") = hasData
@@ -280,7 +280,7 @@ Namespace IDEP.Actors
 
                     SetCorrectLabel()
 
-                Case ViewX.UpdateState.LastRow
+                Case ViewX.UpdateState.Initialising
 
                     Dim modeText As String
 

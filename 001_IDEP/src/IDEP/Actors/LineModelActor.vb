@@ -1,8 +1,8 @@
 Imports System.Globalization
-Imports IDEP.ViewX
-Imports IDEP.MenuHandling
+Imports ViewX
+Imports MenuHandling
 Imports IDEP.Context
-Imports IDEP.Localisation
+Imports Localisation
 Imports IDEP.Types
 Imports IDEP.Types.TypeConverter
 Imports IDEP.Types.DataLayer
@@ -14,7 +14,6 @@ Imports IDEP.Types.Quantity
 Imports IDEP.FieldSets
 Imports IDEP.Formatters
 Imports ActorX
-Imports Rows = IDEP.Types.Rows
 
 Namespace IDEP.Actors
 

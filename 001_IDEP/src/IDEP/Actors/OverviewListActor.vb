@@ -1,6 +1,5 @@
 Imports System.Data.OleDb
 
-Imports EH = Extra.ApplicationError
 Imports IDEP.Context
 Imports ActorX
 Imports IDEP.Constants

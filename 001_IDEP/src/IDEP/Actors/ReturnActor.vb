@@ -302,7 +302,7 @@ Public Class ReturnActor
                     ' The new number is committed to the context only after the base save
                     ' succeeds, so a failed save does not use it up.
                     addedRetNumber = _psiContext.HighestReturnNumber + 1
-                    Me.DataRow(FieldSets.DtoReturn.Levels.ReturnNumber) = addedRetNumber
+                    Me.DataRow(Common.FieldMaps.ReturnFields.ReturnNumber) = addedRetNumber
 
                 End If
 
@@ -313,9 +313,9 @@ Public Class ReturnActor
                     With Me.DataRow
                         ' Lines are revalidated only when the flow, the period's year or the
                         ' category changed. A change of month alone is not enough.
-                        If ((.Item(FieldSets.DtoReturn.Levels.ReturnFlow).ToString() = Me.FieldSet.ReturnFlow.Value) And _
-                            (TypeConverter.YearOfPeriod(.Item(FieldSets.DtoReturn.Levels.ReturnPeriod).ToString()) = TypeConverter.YearOfPeriod(Me.FieldSet.ReturnPeriod.Value)) And _
-                            (.Item(FieldSets.DtoReturn.Levels.ReturnCategory).ToString() = Me.FieldSet.ReturnCategory.Value)) = False Then
+                        If ((.Item(Common.FieldMaps.ReturnFields.ReturnFlow).ToString() = Me.FieldSet.ReturnFlow.Value) And _
+                            (TypeConverter.YearOfPeriod(.Item(Common.FieldMaps.ReturnFields.ReturnPeriod).ToString()) = TypeConverter.YearOfPeriod(Me.FieldSet.ReturnPeriod.Value)) And _
+                            (.Item(Common.FieldMaps.ReturnFields.ReturnCategory).ToString() = Me.FieldSet.ReturnCategory.Value)) = False Then
 
                             Dim cx As HeaderContext = Me.FieldSet.HeaderContext
                             cx.ReturnCategory = TypeConverter.ToReturnCategory(Me.FieldSet.ReturnCategory.Value)
@@ -348,7 +348,7 @@ Public Class ReturnActor
                                 .IsCorrect = False
                             End If
                         End If
-                        Me.DataRow.Item(FieldSets.DtoReturn.Levels.CreateLines) = Not thresholdChecked
+                        Me.DataRow.Item(Common.FieldMaps.ReturnFields.IsCorrect) = Not thresholdChecked
                         .IsCorrect = Not thresholdChecked
                         ' Lines are copied before RecalculateHeader so that the totals written to
                         ' the row include them.
@@ -360,10 +360,10 @@ Public Class ReturnActor
 
                         Operations.Header.Perform(Operations.Action.RecalculateHeader, Me.FieldSet.HeaderContext, Nothing)
 
-                        Me.DataRow.Item(FieldSets.DtoReturn.Levels.NetMassTotal) = .NetMassTotal
-                        Me.DataRow.Item(FieldSets.DtoReturn.Levels.NoPacketsTotal) = .UnitsTotal
-                        Me.DataRow.Item(FieldSets.DtoReturn.Levels.InvoiceValueTotal) = .InvoiceTotal
-                        Me.DataRow.Item(FieldSets.DtoReturn.Levels.StatValueTotal) = .StatisticalTotal
+                        Me.DataRow.Item(Common.FieldMaps.ReturnFields.NetMassTotal) = .NetMassTotal
+                        Me.DataRow.Item(Common.FieldMaps.ReturnFields.UnitsTotal) = .UnitsTotal
+                        Me.DataRow.Item(Common.FieldMaps.ReturnFields.InvoiceTotal) = .InvoiceTotal
+                        Me.DataRow.Item(Common.FieldMaps.ReturnFields.StatisticalTotal) = .StatisticalTotal
                     End With
                 End If
 

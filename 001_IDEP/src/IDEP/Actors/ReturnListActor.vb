@@ -6,10 +6,11 @@ Imports IDEP.Types
 Imports IDEP.Context
 Imports IDEP.Operations
 Imports IDEP.Settings
-Imports IDEP.Rows.Utility
+Imports Rows.Utility
 Imports IDEP.Output
 Imports IDEP.Views
 Imports System.Windows.Forms
+Imports ColumnIndex = Common.FieldMaps.ReturnFields
 
 Namespace IDEP.Actors
 
@@ -405,7 +406,7 @@ Namespace IDEP.Actors
             If result Then
                 ' Header.Perform has already written the record, so only the in-memory Locked flag
                 ' is cleared here, not through SetLock.
-                row(SystemColumnAbbreviations.Locked) = False
+                row(ColumnIndex.IsLocked) = False
             Else
                 SetLock(False, row) ' Always do this - SetLock knows about latency flag
             End If
@@ -561,7 +562,7 @@ Namespace IDEP.Actors
             Dim result As Boolean = Header.Perform(Action.Unlock, _headerContext, row)
             If result Then
                 ' In the Data-base the record has been updated by header.Perform(Action.Unlock... 
-                row(SystemColumnAbbreviations.Locked) = False
+                row(ColumnIndex.IsLocked) = False
             Else
                 SetLock(False, row) ' Always do this - SetLock knows about latency flag
             End If

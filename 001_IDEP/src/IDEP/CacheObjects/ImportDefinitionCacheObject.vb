@@ -3,7 +3,7 @@ Imports System.Data
 Imports ADODB
 Imports IDEP.Objects
 Imports IDEP.Context
-Imports IDEP.Database
+Imports Database
 Imports IDEP
 Imports FileSystem
 Imports EH

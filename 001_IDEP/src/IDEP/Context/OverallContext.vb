@@ -5,7 +5,7 @@ Imports Jalvedor.Database
 Imports Jalvedor.Xml
 Imports IDEP.Schemas
 Imports IDEP.Types
-Imports IDEP.Configuration
+Imports Configuration
 Imports IDEP.CacheObjects
 Imports System.Collections.Specialized
 

@@ -2,9 +2,9 @@ Imports System.IO
 Imports System.Globalization
 Imports IDEP.Types
 Imports Jalvedor.Database
-Imports IDEP.Configuration
+Imports Configuration
 Imports Jalvedor.Parsers
-Imports IDEP.EH
+Imports EH
 Imports IDEP.Deployment
 
 Namespace IDEP.Context

@@ -1,5 +1,5 @@
 Imports IDEP.Types
-Imports IDEP.Caching
+Imports Caching
 
 Namespace IDEP.Context
 Public Class ThresholdCategory
@@ -9,7 +9,7 @@ Public Class ThresholdCategory
     Private _thresholdArrival, _thresholdDispatch As Decimal
     Private _useStatisticalValue As Boolean
 
-    Private _fieldRequirementsCache As New IDEP.Caching.Cache("FieldRequirements")
+    Private _fieldRequirementsCache As New Caching.Cache("FieldRequirements")
 
     ''' <summary>
     ''' Thresholds must use invariant formatting, e.g. "12500.50"; a malformed value throws

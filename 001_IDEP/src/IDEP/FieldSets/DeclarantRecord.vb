@@ -4,7 +4,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports Jalvedor
 Imports Jalvedor.Database
 
-Imports IDEP.Validation
+Imports Validation
 
 Imports IDEP
 

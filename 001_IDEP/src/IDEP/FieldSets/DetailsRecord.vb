@@ -2,10 +2,10 @@ Imports IDEP.Common.Constants
 Imports IDEP.Common.Enums
 Imports IDEP.Common.Interfaces
 Imports IDEP.Common.Records
-Imports IDEP.Configuration
-Imports IDEP.Database
+Imports Configuration
+Imports Database
 Imports IDEP.Context
-Imports IDEP.Validation
+Imports Validation
 
 
 Namespace IDEP.FieldSets

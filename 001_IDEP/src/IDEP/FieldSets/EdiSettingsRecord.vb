@@ -1,4 +1,3 @@
-Imports EH = IDEP.EventLogHandler
 
 Namespace IDEP.FieldSets
 ''' <summary>

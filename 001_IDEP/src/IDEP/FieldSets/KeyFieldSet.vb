@@ -2,8 +2,8 @@ Imports System.Globalization
 Imports IDEP.Types
 Imports IDEP.Context.PsiContext
 Imports IDEP.Context
-Imports IDEP.Caching
-Imports IDEP.Validation
+Imports Caching
+Imports Validation
 
 Namespace IDEP.FieldSets
 

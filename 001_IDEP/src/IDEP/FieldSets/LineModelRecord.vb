@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports IDEP.Context.HeaderContext
 Imports IDEP.Context.PsiContext
 Imports IDEP.Types
-Imports IDEP.Validation
+Imports Validation
 Imports IDEP.Context
 
 Namespace IDEP.FieldSets

@@ -5,11 +5,11 @@ Imports IDEP.Types
 Imports System.Globalization
 Imports Localisation
 Imports Jalvedor
-Imports IDEP.Caching
+Imports Caching
 Imports IDEP.Context
-Imports IDEP.Validation
-Imports IDEP.Rows.Utility
-Imports IDEP.Culture.EU
+Imports Validation
+Imports Rows.Utility
+Imports Culture.EU
 Imports ActorX
 
 Namespace IDEP.FieldSets

@@ -143,8 +143,8 @@ Public Class UserRecord
                 _userFunction.Value = r.Function
                 _superUser.Value = r.SuperUser
                 _isConsultOnly.Value = r.ConsultOnly
-                ' On the record of Context.IdepUser the id and both rights flags stay locked.
-                If _user.Value = Context.IdepUser Then
+                ' On the record of Context.User.Idep the id and both rights flags stay locked.
+                If _user.Value = Context.User.Idep Then
                     _user.Enabled = False
                     _superUser.Enabled = False
                     _isConsultOnly.Enabled = False

@@ -9,7 +9,7 @@ Imports IDEP.Context
 Imports IDEP.Actors
 Imports IDEP.Settings
 Imports IDEP.Utils
-Imports IDEP.Strings
+Imports Strings
 
 Namespace IDEP.Maintenance
 ''' <summary>

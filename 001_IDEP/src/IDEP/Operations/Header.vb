@@ -705,20 +705,20 @@ Namespace IDEP.Operations
                     ' to mirror the subtraction in RecalculateHeader. Each value is rounded to the
                     ' year's decimals, as RoundSql does.
                     If (hc.YearInfo.SubtractTransaction21 AndAlso _
-                       ((row(Common.FieldMaps.LineCodes.TransactionCodeA, DataRowVersion.Original).Equals("2") AndAlso _
-                         row(Common.FieldMaps.LineCodes.TransactionCodeB, DataRowVersion.Original).Equals("1")) OrElse _
-                        row(Common.FieldMaps.LineCodes.TransactionCodeA, DataRowVersion.Original).Equals("21"))) OrElse _
+                       ((row(Common.FieldMaps.LineFields.TransactionCodeA, DataRowVersion.Original).Equals("2") AndAlso _
+                         row(Common.FieldMaps.LineFields.TransactionCodeB, DataRowVersion.Original).Equals("1")) OrElse _
+                        row(Common.FieldMaps.LineFields.TransactionCodeA, DataRowVersion.Original).Equals("21"))) OrElse _
                        ((Context.OverallContext.MemberState = Culture.EU.MemberState.FR) AndAlso _
-                        row(Common.FieldMaps.LineCodes.Procedure, DataRowVersion.Original).Equals("25")) Then
-                        hc.InvoiceTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.InvoiceValue, DataRowVersion.Original)), hc.YearInfo("InvoiceValue"))
-                        hc.StatisticalTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.StatisticalValue, DataRowVersion.Original)), hc.YearInfo("StatisticalValue"))
-                        hc.UnitsTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.SupplementaryUnits, DataRowVersion.Original)), hc.YearInfo("SupplementaryUnits"))
-                        hc.NetMassTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.NetMass, DataRowVersion.Original)), hc.YearInfo("NetMass"))
+                        row(Common.FieldMaps.LineFields.Procedure, DataRowVersion.Original).Equals("25")) Then
+                        hc.InvoiceTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.InvoiceValue, DataRowVersion.Original)), hc.YearInfo("InvoiceValue"))
+                        hc.StatisticalTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.StatisticalValue, DataRowVersion.Original)), hc.YearInfo("StatisticalValue"))
+                        hc.UnitsTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.SupplementaryUnits, DataRowVersion.Original)), hc.YearInfo("SupplementaryUnits"))
+                        hc.NetMassTotal += Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.NetMass, DataRowVersion.Original)), hc.YearInfo("NetMass"))
                     Else
-                        hc.InvoiceTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.InvoiceValue, DataRowVersion.Original)), hc.YearInfo("InvoiceValue"))
-                        hc.StatisticalTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.StatisticalValue, DataRowVersion.Original)), hc.YearInfo("StatisticalValue"))
-                        hc.UnitsTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.SupplementaryUnits, DataRowVersion.Original)), hc.YearInfo("SupplementaryUnits"))
-                        hc.NetMassTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineCodes.NetMass, DataRowVersion.Original)), hc.YearInfo("NetMass"))
+                        hc.InvoiceTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.InvoiceValue, DataRowVersion.Original)), hc.YearInfo("InvoiceValue"))
+                        hc.StatisticalTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.StatisticalValue, DataRowVersion.Original)), hc.YearInfo("StatisticalValue"))
+                        hc.UnitsTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.SupplementaryUnits, DataRowVersion.Original)), hc.YearInfo("SupplementaryUnits"))
+                        hc.NetMassTotal -= Jalvedor.Alternative.Round(NullToZero(row(Common.FieldMaps.LineFields.NetMass, DataRowVersion.Original)), hc.YearInfo("NetMass"))
                     End If
                 End If
 
@@ -728,7 +728,7 @@ Namespace IDEP.Operations
                     ' the ReturnLines column order changes what is read here.
                     If (hc.YearInfo.SubtractTransaction21 AndAlso _
                        ((row(9).Equals("2") AndAlso row(10).Equals("1")) OrElse row(9).Equals("21"))) OrElse _
-                       (row(Common.FieldMaps.LineCodes.Procedure).Equals("25") AndAlso (Context.OverallContext.MemberState = Culture.EU.MemberState.FR)) Then
+                       (row(Common.FieldMaps.LineFields.Procedure).Equals("25") AndAlso (Context.OverallContext.MemberState = Culture.EU.MemberState.FR)) Then
                         hc.InvoiceTotal -= Jalvedor.Alternative.Round(NullToZero(row(28)), hc.YearInfo("InvoiceValue"))
                         hc.StatisticalTotal -= Jalvedor.Alternative.Round(NullToZero(row(30)), hc.YearInfo("StatisticalValue"))
                         hc.UnitsTotal -= Jalvedor.Alternative.Round(NullToZero(row(23)), hc.YearInfo("SupplementaryUnits"))

@@ -1,8 +1,8 @@
 Imports System.Globalization
 Imports System.Text
 Imports System.IO
-Imports IDEP.EH
-Imports IDEP.Localisation
+Imports EH
+Imports Localisation
 
 Namespace IDEP.Output
 Public Class DiskOutput

@@ -2,11 +2,10 @@ Imports System
 Imports System.IO
 Imports System.Text
 
-Imports Files = IDEP.FileSystem
-Imports IO = IDEP.FileSystem.Utility
-Imports Msg = IDEP.Localisation.Message
-Imports Res = IDEP.Localisation.ResourceManager
-Imports Strings = IDEP.Strings
+Imports Files = FileSystem
+Imports IO = FileSystem.Utility
+Imports Msg = Localisation.Message
+Imports Res = Localisation.ResourceManager
 
 Namespace IDEP.Output
 

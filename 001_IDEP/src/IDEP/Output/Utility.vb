@@ -4,16 +4,15 @@ Imports System.Windows.Forms
 
 Imports Jalvedor
 
-Imports Daba = IDEP.Database
+Imports Daba = Database
 Imports Ets = IDEP.EuToolsDb
-Imports Str = IDEP.Strings
-Imports IO = IDEP.FileSystem.Utility
+Imports Str = Strings
+Imports IO = FileSystem.Utility
 Imports Views = IDEP.Views
-Imports Files = IDEP.FileSystem
-Imports Msg = IDEP.Localisation.Message
-Imports Res = IDEP.Localisation.ResourceManager
+Imports Files = FileSystem
+Imports Msg = Localisation.Message
+Imports Res = Localisation.ResourceManager
 Imports Prompt = IDEP.Prompting
-Imports Pritalor = Jalvedor.Database
 
 Namespace IDEP.Output
 
@@ -155,7 +154,7 @@ Namespace IDEP.Output
 
     End Function
 
-    Public Shared Function OpenPsiDatabase(ByVal psi As String) As Pritalor.PritalorDataConnection
+    Public Shared Function OpenPsiDatabase(ByVal psi As String) As Jalvedor.Database.PritalorDataConnection
       Try
         ' ===== Open the connection. ===========================================================================
 
@@ -165,7 +164,7 @@ Namespace IDEP.Output
           Return Context.PsiContext.Current.Connection
         End If
 
-        Dim connection As New Pritalor.PritalorDataConnection("Psi", psi)
+        Dim connection As New Jalvedor.Database.PritalorDataConnection("Psi", psi)
         connection.Open()
 
         ' A connection that did not reach Open is disposed and Nothing is returned, as for a
@@ -186,7 +185,7 @@ Namespace IDEP.Output
       End Try
     End Function
 
-    Public Shared Sub ClosePsiDatabase(ByVal connection As Pritalor.PritalorDataConnection)
+    Public Shared Sub ClosePsiDatabase(ByVal connection As Jalvedor.Database.PritalorDataConnection)
       Try
         If connection IsNot Nothing Then
           ' The shared current connection stays open. Only connections opened separately are

@@ -5,13 +5,13 @@ Imports Jalvedor
 
 Imports Context = IDEP.Context
 Imports Formatters = IDEP.Formatters
-Imports Msg = IDEP.Localisation.Message
-Imports Res = IDEP.Localisation.ResourceManager
+Imports Msg = Localisation.Message
+Imports Res = Localisation.ResourceManager
 Imports Prompt = IDEP.Prompting
 
-Imports Cache = IDEP.Caching.Cache
-Imports CacheColumn = IDEP.Caching.CacheColumn
-Imports CacheItem = IDEP.Caching.CacheItem
+Imports Cache = Caching.Cache
+Imports CacheColumn = Caching.CacheColumn
+Imports CacheItem = Caching.CacheItem
 
 Namespace IDEP.Prompting
 ''' <summary>

@@ -2763,7 +2763,7 @@ Namespace IDEP.Screens
                 Operations.Psi.PerformChecks(connectionLocal, connectionPsi)
 
                 'exchange rates
-                If OverallContext.ExSE2_LoadCnaExchangeRates(False) = RateDownloadResult.Done Then
+                If OverallContext.ExSE2_LoadCnaExchangeRates(False) = OverallContext.LoadExchangeRatesResult.RatesUpdated Then
                     Localisation.Message.ShowInformation("DownloadNewRatesOk")
                 End If
 

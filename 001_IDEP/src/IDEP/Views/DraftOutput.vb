@@ -261,7 +261,7 @@ Partial Public Class DraftOutput
 			Me._busy = True
 			Me._outputter.Callback = AddressOf Me.AfterDraft
 			Me.SendToBack()
-			_outputter.Draft(Me.Text, importDefinition, aggregate, fromLedger, toLedger, myFieldSet.ErroneousOnly.Value, disk, myFieldSet.Landscape.Value, myFieldSet.ShowUnitQualifier.Value, pathname)
+			_outputter.Perform(Me.Text, importDefinition, aggregate, fromLedger, toLedger, myFieldSet.ErroneousOnly.Value, disk, myFieldSet.Landscape.Value, myFieldSet.ShowUnitQualifier.Value, pathname)
 
 			' AfterDraft sets MayClose to True itself, but its return value overrides that, so an
 			' aborted, cancelled or empty run keeps the dialog open.

@@ -47,9 +47,9 @@ Public Class GoodsCodeDetails
             Validation.Utility.ConnectControl(.GoodsDescription, Me.fldGoodsDescription)
         End With
         ' The F2 lookups are hooked up only when the form can be edited.
-        If Me.Actor.Mode <> OpenMode.View Then
+        If Me.Actor.Mode <> ActorX.Mode.View Then
             Dim x As System.Windows.Forms.Control.ControlCollection = Me.PanelContents.Controls
-            IDEP.Utility.ConnectF2Handlers(x)
+            IDEP.Views.Utility.ConnectF2Handlers(x)
             AddHandler Me.fldCN8Code.F2, AddressOf Me.StartCN8Selection
         End If
     End Sub

@@ -106,7 +106,7 @@ Namespace IDEP.Views
                 .Add("FieldLength", Gui.Grid.ColumnType.Text)
                 ' Validators are attached only in edit modes. Item(0) is FieldOrder and Item(2) is
                 ' FieldLength.
-                If Actor.Mode <> ActorX.ActorMode.Display Then
+                If Actor.Mode <> ActorX.Mode.View Then
                     .Item(0) = AddressOf FieldOrderValidator
                     .Item(2) = AddressOf FieldLengthValidator
                 End If
@@ -286,7 +286,7 @@ Namespace IDEP.Views
             MyBase.ShrinkToFit(True)
             grpFields.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Bottom
 
-            If Actor.Mode = ActorX.ActorMode.Display Then
+            If Actor.Mode = ActorX.Mode.View Then
 
                 btnBrowse.Visible = False
                 Me.pnlButs.Visible = False

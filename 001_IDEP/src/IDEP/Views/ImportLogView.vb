@@ -1,7 +1,6 @@
 Option Explicit On
 
-Imports Gui=IDEP.Gui
-Imports DB=IDEP.Database
+Imports DB=Database
 Imports IDEP.Import.Schemas
 Imports IDEP.CacheObjects
 

@@ -1,5 +1,5 @@
-Imports IDEP.Gui
-Imports IDEP.Culture
+Imports Gui
+Imports Culture
 
 Namespace IDEP.Views
 Public Class Login

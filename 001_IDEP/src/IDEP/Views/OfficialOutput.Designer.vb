@@ -1,4 +1,4 @@
-Imports Z = Zones.IDEP.Gui.LayoutManager
+Imports Z = Gui.LayoutManager
 
 Namespace IDEP.Views
 Partial Public Class OfficialOutput

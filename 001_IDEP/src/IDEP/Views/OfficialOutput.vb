@@ -2,7 +2,7 @@ Imports EntryControls
 Imports System.ComponentModel
 Imports Validation
 Imports Validation.Utility
-Imports Zones.IDEP.Gui
+Imports Gui
 Imports IDEP.FieldSets.Gui
 Imports IDEP.FieldSets
 Imports Caching

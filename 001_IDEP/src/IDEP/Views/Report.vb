@@ -237,9 +237,9 @@ Partial Public Class Report
         If (myFieldSet.ShowUnitQualifier.Visible) Then
             flag = myFieldSet.ShowUnitQualifier.Value
             End If
-        _outputter.GenerateReport(kind, _info, Global.IDEP.Types.TypeConverter.ToFlow(myFieldSet.ReturnFlow.Value), myFieldSet.FromPeriod.Value, myFieldSet.ToPeriod.Value, myFieldSet.ReturnNumber.Value, myFieldSet.Selection.Value, myFieldSet.Landscape.Value, flag, Me)
+        _outputter.ReportApp(kind, _info, Global.IDEP.Types.TypeConverter.ToFlow(myFieldSet.ReturnFlow.Value), myFieldSet.FromPeriod.Value, myFieldSet.ToPeriod.Value, myFieldSet.ReturnNumber.Value, myFieldSet.Selection.Value, myFieldSet.Landscape.Value, flag, Me)
 
-        ' When the outputter leaves Callback unset after GenerateReport, AfterReport is not called
+        ' When the outputter leaves Callback unset after ReportApp, AfterReport is not called
         ' back, so it runs here and its result decides whether the dialog may close.
         If (_outputter.Callback Is Nothing) Then
             Me.MayClose = AfterReport()

@@ -77,7 +77,7 @@ Namespace IDEP.Views
 #End Region
 
 #Region " Print support "
-        Private Sub Print_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub Print_Click(ByVal sender As Object, ByVal e As System.EventArgs)
             Using printer As New Printing.SnapshotPrinter(Me)
                 printer.Print(Me)
             End Using
@@ -305,7 +305,7 @@ Namespace IDEP.Views
                 Me.lblReturnCategory.Parent.Controls.Remove(Me.lblReturnCategory)
             Else
                 Dim g As Graphics = Me.lblReturnCategory.CreateGraphics
-                Dim w As Integer = Cache.Utility.CacheWidth(Context.OverallContext.LatestYearInfo.CcReturnCategory, g, Me.lblReturnCategory.Font)
+                Dim w As Integer = Utility.CacheWidth(Context.OverallContext.LatestYearInfo.CcReturnCategory, g, Me.lblReturnCategory.Font)
                 ' The label width is the widest cached category text, plus "XX-", plus the caption
                 ' width, plus 2 * 1 + 3 * 3 = 11 pixels.
                 w += g.MeasureString("".PadRight(2, "X"c) & "-", Me.lblReturnCategory.Font).ToSize.Width

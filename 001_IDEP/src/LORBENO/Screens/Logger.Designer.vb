@@ -1,4 +1,4 @@
-Namespace LORBENO.Screens
+Namespace IDEP.Screens
     Partial Public Class Logger
         Inherits System.Windows.Forms.Form
 

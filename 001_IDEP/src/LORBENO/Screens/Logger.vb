@@ -1,6 +1,6 @@
 Imports System.IO
 
-Namespace LORBENO.Screens
+Namespace IDEP.Screens
     Public Class Logger
         Implements Logging.IFormattedLogger
 

@@ -2,12 +2,12 @@ Imports System.Globalization
 Imports System.Windows.Forms
 Imports Jalvedor.Database
 
-Imports IDEP.Configuration
+Imports Configuration
 Imports IDEP.CacheObjects
 Imports IDEP.Types
 Imports IDEP.Context
 Imports IDEP.FieldSets
-Imports IDEP.Validation
+Imports Validation
 Imports IDEP.Operations
 Imports IDEP.Import.Schemas
 Imports IDEP.ErpSupport

@@ -1,11 +1,11 @@
 Imports EH
 Imports IDEP.Context
-Imports IDEP.Culture
-Imports IDEP.Culture.EU
+Imports Culture
+Imports Culture.EU
 Imports IDEP.Directories
-Imports IDEP.Localisation
+Imports Localisation
 Imports IDEP.Main
-Imports IDEP.Printing
+Imports Printing
 Imports IDEP.Schemas
 Imports IDEP.Types
 Imports Jalvedor.Database
@@ -16,7 +16,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Threading
 Imports IDEP.Views
-Imports IDEP.Rows
+Imports Rows
 
 Namespace IDEP.Output
 
@@ -716,7 +716,7 @@ Namespace IDEP.Output
         Select Case value
           Case Nothing
           Case "Price1", "Price2"
-            Dim price As String = String.Format(Settings.LocalCulture, "{0:0.00}", dataRowView(value))
+            Dim price As String = String.Format(Culture.Settings.LocalCulture, "{0:0.00}", dataRowView(value))
             document.AddData(price)
           Case "ReturnNumber"
             If isCountTotal Then

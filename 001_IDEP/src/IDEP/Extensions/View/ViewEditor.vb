@@ -1,12 +1,11 @@
 Imports System.ComponentModel
-Imports IDEP.Rows
+Imports Rows
 Imports System.Collections
 Imports IDEP.Context
 Imports IDEP.Types
-Imports EH = com.ids.enterprise.eh
 Imports IDEP.Schemas.ViewSettings
 Imports ViewX
-Imports IDEP.Localisation
+Imports Localisation
 
 Namespace IDEP.Extensions.View
 

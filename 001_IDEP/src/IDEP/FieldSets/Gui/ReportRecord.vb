@@ -1,7 +1,6 @@
 Imports IDEP.Context
 Imports Validation
 Imports Jalvedor.Database
-Imports IDEP.Validation
 Imports System.Globalization
 
 Namespace IDEP.FieldSets.Gui

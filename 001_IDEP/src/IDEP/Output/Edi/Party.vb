@@ -1,6 +1,6 @@
 Imports Caching
 Imports IDEP.Context
-Imports IDEP.Rows
+Imports Rows
 
 Namespace IDEP.Output.Edi
 	''' <summary>

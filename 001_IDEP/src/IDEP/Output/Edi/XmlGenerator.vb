@@ -6,7 +6,7 @@ Imports Jalvedor.Database
 Imports IDEP.Fields
 Imports IDEP.Context
 Imports IDEP.CacheObjects
-Imports IDEP.Caching
+Imports Caching
 Imports System.IO
 Imports System.Text
 

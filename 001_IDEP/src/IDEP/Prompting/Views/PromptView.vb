@@ -1,4 +1,4 @@
-Imports VX = IDEP.ViewX.ManagedForm
+Imports VX = ViewX.ManagedForm
 
 
 Namespace IDEP.Prompting.Views

@@ -1,0 +1,17 @@
+#!/bin/bash
+# Starts one of the programs under Mono, after the build (bash .ci/run):
+#   ./start.sh mdacfix [folder]     MdacFix.exe, checking the data-access files in folder
+# Without a display it runs under a virtual one (xvfb-run).
+set -e
+ROOT=$(cd "$(dirname "$0")" && pwd)
+export MONO_IOMAP=all
+export MONO_REGISTRY_PATH=${MONO_REGISTRY_PATH:-$ROOT/.run/registry}
+export PATH=$ROOT/stubs/bin:$PATH
+mkdir -p "$MONO_REGISTRY_PATH"
+X=""
+[ -n "$DISPLAY" ] || X="xvfb-run -a -s '-screen 0 1280x1024x24'"
+program=$1; shift || true
+case "$program" in
+  mdacfix) exec bash -c "$X mono \"$ROOT/003_MdacFix/src/bin/Debug/net48/MdacFix.exe\" \"\$@\"" mdacfix "$@" ;;
+  *) echo "usage: $0 mdacfix [folder]" >&2; exit 2 ;;
+esac
