@@ -197,7 +197,9 @@ Namespace ADODB
                         ReDim _sizes(count - 1)
                         For i As Integer = 0 To count - 1
                             _names(i) = reader.GetName(i + first)
+                            ' Jet's Long is Int32; counts and INTEGER columns come as Int64 from SQLite.
                             _types(i) = reader.GetFieldType(i + first)
+                            If _types(i) Is GetType(Long) Then _types(i) = GetType(Integer)
                             _sizes(i) = Jet.DeclaredSize(reader.GetDataTypeName(i + first))
                         Next
                         _rows.Clear()
@@ -205,7 +207,7 @@ Namespace ADODB
                             Dim r As New Row()
                             r.Values = New Object(count - 1) {}
                             For i As Integer = 0 To count - 1
-                                r.Values(i) = reader.GetValue(i + first)
+                                r.Values(i) = Jet.Narrow(reader.GetValue(i + first))
                             Next
                             If first = 1 Then r.RowId = reader.GetInt64(0)
                             _rows.Add(r)
@@ -409,7 +411,7 @@ Namespace ADODB
                 Using reader As SqliteDataReader = command.ExecuteReader()
                     reader.Read()
                     For i As Integer = 0 To _names.Length - 1
-                        values(i) = reader.GetValue(reader.GetOrdinal(_names(i)))
+                        values(i) = Jet.Narrow(reader.GetValue(reader.GetOrdinal(_names(i))))
                     Next
                 End Using
             End Using

@@ -94,7 +94,7 @@ Namespace ADOX
             Next
             For Each index As Index In table.Indexes.Items
                 If index.PrimaryKey AndAlso Not IsAutoIncrement(table, index) Then
-                    parts.Add("PRIMARY KEY (" & String.Join(", ", index.Columns.Names().ToArray()) & ")")
+                    parts.Add("PRIMARY KEY ([" & String.Join("], [", index.Columns.Names().ToArray()) & "])")
                 End If
             Next
             CType(_catalog.ActiveConnection, ADODB.Connection).Execute("CREATE TABLE [" & table.Name & "] (" & String.Join(", ", parts.ToArray()) & ")")
@@ -206,7 +206,7 @@ Namespace ADOX
         End Property
 
         Friend Function Names() As List(Of String)
-            Return Items.ConvertAll(Function(c As Column) "[" & c.Name & "]")
+            Return Items.ConvertAll(Function(c As Column) c.Name)
         End Function
     End Class
 

@@ -169,6 +169,7 @@ Namespace JetOnSqlite
         ''' </summary>
         Public Shared Function Translate(ByVal sql As String, ByVal connection As SqliteConnection) As String
             sql = AttachOthers(sql, connection)
+            sql = RewriteDeleteJoin(sql)
             ' DELETE * FROM t / DELETE t.* FROM t
             sql = Regex.Replace(sql, "\bDELETE\s+(\[?\w+\]?\.)?\*\s*FROM\b", "DELETE FROM", Opts)
             sql = RewriteTop(sql)
@@ -186,12 +187,12 @@ Namespace JetOnSqlite
 
         ''' <summary>Jet column types in CREATE TABLE / ADD COLUMN, as the schema file writes them.</summary>
         Private Shared Function JetTypes(ByVal sql As String) As String
-            sql = Regex.Replace(sql, "\b(COUNTER|AUTOINCREMENT)\b", "INTEGER PRIMARY KEY AUTOINCREMENT", Opts)
+            sql = Regex.Replace(sql, "(?<!KEY\s+)\b(COUNTER|AUTOINCREMENT)\b", "INTEGER PRIMARY KEY AUTOINCREMENT", Opts)
             sql = Regex.Replace(sql, "\bNUMBER\b", "DOUBLE", Opts)
             sql = Regex.Replace(sql, "\bMEMO\b", "LONGTEXT", Opts)
             sql = Regex.Replace(sql, "\bLONG\b", "INT", Opts)
-            sql = Regex.Replace(sql, "\b(TEXT|VARCHAR|CHAR)(\s*\(\d+\))?(?!\s*COLLATE)", "$1$2 COLLATE NOCASE", Opts)
-            sql = Regex.Replace(sql, "\b(YESNO|BIT|LOGICAL)\b(?!\s*NOT)", "YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0", Opts)
+            sql = Regex.Replace(sql, "(?<![\[""])\b(?>(TEXT|VARCHAR|CHAR)(\s*\(\d+\))?)(?!\s*COLLATE)", "$1$2 COLLATE NOCASE", Opts)
+            sql = Regex.Replace(sql, "(?<![\[""])\b(YESNO|BIT|LOGICAL)\b(?!\s*NOT)", "YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0", Opts)
             Return sql
         End Function
 
@@ -241,6 +242,26 @@ Namespace JetOnSqlite
                 m = isNull.Match(sql)
             End While
             Return sql
+        End Function
+
+        ''' <summary>
+        ''' DELETE t.* FROM a [AS x] JOIN b [AS y] ON cond [WHERE w]
+        ''' becomes DELETE FROM t WHERE EXISTS (SELECT 1 FROM other WHERE cond AND (w)).
+        ''' </summary>
+        Private Shared Function RewriteDeleteJoin(ByVal sql As String) As String
+            Dim m As Match = Regex.Match(sql, "^\s*DELETE\s+(?<t>\w+)\.\*\s+FROM\s+(?<a>[\w.]+)(\s+AS\s+(?<aa>\w+))?\s+(INNER\s+|LEFT\s+|RIGHT\s+)?JOIN\s+(?<b>[\w.]+)(\s+AS\s+(?<ba>\w+))?\s+ON\s+(?<on>.*?)(\s+WHERE\s+(?<w>.*?))?\s*;?\s*$", Opts)
+            If Not m.Success Then Return sql
+            Dim target As String = m.Groups("t").Value
+            Dim aName As String = If(m.Groups("aa").Success, m.Groups("aa").Value, m.Groups("a").Value)
+            Dim deleteFrom As String = m.Groups("b").Value
+            Dim other As String = m.Groups("a").Value & If(m.Groups("aa").Success, " AS " & m.Groups("aa").Value, "")
+            If String.Equals(target, aName, StringComparison.OrdinalIgnoreCase) Then
+                deleteFrom = m.Groups("a").Value
+                other = m.Groups("b").Value & If(m.Groups("ba").Success, " AS " & m.Groups("ba").Value, "")
+            End If
+            Dim condition As String = m.Groups("on").Value
+            If m.Groups("w").Success Then condition &= " AND (" & m.Groups("w").Value & ")"
+            Return "DELETE FROM " & deleteFrom & " WHERE EXISTS (SELECT 1 FROM " & other & " WHERE " & condition & ")"
         End Function
 
         ''' <summary>

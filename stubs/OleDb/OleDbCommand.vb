@@ -200,7 +200,7 @@ Namespace System.Data.OleDb
 
         ''' <summary>Adds the rows of an ADO Recordset (from its current row on) to dataTable.</summary>
         Public Overloads Function Fill(ByVal dataTable As DataTable, ByVal ADODBRecordSet As Object) As Integer
-            Using reader As IDataReader = CType(ADODBRecordSet, ADODB.Recordset).CreateDataReader()
+            Using reader As IDataReader = CType(ADODBRecordSet, Global.ADODB.Recordset).CreateDataReader()
                 Return Fill(New DataTable() {dataTable}, reader, 0, 0)
             End Using
         End Function

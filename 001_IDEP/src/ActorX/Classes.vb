@@ -5,17 +5,10 @@ Namespace ActorX
         SelectionChanged
     End Enum
 
-    ''' <summary>
-    ''' View, Read, Browse and None are other names callers use for Consult, the read-only mode.
-    ''' </summary>
     Public Enum Mode
         Consult
         Add
         Modify
-        View = Consult
-        Read = Consult
-        Browse = Consult
-        None = Consult
     End Enum
 End Namespace
 

@@ -399,7 +399,7 @@ Public Class CN8Actor
 
             ' A language is offered only for folders whose name maps to a known language and which
             ' hold at least one cn8*.xml file. The current language is preselected.
-            If folderLanguage <> CultureEU.Language.None AndAlso Directory.GetFiles(langFolder, "cn8*.xml").Length > 0 Then
+            If folderLanguage <> CultureEU.Language.Undefined AndAlso Directory.GetFiles(langFolder, "cn8*.xml").Length > 0 Then
                 Dim caption As String = CultureEU.NativeLanguageName(folderLanguage)
                 p.AddRadioChoice(caption, False, lang)
                 If _browser.Language = folderLanguage Then
@@ -411,8 +411,8 @@ Public Class CN8Actor
         p.Dispose()
         p = Nothing
 
-        ' None means no usable choice was made.
-        If l = CultureEU.Language.None Then Return False
+        ' Undefined means no usable choice was made.
+        If l = CultureEU.Language.Undefined Then Return False
 
         If l = _browser.Language Then Return True
 

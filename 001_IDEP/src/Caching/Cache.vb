@@ -137,12 +137,15 @@ Namespace Caching
 
         ''' <summary>
         ''' Only valid after a sorting column has been set, since this reads the comparer directly.
-        ''' The overload below falls back to Key instead.
+        ''' The overload below falls back to Key instead. Setting it keeps the current direction.
         ''' </summary>
-        Public ReadOnly Property SortingColumn() As CacheColumn
+        Public Property SortingColumn() As CacheColumn
             Get
                 Return _compareColumnValue.SortingColumn
             End Get
+            Set(ByVal value As CacheColumn)
+                SortingColumn(SortDescending) = value
+            End Set
         End Property
 
         ''' <summary>
@@ -278,7 +281,7 @@ Namespace Caching
             End SyncLock
         End Function
 
-        Public Property Item(ByVal key As String) As CacheItem
+        Default Public Property Item(ByVal key As String) As CacheItem
             Get
                 If String.IsNullOrEmpty(key) Then Return Nothing
                 ' A missing key gives Nothing, because the SortedList indexer returns null for
@@ -294,7 +297,7 @@ Namespace Caching
             End Set
         End Property
 
-        Public ReadOnly Property Item(ByVal key As Object) As CacheItem
+        Default Public ReadOnly Property Item(ByVal key As Object) As CacheItem
             Get
                 ' DBNull counts as no key, so a database field value can be passed directly.
                 If key Is Nothing OrElse key Is Convert.DBNull Then Return Nothing

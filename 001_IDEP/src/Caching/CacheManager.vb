@@ -494,7 +494,7 @@ Namespace Caching
           Next item
         Else
           For Each column As CacheColumn In columns
-            row(i) = cacheElement.Item(column)
+            row(i) = cacheElement(column)
             i += 1
           Next column
         End If

@@ -32,7 +32,7 @@ Namespace Compression
 
         Private Shared Sub FixSharpZipCulture()
             Try
-                ZipConstants.DefaultCodePage = 850
+                ZipStrings.CodePage = 850
             Catch ex As Exception
                 If EH.Handler.IsCritical(ex) Then Throw
                 EH.Handler.Log(ex)

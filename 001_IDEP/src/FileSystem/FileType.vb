@@ -16,11 +16,6 @@ Namespace FileSystem
         Image
         ExcelFull
         Backup
-        ''' <summary>
-        ''' No type told: the same value as Any, which Utility.FileTypeOfFile gives for an
-        ''' extension it does not know.
-        ''' </summary>
-        None = Any
     End Enum
 
 End Namespace

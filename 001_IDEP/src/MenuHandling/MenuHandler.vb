@@ -254,9 +254,7 @@ Namespace MenuHandling
           Catch nre As NullReferenceException
             senderName = "<nre>"
           End Try
-          ' System.EventArgs is qualified because EventArgs in this namespace means the UserData
-          ' subclass.
-          ev.Invoke(sender, System.EventArgs.Empty)
+          ev.Invoke(sender)
           Return True
         ElseIf TypeOf handler Is System.Windows.Forms.MenuItem Then
           Dim mi As System.Windows.Forms.MenuItem = CType(handler, System.Windows.Forms.MenuItem)

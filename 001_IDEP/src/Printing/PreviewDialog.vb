@@ -126,7 +126,7 @@ Namespace Printing
       End Try
     End Function
 
-    Protected Overrides Sub OnLoad(e As EventArgs)
+    Protected Overrides Sub OnLoad(e As System.EventArgs)
       Dim close As ToolStripButton = CType(GetControl("closeToolStripButton"), ToolStripButton)
       If close IsNot Nothing
         close.Text = _closeCaption

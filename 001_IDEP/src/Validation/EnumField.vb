@@ -92,6 +92,13 @@ Namespace Validation
       Inherits EnumField
 
       ''' <summary>
+      ''' The captions are the localised Yes and No.
+      ''' </summary>
+      Public Sub New(ByVal givenName As String, influenceGroup As InfluenceGroup)
+         Me.New(givenName, Nothing, influenceGroup, Localisation.Constants.Yes, Localisation.Constants.No)
+      End Sub
+
+      ''' <summary>
       ''' yesNo needs at least two elements: the first is the caption for True, the second for
       ''' False.
       ''' </summary>

@@ -445,7 +445,7 @@ Namespace ViewX
 			End Get
 			Set(ByVal Value As RestoreKind)
 				' A Manual start position stops Windows Forms from overriding a restored location.
-				If (Value = Gui.RestoreKind.Location) OrElse (Value = Gui.RestoreKind.SizeAndLocation) Then
+				If (Value = RestoreKind.Location) OrElse (Value = RestoreKind.SizeAndLocation) Then
 					Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
 				End If
 				_restoreMode = Value

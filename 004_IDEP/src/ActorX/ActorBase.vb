@@ -58,13 +58,13 @@ Namespace ActorX
         Protected MustOverride Sub OnInitialise()
 
         ''' <summary>
-        ''' View-mode and list screens do not count as users of the list. Dispose must decrement
+        ''' Consult-mode and list screens do not count as users of the list. Dispose must decrement
         ''' under the same condition, so Mode must not change in between.
         ''' </summary>
         Public Sub InternalInitialise()
             OnInitialise()
             Dim l As ListForm
-            If (Mode <> Mode.View) AndAlso (Not TypeOf Me Is ListActor) Then
+            If (Mode <> Mode.Consult) AndAlso (Not TypeOf Me Is ListActor) Then
                 l = ListView
                 l?.IncrementUsers()
             End If
@@ -166,6 +166,12 @@ Namespace ActorX
                 Return _dataLoaded
             End Get
         End Property
+
+        ''' <summary>
+        ''' The kinds of database an actor works on, passed as kind to New.
+        ''' </summary>
+        Public Const Local As String = "Local"
+        Public Const Psi As String = "Psi"
 
         Public ReadOnly Property Kind() As String
             Get
@@ -384,7 +390,7 @@ Namespace ActorX
             If Not disposing Then Return
             ' This must run before _listActor is cleared below, because ListView reaches the list
             ' form through it.
-            If (Mode <> Mode.View) AndAlso (Not TypeOf Me Is ListActor) Then
+            If (Mode <> Mode.Consult) AndAlso (Not TypeOf Me Is ListActor) Then
                 Dim l As ListForm = ListView
                 l?.DecrementUsers()
             End If
@@ -464,7 +470,7 @@ Namespace ActorX
         ''' </summary>
         Protected Overridable Function Delete(ByVal row As DataRow) As Boolean
             If row Is Nothing Then Return False
-            If _mode = Mode.View Then Return False
+            If _mode = Mode.Consult Then Return False
             Try
                 If SetLock(True, row) Then
                     row.Delete()
@@ -516,7 +522,7 @@ Namespace ActorX
 
         ''' <summary>
         ''' The lock comes first. A record that cannot be locked is never loaded into the subject,
-        ''' and View mode loads it as consult-only.
+        ''' and Consult mode loads it as consult-only.
         ''' </summary>
         Private Function LoadDataRow() As Boolean
             If _dataRow Is Nothing Then Return False
@@ -525,7 +531,7 @@ Namespace ActorX
                 If Not _locked Then Return False
                 OnLoadDataRow()
                 If _subject IsNot Nothing Then
-                    If _mode = Mode.View Then _subject.ConsultOnly = True
+                    If _mode = Mode.Consult Then _subject.ConsultOnly = True
                     Return _subject.LoadDataRow(_dataRow)
                 Else
                     Return False
@@ -673,12 +679,12 @@ Namespace ActorX
         End Function
 
         ''' <summary>
-        ''' View mode never holds a lock. Unsaved changes need confirmation, and a non-critical
+        ''' Consult mode never holds a lock. Unsaved changes need confirmation, and a non-critical
         ''' error never blocks closing.
         ''' </summary>
         Public Function MayClose() As Boolean
             Try
-                If _mode = Mode.View Then Return True
+                If _mode = Mode.Consult Then Return True
                 If TypeOf Me Is ListActor Then
                     ' A list screen releases the row only through its parent list actor, if any,
                     ' and never prompts.

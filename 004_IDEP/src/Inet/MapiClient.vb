@@ -172,7 +172,7 @@ Public Class MapiClient
         Catch ex As Exception
             Log("Dispose exception")
             Log(ex)
-            If ex.IsCritical() Then Throw
+            If EH.Handler.IsCritical(ex) Then Throw
         End Try
         ' Placed outside the Try so the session is still closed when freeing memory throws a
         ' non-critical exception.
@@ -241,7 +241,7 @@ Public Class MapiClient
         Catch ex As Exception
             Log("LogOn exception", result)
             Log(ex)
-            If ex.IsCritical() Then Throw
+            If EH.Handler.IsCritical(ex) Then Throw
             Return Abort("Could not log in MAPI")
         End Try
 
@@ -309,7 +309,7 @@ Public Class MapiClient
             ' never stops the send.
             Log("Exception")
             Log(ex)
-            If ex.IsCritical() Then Throw
+            If EH.Handler.IsCritical(ex) Then Throw
         End Try
 
     End Sub
@@ -349,7 +349,7 @@ Public Class MapiClient
         Catch ex As Exception
             Log("LogOn exception", result)
             Log(ex)
-            If ex.IsCritical() Then Throw
+            If EH.Handler.IsCritical(ex) Then Throw
             Return Abort("Could not send MAPI message")
         Finally
             ' Runs after every send attempt, whether it succeeded, failed or threw, so the helper
@@ -418,7 +418,7 @@ Public Class MapiClient
         Catch ex As Exception
             Log("LogOff exception", result)
             Log(ex)
-            If ex.IsCritical() Then Throw
+            If EH.Handler.IsCritical(ex) Then Throw
         End Try
         ' On failure _loggedIn stays True and the session is kept, so LogOff can be called again.
         If result <> MAPI_SUCCESS_SUCCESS Then

@@ -119,7 +119,7 @@ Public Class ProtocolSocket
 		Catch ex As Exception
 			Log("Exception")
 			Log(ex)
-			If ex.IsCritical() Then Throw
+			If EH.Handler.IsCritical(ex) Then Throw
 		Finally
 			' Always cleared, so after Close, Connect returns False and ReadLine throws; the
 			' instance cannot reconnect.

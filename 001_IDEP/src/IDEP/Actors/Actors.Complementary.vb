@@ -388,9 +388,8 @@ Namespace IDEP.Actors
         End If
         ' The source connection is opened only to check that the source file can be read, and is
         ' closed before copying.
-        Using source As Jalvedor.Database.PritalorDataConnection = Nothing
+        Using source As New Jalvedor.Database.PritalorDataConnection("Psi", fromPsi)
           Try
-            source = New Jalvedor.Database.PritalorDataConnection("Psi", fromPsi)
             source.Open()
             If source.State <> ConnectionState.Open Then
               Localisation.Message.ShowWarning("NoPermission", fromPsi)

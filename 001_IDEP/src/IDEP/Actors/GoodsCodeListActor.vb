@@ -184,7 +184,7 @@ Namespace IDEP.Actors
 			' one selected row, or nothing is shown.
 			If showMode <> ActorX.Mode.Add Then
 
-				sel = Me.Item(Gui.Grid.SelectionKind.SingleRow)
+				sel = Me.GetSelection(Gui.Grid.SelectionKind.SingleRow)
 
 				If sel Is Nothing Then Return False
 

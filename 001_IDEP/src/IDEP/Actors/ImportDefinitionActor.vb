@@ -18,7 +18,7 @@ Namespace IDEP.Actors
 
 			Subject = New FieldSets.ImportDefinitionRecord(psiContext, adding)
 
-			IconImage = Menus.MenuHandling.ImageIndex.ImportFields
+			IconImage = MenuHandling.ImageIndex.ImportFields
 
 		End Sub
 

@@ -154,7 +154,7 @@ Namespace IDEP.Actors
 
 			If showMode <> ActorX.Mode.Add Then
 
-				sel = Item(Gui.Grid.SelectionKind.SingleRow)
+				sel = GetSelection(Gui.Grid.SelectionKind.SingleRow)
 				If sel Is Nothing Then Return False
 				' The details key is field 0 alone, the import name.
 				id = Rows.Utility.GetFields(sel.Row, 0)

@@ -12,7 +12,7 @@ Imports IDEP.FieldSets
 Imports Caching
 Imports IDEP.Maintenance
 Imports Validation
-Imports Main
+Imports IDEP.Main
 Imports System.Collections
 Imports Jalvedor.Database
 

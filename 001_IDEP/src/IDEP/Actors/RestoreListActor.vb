@@ -163,8 +163,8 @@ Public Class RestoreListActor
             Case ViewX.UpdateState.Updating, ViewX.UpdateState.Activating
                 ' Restore and Delete are enabled only while the list has at least one row.
                 Dim enabled As Boolean = (Me.DataSet.Tables(0).Rows.Count <> 0)
-                Me.Menu.Item(RestoreListActor.IdBase) = enabled
-                Me.Menu.Item("Delete") = enabled
+                Me.Menu.Enabled(RestoreListActor.IdBase) = enabled
+                Me.Menu.Enabled("Delete") = enabled
         End Select
     End Sub
 
@@ -184,7 +184,7 @@ Public Class RestoreListActor
     End Sub
 
     Protected Function Restore(ByVal sender As Object) As Boolean
-        Dim selection As Gui.Grid.Selection = Me.Item(Gui.Grid.SelectionKind.SingleRow)
+        Dim selection As Gui.Grid.Selection = Me.GetSelection(Gui.Grid.SelectionKind.SingleRow)
         If selection Is Nothing Then Return False
 
         Dim row As Schemas.Maintenance.BackupsRow = CType(selection.Row, Schemas.Maintenance.BackupsRow)

@@ -84,7 +84,7 @@ Namespace IDEP.Actors
         ''' <summary> Produce the requested list of invoices </summary>
         Protected Overrides Function CreateColumnStyles() As ColumnStyles
             Dim styles As New ColumnStyles(_TABLENAME)
-            Dim preferences As New Preferences
+            Dim preferences As New Settings.Preferences
 
             With styles
                 .CenterColumns = "|ReturnNumber|ReferenceReturn|ReturnType|ReturnFlow|ReturnPeriod|SendDate|ReturnCategory|"
@@ -100,7 +100,7 @@ Namespace IDEP.Actors
                 .AddL("ReturnPeriod", AddressOf FormatReturnPeriod)
                 ' The currency code is shown only if the preference is set and the member state is
                 ' not LU. The width sample below uses the same test.
-                .Add("InvoiceTotal", ColumnType.Text, Culture.Settings.CurrencyFormat(, preferences.UseCurrencyCode AndAlso OverallContext.MemberState <> Culture.EU.MemberState.LU))
+                .Add("InvoiceTotal", ColumnType.Text, Culture.Settings.CurrencyFormat(0, preferences.UseCurrencyCode AndAlso OverallContext.MemberState <> Culture.EU.MemberState.LU))
                 .Add("IsCorrect", ColumnType.YesNo)
                 .Add("IsApproved", ColumnType.YesNo)
                 .Add("IsSent", ColumnType.YesNo)
@@ -137,7 +137,7 @@ Namespace IDEP.Actors
                 Dim totalMax As Int64 = Convert.ToInt64(New String("9"c, OverallContext.LatestYearInfo.FieldLength("InvoiceTotal")), System.Globalization.CultureInfo.InvariantCulture)
                 ' This must use the same currency format as the InvoiceTotal column above, so the
                 ' sample value matches the real text.
-                Dim totalText As String = totalMax.ToString(Culture.Settings.CurrencyFormat(, preferences.UseCurrencyCode AndAlso OverallContext.MemberState <> Culture.EU.MemberState.LU), Culture.Settings.LocalCulture)
+                Dim totalText As String = totalMax.ToString(Culture.Settings.CurrencyFormat(0, preferences.UseCurrencyCode AndAlso OverallContext.MemberState <> Culture.EU.MemberState.LU), Culture.Settings.LocalCulture)
                 .MaxValue("InvoiceTotal") = totalText
             End With
 
@@ -570,11 +570,11 @@ Namespace IDEP.Actors
         End Function
 
         Private Function OfficialOutput(ByVal sender As Object) As Boolean
-            Return CallOutput(Kind.Official, False)
+            Return CallOutput(Output.Kind.Official, False)
         End Function
 
         Private Function DraftOutput(ByVal sender As Object) As Boolean
-            Return CallOutput(Kind.Draft, False)
+            Return CallOutput(Output.Kind.Draft, False)
         End Function
 
         ''' <summary> Return true if success. </summary>
@@ -594,11 +594,11 @@ Namespace IDEP.Actors
                 If (Not ignoreSelection) AndAlso returnNumber1 = returnNumber2 Then
                     'Check the status of the selected return.
                     Select Case outputKind
-                        Case Kind.Official
+                        Case Output.Kind.Official
                             'Official output: only if approved and not yet sent
                             'If this condition changes, change also the Registered Character in the Method ViewCustomerLines of PrintTools.vb 
                             If GetBoolean(rr1, ColumnIndex.IsApproved) AndAlso (GetBoolean(rr1, ColumnIndex.IsSent) = False) Then result = IDEP.Output.Utility.CallOutput(outputKind, returnNumber1, returnNumber2, True)
-                        Case Kind.Draft
+                        Case Output.Kind.Draft
                             If GetBoolean(rr1, ColumnIndex.IsArchived) = False Then result = IDEP.Output.Utility.CallOutput(outputKind, returnNumber1, returnNumber2, True)
                     End Select
                 Else
@@ -612,7 +612,7 @@ Namespace IDEP.Actors
 
             ' Only official output can return False. Draft output returns True even if nothing was
             ' printed.
-            If outputKind = Kind.Official Then
+            If outputKind = Output.Kind.Official Then
                 If result Then
                     ' The list is reloaded only after a successful official output.
                     RefreshList(True)

@@ -189,7 +189,7 @@ Namespace IDEP.Actors
 
             ' Add needs no selection. Other modes need exactly one selected row, or nothing opens.
             If (showMode <> ActorX.Mode.Add) Then
-                oParentSelection = Me.Selection(SelectionKind.SingleRow)
+                oParentSelection = Me.GetSelection(SelectionKind.SingleRow)
                 If (oParentSelection Is Nothing) Then Return False
                 from = CType(oParentSelection.Row, Schemas.Users.UsersRow).User
             End If

@@ -44,6 +44,15 @@ Public Class ThresholdCategory
         End Get
     End Property
 
+    ''' <summary>
+    ''' False when the flow's threshold is Infinite: the category has no threshold for that flow.
+    ''' Any flow other than Arrival reads the dispatch threshold.
+    ''' </summary>
+    Public Function ReturnFlowIsPossible(ByVal flow As ReturnFlow) As Boolean
+        If flow = ReturnFlow.Arrival Then Return _thresholdArrival <> ThresholdCategory.Infinite
+        Return _thresholdDispatch <> ThresholdCategory.Infinite
+    End Function
+
     Public ReadOnly Property UseStatisticalValue() As Boolean
         Get
             Return _useStatisticalValue

@@ -1076,7 +1076,7 @@ Namespace IDEP.FieldSets
                         If tpd Then
                             .IsValid = VatCheck.Check(.Value, Types.VatType.PsiId, .IsEmpty)
                         Else
-                            .IsValid = VatCheck.Check(.Value, Types.VatType.Invalid, .IsEmpty)
+                            .IsValid = VatCheck.Check(.Value, Types.VatType.PsiId, .IsEmpty)
                             ' Workaround.
                             ExSE1_AskAppendixNumbers(field)
                         End If
@@ -1515,7 +1515,7 @@ Namespace IDEP.FieldSets
                         field.Caption = caption & " " & Context.OverallContext.LatestYearInfo.CcReturnFlow(Types.TypeConverter.ToString(flow)).Description
                         ' The total is capped at the threshold of the latest year for this
                         ' category and flow.
-                        field.MaxValue = threshold.Item(flow)
+                        field.MaxValue = threshold.ThresholdValue(flow)
                         field.Visible = True
 
                         ' With no Intrastat category and ETS switched on, the total is hidden.
@@ -1589,7 +1589,7 @@ Namespace IDEP.FieldSets
                         '   - the threshold is not 0
                         '   - the threshold is not 99999999999999
                         '   - it is not special category 'Very detailed'
-                        Dim value As Decimal = threshold.Item(flow)
+                        Dim value As Decimal = threshold.ThresholdValue(flow)
                         ' A threshold of 0 or 99999999999999 keeps the field hidden, and so does
                         ' the VeryDetailed category.
                         If value = 0 OrElse value = 99999999999999D Then

@@ -142,9 +142,9 @@ Namespace IDEP.FieldSets
         ''' influence each other, so editing either derives the other.
         ''' </summary>
         Private Sub AssignInfluenceLists()
-            Utility.AssignInfluenceList(KeyField, _exchangeRate, _euroRate, _description)
-            Utility.AssignInfluenceList(_exchangeRate, _euroRate)
-            Utility.AssignInfluenceList(_euroRate, _exchangeRate)
+            Validation.Utility.AssignInfluenceList(KeyField, _exchangeRate, _euroRate, _description)
+            Validation.Utility.AssignInfluenceList(_exchangeRate, _euroRate)
+            Validation.Utility.AssignInfluenceList(_euroRate, _exchangeRate)
         End Sub
 #End Region
 

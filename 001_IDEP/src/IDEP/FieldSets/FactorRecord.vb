@@ -80,7 +80,7 @@ Namespace IDEP.FieldSets
             _factor.Mandatory = True
             _factor.DecimalDigits = OverallContext.LatestYearInfo("Factor")
             _factor.MaxLength = OverallContext.LatestYearInfo.FieldLength("Factor")
-            _description = Utility.SetupTextField("Description", Me)
+            _description = Validation.Utility.SetupTextField("Description", Me)
         End Sub
 #End Region
     End Class

@@ -172,16 +172,16 @@ Namespace IDEP.FieldSets
             InitFormulaField(_multUnits)
             _constant = New NumberField("MultConstant", New valFormulaValue, Me)
             InitFormulaField(_constant)
-            _variable = Utility.SetupTextField("MultVariable", Me)
+            _variable = Validation.Utility.SetupTextField("MultVariable", Me)
             With _variable
                 .Validator = New valVariable
             End With
-            _description = Utility.SetupTextField("Description", Me)
+            _description = Validation.Utility.SetupTextField("Description", Me)
         End Sub
 
         Private Sub AssignInfluenceLists()
             ' Toggling UseAnExpression re-evaluates every coefficient field and the variable.
-            Utility.AssignInfluenceList(_useAnExpression, _multInvoice, _multNetMass, _multUnits, _constant, _variable)
+            Validation.Utility.AssignInfluenceList(_useAnExpression, _multInvoice, _multNetMass, _multUnits, _constant, _variable)
         End Sub
 
         Private Shared Function FormatValue(ByVal value As String) As String

@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports IDEP.Context.HeaderContext
 Imports IDEP.Context.PsiContext
 Imports IDEP.Types
 Imports Validation
@@ -37,7 +36,7 @@ Public Class LineModelRecord : Inherits InfluenceGroup
 		_psiContext = psiContext
 		' CreateFields builds a default header when none was given, and ActivateFlow needs one.
 		CreateFields()
-		Utility.AssignInfluenceList(_modelFlow, New AnyField() {_modelName})
+		Validation.Utility.AssignInfluenceList(_modelFlow, New AnyField() {_modelName})
 		ActivateFlow(flow)
 	End Sub
 	
@@ -48,7 +47,7 @@ Public Class LineModelRecord : Inherits InfluenceGroup
 		' Set before CreateFields so the given header is kept instead of a default one.
 		_headerContext = headerContext
 		CreateFields()
-		Utility.AssignInfluenceList(_modelFlow, New AnyField() {_modelName})
+		Validation.Utility.AssignInfluenceList(_modelFlow, New AnyField() {_modelName})
 		ActivateFlow(_headerContext.ReturnFlow)
 	End Sub
 	
@@ -65,7 +64,7 @@ Public Class LineModelRecord : Inherits InfluenceGroup
 		' CreateFields has already supplied a header when hc is Nothing, so the flow is always
 		' taken from the header here.
 		If _headerContext IsNot Nothing Then _modelFlow.Value = TypeConverter.ToString(_headerContext.ReturnFlow)
-		Utility.AssignInfluenceList(_modelFlow, New AnyField() {_modelName})
+		Validation.Utility.AssignInfluenceList(_modelFlow, New AnyField() {_modelName})
 		' No ActivateFlow here: the header's flow and category are used as they are.
 		_lineRecord = New LineRecord(_headerContext, _psiContext, True)
 		_lineRecord.ConsultOnly = ConsultOnly

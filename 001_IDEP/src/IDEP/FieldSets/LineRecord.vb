@@ -1966,7 +1966,7 @@ Namespace IDEP.FieldSets
 
                         ' All remaining numbers go to the generic VAT check, which also sets
                         ' IsEmpty.
-                        .IsValid = VatCheck.Check(.Value, VatType.Known, .IsEmpty)
+                        .IsValid = VatCheck.Check(.Value, VatType.AnyVat, .IsEmpty)
                     End If
                 End With
             End Sub

@@ -4,10 +4,10 @@ Imports System.IO
 Imports System.Globalization
 
 Imports AppException = EH.AppException
-Imports Utility = Compression.Utility
 
 Imports IDEP.Context
 Imports IDEP.Screens
+Imports IDEP.Deployment
 Imports Support = IDEP.Operations.Support
 Imports Warnings = IDEP.Operations.Warnings
 Imports RDC = Jalvedor.Database
@@ -220,9 +220,9 @@ Namespace IDEP.Maintenance
 
         Main.ProgressBar.Reset()
         Main.ProgressBar.MayInterrupt = True
-        Utility.ShowProgress = AddressOf Main.ProgressBar.ShowInterrupted
+        Compression.Utility.ShowProgress = AddressOf Main.ProgressBar.ShowInterrupted
 
-        Backup = Utility.Compress(files, backupFileName)
+        Backup = Compression.Utility.Compress(files, backupFileName)
         ' The final result depends only on whether the user interrupted the progress bar, and the
         ' Finally block below reads this same return variable to choose between the completion and
         ' abort messages.
@@ -334,12 +334,12 @@ fileFound:
         Dim zipMarker As String = Path.ChangeExtension(backupMarker, "tmp")
         Main.ProgressBar.Reset()
         Main.ProgressBar.MayInterrupt = True
-        Utility.ShowProgress = AddressOf Main.ProgressBar.ShowInterrupted
+        Compression.Utility.ShowProgress = AddressOf Main.ProgressBar.ShowInterrupted
 
         ' A current-format archive is recognised by the marker's file name, and an
         ' older-generation archive by Ideptng.inf. Either one is extracted to a .tmp file that is
         ' deleted after the check.
-        If Utility.Inflate(backupFile, Path.GetFileName(backupMarker), zipMarker, True) Then
+        If Compression.Utility.Inflate(backupFile, Path.GetFileName(backupMarker), zipMarker, True) Then
           If MsAndVersionOk(zipMarker, restoreVersion, False) Then
             WorkArea.Save()
             ' Any open form or connection that refuses to close aborts the restore before a single
@@ -368,7 +368,7 @@ fileFound:
                 End If
               Next
               EH.Handler.WrapUp()
-              If Utility.Inflate(backupFile, Deployment.BaseDirectory & "\") Then
+              If Compression.Utility.Inflate(backupFile, Deployment.BaseDirectory & "\") Then
                 operationResult = True
                 Localisation.Message.ShowInformation("OperationComplete", Localisation.ResourceManager.GetCaption("Restore"), backupFile)
               Else
@@ -397,7 +397,7 @@ fileFound:
           End If
           FileSystem.Utility.DeleteFile(zipMarker)
 
-        ElseIf Utility.Inflate(backupFile, tngMarker, zipMarker, True) Then
+        ElseIf Compression.Utility.Inflate(backupFile, tngMarker, zipMarker, True) Then
           isTng = True
           If Not MsAndVersionOk(zipMarker, restoreVersion, True) Then
             Localisation.Message.ShowWarning("InvalidBackupVersion", backupFile, restoreVersion)
@@ -476,7 +476,7 @@ fileFound:
           Return False
         End If
 
-        If Not Utility.Inflate(backupFile, oldMsDir & "\") Then
+        If Not Compression.Utility.Inflate(backupFile, oldMsDir & "\") Then
           Localisation.Message.ShowWarning("InvalidBackup", backupFile)
           Return False
         End If

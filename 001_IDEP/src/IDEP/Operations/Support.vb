@@ -88,6 +88,13 @@ Namespace IDEP.Operations
 			FileSystem.LockManager.ReleaseLock(Support.MaintenanceLock)
 		End Sub 'ReleaseLock
 
+		''' <summary>
+		''' Releases a user lock acquired with <c>AcquireLock(lockName)</c>.
+		''' </summary>
+		Public Shared Sub ReleaseLock(ByVal lockName As String)
+			FileSystem.LockManager.ReleaseLock(lockName)
+		End Sub 'ReleaseLock
+
 #End Region
 
 #Region "Support mechanism: log cleanup"

@@ -189,7 +189,7 @@ Public Class DiskOutput
 #Region "New private members"
     Private Function WriteLabel() As Boolean
         ' no LABEL file in France and Ireland
-        If Context.OverallContext.MemberState = IDEP.Culture.EU.MemberState.FR OrElse Context.OverallContext.MemberState = IDEP.Culture.EU.MemberState.IE Then
+        If Context.OverallContext.MemberState = Culture.EU.MemberState.FR OrElse Context.OverallContext.MemberState = Culture.EU.MemberState.IE Then
             Return True
         End If
 

@@ -251,7 +251,7 @@ Namespace IDEP.Output
 			End If
 
 			' reverse routing address
-			If Context.OverallContext.ReverseRoutingAddress.Length = 0 AndAlso Context.OverallContext.RoutingAddressUse <> Types.RoutingAddressUse.Never Then
+			If Context.OverallContext.ReverseRoutingAddress.Length = 0 AndAlso Context.OverallContext.RoutingAddressUse <> Types.RoutingAddressUse.None Then
 				Localisation.Message.ShowWarning("ValueMissing", Localisation.ResourceManager.GetCaption("ReverseRoutingAddress"))
 				Return False
 			End If

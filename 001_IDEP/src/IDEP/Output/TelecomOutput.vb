@@ -55,7 +55,7 @@ Namespace IDEP.Output
       ' Only the file name, without its directory, is kept for the FileName property.
       _fileStem = Path.GetFileName(fileName)
 
-      Dim cultureOption As String = IDEP.Culture.EU.ConvertLanguage(IDEP.Deployment.Language)
+      Dim cultureOption As String = Culture.EU.ConvertLanguage(IDEP.Deployment.Language)
       Dim telecomOutputDeploy As String = IDEP.Deployment.Deploy("Euterm")
       Dim logDeploy As String = Path.ChangeExtension(telecomOutputDeploy, ".log")
       ' The old log is removed before the run, so a log left by an earlier run cannot be read as

@@ -232,10 +232,10 @@ Namespace IDEP.Output
       ' The type comes from the filter chosen in the dialog, else from the typed extension, else
       ' Text. The extension is then made to match that type.
       Dim fileType As Files.FileType = Files.Prompt.SelectedType
-      If fileType = Files.FileType.None Then
+      If fileType = Files.FileType.Unknown Then
         fileType = Files.Utility.FileTypeOfFile(selection)
       End If
-      If fileType = Files.FileType.None Then
+      If fileType = Files.FileType.Any Then
         fileType = Files.FileType.Text
       End If
 

@@ -173,7 +173,7 @@ Public NotInheritable Class ListPicker
         ' Each rate in Extra is parsed with the local culture and shown with six decimals in the
         ' currency format. For SE, the description comes from the whole item through the timestamp
         ' lookup. Other states look up the description alone.
-        Dim six As String = "{0:" & IDEP.Culture.Settings.CurrencyFormat(6, False) & "}"
+        Dim six As String = "{0:" & Culture.Settings.CurrencyFormat(6, False) & "}"
         For Each item As CacheItem In cache
           Dim factor As Double = Convert.ToDouble(item.Extra, Culture.Settings.LocalCulture)
           Dim sixDecimals As String = String.Format(Culture.Settings.LocalCulture, six, factor)

@@ -1585,13 +1585,13 @@ Namespace IDEP.Screens
             '1. We verify whether a line list has to be spawned (not needed if a list is already open).
             Dim newLineListActor As LineListActor = Nothing
             For Each subForm As Form In MdiChildren
-                ' Only LineList forms count, and lists in Browse mode are skipped.
+                ' Only LineList forms count, and lists in Consult mode are skipped.
                 If Not subForm.IsMdiChild Then Continue For
                 If Not TypeOf subForm Is LineList Then Continue For
                 Dim lineListForm As ViewX.ListForm = TryCast(subForm, ViewX.ListForm)
                 If lineListForm Is Nothing Then Continue For
                 Dim listActor As LineListActor = CType(lineListForm.Actor, LineListActor)
-                If listActor.Mode = ActorX.Mode.Browse Then Continue For
+                If listActor.Mode = ActorX.Mode.Consult Then Continue For
                 ' A second editable line list leaves the target unclear, so the user is warned and
                 ' Nothing is returned.
                 If newLineListActor IsNot Nothing Then
@@ -1734,7 +1734,7 @@ Namespace IDEP.Screens
         End Function
 
         Private Function EdiSettings_Invoke(ByVal sender As Object) As Boolean
-            Dim edis As EdiSettings = New EdiSettings
+            Dim edis As Views.EdiSettings = New Views.EdiSettings
             edis.ShowDialog(Me)
             edis.Dispose()
             Return True

@@ -7,6 +7,7 @@ Imports EntryControls
 Imports Validation
 Imports Strings
 Imports IDEP.Context
+Imports IDEP.VatCheck
 
 Namespace IDEP.Screens
 

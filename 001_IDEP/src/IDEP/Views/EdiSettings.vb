@@ -45,7 +45,7 @@ Partial Public Class EdiSettings
 			lnkAppPassword.Links(lnkAppPassword.Links.IndexOf(e.Link)).Visited = True
 			Process.Start(CStr(e.Link.LinkData))
 		Catch exc As Exception
-			Report(exc)
+			EH.Handler.Report(exc)
 			' Non-critical failures to open the link are reported and swallowed.
 			If IsCritical(exc) Then Throw
 		End Try
@@ -364,7 +364,7 @@ Partial Public Class EdiSettings
 			End If
 
 		Catch exc As Exception
-			Report(exc)
+			EH.Handler.Report(exc)
 			' Critical failures are rethrown wrapped; all others give Nothing.
 			If IsCritical(exc) Then Throw New AppException(exc)
 			Return Nothing
@@ -383,7 +383,7 @@ Partial Public Class EdiSettings
 		' check if user wants to save changes
 		If Me.DialogResult = DialogResult.Cancel AndAlso _settingsRecord.HasChanges Then
 			' Answering no to the confirmation keeps the dialog open with its edits.
-			e.Cancel = Not Message.Confirm("ConfirmCancel", Text)
+			e.Cancel = Not Localisation.Message.Confirm("ConfirmCancel", Text)
 		End If
 	End Sub
 
@@ -392,7 +392,7 @@ Partial Public Class EdiSettings
 		Dim s As String = Deployment.Deploy("Euterm") ' actually at this time, "Euterm" is returned, not the resource text
 		' A missing modem setup program is shown as an error naming the path, not thrown.
 		If Not IO.File.Exists(s) Then ' error means user should be invited to insert proper media before executing modem setup
-			Message.ShowError("FileDoesNotExist", s)
+			Localisation.Message.ShowError("FileDoesNotExist", s)
 		Else
 			Dim hProcess As Integer
 			SystemSupport.Utility.CreateProcess(s, "/I /L:" & Culture.EU.ConvertLanguage(Deployment.Language), hProcess)

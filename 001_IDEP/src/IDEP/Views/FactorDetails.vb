@@ -30,7 +30,7 @@ Partial Public Class FactorDetails
             ConnectControls(myFieldSet)
 
             '-- other form preps
-            If actor.Mode <> ActorX.Mode.Browse Then
+            If actor.Mode <> ActorX.Mode.Consult Then
                 ' log effective "GotFocus" so we can determine what field triggered a F2 press
                 Utility.ConnectF2Handlers(PanelContents.Controls)
             End If

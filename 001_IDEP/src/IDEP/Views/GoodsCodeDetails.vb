@@ -47,7 +47,7 @@ Public Class GoodsCodeDetails
             Validation.Utility.ConnectControl(.GoodsDescription, Me.fldGoodsDescription)
         End With
         ' The F2 lookups are hooked up only when the form can be edited.
-        If Me.Actor.Mode <> ActorX.Mode.View Then
+        If Me.Actor.Mode <> ActorX.Mode.Consult Then
             Dim x As System.Windows.Forms.Control.ControlCollection = Me.PanelContents.Controls
             IDEP.Views.Utility.ConnectF2Handlers(x)
             AddHandler Me.fldCN8Code.F2, AddressOf Me.StartCN8Selection

@@ -106,7 +106,7 @@ Namespace IDEP.Views
                 .Add("FieldLength", Gui.Grid.ColumnType.Text)
                 ' Validators are attached only in edit modes. Item(0) is FieldOrder and Item(2) is
                 ' FieldLength.
-                If Actor.Mode <> ActorX.Mode.View Then
+                If Actor.Mode <> ActorX.Mode.Consult Then
                     .Item(0) = AddressOf FieldOrderValidator
                     .Item(2) = AddressOf FieldLengthValidator
                 End If
@@ -286,7 +286,7 @@ Namespace IDEP.Views
             MyBase.ShrinkToFit(True)
             grpFields.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Bottom
 
-            If Actor.Mode = ActorX.Mode.View Then
+            If Actor.Mode = ActorX.Mode.Consult Then
 
                 btnBrowse.Visible = False
                 Me.pnlButs.Visible = False
@@ -542,7 +542,7 @@ Namespace IDEP.Views
                 End If
             End If
             Dim totalLength As Integer = Context.OverallContext.LatestYearInfo.FieldLength(fieldName)
-            Dim decimals As Integer = Context.OverallContext.LatestYearInfo.Decimals(fieldName)
+            Dim decimals As Integer = Context.OverallContext.LatestYearInfo.DecimalDigits(fieldName)
             If decimals > 0 Then
                 ' Decimals add their digits plus one for the point, so length 10 with 2 decimals
                 ' gives 13.

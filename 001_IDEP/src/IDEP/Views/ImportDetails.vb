@@ -365,7 +365,7 @@ Namespace IDEP.Views
                 End If
 
                 Select Case _importHandler.ImportDefinition.ImportType
-                    Case CacheObjects.ImportType.Container, CacheObjects.ImportType.MultiPsi
+                    Case CacheObjects.ImportType.Combined, CacheObjects.ImportType.MultiPsi
                         Context.PsiContext.RefreshCaches()
 
                     Case CacheObjects.ImportType.ExchangeRate

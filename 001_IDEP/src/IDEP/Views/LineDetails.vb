@@ -1,6 +1,6 @@
 Option Explicit On 
 
-Imports Utility = Gui.LayoutManager
+Imports LayoutManager = Gui.LayoutManager
 
 Imports IDEP.Context
 
@@ -219,7 +219,7 @@ Namespace IDEP.Views
         End Sub
 
         ''' <summary>
-        ''' Focus priority: an empty new record goes to the first field; read mode goes to Next; a
+        ''' Focus priority: an empty new record goes to the first field; consult mode goes to Next; a
         ''' valid record goes to the first field; otherwise the field in error gets focus, with the
         ''' first field as fallback when no such field is found. A field without a control gets no
         ''' focus.
@@ -227,7 +227,7 @@ Namespace IDEP.Views
         Public Sub SetFocus()
             If myActor.Mode = ActorX.Mode.Add AndAlso myFieldSet.IsEmpty Then
                 SelectNextControl(PanelContents, True, True, True, True)
-            ElseIf myActor.Mode = ActorX.Mode.Read Then
+            ElseIf myActor.Mode = ActorX.Mode.Consult Then
                 ActiveControl = btnNext
                 btnNext.Focus()
             ElseIf myFieldSet.IsValid Then
@@ -366,7 +366,7 @@ Namespace IDEP.Views
                         pnlNavigation.Left = OkButton.Left
                     Else
                         TwoButtonsRows = False
-                        Utility.Position(pnlNavigation, OkButton, Utility.AttachPosition.Left)
+                        LayoutManager.Position(pnlNavigation, OkButton, LayoutManager.AttachPosition.Left)
                     End If
                 End If
 
@@ -390,9 +390,9 @@ Namespace IDEP.Views
         ''' </summary>
         Private Sub LayoutForm()
             If _isModel Then
-                Utility.LayoutContainer(PanelContents, pckFormulaName)
+                LayoutManager.LayoutContainer(PanelContents, pckFormulaName)
             Else
-                Utility.LayoutContainer(PanelContents)
+                LayoutManager.LayoutContainer(PanelContents)
             End If
             'pnlCN8 is te smal door 3 pixels
             pnlCN8.Width += 3
@@ -457,7 +457,7 @@ Namespace IDEP.Views
                 Dim height As Integer
 
                 ' calculate width and height of the forms contents
-                width = pnlLeftColumn.Left + pnlLeftColumn.Width + Utility.HorizontalSpacing + pnlSupplementaryUnits.Width + Utility.HorizontalSpacing
+                width = pnlLeftColumn.Left + pnlLeftColumn.Width + LayoutManager.HorizontalSpacing + pnlSupplementaryUnits.Width + LayoutManager.HorizontalSpacing
                 height = pnlLeftColumn.Top + pnlLeftColumn.Height + 2 * 4
 
                 ' resize form to fit contents
@@ -544,7 +544,7 @@ Namespace IDEP.Views
             ' F2 lookups are connected only in editable modes. DK, and LU on ETS lines, get no
             ' statistical value dropdown and no F2 on the statistical value fields. The LU rule
             ' applies only to normal lines, because it needs a LineActor.
-            If myActor.Mode <> ActorX.Mode.Read Then
+            If myActor.Mode <> ActorX.Mode.Consult Then
                 Utility.ConnectF2Handlers(PanelContents.Controls)
 
                 Utility.ConnectF2Handler(fldSupplementaryUnits)
@@ -588,14 +588,14 @@ Namespace IDEP.Views
                 fldModelName.Visible = False
                 fldDescription.Visible = False
 
-                Utility.Spacing = Utility.SpacingMode.Tight
+                LayoutManager.Spacing = LayoutManager.SpacingMode.Tight
                 lblReturnPeriod.MatchWidths(lblReturnFlow, g)
-                Utility.Position(lblReturnPeriod, GroupTop, Utility.AttachPosition.TopLeft)
-                Utility.Position(lblReturnFlow, lblReturnPeriod, Utility.AttachPosition.Below)
+                LayoutManager.Position(lblReturnPeriod, GroupTop, LayoutManager.AttachPosition.TopLeft)
+                LayoutManager.Position(lblReturnFlow, lblReturnPeriod, LayoutManager.AttachPosition.Below)
 
                 lblReturnType.MatchWidths(lblReturnCategory, g)
-                Utility.Position(lblReturnCategory, lblReturnPeriod, Utility.AttachPosition.Right)
-                Utility.Position(lblReturnType, lblReturnFlow, Utility.AttachPosition.Right)
+                LayoutManager.Position(lblReturnCategory, lblReturnPeriod, LayoutManager.AttachPosition.Right)
+                LayoutManager.Position(lblReturnType, lblReturnFlow, LayoutManager.AttachPosition.Right)
 
                 ' Sizes the aggregated line number for five digits, then puts the real text back.
                 Dim navigationHackText As String = lblAggregatedLineNumber.TextValue
@@ -605,7 +605,7 @@ Namespace IDEP.Views
 
                 lblChangeDate.ShrinkToFit(g)
 
-                Utility.Position(lblIsValid, lblReturnCategory, Utility.AttachPosition.Right)
+                LayoutManager.Position(lblIsValid, lblReturnCategory, LayoutManager.AttachPosition.Right)
 
                 ' In Add mode the change date is hidden later, so it is only fitted to itself.
                 ' Otherwise it shares the validity label's width so the two align in one column.
@@ -615,22 +615,22 @@ Namespace IDEP.Views
                     lblChangeDate.MatchWidths(lblIsValid, g)
                 End If
 
-                Utility.Position(lblChangeDate, lblIsValid, Utility.AttachPosition.Below)
+                LayoutManager.Position(lblChangeDate, lblIsValid, LayoutManager.AttachPosition.Below)
 
                 lblCurrencyCode.Top = lblReturnFlow.Top
                 ' Right-aligns the currency indicator inside the top group, 1 pixel inside the
                 ' margin.
-                lblCurrencyCode.Left = GroupTop.Width - lblCurrencyCode.Width - Utility.HorizontalMargin(GroupTop) - 1
+                lblCurrencyCode.Left = GroupTop.Width - lblCurrencyCode.Width - LayoutManager.HorizontalMargin(GroupTop) - 1
 
-                Utility.Position(lblAggregatedLineNumber, lblReturnCategory, Utility.AttachPosition.Right)
-                GroupTop.Height = lblReturnFlow.Top + lblReturnFlow.Height + Utility.VerticalMargin(GroupTop)
+                LayoutManager.Position(lblAggregatedLineNumber, lblReturnCategory, LayoutManager.AttachPosition.Right)
+                GroupTop.Height = lblReturnFlow.Top + lblReturnFlow.Height + LayoutManager.VerticalMargin(GroupTop)
             Else
                 lblReturnPeriod.Visible = False
                 lblReturnFlow.Visible = False
                 lblChangeDate.Visible = False
                 lblAggregatedLineNumber.Visible = False
 
-                Utility.Spacing = Utility.SpacingMode.Normal
+                LayoutManager.Spacing = LayoutManager.SpacingMode.Normal
 
                 fldModelName.MatchCaptions(fldDescription, g)
                 fldReturnFlow.MatchCaptions(lblIsValid, g)
@@ -638,15 +638,15 @@ Namespace IDEP.Views
                 lblReturnCategory.ShrinkToFit(g)
 
                 ' position controls in the proper order
-                Utility.Position(fldModelName, GroupTop, Utility.AttachPosition.TopLeft)
-                Utility.Position(fldDescription, fldModelName, Utility.AttachPosition.Below)
-                Utility.Position(fldReturnFlow, fldModelName, Utility.AttachPosition.Right)
-                Utility.Position(lblIsValid, fldDescription, Utility.AttachPosition.Right)
+                LayoutManager.Position(fldModelName, GroupTop, LayoutManager.AttachPosition.TopLeft)
+                LayoutManager.Position(fldDescription, fldModelName, LayoutManager.AttachPosition.Below)
+                LayoutManager.Position(fldReturnFlow, fldModelName, LayoutManager.AttachPosition.Right)
+                LayoutManager.Position(lblIsValid, fldDescription, LayoutManager.AttachPosition.Right)
                 ' the groupbox captions together define a cosy rectangle
                 fldReturnFlow.Left = lblIsValid.Left
-                Utility.Position(lblReturnCategory, lblIsValid, Utility.AttachPosition.Right)
+                LayoutManager.Position(lblReturnCategory, lblIsValid, LayoutManager.AttachPosition.Right)
 
-                GroupTop.Height = fldDescription.Top + fldDescription.Height + Utility.VerticalMargin(GroupTop)
+                GroupTop.Height = fldDescription.Top + fldDescription.Height + LayoutManager.VerticalMargin(GroupTop)
 
                 ' check the tab order of the fields
                 fldModelName.TabIndex = 0
@@ -703,7 +703,7 @@ Namespace IDEP.Views
             If fldStatisticalValue.Text.IndexOfAny(colon) >= 0 Then fldStatisticalValue.Text += "@@@"
             If fldInvoiceValueForeign.Text.IndexOfAny(colon) >= 0 Then fldInvoiceValueForeign.Text += "@@@"
             If fldStatisticalValueForeign.Text.IndexOfAny(colon) >= 0 Then fldStatisticalValueForeign.Text += "@@@"
-            Utility.AlignCaptions(PanelContents)
+            LayoutManager.AlignCaptions(PanelContents)
             fldNetMass.Text = tmp
             If fldInvoiceValue.Text.IndexOfAny(colon) >= 0 Then fldInvoiceValue.Text = fldInvoiceValue.Text.TrimEnd("@"c)
             If fldStatisticalValue.Text.IndexOfAny(colon) >= 0 Then fldStatisticalValue.Text = fldStatisticalValue.Text.TrimEnd("@"c)
@@ -743,7 +743,7 @@ Namespace IDEP.Views
                 t = c.Left + c.Width
                 If c.Visible AndAlso t > TopBoxWidth Then TopBoxWidth = t
             Next
-            Return TopBoxWidth + Utility.HorizontalSpacing
+            Return TopBoxWidth + LayoutManager.HorizontalSpacing
         End Function
 
         ''' <summary>
@@ -905,7 +905,7 @@ Namespace IDEP.Views
             If fldStatisticalValue.Text.IndexOfAny(colon) >= 0 Then fldStatisticalValue.Text += "@@@"
             If fldInvoiceValueForeign.Text.IndexOfAny(colon) >= 0 Then fldInvoiceValueForeign.Text += "@@@"
             If fldStatisticalValueForeign.Text.IndexOfAny(colon) >= 0 Then fldStatisticalValueForeign.Text += "@@@"
-            Utility.AlignCaptions(PanelContents)
+            LayoutManager.AlignCaptions(PanelContents)
             If fldInvoiceValue.Text.IndexOfAny(colon) >= 0 Then fldInvoiceValue.Text = fldInvoiceValue.Text.TrimEnd("@"c)
             If fldStatisticalValue.Text.IndexOfAny(colon) >= 0 Then fldStatisticalValue.Text = fldStatisticalValue.Text.TrimEnd("@"c)
             If fldInvoiceValueForeign.Text.IndexOfAny(colon) >= 0 Then fldInvoiceValueForeign.Text = fldInvoiceValueForeign.Text.TrimEnd("@"c)
@@ -1449,7 +1449,7 @@ Namespace IDEP.Views
             End If
 
             ' The CN8 completer follows this form only in editable modes.
-            If myActor.Mode <> ActorX.Mode.Read AndAlso myFieldSet.CN8Code IsNot Nothing Then
+            If myActor.Mode <> ActorX.Mode.Consult AndAlso myFieldSet.CN8Code IsNot Nothing Then
                 Main.MainWindow.SynchroniseCn8Completer(myFieldSet.CN8Code.Value, AddressOf CompletionCallback, Me)
             End If
         End Sub

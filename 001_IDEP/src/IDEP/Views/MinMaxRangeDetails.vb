@@ -65,7 +65,7 @@ Public Class MinMaxRangeDetails
         
         ' The F2 code browser is hooked only outside browse mode, so a read-only view cannot
         ' change the code.
-        If Actor.Mode <> ActorX.Mode.Browse Then
+        If Actor.Mode <> ActorX.Mode.Consult Then
             AddHandler fldCN8Code.F2, AddressOf StartCN8Selection
         End If
     End Sub

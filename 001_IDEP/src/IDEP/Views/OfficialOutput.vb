@@ -301,7 +301,7 @@ Partial Public Class OfficialOutput
 			title = "PSIDetails"
 		End If
 		If emailAddress Is Nothing OrElse emailAddress.Length = 0 Then
-			Message.ShowWarning("FillInEmail", ResourceManager.GetCaption(title, "Title"))
+			Localisation.Message.ShowWarning("FillInEmail", ResourceManager.GetCaption(title, "Title"))
 		End If
 	End Sub
 

@@ -29,11 +29,11 @@ Namespace IDEP.Views
 			Me.myActor = CType(actor, Actors.OverviewListActor)
 			Me.GroupTop.Visible = True
 			Me.btnAction.Visible = True
-			' Only DeleteHeaders and Partners modes show the action button, which btnAction_Click
+			' Only DeleteHeaders and Archive modes show the action button, which btnAction_Click
 			' relies on.
 			If myActor.CurrentViewMode = Actors.OverviewListActor.OverviewMode.DeleteHeaders Then
 				btnAction.Text = "DeleteHeaders"
-			ElseIf myActor.CurrentViewMode = Actors.OverviewListActor.OverviewMode.Partners Then
+			ElseIf myActor.CurrentViewMode = Actors.OverviewListActor.OverviewMode.Archive Then
 				btnAction.Text = "Archive"
 			Else
 				btnAction.Visible = False
@@ -85,7 +85,7 @@ Namespace IDEP.Views
 					Me.GroupTop.Controls.SetChildIndex(chkReturnsError, 7)
 					' Raises CheckedChanged, so the actor starts with ReturnsApproved set.
 					Me.chkReturnsApproved.Checked = True
-				Case Actors.OverviewListActor.OverviewMode.Partners, Actors.OverviewListActor.OverviewMode.DeleteHeaders
+				Case Actors.OverviewListActor.OverviewMode.Archive, Actors.OverviewListActor.OverviewMode.DeleteHeaders
 					' Removed from GroupTop rather than hidden, so the layout calls below no
 					' longer include them.
 					Me.chkReturnsApproved.Parent.Controls.Remove(chkReturnsApproved)
@@ -153,8 +153,8 @@ Namespace IDEP.Views
 
 		Private Sub btnAction_Click(sender As Object, e As System.EventArgs) Handles btnAction.Click
 
-			If myActor.CurrentViewMode = Actors.OverviewListActor.OverviewMode.Partners Then
-				' Reached only in Partners or DeleteHeaders mode, since the button is hidden
+			If myActor.CurrentViewMode = Actors.OverviewListActor.OverviewMode.Archive Then
+				' Reached only in Archive or DeleteHeaders mode, since the button is hidden
 				' otherwise.
 				myActor.Archive(Nothing)
 			Else

@@ -28,7 +28,7 @@ Partial Public Class PrinterSetup
 
 	Protected Overrides Sub OnSetupForm()
 
-		_preferences = New Preferences
+		_preferences = New Settings.Preferences
 		_printers = New Caching.Cache("Printers")
 
 		_printerField = New EnumField("Printer", Nothing)
@@ -240,7 +240,7 @@ Partial Public Class PrinterSetup
 
 	Private _printerField As EnumField
 	Private _printers As Caching.Cache
-	Private _preferences As Preferences
+	Private _preferences As Settings.Preferences
 End Class
 
 End Namespace

@@ -198,10 +198,10 @@ Public Class PsiDetails
                 Caching.CacheColumn.Description)
 
             ' The F2 handler is hooked up only when the region field was actually connected and
-            ' the actor is in a mode other than None.
+            ' the actor is in a mode other than Consult.
             If ConnectControl(myRec.DefaultNationalRegion, pckDefaultNationalRegion) = True Then
                 'update hot keys       
-                If Actor.Mode <> ActorX.Mode.None Then
+                If Actor.Mode <> ActorX.Mode.Consult Then
                     ConnectF2Handler(pckDefaultNationalRegion)
                 End If
             End If

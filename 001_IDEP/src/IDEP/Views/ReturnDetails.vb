@@ -10,7 +10,7 @@ Imports Gui.Views
 Imports EntryControls
 Imports Validation
 Imports Kernel
-Imports Cache
+Imports Caching
 Imports Configuration
 Imports Strings
 Imports Localisation

@@ -1,5 +1,5 @@
 Imports EH
-Imports FileSystem
+Imports FileSystem.Utility
 Imports System.Globalization
 Imports System.Net
 Imports System.IO

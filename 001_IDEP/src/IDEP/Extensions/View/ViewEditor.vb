@@ -503,7 +503,7 @@ Public Class ViewEditor
             Dim row As System.Data.DataRow = Gui.Grid.ListGrid.GetRow(sender)
             If row IsNot Nothing Then
                 ' Column 0 is the cache Key column, the first column requested in SetupCategories.
-                _category = Utility.GetString(row, 0)
+                _category = Rows.Utility.GetString(row, 0)
                 If _usedView IsNot Nothing Then
                     FillUnusedFields(_category)
                 End If

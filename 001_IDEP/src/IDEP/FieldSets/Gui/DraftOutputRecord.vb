@@ -107,7 +107,7 @@ Private Sub SetupFields()
 				Select Case importDef.Delimiter
 				  Case String.Empty
 					description &= " (SDF)"
-				  Case Constants.vbTab
+				  Case vbTab
 					description &= " (TAB)"
 				  Case Else
 					description &= " (CSV)"

@@ -320,7 +320,7 @@ Namespace IDEP.Output.Edi
 
           ' cancel, Cancellation
 
-          Case ReturnType.Cancel, ReturnType.Delete, ReturnType.Reinvoice
+          Case ReturnType.Change, ReturnType.Delete, ReturnType.Replace
 
             'no message has been sent yet
             GetReferenceNumber()

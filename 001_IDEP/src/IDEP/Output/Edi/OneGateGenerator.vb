@@ -2,7 +2,7 @@ Imports FileSystem.Utility
 Imports System.Globalization
 Imports IDEP.Types
 Imports Strings.Utility
-Imports Utility
+Imports IDEP.Output.Utility
 Imports System
 Imports System.IO
 Imports System.Text

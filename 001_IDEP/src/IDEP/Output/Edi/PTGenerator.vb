@@ -1,6 +1,6 @@
 Imports FileSystem.Utility
 Imports Strings.Utility
-Imports Utility
+Imports IDEP.Output.Utility
 Imports System.IO
 Imports System.Text
 Imports IDEP.Context

@@ -1,0 +1,129 @@
+-- Schema of a member state's database local.mdb and of its template Templates/local.mdb.
+-- SQLite inside; the declared types are those of psi.sql (see there).
+
+CREATE TABLE Declarants (
+  Declarant TEXT(20) COLLATE NOCASE NOT NULL,
+  Organisation TEXT(255) COLLATE NOCASE,
+  StreetAddress TEXT(255) COLLATE NOCASE,
+  PostCode TEXT(255) COLLATE NOCASE,
+  PostalDistrict TEXT(255) COLLATE NOCASE,
+  ContactPerson TEXT(255) COLLATE NOCASE,
+  ContactPhone TEXT(255) COLLATE NOCASE,
+  ContactFax TEXT(255) COLLATE NOCASE,
+  ContactEmail TEXT(255) COLLATE NOCASE,
+  Recipient TEXT(255) COLLATE NOCASE,
+  RecipientReference TEXT(255) COLLATE NOCASE,
+  AgreementId TEXT(255) COLLATE NOCASE,
+  AuthenticationCode TEXT(255) COLLATE NOCASE,
+  IsLocked YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  SequenceNumber INT,
+  CategoryArrival TEXT(2) COLLATE NOCASE,
+  CategoryDispatch TEXT(2) COLLATE NOCASE,
+  Checked YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  DefaultNationalRegion TEXT(255) COLLATE NOCASE,
+  LastReturnNumber DECIMAL(18,4),
+  QuarterlyDeclarations YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  TotalArrival CURRENCY,
+  TotalDispatch CURRENCY,
+  ViesEnabled YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  EtsEnabled YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  PRIMARY KEY (Declarant)
+);
+
+CREATE TABLE LocalSettings (
+  SettingName TEXT(35) COLLATE NOCASE NOT NULL,
+  SettingType TEXT(35) COLLATE NOCASE,
+  SettingValue TEXT(255) COLLATE NOCASE,
+  Description TEXT(255) COLLATE NOCASE,
+  SequenceNumber INT,
+  PRIMARY KEY (SettingName)
+);
+
+CREATE TABLE ExchangeRates (
+  IsValid YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  CurrencyCode TEXT(3) COLLATE NOCASE NOT NULL,
+  ExchangeRate DOUBLE,
+  EmuCurrency YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  Description TEXT(255) COLLATE NOCASE,
+  IsValidNonEmu YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  "Timestamp" INT,
+  IsLocked YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  SequenceNumber INT,
+  PRIMARY KEY (IsValid, CurrencyCode)
+);
+
+CREATE TABLE ImportDefinitions (
+  ImportName TEXT(255) COLLATE NOCASE NOT NULL,
+  IsTemplate YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  ImportRates YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  PathName TEXT(255) COLLATE NOCASE,
+  AnsiCharSet YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  Description TEXT(255) COLLATE NOCASE,
+  Delimiter TEXT(5) COLLATE NOCASE,
+  RowsToSkip SMALLINT,
+  ContainsPsiGC YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  FileType TEXT(255) COLLATE NOCASE,
+  ImportType TEXT(255) COLLATE NOCASE,
+  TableName TEXT(255) COLLATE NOCASE,
+  ReplaceCorrectDuplicates YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  Declarant TEXT(255) COLLATE NOCASE,
+  ReturnPeriod TEXT(255) COLLATE NOCASE,
+  ReturnPeriodFormat TEXT(255) COLLATE NOCASE,
+  ReturnFlow TEXT(255) COLLATE NOCASE,
+  ReturnFlowFormat TEXT(255) COLLATE NOCASE,
+  IsLocked YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  SequenceNumber INT,
+  PRIMARY KEY (ImportName)
+);
+
+CREATE TABLE ImportFields (
+  ImportName TEXT(255) COLLATE NOCASE NOT NULL,
+  FieldName TEXT(255) COLLATE NOCASE NOT NULL,
+  FieldOrder SMALLINT,
+  FieldLength SMALLINT,
+  SequenceNumber INT,
+  PRIMARY KEY (ImportName, FieldName)
+);
+
+CREATE TABLE Archives (
+  "TimeStamp" DATETIME NOT NULL,
+  FileName TEXT(255) COLLATE NOCASE,
+  Declarant TEXT(255) COLLATE NOCASE,
+  "User" TEXT(255) COLLATE NOCASE,
+  Operation TEXT(1) COLLATE NOCASE,
+  PRIMARY KEY ("TimeStamp")
+);
+
+CREATE TABLE ArchiveDetails (
+  "TimeStamp" DATETIME NOT NULL,
+  Declarant TEXT(255) COLLATE NOCASE NOT NULL,
+  ReturnNumber INT NOT NULL,
+  Workstation TEXT(2) COLLATE NOCASE,
+  ReturnPeriod TEXT(255) COLLATE NOCASE,
+  ReturnFlow TEXT(255) COLLATE NOCASE,
+  ReturnType TEXT(255) COLLATE NOCASE,
+  SendDate DATETIME,
+  PRIMARY KEY ("TimeStamp", Declarant, ReturnNumber)
+);
+
+CREATE TABLE EdiLog (
+  "Timestamp" DATETIME NOT NULL,
+  Mnemonic TEXT(32) COLLATE NOCASE,
+  IsCorrect YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
+  Filename TEXT(150) COLLATE NOCASE,
+  Info TEXT(150) COLLATE NOCASE,
+  PRIMARY KEY ("Timestamp")
+);
+
+CREATE TABLE SentMessages (
+  "Timestamp" DATETIME NOT NULL,
+  MessageNumber INT NOT NULL,
+  DocumentID TEXT(35) COLLATE NOCASE,
+  PSI TEXT(255) COLLATE NOCASE,
+  Workstation TEXT(2) COLLATE NOCASE,
+  ReturnNumber INT,
+  ReturnPeriod TEXT(255) COLLATE NOCASE,
+  ReturnFlow TEXT(255) COLLATE NOCASE,
+  ReturnType TEXT(255) COLLATE NOCASE,
+  PRIMARY KEY ("Timestamp", MessageNumber)
+);

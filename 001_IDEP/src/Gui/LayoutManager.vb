@@ -1,0 +1,367 @@
+Option Explicit On
+
+Namespace Gui
+
+  ''' <summary>
+  ''' Lays out the controls of the forms at run time, starting from the designer's positions.
+  ''' LayoutContainer keeps the arrangement of the designer (which control is right of or below
+  ''' which, and the gaps between them) but closes the room of hidden controls and follows the
+  ''' sizes the controls have now (after AlignCaptions, AutoSizeField, ...), then shrinks the
+  ''' container around its contents. Panels, group boxes and tab controls inside are laid out
+  ''' first. A control with Tag "$skip" and a docked control are left where they are.
+  ''' </summary>
+  Public NotInheritable Class LayoutManager
+
+    Public Enum AttachPosition
+      Left
+      Right
+      Below
+      TopLeft
+    End Enum
+
+    Public Enum SpacingMode
+      Normal
+      Tight
+    End Enum
+
+    Private Shared _spacing As SpacingMode = SpacingMode.Normal
+
+    Private Shared ReadOnly _visibleField As System.Reflection.FieldInfo = GetType(Control).GetField("is_visible", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+    Private Shared ReadOnly _getState As System.Reflection.MethodInfo = GetType(Control).GetMethod("GetState", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic, Nothing, New System.Type() {GetType(Integer)}, Nothing)
+
+    Private Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Tight spacing puts Position's controls closer together. It stays until set again.
+    ''' </summary>
+    Public Shared Property Spacing() As SpacingMode
+      Get
+        Return _spacing
+      End Get
+      Set(ByVal value As SpacingMode)
+        _spacing = value
+      End Set
+    End Property
+
+    ''' <summary>
+    ''' Height of one field row.
+    ''' </summary>
+    Public Shared ReadOnly Property FieldSpacing() As Integer
+      Get
+        Return 24
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Room between two controls side by side: 8 pixels, 4 when tight.
+    ''' </summary>
+    Public Shared ReadOnly Property HorizontalSpacing() As Integer
+      Get
+        If _spacing = SpacingMode.Tight Then Return 4
+        Return 8
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Room between two controls one below the other: 6 pixels, 2 when tight.
+    ''' </summary>
+    Private Shared ReadOnly Property VerticalSpacing() As Integer
+      Get
+        If _spacing = SpacingMode.Tight Then Return 2
+        Return 6
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Room between the left and right edges of a group box or tab page and its controls: 8
+    ''' pixels. Other containers have none.
+    ''' </summary>
+    Public Shared Function HorizontalMargin(ByVal container As Control) As Integer
+      If TypeOf container Is System.Windows.Forms.GroupBox OrElse TypeOf container Is TabPage Then Return 8
+      Return 0
+    End Function
+
+    ''' <summary>
+    ''' Room between the bottom of a group box or tab page and its controls: 8 pixels. Other
+    ''' containers have none.
+    ''' </summary>
+    Public Shared Function VerticalMargin(ByVal container As Control) As Integer
+      If TypeOf container Is System.Windows.Forms.GroupBox OrElse TypeOf container Is TabPage Then Return 8
+      Return 0
+    End Function
+
+    ''' <summary>
+    ''' Top of the first row: below the caption of a group box.
+    ''' </summary>
+    Private Shared Function TopMargin(ByVal container As Control) As Integer
+      If TypeOf container Is System.Windows.Forms.GroupBox Then Return container.Font.Height + 4
+      Return VerticalMargin(container)
+    End Function
+
+    ''' <summary>
+    ''' Places ctl next to reference. When reference is the container of ctl (or ctl is in no
+    ''' container yet), ctl goes inside it: TopLeft in the top left corner, Left to the left edge,
+    ''' Right to the right edge and Below to the top row. A control in no container yet that goes
+    ''' Left is also put below the container's contents. Otherwise ctl goes left of, right of
+    ''' (both level with the top of reference), below (same left) or onto reference.
+    ''' </summary>
+    Public Shared Sub Position(ByVal ctl As Control, ByVal reference As Control, ByVal where As AttachPosition)
+      If ctl.Parent Is Nothing OrElse reference Is ctl.Parent Then
+        Select Case where
+          Case AttachPosition.TopLeft
+            ctl.Location = New Point(HorizontalMargin(reference), TopMargin(reference))
+          Case AttachPosition.Left
+            ctl.Left = HorizontalMargin(reference)
+            If ctl.Parent Is Nothing Then
+              Dim bottom As Integer = TopMargin(reference) - VerticalSpacing
+              For Each c As Control In reference.Controls
+                If IsShown(c) AndAlso c.Dock = DockStyle.None Then bottom = Math.Max(bottom, c.Bottom)
+              Next
+              ctl.Top = bottom + VerticalSpacing
+            End If
+          Case AttachPosition.Right
+            ctl.Left = reference.ClientSize.Width - HorizontalMargin(reference) - ctl.Width
+          Case AttachPosition.Below
+            ctl.Top = TopMargin(reference)
+        End Select
+        Return
+      End If
+
+      Dim r As Rectangle = reference.Bounds
+      If reference.Parent IsNot ctl.Parent AndAlso reference.Parent IsNot Nothing Then
+        r = ctl.Parent.RectangleToClient(reference.Parent.RectangleToScreen(r))
+      End If
+      Select Case where
+        Case AttachPosition.TopLeft
+          ctl.Location = r.Location
+        Case AttachPosition.Left
+          ctl.Location = New Point(r.Left - HorizontalSpacing - ctl.Width, r.Top)
+        Case AttachPosition.Right
+          ctl.Location = New Point(r.Right + HorizontalSpacing, r.Top)
+        Case AttachPosition.Below
+          ctl.Location = New Point(r.Left, r.Bottom + VerticalSpacing)
+      End Select
+    End Sub
+
+    ''' <summary>
+    ''' Gives every shown entry in the container (and in the panels, group boxes and tab pages
+    ''' inside it) the caption width of the widest caption, so their value parts line up. Entries
+    ''' with the caption above the value (caption width 0) and those tagged "$skip" keep theirs.
+    ''' </summary>
+    Public Shared Sub AlignCaptions(ByVal container As Control)
+      Dim entries As New List(Of EntryControls.AnyEntry)
+      CollectEntries(container, entries)
+      If entries.Count = 0 Then Return
+      Dim width As Integer = 0
+      Using g As Graphics = container.CreateGraphics()
+        For Each entry As EntryControls.AnyEntry In entries
+          width = Math.Max(width, entry.PreferredCaptionWidth(g))
+        Next
+      End Using
+      For Each entry As EntryControls.AnyEntry In entries
+        entry.ResizeCaption(width)
+      Next
+    End Sub
+
+    Private Shared Sub CollectEntries(ByVal container As Control, ByVal entries As List(Of EntryControls.AnyEntry))
+      For Each c As Control In container.Controls
+        If Skipped(c) OrElse Not IsShown(c) Then Continue For
+        Dim entry As EntryControls.AnyEntry = TryCast(c, EntryControls.AnyEntry)
+        If entry IsNot Nothing Then
+          If entry.CaptionWidth > 0 Then entries.Add(entry)
+        ElseIf IsLayoutContainer(c) OrElse TypeOf c Is TabPage Then
+          CollectEntries(c, entries)
+        End If
+      Next
+    End Sub
+
+    Public Shared Sub LayoutContainer(ByVal container As Control)
+      LayoutContainer(container, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' Lays out the container (see the class) and shrinks it around its contents. last, when
+    ''' given, is put below everything else at the left.
+    ''' </summary>
+    Public Shared Sub LayoutContainer(ByVal container As Control, ByVal last As Control)
+      Arrange(container, last)
+      ShrinkToFit(container)
+    End Sub
+
+    ''' <summary>
+    ''' Makes the container just large enough for its shown controls plus its margins. A tab
+    ''' control gets the size of its largest page.
+    ''' </summary>
+    Public Shared Sub ShrinkToFit(ByVal container As Control)
+      Dim tabs As TabControl = TryCast(container, TabControl)
+      If tabs IsNot Nothing Then
+        Dim width As Integer = 0
+        Dim height As Integer = 0
+        For Each page As TabPage In tabs.TabPages
+          Dim pageSize As Size = ContentSize(page)
+          width = Math.Max(width, pageSize.Width)
+          height = Math.Max(height, pageSize.Height)
+        Next
+        Dim display As Rectangle = tabs.DisplayRectangle
+        tabs.Size = New Size(width + tabs.Width - display.Width, height + tabs.Height - display.Height)
+        Return
+      End If
+      Dim content As Size = ContentSize(container)
+      container.Size = New Size(content.Width + container.Width - container.ClientSize.Width, content.Height + container.Height - container.ClientSize.Height)
+    End Sub
+
+    Private Shared Function ContentSize(ByVal container As Control) As Size
+      Dim right As Integer = 0
+      Dim bottom As Integer = 0
+      For Each c As Control In container.Controls
+        If Not IsShown(c) OrElse c.Dock <> DockStyle.None Then Continue For
+        right = Math.Max(right, c.Right)
+        bottom = Math.Max(bottom, c.Bottom)
+      Next
+      Return New Size(right + HorizontalMargin(container), bottom + VerticalMargin(container))
+    End Function
+
+    ''' <summary>
+    ''' A control as found before the layout, and where it goes.
+    ''' </summary>
+    Private Class Item
+      Public Control As Control
+      Public Shown As Boolean
+      ''' <summary>Position and size before the layout.</summary>
+      Public Before As Rectangle
+      ''' <summary>Size after the layout of its own contents.</summary>
+      Public Size As Size
+      Public Left As Integer
+      Public Top As Integer
+      ''' <summary>Where the next control starts, before its gap: the right or bottom edge of a
+      ''' shown control, the start of a hidden one less its own gap.</summary>
+      Public OutRight As Integer
+      Public OutBottom As Integer
+    End Class
+
+    Private Shared Sub Arrange(ByVal container As Control, ByVal last As Control)
+      Dim items As New List(Of Item)
+      Dim lastItem As Item = Nothing
+      For Each c As Control In container.Controls
+        If Skipped(c) OrElse c.Dock <> DockStyle.None Then Continue For
+        Dim it As New Item()
+        it.Control = c
+        it.Shown = IsShown(c)
+        it.Before = c.Bounds
+        If c Is last Then lastItem = it Else items.Add(it)
+      Next
+
+      ' The contents first, so the sizes are final.
+      For Each c As Control In container.Controls
+        If Skipped(c) OrElse c.Dock <> DockStyle.None Then Continue For
+        Dim tabs As TabControl = TryCast(c, TabControl)
+        If tabs IsNot Nothing Then
+          For Each page As TabPage In tabs.TabPages
+            Arrange(page, Nothing)
+          Next
+          ShrinkToFit(tabs)
+        ElseIf IsLayoutContainer(c) Then
+          Arrange(c, Nothing)
+          ShrinkToFit(c)
+        End If
+      Next
+      For Each it As Item In items
+        it.Size = it.Control.Size
+      Next
+
+      Dim startX As Integer = HorizontalMargin(container)
+      Dim startY As Integer = TopMargin(container)
+
+      ' Left to right: a control right of others (it starts right of their middle and they share
+      ' rows) starts right of the rightmost of them, after its gap to the nearest one.
+      items.Sort(Function(a As Item, b As Item) If(a.Before.Left <> b.Before.Left, a.Before.Left.CompareTo(b.Before.Left), a.Before.Top.CompareTo(b.Before.Top)))
+      For i As Integer = 0 To items.Count - 1
+        Dim c As Item = items(i)
+        Dim found As Boolean = False
+        Dim nearest As Integer = 0
+        Dim outMost As Integer = 0
+        For j As Integer = 0 To i - 1
+          Dim p As Item = items(j)
+          If p.Before.Left + p.Before.Width \ 2 > c.Before.Left Then Continue For
+          If p.Before.Top >= c.Before.Bottom OrElse c.Before.Top >= p.Before.Bottom Then Continue For
+          If Not found OrElse p.Before.Right > nearest Then nearest = p.Before.Right
+          If Not found OrElse p.OutRight > outMost Then outMost = p.OutRight
+          found = True
+        Next
+        Dim gap As Integer = 0
+        If found Then
+          gap = c.Before.Left - nearest
+          If gap < 0 Then gap = HorizontalSpacing
+          c.Left = outMost + gap
+        Else
+          c.Left = Math.Max(c.Before.Left, startX)
+        End If
+        If c.Shown Then c.OutRight = c.Left + c.Size.Width Else c.OutRight = c.Left - gap
+      Next
+
+      ' Top to bottom: a control below others (it starts below their middle and they share
+      ' columns) starts below the lowest of them, after its gap to the nearest one.
+      items.Sort(Function(a As Item, b As Item) If(a.Before.Top <> b.Before.Top, a.Before.Top.CompareTo(b.Before.Top), a.Before.Left.CompareTo(b.Before.Left)))
+      For i As Integer = 0 To items.Count - 1
+        Dim c As Item = items(i)
+        Dim found As Boolean = False
+        Dim nearest As Integer = 0
+        Dim outMost As Integer = 0
+        For j As Integer = 0 To i - 1
+          Dim p As Item = items(j)
+          If p.Before.Top + p.Before.Height \ 2 > c.Before.Top Then Continue For
+          If p.Left >= c.Left + c.Size.Width OrElse c.Left >= p.Left + p.Size.Width Then Continue For
+          If Not found OrElse p.Before.Bottom > nearest Then nearest = p.Before.Bottom
+          If Not found OrElse p.OutBottom > outMost Then outMost = p.OutBottom
+          found = True
+        Next
+        Dim gap As Integer = 0
+        If found Then
+          gap = c.Before.Top - nearest
+          If gap < 0 Then gap = VerticalSpacing
+          c.Top = outMost + gap
+        Else
+          c.Top = Math.Max(c.Before.Top, startY)
+        End If
+        If c.Shown Then c.OutBottom = c.Top + c.Size.Height Else c.OutBottom = c.Top - gap
+      Next
+
+      For Each it As Item In items
+        If it.Control.Left <> it.Left OrElse it.Control.Top <> it.Top Then it.Control.Location = New Point(it.Left, it.Top)
+      Next
+
+      If lastItem IsNot Nothing Then
+        Dim bottom As Integer = startY - VerticalSpacing
+        For Each it As Item In items
+          If it.Shown Then bottom = Math.Max(bottom, it.OutBottom)
+        Next
+        lastItem.Control.Location = New Point(startX, bottom + VerticalSpacing)
+      End If
+    End Sub
+
+    ''' <summary>
+    ''' Plain panels and group boxes are laid out inside; tab controls through their pages.
+    ''' </summary>
+    Private Shared Function IsLayoutContainer(ByVal c As Control) As Boolean
+      Return c.GetType() Is GetType(Panel) OrElse TypeOf c Is System.Windows.Forms.GroupBox OrElse TypeOf c Is TabControl
+    End Function
+
+    Private Shared Function Skipped(ByVal c As Control) As Boolean
+      Dim tag As String = TryCast(c.Tag, String)
+      Return tag IsNot Nothing AndAlso String.Equals(tag, "$skip", System.StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' Control.Visible is False for every control of a form that is not shown yet, so the
+    ''' control's own flag is read: is_visible in Mono, GetState(2) in .NET.
+    ''' </summary>
+    Private Shared Function IsShown(ByVal c As Control) As Boolean
+      If _visibleField IsNot Nothing Then Return CBool(_visibleField.GetValue(c))
+      If _getState IsNot Nothing Then Return CBool(_getState.Invoke(c, New Object() {2}))
+      Return c.Visible
+    End Function
+
+  End Class
+
+End Namespace

@@ -1,0 +1,104 @@
+Imports System.Data.OleDb
+Imports System.Globalization
+
+Namespace IDEP.Upgrade
+
+    ''' <summary>
+    ''' SQL steps of the database upgrade. Each runs one statement on the command given and writes
+    ''' failures to the upgrade log. SqlErrors counts the failures that were not expected.
+    ''' </summary>
+    Public NotInheritable Class Utility
+
+        ''' <summary>
+        ''' The number of failed statements whose failure was not to be ignored.
+        ''' </summary>
+        Public Shared SqlErrors As Integer
+
+        ''' <summary>
+        ''' Runs sql, first formatted with args when there are any. A failure is logged, counted in
+        ''' SqlErrors and gives False.
+        ''' </summary>
+        Public Shared Function DoSafeSql(ByVal cmd As OleDbCommand, ByVal sql As String, ByVal logger As Logging.IFormattedLogger, ByVal ParamArray args() As Object) As Boolean
+            Return DoSafeSql(False, cmd, sql, logger, args)
+        End Function
+
+        ''' <summary>
+        ''' As above; with ignore the failure is expected (a table an older version may not have),
+        ''' so it is logged but not counted.
+        ''' </summary>
+        Public Shared Function DoSafeSql(ByVal ignore As Boolean, ByVal cmd As OleDbCommand, ByVal sql As String, ByVal logger As Logging.IFormattedLogger, ByVal ParamArray args() As Object) As Boolean
+            If args IsNot Nothing AndAlso args.Length > 0 Then
+                sql = String.Format(CultureInfo.InvariantCulture, sql, args)
+            End If
+            Try
+                cmd.CommandText = sql
+                cmd.ExecuteNonQuery()
+                Return True
+            Catch ex As Exception
+                If EH.Handler.IsCritical(ex) Then Throw
+                EH.Handler.Log(ex, sql)
+                If Not ignore Then SqlErrors += 1
+                If logger IsNot Nothing Then
+                    logger.Format("*** SQL error: {0} ({1})", ex.Message, sql)
+                End If
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Runs sql. A failure is written to the log and thrown on to the caller.
+        ''' </summary>
+        Public Shared Sub DoSql(ByVal cmd As OleDbCommand, ByVal sql As String, ByVal logger As Logging.IFormattedLogger)
+            Try
+                cmd.CommandText = sql
+                cmd.ExecuteNonQuery()
+            Catch ex As Exception
+                If logger IsNot Nothing AndAlso Not EH.Handler.IsCritical(ex) Then
+                    logger.Format("*** SQL error: {0} ({1})", ex.Message, sql)
+                End If
+                Throw
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' The first column of every row sql returns; Nothing, after logging, when it fails.
+        ''' </summary>
+        Public Shared Function ReaderToList(ByVal cmd As OleDbCommand, ByVal sql As String) As ArrayList
+            Try
+                cmd.CommandText = sql
+                Dim list As New ArrayList()
+                Using reader As IDataReader = cmd.ExecuteReader()
+                    Do While reader.Read()
+                        list.Add(reader.GetValue(0))
+                    Loop
+                End Using
+                Return list
+            Catch ex As Exception
+                If EH.Handler.IsCritical(ex) Then Throw
+                EH.Handler.Log(ex, sql)
+                Return Nothing
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Copies the import definitions and their fields from the old database named by connect
+        ''' (a file name with its password, as used between brackets). Templates are copied only with
+        ''' includeTemplates; otherwise they come again from ms.xml. isEmu is not needed by the copy:
+        ''' value fields are renamed afterwards by the caller.
+        ''' </summary>
+        Public Shared Sub CopyImportFormats(ByVal cmd As OleDbCommand, ByVal connect As String, ByVal includeTemplates As Boolean, ByVal logger As Logging.IFormattedLogger, ByVal isEmu As Boolean)
+            Dim condition As String = String.Empty
+            If Not includeTemplates Then condition = " WHERE d.IsTemplate = 0"
+            DoSafeSql(cmd, "INSERT INTO ImportDefinitions SELECT d.* FROM [{0}].ImportDefinitions AS d{1}", logger, connect, condition)
+            DoSafeSql(cmd, "INSERT INTO ImportFields SELECT f.* FROM [{0}].ImportFields AS f INNER JOIN [{0}].ImportDefinitions AS d ON f.ImportName = d.ImportName{1}", logger, connect, condition)
+        End Sub
+
+        ''' <summary>
+        ''' Only shared members; no instances.
+        ''' </summary>
+        Private Sub New()
+        End Sub
+
+    End Class
+
+End Namespace
