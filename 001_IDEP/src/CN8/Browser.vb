@@ -182,15 +182,15 @@ Public Class Browser
             Case Cn8Type.Chapters
                 prefix = "Chp"
             Case Cn8Type.AllOfOneLanguage
-                Return IO.Path.Combine(_baseDirectory, String.Format(Globalization.CultureInfo.InvariantCulture(), "Cn8Data\{0}\", Culture.EU.ConvertLanguage(_language)))
+                Return IO.Path.Combine(_baseDirectory, String.Format(Globalization.CultureInfo.InvariantCulture(), "Cn8Data/{0}/", Culture.EU.ConvertLanguage(_language)))
             Case Cn8Type.AllOfAllLanguages
-                Return IO.Path.Combine(_baseDirectory, "Cn8Data\")
+                Return IO.Path.Combine(_baseDirectory, "Cn8Data/")
             Case Cn8Type.SelectedChapters
-                Return IO.Path.Combine(_baseDirectory, "Cn8Data\Chp.xml")
+                Return IO.Path.Combine(_baseDirectory, "Cn8Data/Chp.xml")
         End Select
-        ' For example, Official with year 2015 gives "Cn8Data\<language>\Off_2015.xml". Year 0
+        ' For example, Official with year 2015 gives "Cn8Data/<language>/Off_2015.xml". Year 0
         ' gives "Off_0000.xml".
-        Return IO.Path.Combine(_baseDirectory, String.Format(Globalization.CultureInfo.InvariantCulture(), "Cn8Data\{0}\{1}_{2}.xml", Culture.EU.ConvertLanguage(_language), prefix, _year.ToString("0000", Globalization.CultureInfo.InvariantCulture())))
+        Return IO.Path.Combine(_baseDirectory, String.Format(Globalization.CultureInfo.InvariantCulture(), "Cn8Data/{0}/{1}_{2}.xml", Culture.EU.ConvertLanguage(_language), prefix, _year.ToString("0000", Globalization.CultureInfo.InvariantCulture())))
     End Function
     Private ReadOnly Property Actor() As CN8Actor
         Get

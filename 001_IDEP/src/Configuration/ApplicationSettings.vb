@@ -293,7 +293,7 @@ Namespace Configuration
             ' Only the assembly's file name is used, so the config file is looked for in the
             ' current working directory. If it is not found there, none of the settings below are
             ' read.
-            If File.Exists(Path.GetFileName(Assembly.GetExecutingAssembly.Location) & ".Config") Then
+            If File.Exists(Path.GetFileName(Assembly.GetExecutingAssembly.Location) & ".config") Then
                 Try
                     ' Each setting sits in its own Try, so one malformed value resets only itself
                     ' to its default and the others still load. Boolean.Parse accepts only true or

@@ -104,7 +104,7 @@ Public Class Deployment
 				' counts only if it holds gui.xml or gui.xml.zip.
 				Dim subdirectories() As String = Directory.GetDirectories(memberStateDirectory, "??")
 				For Each Subdirectory As String In subdirectories
-					If File.Exists(Path.Combine(Subdirectory, "gui.xml")) OrElse File.Exists(Path.Combine(Subdirectory, "gui.xml.zip")) Then
+					If File.Exists(Path.Combine(Subdirectory, "Gui.xml")) OrElse File.Exists(Path.Combine(Subdirectory, "Gui.xml.zip")) Then
                         _languageCount = _languageCount + 1
                     End If
                 Next

@@ -621,7 +621,7 @@ Public NotInheritable Class Main
         Try
           ' Inflated before LoadGui below, so the updated gui.xml is the one that gets loaded. The
           ' target is the zip path without its ".zip" suffix.
-          Dim z As String = Deployment.LanguageFile("gui.xml.zip")
+          Dim z As String = Deployment.LanguageFile("Gui.xml.zip")
           If (File.Exists(z)) Then
             If Compression.Utility.Inflate(z, z.Substring(0, z.Length - 4)) Then
               FileSystem.Utility.DeleteFile(z)
@@ -1437,13 +1437,13 @@ Public NotInheritable Class Main
         ' For "MS_ABCD.xml.zip", removing ".zip" and the extension gives "MS_ABCD", and its last 4
         ' characters give "Refly_ABCD.xml". The zipped form "Refly_ABCD.xml.zip" is also accepted.
         ryb = Strings.Utility.Right(Path.GetFileNameWithoutExtension(xml.Replace(".zip", String.Empty)), 4)
-        ry = Path.Combine(languageDirectory, "Refly_" & ryb & ".xml")
+        ry = Path.Combine(languageDirectory, "refly_" & ryb & ".xml")
         If File.Exists(ry) OrElse File.Exists(ry & ".zip") Then Continue For
         Return False
 
       Else
         ryb = Strings.Utility.Right(Path.GetFileNameWithoutExtension(xml), 4)
-        ry = Path.Combine(languageDirectory, "Refly_" & ryb & ".xml")
+        ry = Path.Combine(languageDirectory, "refly_" & ryb & ".xml")
         If Not File.Exists(ry) Then Return False
       End If
     Next
@@ -1464,25 +1464,25 @@ Public NotInheritable Class Main
 
     If Not Directory.Exists(msDirectory) Then Return False
 
-    Dim psiDirectory As String = Path.Combine(msDirectory, "Psi")
+    Dim psiDirectory As String = Path.Combine(msDirectory, "psi")
     If Directory.Exists(psiDirectory) Then
       hasPsiData = (Directory.GetFiles(psiDirectory, "*.mdb").Length > 0)
     End If
 
     If asNew Then
-      If Not (File.Exists(Path.Combine(msDirectory, "Local.mdb")) OrElse File.Exists(Path.Combine(msDirectory, "Local.mdb.zip"))) Then Return False
-      If Not (File.Exists(Path.Combine(msDirectory, "Ms.xml")) OrElse File.Exists(Path.Combine(msDirectory, "Ms.xml.zip"))) Then Return False
+      If Not (File.Exists(Path.Combine(msDirectory, "local.mdb")) OrElse File.Exists(Path.Combine(msDirectory, "local.mdb.zip"))) Then Return False
+      If Not (File.Exists(Path.Combine(msDirectory, "ms.xml")) OrElse File.Exists(Path.Combine(msDirectory, "ms.xml.zip"))) Then Return False
 
     Else
-      If Not File.Exists(Path.Combine(msDirectory, "Local.mdb")) Then Return False
-      If Not File.Exists(Path.Combine(msDirectory, "Ms.xml")) Then Return False
+      If Not File.Exists(Path.Combine(msDirectory, "local.mdb")) Then Return False
+      If Not File.Exists(Path.Combine(msDirectory, "ms.xml")) Then Return False
     End If
 
     Dim msXMLs As String()
     If asNew Then
-      msXMLs = Directory.GetFiles(msDirectory, "MS_????.xml.*")
+      msXMLs = Directory.GetFiles(msDirectory, "ms_????.xml.*")
     Else
-      msXMLs = Directory.GetFiles(msDirectory, "MS_????.xml")
+      msXMLs = Directory.GetFiles(msDirectory, "ms_????.xml")
     End If
     If msXMLs.Length = 0 Then Return False
 
@@ -1493,7 +1493,7 @@ Public NotInheritable Class Main
     Dim oneLanguage As Boolean
 
     Dim template As String = String.Empty
-    For Each template In New String() {"Empty.mdb", "Local.mdb", "Psi.mdb"}
+    For Each template In New String() {"empty.mdb", "local.mdb", "psi.mdb"}
       If asNew Then
         If Not (File.Exists(Path.Combine(msg, template)) OrElse File.Exists(Path.Combine(msg, template & ".zip"))) Then Return False
       ElseIf Not File.Exists(Path.Combine(msg, template)) Then

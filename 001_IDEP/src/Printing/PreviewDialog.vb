@@ -176,7 +176,7 @@ Namespace Printing
     End Sub
 
     ' Printing into a potential file system file on disk
-    Private Sub SaveAs(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub SaveAs(ByVal sender As Object, ByVal e As System.EventArgs)
       Dim mainForm As Form = Gui.MessageBox.Utility.MainForm
       Dim caption As String = ResourceManager.GetCaption("SpecifyPath", "PrintPreview")
       Dim thePath As String

@@ -55,9 +55,9 @@ Public NotInheritable Class Utility
         If name Is Nothing Then Return False
         ' The box is made visible before loading, so it stays visible when loading fails.
         box.Visible = True
-        ' A backslash marks a file path. Any other name is looked up as a manifest resource of
+        ' A directory separator marks a file path. Any other name is looked up as a manifest resource of
         ' this assembly.
-        If name.IndexOf("\"c) >= 0 Then
+        If name.IndexOf(IO.Path.DirectorySeparatorChar) >= 0 Then
             'Logo is a self-standing file
             Dim logo As Image = Utility.ImageFromFile(IO.Path.ChangeExtension(name, Nothing))
             If logo Is Nothing Then Return False

@@ -917,7 +917,7 @@ Namespace ViewX
 		''' Clicking the icon moves the text into the label, and clicking the label moves it back
 		''' into the icon's tooltip.
 		''' </summary>
-		Private Sub ToggleMessage(ByVal sender As Object, ByVal e As EventArgs) Handles errorIndicator.Click, lblMessage.Click
+		Private Sub ToggleMessage(ByVal sender As Object, ByVal e As System.EventArgs) Handles errorIndicator.Click, lblMessage.Click
 			Dim msg As String = Me.Message
 			Me._useErrorMessage = (sender Is errorIndicator)
 			Me.Message = msg

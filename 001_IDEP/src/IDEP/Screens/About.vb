@@ -87,18 +87,12 @@ Namespace IDEP.Screens
             End Set
         End Property
 
+        ''' <summary>
+        ''' The extension is free: .jpg, .gif or .bmp is looked for.
+        ''' </summary>
         Private Shared Function LoadImage(ByVal fileName As String) As Drawing.Image
-            If String.IsNullOrEmpty(fileName) OrElse Not IO.File.Exists(fileName) Then Return Nothing
-            Try
-                ' The bytes are copied so the file is not held open.
-                Using stream As New IO.MemoryStream(IO.File.ReadAllBytes(fileName))
-                    Return New Drawing.Bitmap(Drawing.Image.FromStream(stream))
-                End Using
-            Catch ex As Exception
-                EH.Handler.Ignore(ex)
-                If EH.Handler.IsCritical(ex) Then Throw
-            End Try
-            Return Nothing
+            If String.IsNullOrEmpty(fileName) Then Return Nothing
+            Return Resource.Utility.ImageFromFile(fileName)
         End Function
 
         Private Sub lnkUrl_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkUrl.LinkClicked

@@ -2092,7 +2092,7 @@ Namespace IDEP.Screens
                 Dim adjacent As String = Path.GetFileName(subFolder)
                 lang = Culture.EU.ConvertLanguage(adjacent)
                 If lang = Culture.EU.Language.Undefined Then Continue For
-                If Not File.Exists(Path.Combine(subFolder, "gui.xml")) Then Continue For
+                If Not File.Exists(Path.Combine(subFolder, "Gui.xml")) Then Continue For
                 Dim lgn As String = Culture.EU.NativeLanguageName(lang)
                 prompt.AddRadioChoice(lgn, False, adjacent)
                 If lang = ownLanguage Then

@@ -14,7 +14,8 @@ Namespace IDEP.Screens
         End Sub
 
         ''' <summary>
-        ''' Path of the image shown; a missing file leaves the picture empty.
+        ''' Path of the image shown, with or without extension; a missing file leaves the picture
+        ''' empty.
         ''' </summary>
         Public Property Logo() As String
             Get
@@ -26,17 +27,8 @@ Namespace IDEP.Screens
                     picLogo.Image.Dispose()
                     picLogo.Image = Nothing
                 End If
-                If Not String.IsNullOrEmpty(value) AndAlso IO.File.Exists(value) Then
-                    Try
-                        ' The bytes are copied so the file is not held open.
-                        Using stream As New IO.MemoryStream(IO.File.ReadAllBytes(value))
-                            picLogo.Image = New Drawing.Bitmap(Drawing.Image.FromStream(stream))
-                        End Using
-                    Catch ex As Exception
-                        EH.Handler.Ignore(ex)
-                        If EH.Handler.IsCritical(ex) Then Throw
-                    End Try
-                End If
+                ' The extension is free: .jpg, .gif or .bmp is looked for.
+                If Not String.IsNullOrEmpty(value) Then picLogo.Image = Resource.Utility.ImageFromFile(value)
             End Set
         End Property
         Private _logo As String

@@ -99,6 +99,41 @@ Namespace IDEP.Upgrade
         Private Sub New()
         End Sub
 
+        ''' <summary>
+        ''' The importable fields of each import type, keyed by the ImportType name. The applicable
+        ''' field requirements of the years (ms_YYYY.xml) name the line fields; the three kinds of
+        ''' port share the line's Port column, and a foreign value brings its currency. Each list
+        ''' holds only names of the FieldMaps enum the import maps its columns with.
+        ''' </summary>
+        Public Shared Function OrganisePrototypes(ByVal applicableFields As Hashtable, ByVal memberState As Culture.EU.MemberState) As Hashtable
+            Dim line As New ArrayList
+            For Each name As String In applicableFields.Keys
+                Select Case name
+                    Case "Seaport", "Airport", "InlandPort"
+                        name = "Port"
+                    Case "InvoiceValueForeign", "StatisticalValueForeign"
+                        If Not line.Contains("CurrencyCodeForeign") Then line.Add("CurrencyCodeForeign")
+                End Select
+                If [Enum].IsDefined(GetType(Common.FieldMaps.LineFields), name) AndAlso Not line.Contains(name) Then line.Add(name)
+            Next
+            line.Sort()
+            line.Insert(0, "GoodsCode")
+
+            Dim multi As New ArrayList(New String() {"Declarant", "ReturnFlow", "ReturnPeriod"})
+            multi.AddRange(line)
+
+            Dim prototypes As New Hashtable
+            prototypes("Line") = line
+            prototypes("Ets") = line
+            prototypes("Draft") = line
+            prototypes("MultiPsi") = multi
+            prototypes("Combined") = multi
+            prototypes("ExchangeRate") = New ArrayList(New String() {"CurrencyCode", "ExchangeRate", "Description"})
+            prototypes("PsiGoodsCode") = New ArrayList(New String() {"PsiGoodsCode", "CN8Code", "AdditionalCode", "GoodsDescription", "FactorName"})
+            prototypes("TradePartner") = New ArrayList(New String() {"PartnerVat", "PartnerName"})
+            Return prototypes
+        End Function
+
     End Class
 
 End Namespace

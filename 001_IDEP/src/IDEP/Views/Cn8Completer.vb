@@ -172,7 +172,7 @@ Namespace IDEP.Views
             End If
         End Function
 
-        Private Sub grdList_Click(ByVal sender As Object, ByVal e As EventArgs) Handles grdList.Click
+        Private Sub grdList_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles grdList.Click
 
             ' Load up the controls with the currently selected values.
 
@@ -199,7 +199,7 @@ Namespace IDEP.Views
 
         ' Assign column sizes when the grid size changes.
 
-        Private Sub grdList_SizeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles grdList.SizeChanged
+        Private Sub grdList_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles grdList.SizeChanged
             ' No table style exists until OnSetupForm assigns the column styles, and the size
             ' event can fire before that.
             If Me.grdList.TableStyles.Count <> 0 Then

@@ -55,7 +55,7 @@ Public Class GoodsCodeDetails
     End Sub
 
 #Region " CN8Code "
-    Private Sub StartCN8Selection(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub StartCN8Selection(ByVal sender As Object, ByVal e As System.EventArgs)
         CN8.Browser.StartSelection(Me.myFieldSet.Cn8Code.Value, Context.OverallContext.MaxYear, New CN8.Browser.FillerMethod(AddressOf FillInCN8Code))
     End Sub
     Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
@@ -156,7 +156,7 @@ Public Class GoodsCodeDetails
 
 #Region " CN8 Code "
     Private _tipAddChapter As String, _tipTrans As String, _btnAddChapterAsAddChapter As Boolean
-    Private Sub btnAddChapter_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnAddChapter.Click
+    Private Sub btnAddChapter_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnAddChapter.Click
         Dim s As String
         If Me.myFieldSet IsNot Nothing AndAlso Me.myFieldSet.Cn8Code IsNot Nothing AndAlso Me.btnAddChapter.Tag IsNot Nothing Then
             Select Case Me.btnAddChapter.Tag.ToString()

@@ -173,10 +173,10 @@ Public Class Login
         Next
 
         _cn8LanguagesFound = New SortedList
-        ' A CN8 language counts only if Cn8Data\<code> contains a file matching "cn8*.xml*".
+        ' A CN8 language counts only if Cn8Data\<code> contains a file matching "Cn8*.xml*".
         For Each language As String In New String() {"DA", "DE", "EN", "FR", "LU", "NL", "PT", "SV"}
             Dim path As String = IO.Path.Combine("Cn8Data", language)
-            If IO.Directory.Exists(path) AndAlso IO.Directory.GetFiles(path, "cn8*.xml*").Length > 0 Then
+            If IO.Directory.Exists(path) AndAlso IO.Directory.GetFiles(path, "Cn8*.xml*").Length > 0 Then
                 _cn8LanguagesFound.Add(language, language)
             End If
         Next
@@ -196,9 +196,9 @@ Public Class Login
             Dim language As String = EU.LanguageCode(languageNum)
             Dim path As String = IO.Path.Combine(root, language)
             If IO.Directory.Exists(path) Then
-                Dim zipFile As String = IO.Path.Combine(path, "gui.xml.zip")
+                Dim zipFile As String = IO.Path.Combine(path, "Gui.xml.zip")
                 If IO.File.Exists(zipFile) Then
-                    ' Stripping the last four characters turns "gui.xml.zip" into "gui.xml". The
+                    ' Stripping the last four characters turns "Gui.xml.zip" into "Gui.xml". The
                     ' zip is deleted only after it inflates successfully, but the language is
                     ' listed either way.
                     If Compression.Utility.Inflate(zipFile, zipFile.Substring(0, zipFile.Length - 4)) Then
@@ -206,14 +206,14 @@ Public Class Login
                     End If
                     sl.Add(EU.NativeLanguageName(EU.ConvertLanguage(language)), language)
                 Else
-                    If IO.File.Exists(IO.Path.Combine(path, "gui.xml")) Then
+                    If IO.File.Exists(IO.Path.Combine(path, "Gui.xml")) Then
                         sl.Add(EU.NativeLanguageName(EU.ConvertLanguage(language)), language)
                     ElseIf IO.File.Exists(IO.Path.Combine(path, "gui.mdb")) OrElse IO.File.Exists(IO.Path.Combine(path, "gui.mdb.zsi")) OrElse IO.File.Exists(IO.Path.Combine(path, "gui.isi")) Then
                         sl.Add(EU.NativeLanguageName(EU.ConvertLanguage(language)), language)
                     ElseIf isPreviousFolder Then
                         Dim previousFolder As String = IO.Path.Combine(root + "_old", language)
-                        If IO.File.Exists(IO.Path.Combine(previousFolder, "gui.xml")) _
-                        AndAlso FileSystem.Utility.CopyFile("gui.xml", previousFolder, path) Then
+                        If IO.File.Exists(IO.Path.Combine(previousFolder, "Gui.xml")) _
+                        AndAlso FileSystem.Utility.CopyFile("Gui.xml", previousFolder, path) Then
                             sl.Add(EU.NativeLanguageName(EU.ConvertLanguage(language)), language)
                         End If
                     End If

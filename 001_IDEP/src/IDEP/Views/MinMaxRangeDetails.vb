@@ -70,7 +70,7 @@ Public Class MinMaxRangeDetails
         End If
     End Sub
 
-    Private Sub StartCN8Selection(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub StartCN8Selection(ByVal sender As Object, ByVal e As System.EventArgs)
         CN8.Browser.StartSelection(myFieldSet.CN8Code.Value, Context.OverallContext.MaxYear, AddressOf FillInCN8Code)
 
     End Sub
