@@ -16,13 +16,13 @@ Public Class CheckAndFixTests
     MdacFix.EH.Handler.Instance.LogFile = Nothing
   End Sub
 
-  Private Shared Function DataFolder(ByVal name As String) As String
-    Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "data", name))
+  Private Shared Function DataFolder(ByVal name As String, <Runtime.CompilerServices.CallerFilePath> Optional ByVal source As String = Nothing) As String
+    Return Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(source)), "data", name)
   End Function
 
   Private Function RunWindow(ByVal folder As String, ByVal fix As Boolean) As String
     Core.OverrideDirectory = folder
-    Using window As New Gui()
+    Using window As New MdacFix.Gui()
       window.Show()
       If fix Then DirectCast(window.Controls.Find("btnFix", True)(0), Button).PerformClick()
       window.Close()
