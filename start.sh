@@ -10,6 +10,8 @@ export MONO_IOMAP=all
 export MONO_REGISTRY_PATH=${MONO_REGISTRY_PATH:-$ROOT/.run/registry}
 export PATH=$ROOT/stubs/bin:$PATH
 mkdir -p "$MONO_REGISTRY_PATH"
+# Printing goes to CUPS (set up by .ci/run: queue PDF, pages in ~/PDF); start its daemon if it is down.
+if command -v cupsd >/dev/null && ! pgrep -x cupsd >/dev/null; then cupsd || true; fi
 X=""
 [ -n "$DISPLAY" ] || X="xvfb-run -a -s '-screen 0 1280x1024x24'"
 program=$1; shift || true

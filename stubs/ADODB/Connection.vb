@@ -1,5 +1,6 @@
 ' Stand-in for the ADODB interop assembly (ADO), over SQLite: Connection, Command, Parameter and
-' the Properties bag. A Connection opens the .mdb file (SQLite inside) of a Jet connection string.
+' the Properties bag. A Connection opens the .mdb file (SQLite inside) of a Jet connection string,
+' or, for an Excel one, a workbook written when it closes (Workbook.vb).
 Imports System
 Imports System.Collections.Generic
 Imports System.Reflection
@@ -19,6 +20,7 @@ Namespace ADODB
 
         Private _connectionString As String = ""
         Private _sqlite As SqliteConnection
+        Private _workbook As String
         Private ReadOnly _properties As New Properties()
 
         Public Property ConnectionString() As String Implements _Connection.ConnectionString
@@ -46,13 +48,17 @@ Namespace ADODB
         Public Sub Open(Optional ByVal ConnectionString As String = "", Optional ByVal UserID As String = "", Optional ByVal Password As String = "", Optional ByVal Options As Integer = -1) Implements _Connection.Open
             If Not String.IsNullOrEmpty(ConnectionString) Then _connectionString = ConnectionString
             If _connectionString.IndexOf("Excel", StringComparison.OrdinalIgnoreCase) >= 0 Then
-                Throw New NotSupportedException("The SQLite stand-in for ADO opens no Excel workbooks.")
+                ' An Excel workbook: written by Close (see Workbook).
+                _workbook = Jet.DataSource(_connectionString)
+                _sqlite = Workbook.Open()
+                Return
             End If
             _sqlite = Jet.OpenFile(Jet.DataSource(_connectionString))
         End Sub
 
         Public Sub Close() Implements _Connection.Close
             If _sqlite IsNot Nothing Then
+                If _workbook IsNot Nothing Then Workbook.Save(_sqlite, _workbook)
                 _sqlite.Dispose()
                 _sqlite = Nothing
             End If

@@ -198,6 +198,33 @@ Namespace System.Data.OleDb
             End Set
         End Property
 
+        ''' <summary>
+        ''' As Jet gives it: a Yes/No column outside the primary key takes a null (stored as No, see
+        ''' ON CONFLICT REPLACE DEFAULT 0 in the schema), so its DataColumn allows DBNull.
+        ''' </summary>
+        Protected Overrides Function FillSchema(ByVal dataSet As DataSet, ByVal schemaType As SchemaType, ByVal command As IDbCommand, ByVal srcTable As String, ByVal behavior As CommandBehavior) As DataTable()
+            Dim tables As DataTable() = MyBase.FillSchema(dataSet, schemaType, command, srcTable, behavior)
+            If tables IsNot Nothing Then
+                For Each table As DataTable In tables
+                    YesNoNullable(table)
+                Next
+            End If
+            Return tables
+        End Function
+
+        Protected Overrides Function FillSchema(ByVal dataTable As DataTable, ByVal schemaType As SchemaType, ByVal command As IDbCommand, ByVal behavior As CommandBehavior) As DataTable
+            Dim table As DataTable = MyBase.FillSchema(dataTable, schemaType, command, behavior)
+            YesNoNullable(table)
+            Return table
+        End Function
+
+        Private Shared Sub YesNoNullable(ByVal table As DataTable)
+            If table Is Nothing Then Return
+            For Each column As DataColumn In table.Columns
+                If column.DataType Is GetType(Boolean) AndAlso Array.IndexOf(table.PrimaryKey, column) < 0 Then column.AllowDBNull = True
+            Next
+        End Sub
+
         ''' <summary>Adds the rows of an ADO Recordset (from its current row on) to dataTable.</summary>
         Public Overloads Function Fill(ByVal dataTable As DataTable, ByVal ADODBRecordSet As Object) As Integer
             Using reader As IDataReader = CType(ADODBRecordSet, Global.ADODB.Recordset).CreateDataReader()

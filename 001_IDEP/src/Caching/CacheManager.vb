@@ -301,7 +301,7 @@ Namespace Caching
         ElseIf maxKey <> theCache.LastUpdated Then
           ' if it has got bigger, we just add to the current cache
           ' if it has got smaller or set to NULL we crop it.
-          maxSql = String.Concat("SELECT * FROM (", selectSql, " ) WHERE SequenceNumber > ", theCache.LastUpdated)
+          maxSql = String.Concat("SELECT * FROM (", selectSql, " ) WHERE SequenceNumber > ", theCache.LastUpdated.ToString(System.Globalization.CultureInfo.InvariantCulture))
           FillCache(theCache, maxSql, sourceCmd, True, extraObjectFiller)
         End If
         ' This overrides the value FillCache stored in its Finally block.

@@ -156,7 +156,7 @@ CREATE TABLE LineModels (
   IsLocked YESNO NOT NULL ON CONFLICT REPLACE DEFAULT 0,
   SequenceNumber INT,
   ServiceCode TEXT(7) COLLATE NOCASE,
-  PRIMARY KEY (IsValid, ModelName)
+  PRIMARY KEY (IsValid, ReturnFlow, ModelName)
 );
 
 CREATE TABLE MinMaxRanges (

@@ -230,7 +230,8 @@ Namespace FileSystem
 				' pattern at odd index i is filter (i - 1) \ 2 + 1; i = 3 gives 2.
 				Dim filters As String() = dialog.Filter.Split("|"c)
 
-				Dim file As String = Utility.EnsureAbsolutePath(initialValue, False)
+				' No initial value gives no file (EnsureAbsolutePath would make it the current folder).
+				Dim file As String = If(initialValue Is Nothing, Nothing, Utility.EnsureAbsolutePath(initialValue, False))
 
 				If file Is Nothing AndAlso initialValue IsNot Nothing Then file = initialValue
 

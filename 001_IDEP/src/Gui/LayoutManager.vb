@@ -238,6 +238,9 @@ Namespace Gui
       ''' shown control, the start of a hidden one less its own gap.</summary>
       Public OutRight As Integer
       Public OutBottom As Integer
+      ''' <summary>Order in the container, which stacks controls added at the same place (as the
+      ''' prompt adds its choices) one below the other.</summary>
+      Public Index As Integer
     End Class
 
     Private Shared Sub Arrange(ByVal container As Control, ByVal last As Control)
@@ -249,6 +252,7 @@ Namespace Gui
         it.Control = c
         it.Shown = IsShown(c)
         it.Before = c.Bounds
+        it.Index = items.Count
         If c Is last Then lastItem = it Else items.Add(it)
       Next
 
@@ -275,7 +279,7 @@ Namespace Gui
 
       ' Left to right: a control right of others (it starts right of their middle and they share
       ' rows) starts right of the rightmost of them, after its gap to the nearest one.
-      items.Sort(Function(a As Item, b As Item) If(a.Before.Left <> b.Before.Left, a.Before.Left.CompareTo(b.Before.Left), a.Before.Top.CompareTo(b.Before.Top)))
+      items.Sort(Function(a As Item, b As Item) If(a.Before.Left <> b.Before.Left, a.Before.Left.CompareTo(b.Before.Left), If(a.Before.Top <> b.Before.Top, a.Before.Top.CompareTo(b.Before.Top), a.Index.CompareTo(b.Index))))
       For i As Integer = 0 To items.Count - 1
         Dim c As Item = items(i)
         Dim found As Boolean = False
@@ -302,7 +306,7 @@ Namespace Gui
 
       ' Top to bottom: a control below others (it starts below their middle and they share
       ' columns) starts below the lowest of them, after its gap to the nearest one.
-      items.Sort(Function(a As Item, b As Item) If(a.Before.Top <> b.Before.Top, a.Before.Top.CompareTo(b.Before.Top), a.Before.Left.CompareTo(b.Before.Left)))
+      items.Sort(Function(a As Item, b As Item) If(a.Before.Top <> b.Before.Top, a.Before.Top.CompareTo(b.Before.Top), If(a.Before.Left <> b.Before.Left, a.Before.Left.CompareTo(b.Before.Left), a.Index.CompareTo(b.Index))))
       For i As Integer = 0 To items.Count - 1
         Dim c As Item = items(i)
         Dim found As Boolean = False
@@ -310,7 +314,7 @@ Namespace Gui
         Dim outMost As Integer = 0
         For j As Integer = 0 To i - 1
           Dim p As Item = items(j)
-          If p.Before.Top + p.Before.Height \ 2 > c.Before.Top Then Continue For
+          If p.Before.Top + p.Before.Height \ 2 > c.Before.Top AndAlso p.Before.Location <> c.Before.Location Then Continue For
           If p.Left >= c.Left + c.Size.Width OrElse c.Left >= p.Left + p.Size.Width Then Continue For
           If Not found OrElse p.Before.Bottom > nearest Then nearest = p.Before.Bottom
           If Not found OrElse p.OutBottom > outMost Then outMost = p.OutBottom

@@ -1670,7 +1670,9 @@ Public NotInheritable Class Main
 
       Dim zipFiles As String() = Directory.GetFiles(directoryName, "*.zip")
       For Each zipFile As String In zipFiles
-        Dim asLower As String = zipFile.ToLower(Globalization.CultureInfo.InvariantCulture)
+        ' The path keeps its case: on a case-sensitive file system a lower-cased path (DK → dk)
+        ' names another folder.
+        Dim asLower As String = zipFile
         If Path.HasExtension(Path.GetFileNameWithoutExtension(asLower)) Then
           Dim fd As String = Path.ChangeExtension(asLower, Nothing)
           ' The read-only flag is cleared first so that inflating can overwrite an earlier copy of

@@ -509,6 +509,9 @@ Public NotInheritable Class Message
 
         End If
 
+        ' "*NOASYNC*" before a text (the start-up thread's ExtraInfo message) asks for a box shown
+        ' at once, as every box here is: the marker is not part of the text.
+        If mnemonic.StartsWith("*NOASYNC*", StringComparison.Ordinal) Then mnemonic = mnemonic.Substring(9)
         Dim nr As Integer
         Dim message As String = FormatMessage(mnemonic, nr, True, parameters)
 

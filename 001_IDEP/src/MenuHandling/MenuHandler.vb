@@ -682,10 +682,12 @@ Namespace MenuHandling
 
       Dim resultMenuItem As MenuItem
 
-      ' The loop casts every item to this namespace's MenuItem, so a plain Windows Forms MenuItem
-      ' anywhere in the tree makes the search throw. The search is depth first, and the first
-      ' match in menu order wins.
-      For Each itm As MenuItem In menu.MenuItems
+      ' Plain Windows Forms items are skipped: the MDI window list, which Mono fills whenever the
+      ' menu bar is drawn (not only while the Window menu is open). The search is depth first,
+      ' and the first match in menu order wins.
+      For Each entry As System.Windows.Forms.MenuItem In menu.MenuItems
+        Dim itm As MenuItem = TryCast(entry, MenuItem)
+        If itm Is Nothing Then Continue For
         If key = itm.Key Then
           ' Found it
           Return itm

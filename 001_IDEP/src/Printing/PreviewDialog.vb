@@ -48,7 +48,7 @@ Namespace Printing
       Dim saveButton As New ToolStripButton(String.Empty, MenuHandler.GetImage(ImageIndex.Export), AddressOf SaveAs, "Save")
       saveButton.ToolTipText = ResourceManager.GetToolTip("Save", "PrintPreview")
       ' Inserted after the copies button, which moves that button one position further along.
-      strip.Items.Insert(1, saveButton)
+      If strip IsNot Nothing Then strip.Items.Insert(1, saveButton)
 
       Icon = MenuHandler.GetIcon(ImageIndex.Print)
       ShowInTaskbar = True

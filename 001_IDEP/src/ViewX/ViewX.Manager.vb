@@ -106,8 +106,11 @@ Namespace ViewX
         Public Shared Function CloseAllForms() As Boolean
             ' Stops at the first child that is still open after Close and returns False, so the
             ' children after it stay open.
+            ' Restore disables the windows first; Mono does not close a disabled form or one in a disabled container.
+            For Each client As MdiClient In _mdiForm.Controls.OfType(Of MdiClient)() : client.Enabled = True : Next
             For Each child As Form In _mdiForm.MdiChildren
                 If child.IsMdiChild Then
+                    child.Enabled = True
                     child.Close()
                     If Not child.IsDisposed OrElse child.Created Then Return False
                 End If

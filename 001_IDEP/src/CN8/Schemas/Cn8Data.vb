@@ -65,15 +65,15 @@ Namespace CN8.Schemas
             Inherits Jalvedor.Database.TypedTable(Of OfficialTextRow)
 
             Public Sub New()
-                MyBase.New("OfficialText", "OffKey", GetType(Decimal), "CN8Code", GetType(String), "Description", GetType(String), "FootNoteRef", GetType(String), "HierarchyLevel", GetType(Integer), "IsNewOrChanged", GetType(String), "Selected", GetType(Boolean), "SUqualifier", GetType(String), "IsOther", GetType(Boolean))
+                MyBase.New("OfficialText", "CN8Code", GetType(String), "Description", GetType(String), "Selected", GetType(Boolean), "FootNoteRef", GetType(String), "HierarchyLevel", GetType(Integer), "OffKey", GetType(Decimal), "IsNewOrChanged", GetType(String), "IsOther", GetType(Boolean), "SUqualifier", GetType(String))
             End Sub
 
             Public Function NewOfficialTextRow() As OfficialTextRow
                 Return NewTypedRow()
             End Function
 
-            Public Function AddOfficialTextRow(ByVal offKey As Decimal, ByVal cn8code As String, ByVal description As String, ByVal footNoteRef As String, ByVal hierarchyLevel As Integer, ByVal isNewOrChanged As String, ByVal selected As Boolean, ByVal suqualifier As String, ByVal isOther As Boolean) As OfficialTextRow
-                Return AddTypedRow(offKey, cn8code, description, footNoteRef, hierarchyLevel, isNewOrChanged, selected, suqualifier, isOther)
+            Public Function AddOfficialTextRow(ByVal cn8code As String, ByVal description As String, ByVal selected As Boolean, ByVal footNoteRef As String, ByVal hierarchyLevel As Integer, ByVal offKey As Decimal, ByVal isNewOrChanged As String, ByVal isOther As Boolean, ByVal suqualifier As String) As OfficialTextRow
+                Return AddTypedRow(cn8code, description, selected, footNoteRef, hierarchyLevel, offKey, isNewOrChanged, isOther, suqualifier)
             End Function
 
         End Class
@@ -172,7 +172,7 @@ Namespace CN8.Schemas
             Inherits Jalvedor.Database.TypedTable(Of SelfExpTextRow)
 
             Public Sub New()
-                MyBase.New("SelfExpText", "CN8Code", GetType(String), "Description", GetType(String), "FootNoteRef", GetType(String), "HierarchyLevel", GetType(Integer), "Selected", GetType(Boolean), "SUqualifier", GetType(String))
+                MyBase.New("SelfExpText", "CN8Code", GetType(String), "Description", GetType(String), "Selected", GetType(Boolean), "FootNoteRef", GetType(String), "HierarchyLevel", GetType(Integer), "SUqualifier", GetType(String))
                 SetKey("CN8Code")
             End Sub
 
@@ -180,8 +180,8 @@ Namespace CN8.Schemas
                 Return NewTypedRow()
             End Function
 
-            Public Function AddSelfExpTextRow(ByVal cn8code As String, ByVal description As String, ByVal footNoteRef As String, ByVal hierarchyLevel As Integer, ByVal selected As Boolean, ByVal suqualifier As String) As SelfExpTextRow
-                Return AddTypedRow(cn8code, description, footNoteRef, hierarchyLevel, selected, suqualifier)
+            Public Function AddSelfExpTextRow(ByVal cn8code As String, ByVal description As String, ByVal selected As Boolean, ByVal footNoteRef As String, ByVal hierarchyLevel As Integer, ByVal suqualifier As String) As SelfExpTextRow
+                Return AddTypedRow(cn8code, description, selected, footNoteRef, hierarchyLevel, suqualifier)
             End Function
 
             Public Function FindByCN8Code(ByVal cn8code As String) As SelfExpTextRow

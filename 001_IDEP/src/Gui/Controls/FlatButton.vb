@@ -34,6 +34,33 @@ Namespace Gui.Controls
     End Sub
 
     ''' <summary>
+    ''' A click on a button with a DialogResult in a modal form. On .NET the form takes the result
+    ''' at once, the Click handlers run, and then its modal loop closes it if the result is still
+    ''' set: the closing events run then, and a cancel (OnClosing, e.g. MayClose False) resets the
+    ''' result and keeps the form open. Mono's Form raises the closing events as soon as the result
+    ''' is set, before the handlers, so a handler could not keep the form open. Here the result goes
+    ''' into Mono's field without events, the handlers run, and the form then takes the result the
+    ''' usual way (its closing events; none again when a handler has closed it already).
+    ''' </summary>
+    Protected Overrides Sub OnClick(ByVal e As EventArgs)
+      Dim result As DialogResult = Me.DialogResult
+      Dim form As Form = Me.FindForm()
+      Dim monoResult As Reflection.FieldInfo = GetType(Form).GetField("dialog_result", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+      If result = DialogResult.None OrElse form Is Nothing OrElse Not form.Modal OrElse monoResult Is Nothing Then
+        MyBase.OnClick(e)
+        Return
+      End If
+      monoResult.SetValue(form, result)
+      Me.DialogResult = DialogResult.None
+      Try
+        MyBase.OnClick(e)
+      Finally
+        Me.DialogResult = result
+      End Try
+      If form.DialogResult <> DialogResult.None Then form.DialogResult = form.DialogResult
+    End Sub
+
+    ''' <summary>
     ''' Makes the button just wide enough for its text and image, with 8 pixels on each side. The
     ''' height stays.
     ''' </summary>

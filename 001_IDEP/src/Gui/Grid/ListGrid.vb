@@ -20,6 +20,8 @@ Namespace Gui.Grid
         Private _suspendCount As Integer
         Private _suspendedSource As Object
         Private _suspendedRow As DataRow
+        Private WithEvents _table As DataTable
+        Private _firstRowPending As Boolean
 
         Public Event SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -188,7 +190,7 @@ Namespace Gui.Grid
             style.ColumnHeadersVisible = ColumnHeadersVisible
             style.SelectionBackColor = SelectionBackColor
             style.SelectionForeColor = SelectionForeColor
-            MapStyle()
+            MapStyle(True)
             TableStyles.Add(style)
         End Sub
 
@@ -229,12 +231,15 @@ Namespace Gui.Grid
         End Property
 
         ' The table style follows the name of the bound table, so the styles apply to any view.
-        Private Sub MapStyle()
+        Private Sub MapStyle(Optional ByVal keepOtherTable As Boolean = False)
             If _styles Is Nothing Then Return
             Dim view As System.Data.DataView = DataView
             If view Is Nothing OrElse view.Table Is Nothing Then Return
             Dim style As DataGridTableStyle = _styles.TableStyle
             If style.MappingName = view.Table.TableName Then Return
+            ' Styles named after another table of the bound view's DataSet are set before the grid
+            ' is switched to that table; Mono's grid picks its style only while binding.
+            If keepOtherTable AndAlso view.Table.DataSet IsNot Nothing AndAlso view.Table.DataSet.Tables.Contains(style.MappingName) Then Return
             Dim attached As Boolean = TableStyles.Contains(style)
             If attached Then TableStyles.Remove(style)
             style.MappingName = view.Table.TableName
@@ -243,7 +248,26 @@ Namespace Gui.Grid
 
         Protected Overrides Sub OnDataSourceChanged(ByVal e As System.EventArgs)
             MapStyle()
+            Dim view As System.Data.DataView = DataView
+            _table = If(view Is Nothing, Nothing, view.Table)
             MyBase.OnDataSourceChanged(e)
+        End Sub
+
+        ' Mono's grid moves to the first row added to an empty list before it has made the row
+        ' (its cell bounds then fail inside the CurrentCell setter, which stays blocked, so the
+        ' current row never moves again). The grid lets go of the empty list while that row is
+        ' added and binds it again after.
+        Private Sub OnRowChanging(ByVal sender As Object, ByVal e As DataRowChangeEventArgs) Handles _table.RowChanging
+            If e.Action <> DataRowAction.Add OrElse _suspendCount > 0 OrElse DataSource Is Nothing Then Return
+            If DataView.Count > 0 Then Return
+            _firstRowPending = True
+            SuspendUpdating()
+        End Sub
+
+        Private Sub OnRowChanged(ByVal sender As Object, ByVal e As DataRowChangeEventArgs) Handles _table.RowChanged
+            If Not _firstRowPending Then Return
+            _firstRowPending = False
+            ResumeUpdating()
         End Sub
 
 #End Region

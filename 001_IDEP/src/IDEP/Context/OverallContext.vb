@@ -909,6 +909,9 @@ Public NotInheritable Class OverallContext
 
   Public Shared ReadOnly Property ReverseRoutingAddress() As String
     Get
+      ' With the declarant's own routing address (Psi), it is the one saved in Administrative
+      ' parameters (LocalSettings); ms.xml's stays the fallback.
+      If _routingAddressUse = Types.RoutingAddressUse.Psi AndAlso Not String.IsNullOrEmpty(LocalSetting("ReverseRoutingAddress")) Then Return LocalSetting("ReverseRoutingAddress")
       Return _reverseRoutingAddress
     End Get
   End Property

@@ -265,7 +265,7 @@ Namespace IDEP.Maintenance
     ''' </summary>
     Private Shared Function Relative(ByVal file As String) As String
       file = file.Replace(System.Environment.CurrentDirectory, "")
-      If file.StartsWith("\") Then file = file.Substring(1)
+      If file.StartsWith("\") OrElse file.StartsWith(Path.DirectorySeparatorChar) Then file = file.Substring(1)
       Return file
     End Function
 
@@ -368,7 +368,7 @@ fileFound:
                 End If
               Next
               EH.Handler.WrapUp()
-              If Compression.Utility.Inflate(backupFile, Deployment.BaseDirectory & "\") Then
+              If Compression.Utility.Inflate(backupFile, Deployment.BaseDirectory & Path.DirectorySeparatorChar) Then
                 operationResult = True
                 Localisation.Message.ShowInformation("OperationComplete", Localisation.ResourceManager.GetCaption("Restore"), backupFile)
               Else
@@ -476,7 +476,7 @@ fileFound:
           Return False
         End If
 
-        If Not Compression.Utility.Inflate(backupFile, oldMsDir & "\") Then
+        If Not Compression.Utility.Inflate(backupFile, oldMsDir & Path.DirectorySeparatorChar) Then
           Localisation.Message.ShowWarning("InvalidBackup", backupFile)
           Return False
         End If

@@ -187,7 +187,7 @@ Namespace IDEP.Maintenance
 
                 ' For example, "D:\Backup" becomes "D:\Backup\" followed by the state name. The
                 ' path is upper-cased only for this test.
-                If Not _directory.ToUpper(System.Globalization.CultureInfo.InvariantCulture).EndsWith("\" & stateString) Then
+                If Not _directory.ToUpper(System.Globalization.CultureInfo.InvariantCulture).EndsWith("\" & stateString) AndAlso Not _directory.ToUpper(System.Globalization.CultureInfo.InvariantCulture).EndsWith(Path.DirectorySeparatorChar & stateString) Then
                     _directory += "\" & stateString
                 End If
 

@@ -57,6 +57,9 @@ Namespace IDEP.Screens
         Private _thread1Busy As Boolean
         Private _thread2Busy As Boolean
         Private _thread3Busy As Boolean
+        ' The thread that makes the window. Mono's InvokeRequired stays False while the form loads
+        ' (the start-up threads begin in OnLoad), so Enable and SwitchToSafeMode test this as well.
+        Private ReadOnly _uiThread As Thread = Thread.CurrentThread
         Private _importLogView As ImportLogView
 
         'MISCELLANEOUS=======================================================================
@@ -2496,8 +2499,8 @@ Namespace IDEP.Screens
         Public Sub Enable(ByVal value As Boolean)
             ' Enable is called from the startup threads. It re-enters itself on the UI thread
             ' through Invoke, which blocks the caller until it is done.
-            If Me.InvokeRequired Then
-                Me.Invoke(New Enabler(AddressOf Enable), New Object() {value})
+            If Me.InvokeRequired OrElse Thread.CurrentThread IsNot _uiThread Then
+                Me.EndInvoke(Me.BeginInvoke(New Enabler(AddressOf Enable), New Object() {value}))
                 Exit Sub
             End If
 
@@ -2531,8 +2534,8 @@ Namespace IDEP.Screens
         Private Delegate Sub SafeModeSwitcher()
         Private Sub SwitchToSafeMode()
             ' Called from Actions2, so it moves to the UI thread before touching menus and forms.
-            If Me.InvokeRequired Then
-                Me.Invoke(New SafeModeSwitcher(AddressOf SwitchToSafeMode))
+            If Me.InvokeRequired OrElse Thread.CurrentThread IsNot _uiThread Then
+                Me.EndInvoke(Me.BeginInvoke(New SafeModeSwitcher(AddressOf SwitchToSafeMode)))
                 Exit Sub
             End If
             mnuParties.Visible = False

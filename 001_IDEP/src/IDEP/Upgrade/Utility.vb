@@ -103,7 +103,10 @@ Namespace IDEP.Upgrade
         ''' The importable fields of each import type, keyed by the ImportType name. The applicable
         ''' field requirements of the years (ms_YYYY.xml) name the line fields; the three kinds of
         ''' port share the line's Port column, and a foreign value brings its currency. Each list
-        ''' holds only names of the FieldMaps enum the import maps its columns with.
+        ''' holds only names of the FieldMaps enum the import maps its columns with. An import
+        ''' takes the goods code as GoodsCode (ContainsPsiGC tells whether it is the PSI's own code
+        ''' or the CN8 code); a draft format names the ReturnLines columns, CN8Code and
+        ''' PsiGoodsCode, which the draft output reads by name. Vies and ProdCom have no fields.
         ''' </summary>
         Public Shared Function OrganisePrototypes(ByVal applicableFields As Hashtable, ByVal memberState As Culture.EU.MemberState) As Hashtable
             Dim line As New ArrayList
@@ -116,7 +119,11 @@ Namespace IDEP.Upgrade
                 End Select
                 If [Enum].IsDefined(GetType(Common.FieldMaps.LineFields), name) AndAlso Not line.Contains(name) Then line.Add(name)
             Next
+            If Not line.Contains("CN8Code") Then line.Add("CN8Code")
             line.Sort()
+            Dim draft As New ArrayList(line)
+            line.Remove("CN8Code")
+            line.Remove("PsiGoodsCode")
             line.Insert(0, "GoodsCode")
 
             Dim multi As New ArrayList(New String() {"Declarant", "ReturnFlow", "ReturnPeriod"})
@@ -125,12 +132,14 @@ Namespace IDEP.Upgrade
             Dim prototypes As New Hashtable
             prototypes("Line") = line
             prototypes("Ets") = line
-            prototypes("Draft") = line
+            prototypes("Draft") = draft
             prototypes("MultiPsi") = multi
             prototypes("Combined") = multi
             prototypes("ExchangeRate") = New ArrayList(New String() {"CurrencyCode", "ExchangeRate", "Description"})
             prototypes("PsiGoodsCode") = New ArrayList(New String() {"PsiGoodsCode", "CN8Code", "AdditionalCode", "GoodsDescription", "FactorName"})
             prototypes("TradePartner") = New ArrayList(New String() {"PartnerVat", "PartnerName"})
+            prototypes("Vies") = New ArrayList
+            prototypes("ProdCom") = New ArrayList
             Return prototypes
         End Function
 

@@ -106,12 +106,16 @@ Public Class TextReader
     End Function
 
     ''' <summary>
-    ''' Copies as many fields as fit into values and returns how many were copied.
+    ''' Copies as many fields as fit into values and returns how many were copied. The slots
+    ''' after them are cleared: lines differ in length, and the import reuses one array.
     ''' </summary>
     Public Function GetValues(ByVal values() As Object) As Integer Implements IDataRecord.GetValues
         Dim count As Integer = Math.Min(values.Length, _fields.Length)
         For i As Integer = 0 To count - 1
             values(i) = _fields(i)
+        Next
+        For i As Integer = count To values.Length - 1
+            values(i) = Nothing
         Next
         Return count
     End Function

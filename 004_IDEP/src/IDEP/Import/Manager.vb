@@ -1302,7 +1302,7 @@ Namespace IDEP.Import
                 Dim exceptions As New ArrayList
                 ' A failed range check overwrites any error passed in. Outside DK and SE it also
                 ' forces the line invalid; in DK and SE the line only carries the range error.
-                If Not linerecord.CheckRanges(exceptions) Then
+                If linerecord.CheckRanges(exceptions) Then
                     field = linerecord.FieldInRangeError
                     value = linerecord.Field(linerecord.FieldInRangeError).AnyValue.ToString
                     reason = ImportError.RangeError

@@ -1,0 +1,431 @@
+Imports IDEP.Context
+Imports Actors = IDEP.Actors
+Imports Views = IDEP.Views
+
+Namespace Idep
+
+  Public Class DeclarationTests
+
+    Private Shared Sub AddDeclarants(ByVal s As Session, ByVal ParamArray ids() As String)
+      Dim ms As String = Path.Combine(s.BaseFolder, "DK")
+      Directory.CreateDirectory(Path.Combine(ms, "psi"))
+      Dim add As Action =
+        Sub()
+          For Each id As String In ids
+            File.Copy(Path.Combine(ms, "Templates", "psi.mdb"), Path.Combine(ms, "psi", id & ".mdb"))
+            Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Org " & id & "', '2', '2');")
+          Next
+        End Sub
+      ' local.mdb ships zipped: a first start inflates it and fills it from ms.xml. The declarants
+      ' go in while it runs, and its caches are refreshed (they outlive the session in this process).
+      If File.Exists(Path.Combine(ms, "local.mdb.zip")) Then
+        File.Delete(Path.Combine(ms, "local.mdb"))
+        s.Run(Sub()
+                add()
+                OverallContext.RefreshCaches()
+              End Sub)
+      Else
+        add()
+      End If
+    End Sub
+
+    Private Shared Function Psi(ByVal s As Session, ByVal id As String, ByVal text As String) As String
+      Return Sql(Path.Combine(s.BaseFolder, "DK", "psi", id & ".mdb"), text)
+    End Function
+
+    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
+      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
+      info.UseShellExecute = False
+      info.RedirectStandardInput = True
+      info.RedirectStandardOutput = True
+      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
+        p.StandardInput.Write(text)
+        p.StandardInput.Close()
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim()
+      End Using
+    End Function
+
+    Private Shared Sub Command(ByVal form As Form, ByVal key As String)
+      Dim item As MenuHandling.MenuItem = MenuHandling.MenuHandler.FindMenuItem(key, form.ContextMenu)
+      If item Is Nothing OrElse Not item.Enabled Then Throw New InvalidOperationException("No enabled command " & key & " on " & form.Text)
+      item.PerformClick()
+      Application.DoEvents()
+    End Sub
+
+    Private Shared Function Enabled(ByVal form As Form, ByVal key As String) As Boolean
+      Dim item As MenuHandling.MenuItem = MenuHandling.MenuHandler.FindMenuItem(key, form.ContextMenu)
+      Return item IsNot Nothing AndAlso item.Enabled
+    End Function
+
+    Private Shared Sub SelectRow(ByVal list As ActorX.ListActor, ByVal number As Integer)
+      Dim grid As Gui.Grid.ListGrid = CType(list.View, ViewX.ListForm).Grid
+      For i As Integer = 0 To grid.DataView.Count - 1
+        If CInt(grid.DataView(i).Row(0)) = number Then
+          grid.ForceSelect(i)
+          Application.DoEvents()
+          Return
+        End If
+      Next
+      Throw New InvalidOperationException("No row " & number)
+    End Sub
+
+    ''' <summary>The user adds a header in the returns list; the saved return's lines list opens (closed here).</summary>
+    Private Shared Sub AddHeader(ByVal s As Session, ByVal flow As String, ByVal period As String)
+      Command(s.ListActor(Of Actors.ReturnListActor)().View, "Add")
+      Dim d As Views.ReturnDetails = s.Window(Of Views.ReturnDetails)()
+      With CType(d.Actor, Actors.ReturnActor).FieldSet
+        .ReturnType.Value = "1"
+        .ReturnFlow.Value = flow
+        .ReturnPeriod.Value = period
+      End With
+      d.OkButton.PerformClick()
+      Application.DoEvents()
+    End Sub
+
+    Private Shared Function AddLine(ByVal s As Session, ByVal cn8 As String, ByVal value As Decimal) As Views.LineDetails
+      Dim lines As Actors.LineListActor = s.ListActor(Of Actors.LineListActor)()
+      Dim ld As Views.LineDetails = s.Window(Of Views.LineDetails)()
+      If ld Is Nothing Then
+        Command(lines.View, "Add")
+        ld = s.Window(Of Views.LineDetails)()
+      End If
+      With CType(ld.Actor, Actors.LineActor).LineRecord
+        .CN8Code.Value = cn8
+        .PartnerCountry.Value = "DE"
+        .TransactionCodeA.Value = "1"
+        .TransportMode.Value = "3"
+        .NetMass.Value = 12D
+        If .SupplementaryUnits IsNot Nothing Then .SupplementaryUnits.Value = 3D
+        .InvoiceValue.Value = value
+      End With
+      ld.OkButton.PerformClick()
+      Application.DoEvents()
+      Return ld
+    End Function
+
+    ''' <summary>Closes the line details and the lines list, as the user does with Cancel and Close.</summary>
+    Private Shared Sub CloseLines(ByVal s As Session)
+      Dim ld As Views.LineDetails = s.Window(Of Views.LineDetails)()
+      If ld IsNot Nothing Then
+        CType(ld.Actor, Actors.LineActor).LineRecord.Reset()
+        ld.Close()
+      End If
+      Dim lines As Actors.LineListActor = s.ListActor(Of Actors.LineListActor)()
+      If lines IsNot Nothing Then lines.View.Close()
+      Application.DoEvents()
+    End Sub
+
+    ' Job 8: Main > Edit opens the returns list; Add, View header, Modify header, Modify, Consult.
+    <Fact>
+    Public Sub HeadersAddViewModify()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        s.Run(Sub()
+                s.Menu("Edit")
+                Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
+                AddHeader(s, "A", "202611")
+
+                ' Saving a new header opens its lines list for entry.
+                Assert.Equal(Global.ActorX.Mode.Add, s.ListActor(Of Actors.LineListActor)().Mode)
+                CloseLines(s)
+                AddHeader(s, "D", "202610")
+                CloseLines(s)
+                Assert.Equal("1|A|202611|1|2" & vbLf & "2|D|202610|1|2", Psi(s, "11111111", "SELECT ReturnNumber, ReturnFlow, ReturnPeriod, ReturnType, ReturnCategory FROM ReturnHeaders ORDER BY 1;"))
+
+                SelectRow(list, 1)
+                Command(list.View, "ViewHeader")
+                Dim view As Views.ReturnDetails = s.Window(Of Views.ReturnDetails)()
+                Assert.Equal(Global.ActorX.Mode.Consult, view.Actor.Mode)
+                Assert.Equal("202611", CType(view.Actor, Actors.ReturnActor).FieldSet.ReturnPeriod.Value)
+                view.Close()
+                Application.DoEvents()
+
+                Command(list.View, "ModifyHeader")
+                Dim modify As Views.ReturnDetails = s.Window(Of Views.ReturnDetails)()
+                CType(modify.Actor, Actors.ReturnActor).FieldSet.ReturnPeriod.Value = "202609"
+                modify.OkButton.PerformClick()
+                Application.DoEvents()
+                Assert.Equal("202609", Psi(s, "11111111", "SELECT ReturnPeriod FROM ReturnHeaders WHERE ReturnNumber = 1;"))
+
+                Command(list.View, "Modify")
+                Assert.Equal(Global.ActorX.Mode.Modify, s.ListActor(Of Actors.LineListActor)().Mode)
+                CloseLines(s)
+                Command(list.View, "Consult")
+                Assert.Equal(Global.ActorX.Mode.Consult, s.ListActor(Of Actors.LineListActor)().Mode)
+                CloseLines(s)
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ' Job 9: line entry with its checks, copy line, clear, models, copy lines from another return,
+    ' the error view and the totals.
+    <Fact>
+    Public Sub LinesEntryAndTools()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        s.OnDialog(Of Global.IDEP.Prompting.Views.PromptView)(
+          Sub(f)
+            Dim entries As List(Of EntryControls.TextEntry) = Session.Controls(Of EntryControls.TextEntry)(f)
+            Dim name As Object = entries(0).Field : name.Value = "PC"
+            Dim description As Object = entries(1).Field : description.Value = "Computers"
+            f.DialogResult = DialogResult.OK
+          End Sub)
+        s.OnDialog(Of Global.IDEP.Prompting.Views.PickListView)(
+          Sub(f)
+            f.Value = "PC"
+            f.DialogResult = DialogResult.OK
+          End Sub)
+        s.OnDialog(Of Views.LineCopy)(
+          Sub(f)
+            Dim returnnumber As Object = Session.FindControl(Of EntryControls.AnyEntry)(f, "fldReturnNumber").Field : returnnumber.Value = "1"
+            Dim fromline As Object = Session.FindControl(Of EntryControls.AnyEntry)(f, "fldFromLine").Field : fromline.Value = "1"
+            Dim toline As Object = Session.FindControl(Of EntryControls.AnyEntry)(f, "fldToLine").Field : toline.Value = "2"
+            f.OkButton.PerformClick()
+          End Sub)
+        s.Run(Sub()
+                s.Menu("Edit")
+                AddHeader(s, "A", "202611")
+                Dim ld As Views.LineDetails = AddLine(s, "84713000", 1500D)
+                AddLine(s, "01022110", 250D)
+                Assert.Equal("1|-1|84713000|1500" & vbLf & "2|-1|01022110|250", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code, InvoiceValue FROM ReturnLines;"))
+                Assert.Equal("-1|2|1750|24", Psi(s, "11111111", "SELECT IsCorrect, LineCount, InvoiceTotal, NetMassTotal FROM ReturnHeaders;"))
+
+                ' Copy line (F6) takes the last line without its amounts; Clear (F8) empties it.
+                Dim line As Global.IDEP.FieldSets.LineRecord = CType(ld.Actor, Actors.LineActor).LineRecord
+                Command(ld, "Copy")
+                Assert.Equal("01022110", line.CN8Code.Value)
+                Assert.Equal(0D, line.InvoiceValue.Value)
+                Command(ld, "Clear")
+                Assert.True(String.IsNullOrEmpty(line.CN8Code.Value))
+
+                ' Save as model (F12), then apply it to the new line (F9).
+                line.CN8Code.Value = "84713000"
+                line.PartnerCountry.Value = "FR"
+                Command(ld, "SaveAs")
+                Assert.Equal("PC|A", Psi(s, "11111111", "SELECT ModelName, ReturnFlow FROM LineModels;"))
+                Command(ld, "Clear")
+                Command(ld, "Model")
+                Assert.Equal("84713000", line.CN8Code.Value)
+                Assert.Equal("FR", line.PartnerCountry.Value)
+
+                ' A line with a code not in the nomenclature is refused, unless saved as an error.
+                s.Answers.Enqueue(DialogResult.Yes)
+                AddLine(s, "12345678", 100D)
+                Assert.Contains(s.Messages, Function(m) m.Contains("CN8 code"))
+                Assert.Equal("3|0|12345678", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code FROM ReturnLines WHERE LineNumber = 3;"))
+                CloseLines(s)
+                Assert.Equal("0|3", Psi(s, "11111111", "SELECT IsCorrect, LineCount FROM ReturnHeaders;"))
+
+                ' The error view shows only the wrong line; the totals group by reference.
+                Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
+                SelectRow(list, 1)
+                Command(list.View, "Modify")
+                Dim lines As Actors.LineListActor = s.ListActor(Of Actors.LineListActor)()
+                Command(lines.View, "Errors")
+                Assert.Equal(1, CType(lines.View, ViewX.ListForm).Grid.DataView.Count)
+                Command(lines.View, "Errors")
+                Assert.Equal(3, CType(lines.View, ViewX.ListForm).Grid.DataView.Count)
+                Command(lines.View, "TotalsByReference")
+                Assert.Contains(s.Dialogs, Function(d) d.StartsWith("ListForm|"))
+
+                ' Copy lines 1-2 of return 1 into a second return (Shift+F6).
+                CloseLines(s)
+                AddHeader(s, "A", "202610")
+                Command(s.ListActor(Of Actors.LineListActor)().View, "Copy")
+                CloseLines(s)
+                Assert.Equal("1|84713000" & vbLf & "2|01022110", Psi(s, "11111111", "SELECT LineNumber, CN8Code FROM ReturnLines WHERE ReturnNumber = 2;"))
+                Assert.Equal("-1|2|1750", Psi(s, "11111111", "SELECT IsCorrect, LineCount, InvoiceTotal FROM ReturnHeaders WHERE ReturnNumber = 2;"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ''' <summary>A correct return with one line, entered as the user does; its lines list is closed again.</summary>
+    Private Shared Sub AddReturn(ByVal s As Session, ByVal period As String)
+      AddHeader(s, "A", period)
+      AddLine(s, "84713000", 1500D)
+      CloseLines(s)
+    End Sub
+
+    Private Shared Function Headers(ByVal s As Session, ByVal id As String) As String
+      Return Psi(s, id, "SELECT ReturnNumber, IsApproved, IsSent FROM ReturnHeaders ORDER BY 1;")
+    End Function
+
+    ' Job 10: Approve (F8), DisApprove (Alt+F8), Unlock (F9) a sent return, and Parties > ApproveAll
+    ' over every declarant.
+    <Fact>
+    Public Sub ApproveDisapproveUnlockApproveAll()
+      Using s As New Session()
+        AddDeclarants(s, "11111111", "22222222")
+        s.Run(Sub()
+                s.Menu("Edit")
+                Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
+                AddReturn(s, "202611")
+                SelectRow(list, 1)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Approve")
+                Assert.Equal("1|-1|0", Headers(s, "11111111"))
+                Assert.False(Enabled(list.View, "Modify"))
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "DisApprove")
+                Assert.Equal("1|0|0", Headers(s, "11111111"))
+
+                ' A sent return can't be disapproved, only unlocked (made approved and unsent).
+                Psi(s, "11111111", "UPDATE ReturnHeaders SET IsApproved = -1, IsSent = -1;")
+                Command(list.View, "Refresh")
+                SelectRow(list, 1)
+                Assert.False(Enabled(list.View, "DisApprove"))
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Unlock")
+                Assert.Equal("1|-1|0", Headers(s, "11111111"))
+
+                ' Approve all: a second correct return here and one of the other declarant.
+                AddReturn(s, "202610")
+                s.Mdi.SwitchPsi("22222222")
+                Application.DoEvents()
+                s.Menu("Edit")
+                AddReturn(s, "202611")
+                ' Yes: all declarants; Yes: start the operation.
+                s.Answers.Enqueue(DialogResult.Yes)
+                s.Answers.Enqueue(DialogResult.Yes)
+                s.Menu("ApproveAll")
+                Assert.Equal("1|-1|0" & vbLf & "2|-1|0", Headers(s, "11111111"))
+                Assert.Equal("1|-1|0", Headers(s, "22222222"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    Private Shared Function Overview(ByVal s As Session) As Actors.OverviewListActor
+      Return s.ListActor(Of Actors.OverviewListActor)()
+    End Function
+
+    ' Job 11: Delete in the returns list (header and lines), and Maintenance > DeleteHeaders over
+    ' the archived headers of every declarant.
+    <Fact>
+    Public Sub DeleteOneAndInBulk()
+      Using s As New Session()
+        AddDeclarants(s, "11111111", "22222222")
+        Psi(s, "22222222", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent, IsArchived) VALUES (1, '202609', 'A', '1', -1, -1, -1, -1);")
+        s.Run(Sub()
+                s.Menu("Edit")
+                Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
+                AddReturn(s, "202611")
+                AddReturn(s, "202610")
+                SelectRow(list, 2)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Delete")
+                Assert.Equal("1|0|0", Headers(s, "11111111"))
+                Assert.Equal("1", Psi(s, "11111111", "SELECT DISTINCT ReturnNumber FROM ReturnLines;"))
+
+                ' An approved return that is not archived can't be deleted from the list.
+                Psi(s, "11111111", "UPDATE ReturnHeaders SET IsApproved = -1, IsSent = -1;")
+                Command(list.View, "Refresh")
+                SelectRow(list, 1)
+                Assert.False(Enabled(list.View, "Delete"))
+
+                ' Bulk: only archived headers are listed (DK deletes no unarchived ones).
+                Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent, IsArchived) VALUES (5, '202608', 'A', '1', -1, -1, -1, -1);")
+                s.Menu("DeleteHeaders")
+                Dim bulk As Actors.OverviewListActor = Overview(s)
+                Assert.Equal(1, bulk.DataSet.Tables(0).Rows.Count)
+                Session.FindControl(Of CheckBox)(bulk.View, "chkAllPsis").Checked = True
+                Application.DoEvents()
+                Assert.Equal(2, bulk.DataSet.Tables(0).Rows.Count)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(bulk.View, "DeleteHeaders")
+                Assert.Equal("1|-1|-1", Headers(s, "11111111"))
+                Assert.Equal("", Headers(s, "22222222"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ' Job 12: Main > ListDeclarations, for the current declarant or all, with the status filters.
+    <Fact>
+    Public Sub OverviewAllDeclarantsAndFilter()
+      Using s As New Session()
+        AddDeclarants(s, "11111111", "22222222")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved) VALUES (1, '202611', 'A', '1', -1, -1), (2, '202610', 'D', '1', 0, 0);")
+        Psi(s, "22222222", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved) VALUES (1, '202611', 'A', '1', -1, 0);")
+        s.Run(Sub()
+                s.Menu("ListDeclarations")
+                Dim list As Actors.OverviewListActor = Overview(s)
+                Dim rows As Func(Of String) = Function() String.Join(",", list.DataSet.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) r("Declarant").ToString() & ":" & r("ReturnNumber").ToString()))
+                ' The overview opens on the approved returns of the current declarant.
+                Assert.Equal("11111111:1", rows())
+                Session.FindControl(Of CheckBox)(list.View, "chkAllPsis").Checked = True
+                Application.DoEvents()
+                Assert.Equal("11111111:1", rows())
+                ' The status filters are radio buttons: one status at a time.
+                Session.FindControl(Of RadioButton)(list.View, "chkReturnsCorrect").Checked = True
+                Application.DoEvents()
+                Assert.Equal("11111111:1,22222222:1", rows())
+                Session.FindControl(Of RadioButton)(list.View, "chkReturnsError").Checked = True
+                Application.DoEvents()
+                Assert.Equal("11111111:2", rows())
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ''' <summary>The Mono file dialogs: the user types the next name and clicks Save or Open.</summary>
+    Private Shared Sub AnswerFileDialogs(ByVal s As Session, ByVal names As Queue(Of String))
+      s.OnDialog(Of Form)(
+        Sub(f)
+          Dim owner As Object = f.GetType().GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
+          If names.Count = 0 OrElse Not TypeOf owner Is FileDialog Then
+            f.DialogResult = DialogResult.Cancel
+          Else
+            Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = names.Dequeue()
+            DirectCast(f.AcceptButton, Button).PerformClick()
+          End If
+        End Sub)
+    End Sub
+
+    ' Job 13: Maintenance > Archive moves sent returns into a chosen file (headers stay, marked);
+    ' DeArchive brings them back; AnalyseArchive registers another archive file.
+    <Fact>
+    Public Sub ArchiveDeArchiveAnalyse()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent, LineCount) VALUES (1, '202611', 'A', '1', -1, -1, -1, 1), (2, '202610', 'A', '1', -1, -1, 0, 1);" &
+                 "INSERT INTO ReturnLines (ReturnNumber, LineNumber, CN8Code) VALUES (1, 1, '84713000'), (2, 1, '01022110');")
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "archives_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim archive As String = Path.Combine(folder, "a.mdb")
+        Dim copy As String = Path.Combine(folder, "b.mdb")
+        AnswerFileDialogs(s, New Queue(Of String)({archive, copy}))
+        s.Run(Sub()
+                s.Menu("Archive")
+                Dim list As Actors.OverviewListActor = Overview(s)
+                Assert.Equal(1, list.DataSet.Tables(0).Rows.Count)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Archive")
+                Assert.Equal("1|-1" & vbLf & "2|0", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
+                Assert.Equal("2", Psi(s, "11111111", "SELECT ReturnNumber FROM ReturnLines;"))
+                Assert.Equal("1|84713000", Sql(archive, "SELECT ReturnNumber, CN8Code FROM ReturnLines_11111111;"))
+                list.View.Close()
+
+                s.Menu("DeArchive")
+                Dim archives As Actors.DeArchiveListActor = s.ListActor(Of Actors.DeArchiveListActor)()
+                CType(archives.View, ViewX.ListForm).Grid.ForceSelect(0)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(archives.View, "DeArchive")
+                Assert.Equal("1|0" & vbLf & "2|0", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
+                Assert.Equal("1|84713000" & vbLf & "2|01022110", Psi(s, "11111111", "SELECT ReturnNumber, CN8Code FROM ReturnLines ORDER BY 1;"))
+
+                File.Copy(archive, copy)
+                Command(archives.View, "AnalyseArchive")
+                Assert.Equal("A|D|I", Sql(Path.Combine(s.BaseFolder, "DK", "local.mdb"), "SELECT group_concat(Operation, '|') FROM (SELECT Operation FROM Archives ORDER BY TimeStamp);"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+  End Class
+
+End Namespace

@@ -1,0 +1,372 @@
+Imports System.Reflection
+Imports System.Runtime.CompilerServices
+
+Namespace Idep
+
+  ''' <summary>
+  ''' Jobs 26-30: import formats, imports of lines into a declaration (text, Excel, Access, and a
+  ''' file read over http and ftp), the multi-declarant import, the master data imports and the
+  ''' last import log. Test files are in tests/data/import.
+  ''' </summary>
+  Public Class ImportTests
+
+    Private Const Psi As String = "12345678"
+    Private Const Psi2 As String = "87654321"
+    Private Const LineFields As String = "GoodsCode,PartnerCountry,TransactionCodeA,TransportMode,NetMass,SupplementaryUnits,InvoiceValue,OriginCountry"
+
+    ' ---- set-up --------------------------------------------------------------------------------
+
+    Private Shared Function DataFile(ByVal name As String, <CallerFilePath> Optional ByVal source As String = Nothing) As String
+      Return Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(source)), "data", "import", name)
+    End Function
+
+    ''' <summary>Copies test files into the session's base folder.</summary>
+    Private Shared Sub Copy(ByVal s As Session, ByVal ParamArray names() As String)
+      For Each name As String In names
+        File.Copy(DataFile(name), Path.Combine(s.BaseFolder, name), True)
+      Next
+    End Sub
+
+    ''' <summary>Runs SQL on a database file of the base folder (its engine is SQLite).</summary>
+    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
+      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
+      info.UseShellExecute = False
+      info.RedirectStandardInput = True
+      info.RedirectStandardOutput = True
+      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
+        p.StandardInput.Write(text)
+        p.StandardInput.Close()
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim()
+      End Using
+    End Function
+
+    Private Shared Function Local(ByVal s As Session) As String
+      Return Path.Combine(s.BaseFolder, "DK", "local.mdb")
+    End Function
+
+    Private Shared Function PsiFile(ByVal s As Session, ByVal id As String) As String
+      Return Path.Combine(s.BaseFolder, "DK", "psi", id & ".mdb")
+    End Function
+
+    ''' <summary>
+    ''' Declarants as the declarant window stores them (they cannot be typed in here: the VAT
+    ''' check refuses every number): a row in local.mdb and a database copied from the template.
+    ''' </summary>
+    Private Shared Sub AddDeclarants(ByVal s As Session, ByVal ParamArray ids() As String)
+      Directory.CreateDirectory(Path.Combine(s.BaseFolder, "DK", "psi"))
+      For Each id As String In ids
+        File.Copy(Path.Combine(s.BaseFolder, "DK", "Templates", "psi.mdb"), PsiFile(s, id))
+        Sql(Local(s), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Declarant " & id & "', '2', '2');")
+      Next
+    End Sub
+
+    ''' <summary>
+    ''' An import definition as the formats window stores it. A field is "Name" (its order is its
+    ''' place in the list) or, for fixed-position files, "Name@start:length".
+    ''' </summary>
+    Private Shared Sub AddDefinition(ByVal s As Session, ByVal name As String, ByVal type As String, ByVal fileType As String, ByVal file As String, ByVal delimiter As String, ByVal rowsToSkip As Integer, ByVal table As String, ByVal fields As String)
+      Dim pathName As String = file
+      If Not file.Contains("://") Then pathName = Path.Combine(s.BaseFolder, file)
+      Dim text As String = String.Format("INSERT INTO ImportDefinitions (ImportName, ImportType, FileType, PathName, Delimiter, RowsToSkip, TableName, Description, ReturnPeriodFormat, ReturnFlowFormat) VALUES ('{0}', '{1}', '{2}', '{3}', '{4}', {5}, '{6}', '{0}', 'YYYYMM', 'A/D');", name, type, fileType, pathName, delimiter, rowsToSkip, table)
+      Dim order As Integer = 0
+      For Each field As String In fields.Split(","c)
+        order += 1
+        Dim parts As String() = field.Split("@"c, ":"c)
+        If parts.Length = 1 Then
+          text &= String.Format("INSERT INTO ImportFields VALUES ('{0}', '{1}', {2}, 0, NULL);", name, field, order)
+        Else
+          text &= String.Format("INSERT INTO ImportFields VALUES ('{0}', '{1}', {2}, {3}, NULL);", name, parts(0), parts(1), parts(2))
+        End If
+      Next
+      Sql(Local(s), text)
+    End Sub
+
+    Private Shared Function Field(ByVal f As Form, ByVal control As String) As Validation.AnyField
+      Return Session.FindControl(Of EntryControls.AnyEntry)(f, control).Field
+    End Function
+
+    Private Shared Sub Click(ByVal f As Form, ByVal button As String)
+      DirectCast(Session.FindControl(Of Control)(f, button), IButtonControl).PerformClick()
+    End Sub
+
+    ''' <summary>A declaration (return AA000001, arrivals of 2026-11) without lines.</summary>
+    Private Shared Sub AddHeader(ByVal s As Session, ByVal id As String)
+      Sql(PsiFile(s, id), "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, LineCount, LastItemNumber) VALUES (1, '202611', 'A', '1', '2', -1, 0, 0);")
+    End Sub
+
+    ''' <summary>A command of a list window's menu, clicked as the user does.</summary>
+    Private Shared Sub Command(ByVal form As Form, ByVal key As String)
+      Dim item As MenuHandling.MenuItem = MenuHandling.MenuHandler.FindMenuItem(key, form.ContextMenu)
+      If item Is Nothing OrElse Not item.Enabled Then Throw New InvalidOperationException("No enabled command " & key & " on " & form.Text)
+      item.PerformClick()
+      Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' The error messages the session showed, but for the one of every start: VatCheck.ell
+    ''' cannot be loaded here, by design.
+    ''' </summary>
+    Private Shared Function Errors(ByVal s As Session) As String
+      Return String.Join(" / ", s.Messages.Where(Function(m) m.IndexOf("error", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso Not m.Contains("Dynamic.AssemblyLoader")))
+    End Function
+
+    Private Shared Function Rows(ByVal text As String) As String
+      Return text.Replace(vbLf, " ")
+    End Function
+
+    ''' <summary>The formats to pick in the next import windows, in order.</summary>
+    Private ReadOnly _formats As New Queue(Of String)
+    ''' <summary>The logs the imports showed, in order.</summary>
+    Private ReadOnly _logs As New List(Of Global.IDEP.Import.Schemas.ImportLog)
+
+    ''' <summary>
+    ''' Answers the import windows as the user does: picks the next format (a file on a server is
+    ''' first downloaded with the button beside its address) and clicks OK; the import log shown
+    ''' after it is kept and closed with OK, which keeps the imported data.
+    ''' </summary>
+    Private Sub AnswerImports(ByVal s As Session, ByVal ParamArray formats() As String)
+      For Each name As String In formats
+        _formats.Enqueue(name)
+      Next
+      s.OnDialog(Of Global.IDEP.Views.ImportDetails)(
+        Sub(f)
+          Field(f, "fldImportName").AnyValue = _formats.Dequeue()
+          If Field(f, "fldPathName").AnyValue.ToString().Contains("://") Then Click(f, "btnBrowse")
+          Assert.True(f.OkButton.Enabled, "OK is not enabled in the import window")
+          f.OkButton.PerformClick()
+        End Sub)
+      s.OnDialog(Of Global.IDEP.Views.ImportLogView)(
+        Sub(f)
+          _logs.Add(DirectCast(f.GetType().GetField("_logData", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Global.IDEP.Import.Schemas.ImportLog))
+          If f.OkButton.Visible Then f.OkButton.PerformClick() Else f.Close()
+        End Sub)
+    End Sub
+
+    ' ---- job 26 --------------------------------------------------------------------------------
+
+    ''' <summary>
+    ''' Import > Formats > Add: a format for a delimited file; the preview reads the sample file,
+    ''' Map fields gives each column its field, and OK stores them. The partner country column
+    ''' stays unmapped: the sample's XX scores it below zero.
+    ''' </summary>
+    <Fact>
+    Public Sub MakesFormatFromSampleFile()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        s.Run(
+          Sub()
+            s.Menu("Formats")
+            Command(s.Mdi.FindActor(GetType(Global.IDEP.Actors.ImportDefinitionListActor)).View, "Add")
+            Dim f As Global.IDEP.Views.ImportDefinitionDetails = s.Window(Of Global.IDEP.Views.ImportDefinitionDetails)()
+            Field(f, "fldImportName").AnyValue = "MY LINES"
+            Field(f, "fldImportType").AnyValue = "Line"
+            Field(f, "fldPathName").AnyValue = Path.Combine(s.BaseFolder, "lines.csv")
+            Field(f, "fldRowsToSkip").AnyValue = 1
+            Assert.Equal("Text", Field(f, "fldFileType").AnyValue)
+            Assert.Equal(";", Field(f, "fldDelimiter").AnyValue)
+            Click(f, "btnPreview")
+            s.Answers.Enqueue(DialogResult.Yes)
+            Click(f, "btnMapFields")
+            f.OkButton.PerformClick()
+          End Sub)
+        Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
+                     Rows(Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'MY LINES' ORDER BY FieldOrder;")))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' The fields a format offers: an import takes the goods code as GoodsCode, a draft format
+    ''' the line's columns CN8Code and PsiGoodsCode; a multi-declarant import adds the header keys.
+    ''' </summary>
+    <Fact>
+    Public Sub FormatsOfferTheFieldsOfTheirType()
+      Using s As New Session()
+        Dim line As String() = Nothing, draft As String() = Nothing, multi As String() = Nothing
+        s.Run(
+          Sub()
+            line = Global.IDEP.Context.OverallContext.ImportPrototype(Global.IDEP.CacheObjects.ImportType.Line).Cast(Of String)().ToArray()
+            draft = Global.IDEP.Context.OverallContext.ImportPrototype(Global.IDEP.CacheObjects.ImportType.Draft).Cast(Of String)().ToArray()
+            multi = Global.IDEP.Context.OverallContext.ImportPrototype(Global.IDEP.CacheObjects.ImportType.MultiPsi).Cast(Of String)().ToArray()
+          End Sub)
+        Assert.Equal("GoodsCode", line(0))
+        Assert.Contains("PartnerCountry", line)
+        Assert.DoesNotContain("CN8Code", line)
+        Assert.Contains("CN8Code", draft)
+        Assert.Contains("PsiGoodsCode", draft)
+        Assert.DoesNotContain("GoodsCode", draft)
+        Assert.Equal(New String() {"Declarant", "ReturnFlow", "ReturnPeriod", "GoodsCode"}, multi.Take(4).ToArray())
+      End Using
+    End Sub
+
+    ' ---- job 27 --------------------------------------------------------------------------------
+
+    ''' <summary>
+    ''' Import > Import in current declaration, on the declaration selected in the list: every
+    ''' record becomes a line; the bad one (partner country XX) is stored invalid and logged.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportsLinesIntoCurrentDeclaration()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        AddHeader(s, Psi)
+        Copy(s, "lines.csv")
+        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", LineFields)
+        s.Run(
+          Sub()
+            AnswerImports(s, "LINES CSV")
+            s.Menu("ImportInCurrentDeclaration")
+          End Sub)
+        Assert.Equal(1, _logs.Count)
+        Assert.Equal(3, _logs(0).SummaryLog(0).LineCount)
+        Assert.Equal(1, _logs(0).SummaryLog(0).ErrorCount)
+        Assert.Equal("XX", _logs(0).DetailsLog(0).ErrorValue)
+        Assert.Equal(4, _logs(0).DetailsLog(0).ImportLineNumber)
+        Assert.Equal("1|87032110|DE|-1 2|84713000|SE|-1 3|84713000|XX|0", Rows(Sql(PsiFile(s, Psi), "SELECT LineNumber || '|' || CN8Code || '|' || PartnerCountry || '|' || IsValid FROM ReturnLines ORDER BY LineNumber;")))
+        Assert.Equal("3|22800", Sql(PsiFile(s, Psi), "SELECT LineCount || '|' || InvoiceTotal FROM ReturnHeaders;"))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' The same good lines from a fixed-position text file, an Excel sheet, an Access table, and
+    ''' a file downloaded over http and over ftp (the servers .ci/run starts).
+    ''' </summary>
+    <Fact>
+    Public Sub ImportsEachKindOfSource()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        AddHeader(s, Psi)
+        Copy(s, "lines.txt", "lines.xls", "lines.mdb")
+        AddDefinition(s, "TXT", "Line", "Text", "lines.txt", "", 0, "", "GoodsCode@1:8,PartnerCountry@9:2,TransactionCodeA@11:1,TransportMode@12:1,NetMass@13:6,SupplementaryUnits@19:6,InvoiceValue@25:8,OriginCountry@33:2")
+        AddDefinition(s, "XLS", "Line", "Excel", "lines.xls", "", 1, "Lines", LineFields)
+        AddDefinition(s, "MDB", "Line", "Access", "lines.mdb", "", 0, "Lines", LineFields)
+        AddDefinition(s, "HTTP", "Line", "Text", "http://127.0.0.1:8082/lines.csv", ";", 1, "", LineFields)
+        AddDefinition(s, "FTP", "Line", "Text", "ftp://127.0.0.1:2122/lines.csv", ";", 1, "", LineFields)
+        s.Run(
+          Sub()
+            AnswerImports(s, "TXT", "XLS", "MDB", "HTTP", "FTP")
+            For i As Integer = 1 To 5
+              s.Menu("ImportInCurrentDeclaration")
+            Next
+          End Sub)
+        Assert.Equal(New Integer() {2, 2, 2, 3, 3}, _logs.Select(Function(l) l.SummaryLog(0).LineCount).ToArray())
+        Assert.Equal("10", Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
+        Assert.Equal("87032110|1500|1|20000|DE", Sql(PsiFile(s, Psi), "SELECT CN8Code || '|' || NetMass || '|' || SupplementaryUnits || '|' || InvoiceValue || '|' || OriginCountry FROM ReturnLines WHERE LineNumber = 1;"))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ''' <summary>Import > Import in new declaration: the new declaration's header, then its lines.</summary>
+    <Fact>
+    Public Sub ImportsLinesIntoNewDeclaration()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", LineFields)
+        s.Run(
+          Sub()
+            AnswerImports(s, "LINES CSV")
+            s.Menu("ImportInNewDeclaration")
+            Dim details As Global.IDEP.Views.ReturnDetails = s.Window(Of Global.IDEP.Views.ReturnDetails)()
+            Dim header As Global.IDEP.FieldSets.ReturnRecord = DirectCast(details.Actor, Global.IDEP.Actors.ReturnActor).FieldSet
+            header.ReturnType.AnyValue = "1"
+            header.ReturnFlow.AnyValue = "A"
+            header.ReturnPeriod.AnyValue = "202611"
+            details.OkButton.PerformClick()
+          End Sub)
+        Assert.Equal(1, _logs.Count)
+        Assert.Equal("1|A|202611|3", Sql(PsiFile(s, Psi), "SELECT ReturnNumber || '|' || ReturnFlow || '|' || ReturnPeriod || '|' || LineCount FROM ReturnHeaders;"))
+      End Using
+    End Sub
+
+    ' ---- job 28 --------------------------------------------------------------------------------
+
+    ''' <summary>
+    ''' Import > Multi PSI import: one file makes a declaration per declarant, period and flow; a
+    ''' record of an unknown declarant is logged and left out.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportsForSeveralDeclarants()
+      Using s As New Session()
+        AddDeclarants(s, Psi, Psi2)
+        Copy(s, "multi.csv")
+        AddDefinition(s, "MULTI", "MultiPsi", "Text", "multi.csv", ";", 1, "", "Declarant,ReturnPeriod,ReturnFlow," & LineFields)
+        Sql(Local(s), "UPDATE ImportDefinitions SET ReturnFlowFormat = 'AD' WHERE ImportName = 'MULTI';")
+        s.Run(
+          Sub()
+            AnswerImports(s, "MULTI")
+            s.Menu("MultiPsiImport")
+          End Sub)
+        Assert.Equal(1, _logs.Count)
+        Assert.Equal("99999999", _logs(0).DetailsLog.Single().ErrorValue)
+        Assert.Equal("202610|D|1 202611|A|2", Rows(Sql(PsiFile(s, Psi), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders ORDER BY ReturnPeriod;")))
+        Assert.Equal("202611|A|1", Sql(PsiFile(s, Psi2), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders;"))
+        Assert.Equal("3", Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines;"))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ' ---- job 29 --------------------------------------------------------------------------------
+
+    ''' <summary>
+    ''' Import > Import PSI goods codes, exchange rates and partner VATs, each into its list; the
+    ''' rate that is no number is logged.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportsMasterData()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "goodscodes.csv", "rates.csv", "partners.csv")
+        AddDefinition(s, "CODES", "PsiGoodsCode", "Text", "goodscodes.csv", ";", 1, "", "PsiGoodsCode,CN8Code,GoodsDescription")
+        AddDefinition(s, "RATES", "ExchangeRate", "Text", "rates.csv", ";", 1, "", "CurrencyCode,ExchangeRate,Description")
+        AddDefinition(s, "PARTNERS", "TradePartner", "Text", "partners.csv", ";", 1, "", "PartnerVat,PartnerName")
+        s.Run(
+          Sub()
+            AnswerImports(s, "CODES", "RATES", "PARTNERS")
+            s.Menu("ImportPSIGoodsCodes")
+            s.Menu("ImportExchangeRates")
+            s.Menu("ImportPartnerVats")
+          End Sub)
+        Assert.Equal(3, _logs.Count)
+        Assert.Equal("HORSE|01012100 LAPTOP|84713000", Rows(Sql(PsiFile(s, Psi), "SELECT PsiGoodsCode || '|' || CN8Code FROM PsiGoodsCodes ORDER BY PsiGoodsCode;")))
+        Assert.Equal("SEK|0.65 USD|6.9", Rows(Sql(Local(s), "SELECT CurrencyCode || '|' || ExchangeRate FROM ExchangeRates WHERE CurrencyCode IN ('USD', 'SEK') ORDER BY CurrencyCode;")))
+        Assert.Equal("abc", _logs(1).DetailsLog.Single().ErrorValue)
+        Assert.Equal("DE123456789 SE123456789001", Rows(Sql(PsiFile(s, Psi), "SELECT PartnerVat FROM PsiPartners WHERE PartnerVat LIKE 'DE%' OR PartnerVat LIKE 'SE%' ORDER BY PartnerVat;")))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ' ---- job 30 --------------------------------------------------------------------------------
+
+    ''' <summary>Import > Import log shows the last import's log (DK/log/ImportLog.xml); Print prints it.</summary>
+    <Fact>
+    Public Sub ShowsAndPrintsLastImportLog()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Directory.CreateDirectory(Path.Combine(s.BaseFolder, "DK", "log"))
+        File.Copy(DataFile("ImportLog.xml"), Path.Combine(s.BaseFolder, "DK", "log", "ImportLog.xml"))
+        Dim previews As New List(Of String)
+        s.OnDialog(Of Printing.PreviewDialog)(Sub(p)
+                                                previews.Add(p.Text)
+                                                p.DialogResult = DialogResult.Cancel
+                                              End Sub)
+        Dim shown As String = Nothing
+        s.Run(
+          Sub()
+            s.Menu("ImportLog")
+            Dim view As Global.IDEP.Views.ImportLogView = s.Window(Of Global.IDEP.Views.ImportLogView)()
+            shown = Session.FindControl(Of EntryControls.LabelEntry)(view, "lblImportName").TextValue
+            Click(view, "btnPrint")
+          End Sub)
+        Assert.Contains("LINES CSV", shown)
+        Assert.Equal(1, previews.Count)
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+  End Class
+
+End Namespace

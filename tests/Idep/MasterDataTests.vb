@@ -1,0 +1,407 @@
+Imports IDEP.Context
+Imports IDEP.Actors
+
+Namespace Idep
+
+  ''' <summary>
+  ''' Jobs 14 and 31-36: deadlines and recipients, the PSI lists (goods codes, partners, line
+  ''' models, min/max ranges, net mass factors, statistical formulas), exchange rates with SE's
+  ''' download at start (from the rates server .ci/run starts on 127.0.0.1:8081, serving
+  ''' tests/data/rates) and the ERP code lists. Declarants are put in the base folder before the
+  ''' start (VAT numbers check invalid here), as the other job tests do.
+  ''' </summary>
+  Public Class MasterDataTests
+
+    Private Const Psi As String = "12345678"
+
+    ''' <summary>
+    ''' A declarant of member state ms with its database; the other member states removed. The
+    ''' first start inflates and fills local.mdb; the declarant is added after it.
+    ''' </summary>
+    Private Shared Function Prepare(ByVal s As Session, ByVal ms As String) As String
+      ' The harness finds the built base folder by DK/local.mdb, which now ships zipped.
+      If Not Directory.Exists(Path.Combine(s.BaseFolder, "DK")) Then CopyFolder(Path.GetDirectoryName(GetType(Global.IDEP.Main).Assembly.Location), s.BaseFolder)
+      ' One member state only: with several, the program's exit shows the login again.
+      For Each other As String In Directory.GetDirectories(s.BaseFolder)
+        If File.Exists(Path.Combine(other, "ms.xml")) AndAlso Path.GetFileName(other) <> ms Then Directory.Delete(other, True)
+      Next
+      Dim folder As String = Path.Combine(s.BaseFolder, ms)
+      Dim local As String = Path.Combine(folder, "local.mdb")
+      If Not File.Exists(local) Then s.Run(Sub()
+                                           End Sub)
+      File.SetAttributes(local, FileAttributes.Normal)
+      Directory.CreateDirectory(Path.Combine(folder, "psi"))
+      File.Copy(Path.Combine(folder, "Templates", "psi.mdb"), Path.Combine(folder, "psi", Psi & ".mdb"))
+      Sql(local, "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & Psi & "', 'Org', '2', '2');")
+      Return Path.Combine(folder, "psi", Psi & ".mdb")
+    End Function
+
+    Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
+      Directory.CreateDirectory(target)
+      For Each f As String In Directory.GetFiles(from)
+        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
+      Next
+      For Each d As String In Directory.GetDirectories(from)
+        CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
+      Next
+    End Sub
+
+    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
+      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
+      info.UseShellExecute = False
+      info.RedirectStandardInput = True
+      info.RedirectStandardOutput = True
+      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
+        p.StandardInput.Write(text)
+        p.StandardInput.Close()
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim().Replace(vbLf, " ")
+      End Using
+    End Function
+
+    ''' <summary>Clicks a command of a window (its context menu), as the user does.</summary>
+    Private Shared Sub Command(ByVal form As Form, ByVal key As String)
+      Dim item As MenuHandling.MenuItem = MenuHandling.MenuHandler.FindMenuItem(key, form.ContextMenu)
+      If item Is Nothing OrElse Not item.Enabled Then Throw New InvalidOperationException("No enabled command " & key & " on " & form.Text)
+      item.PerformClick()
+      Application.DoEvents()
+    End Sub
+
+    ''' <summary>The list window of actor type T, opened with its menu command; rows selected by key.</summary>
+    Private Shared Function List(Of T As ActorX.ListActor)(ByVal s As Session, ByVal menuKey As String) As T
+      s.Menu(menuKey)
+      Return s.ListActor(Of T)()
+    End Function
+
+    Private Shared Sub SelectRow(ByVal list As ActorX.ListActor, ByVal key As String)
+      Dim grid As Gui.Grid.ListGrid = CType(list.View, ViewX.ListForm).Grid
+      For i As Integer = 0 To grid.DataView.Count - 1
+        For Each value As Object In grid.DataView(i).Row.ItemArray
+          If key.Equals(value.ToString()) Then
+            grid.ForceSelect(i)
+            Return
+          End If
+        Next
+      Next
+      Throw New InvalidOperationException("No row " & key)
+    End Sub
+
+    ''' <summary>Runs a list command that opens a detail window; gives that window.</summary>
+    Private Shared Function Details(ByVal list As ActorX.ListActor, ByVal key As String) As ViewX.ManagedForm
+      Dim before As Form() = Application.OpenForms.Cast(Of Form)().ToArray()
+      Command(list.View, key)
+      Return Application.OpenForms.OfType(Of ViewX.ManagedForm)().First(Function(f) Not before.Contains(f))
+    End Function
+
+    ''' <summary>The user has filled in the fields (set) and clicks OK; False when OK stays disabled.</summary>
+    Private Shared Function Save(ByVal form As ViewX.ManagedForm, ByVal record As Validation.InfluenceGroup) As Boolean
+      record.EvaluateAll()
+      Application.DoEvents()
+      If Not form.OkButton.Enabled Then Return False
+      form.OkButton.PerformClick()
+      Application.DoEvents()
+      Return True
+    End Function
+
+    ''' <summary>What a detail window shows as wrong (for a failed assertion).</summary>
+    Private Shared Function Problem(ByVal form As ViewX.ManagedForm) As String
+      Return form.Text & ": " & form.Message
+    End Function
+
+    ' Job 14: File > View deadlines and System > Recipient show the year's deadlines and the
+    ' collection centre of ms.xml.
+    <Fact>
+    Public Sub DeadlinesAndRecipient()
+      Using s As New Session()
+        Prepare(s, "DK")
+        Dim shown As New List(Of String)
+        s.OnDialog(Of Global.IDEP.Prompting.Views.PickListView)(
+          Sub(f)
+            Dim grid As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdList")
+            For i As Integer = 0 To grid.DataView.Count - 1
+              shown.Add(String.Join("|", grid.DataView(i).Row.ItemArray))
+            Next
+            f.DialogResult = DialogResult.Cancel
+          End Sub)
+        s.Run(Sub()
+                s.Menu("ViewDeadLines")
+                Assert.Equal(12, shown.Count)
+                Assert.Contains(shown, Function(r) r.StartsWith("03|") AndAlso r.Contains("10") AndAlso r.Contains("04") AndAlso r.Contains(OverallContext.MaxYear.ToString()))
+                shown.Clear()
+                s.Menu("Recipient")
+                Assert.Single(shown)
+                Assert.StartsWith("DK-CC|Collection centre DK|", shown(0))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ' Job 35: SE downloads Rates.xml at start and stores the latest period's rates; the user adds
+    ' a currency from its euro rate, is refused a duplicate, modifies and deletes one.
+    <Fact>
+    Public Sub ExchangeRatesDownloadedAndKept()
+      Using s As New Session()
+        Prepare(s, "SE")
+        Dim local As String = Path.Combine(s.BaseFolder, "SE", "local.mdb")
+        s.Run(Sub()
+                Assert.Equal("EUR|11.45 USD|9.87", Sql(local, "SELECT CurrencyCode, ExchangeRate FROM ExchangeRates ORDER BY CurrencyCode;"))
+                Dim rates As ExchangeRateListActor = List(Of ExchangeRateListActor)(s, "ExchangeRates")
+                Dim f As ViewX.ManagedForm = Details(rates, "Add")
+                Dim rec As Global.IDEP.FieldSets.ExchangeRateRecord = CType(f.Actor, ExchangeRateActor).FieldSet
+                rec.KeyField.Value = "USD"
+                Assert.False(Save(f, rec))
+                rec.KeyField.Value = "GBP"
+                rec.EuroRate.Value = 1.25D
+                Assert.True(Save(f, rec), Problem(f))
+                Assert.Equal("GBP|9.16 USD|9.87", Sql(local, "SELECT CurrencyCode, round(ExchangeRate, 2) FROM ExchangeRates WHERE CurrencyCode <> 'EUR' ORDER BY CurrencyCode;"))
+
+                SelectRow(rates, "USD")
+                f = Details(rates, "Modify")
+                rec = CType(f.Actor, ExchangeRateActor).FieldSet
+                rec.ExchangeRate.Value = 10.5D
+                Assert.True(Save(f, rec), Problem(f))
+                s.Answers.Enqueue(DialogResult.Yes)
+                SelectRow(rates, "GBP")
+                Command(rates.View, "Delete")
+                Assert.Equal("EUR USD|10.5", Sql(local, "SELECT CurrencyCode || CASE WHEN CurrencyCode = 'USD' THEN '|' || ExchangeRate ELSE '' END FROM ExchangeRates ORDER BY CurrencyCode;"))
+              End Sub)
+        Assert.Contains(s.Messages, Function(m) m.Contains("Download new rates ok"))
+      End Using
+    End Sub
+
+
+    ''' <summary>
+    ''' The file dialogs: the user types the next name and clicks Save; other modal windows of
+    ''' the program (not a file dialog) are cancelled.
+    ''' </summary>
+    Private Shared Sub AnswerFileDialogs(ByVal s As Session, ByVal names As Queue(Of String))
+      s.OnDialog(Of Form)(
+        Sub(f)
+          Dim owner As Object = f.GetType().GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
+          If names.Count = 0 OrElse Not TypeOf owner Is FileDialog Then
+            f.DialogResult = DialogResult.Cancel
+          Else
+            Dim name As String = names.Dequeue()
+            Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = name
+            ' The file type: the filter of the name's extension.
+            Dim types As ComboBox = Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList)
+            Dim wanted As Object = types.Items.Cast(Of Object)().FirstOrDefault(Function(i) i.ToString().Contains("*" & Path.GetExtension(name)))
+            If wanted IsNot Nothing Then types.SelectedItem = wanted
+            DirectCast(f.AcceptButton, Button).PerformClick()
+          End If
+        End Sub)
+    End Sub
+
+    ' Job 31: PSI lists > PSI goods codes: add, modify, delete and export the declarant's codes.
+    ' A code known only last year is valid but flagged; the transposition button offers this
+    ' year's codes of DK/Trans_<year>.xml and the chosen one replaces it.
+    <Fact>
+    Public Sub GoodsCodesKeptAndTransposed()
+      Using s As New Session()
+        Dim psiDb As String = Prepare(s, "DK")
+        Dim offered As New List(Of String)
+        s.OnDialog(Of Global.IDEP.Views.TranspositionSelection)(
+          Sub(f)
+            Dim codes As ListBox = Session.FindControl(Of ListBox)(f, "lstCodes")
+            offered.AddRange(codes.Items.Cast(Of Object)().Select(Function(i) i.ToString().Substring(0, 10)))
+            codes.SelectedIndex = 1
+            f.OkButton.PerformClick()
+          End Sub)
+        ' Not in the program's folder itself, which the program refuses.
+        Dim export As String = Path.Combine(s.BaseFolder, "Export", "codes.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(export))
+        AnswerFileDialogs(s, New Queue(Of String)({export}))
+        s.Run(Sub()
+                Dim codes As GoodsCodeListActor = List(Of GoodsCodeListActor)(s, "PsiGoodsCodes")
+                Dim f As ViewX.ManagedForm = Details(codes, "Add")
+                Dim rec As Global.IDEP.FieldSets.GoodsCodeRecord = CType(f.Actor, GoodsCodeActor).FieldSet
+                rec.KeyField.Value = "LAPTOP"
+                rec.Cn8Code.Value = "84713000"
+                Assert.Null(rec.TranspositionStatus)
+                Assert.True(Save(f, rec), Problem(f))
+
+                f = Details(codes, "Add")
+                rec = CType(f.Actor, GoodsCodeActor).FieldSet
+                rec.KeyField.Value = "SYSTEM"
+                rec.Cn8Code.Value = "84714100"
+                rec.EvaluateAll()
+                Assert.Equal("CodeOfLastYear", rec.TranspositionStatus)
+                Assert.True(rec.NeedsValidation.Value, "NeedsValidation")
+                Session.FindControl(Of Control)(f, "btnAddChapter").Visible = True
+                DirectCast(Session.FindControl(Of Control)(f, "btnAddChapter"), IButtonControl).PerformClick()
+                Assert.Equal({"8471 30 00", "8471 49 00"}, offered)
+                Assert.Equal("84714900", rec.Cn8Code.Value)
+                Assert.False(rec.NeedsValidation.Value)
+                Assert.True(Save(f, rec), Problem(f))
+                Assert.Equal("LAPTOP|84713000|0 SYSTEM|84714900|0", Sql(psiDb, "SELECT PsiGoodsCode, CN8Code, NeedsValidation FROM PsiGoodsCodes ORDER BY PsiGoodsCode;"))
+
+                SelectRow(codes, "LAPTOP")
+                f = Details(codes, "Modify")
+                rec = CType(f.Actor, GoodsCodeActor).FieldSet
+                rec.Cn8Code.Value = "01022110"
+                Assert.True(Save(f, rec), Problem(f))
+                s.Answers.Enqueue(DialogResult.Yes)
+                SelectRow(codes, "SYSTEM")
+                Command(codes.View, "Delete")
+                Assert.Equal("LAPTOP|01022110", Sql(psiDb, "SELECT PsiGoodsCode, CN8Code FROM PsiGoodsCodes;"))
+
+                Command(codes.View, "Export")
+                Assert.True(File.Exists(export), String.Join(" ", s.Messages))
+                Assert.Contains("01022110", File.ReadAllText(export))
+              End Sub)
+      End Using
+    End Sub
+
+
+    ' Job 33: PSI lists > Line models: a dispatch model with its goods code is saved (incomplete
+    ' models may be kept); its name is taken for that flow. Min/max ranges: one range per goods
+    ' code, a second range for the same code refused.
+    <Fact>
+    Public Sub LineModelsAndRanges()
+      Using s As New Session()
+        Dim psiDb As String = Prepare(s, "DK")
+        s.Run(Sub()
+                Dim models As LineModelListActor = List(Of LineModelListActor)(s, "LineModels")
+                Dim f As ViewX.ManagedForm = Details(models, "Add")
+                Dim model As Global.IDEP.FieldSets.LineModelRecord = CType(f.Actor, LineModelActor).FieldSet
+                model.ModelFlow.Value = "D"
+                model.ModelName.Value = "Laptops"
+                model.LineRecord.CN8Code.Value = "84713000"
+                Assert.True(Save(f, model), Problem(f))
+                Assert.Equal("D|Laptops|84713000", Sql(psiDb, "SELECT ReturnFlow, ModelName, CN8Code FROM LineModels;"))
+                f = Details(models, "Add")
+                model = CType(f.Actor, LineModelActor).FieldSet
+                model.ModelFlow.Value = "D"
+                model.ModelName.Value = "Laptops"
+                Assert.False(Save(f, model))
+                f.Close()
+
+                Dim ranges As MinMaxRangeListActor = List(Of MinMaxRangeListActor)(s, "MinMaxRanges")
+                f = Details(ranges, "Add")
+                Dim range As Global.IDEP.FieldSets.MinMaxRangeRecord = CType(f.Actor, MinMaxRangeActor).FieldSet
+                range.CN8Code.Value = "84713000"
+                range.MinUnitValue.Value = 100D
+                range.MaxUnitValue.Value = 2000D
+                Assert.True(Save(f, range), Problem(f))
+                Assert.Equal("84713000|100|2000", Sql(psiDb, "SELECT CN8Code, MinUnitValue, MaxUnitValue FROM MinMaxRanges;"))
+                f = Details(ranges, "Add")
+                range = CType(f.Actor, MinMaxRangeActor).FieldSet
+                range.CN8Code.Value = "84713000"
+                Assert.False(Save(f, range))
+                f.Close()
+              End Sub)
+      End Using
+    End Sub
+
+
+    ' Job 34 (SE, where statistical values apply): PSI lists > Net mass factors and Statistical
+    ' formulas: a factor and a formula (an expression of the invoice value A) are saved, a formula
+    ' with a syntax error refused; on a dispatch line the chosen formula computes the statistical
+    ' value from the invoice value.
+    <Fact>
+    Public Sub FactorsAndFormulas()
+      Using s As New Session()
+        Dim psiDb As String = Prepare(s, "SE")
+        s.Run(Sub()
+                Dim factors As FactorListActor = List(Of FactorListActor)(s, "NetMassFactors")
+                Dim f As ViewX.ManagedForm = Details(factors, "Add")
+                Dim factor As Global.IDEP.FieldSets.FactorRecord = CType(f.Actor, FactorActor).FieldSet
+                factor.KeyField.Value = "BOX"
+                factor.UnitQualifier.Value = "NAR"
+                factor.Factor.Value = 2.5D
+                Assert.True(Save(f, factor), Problem(f))
+                Assert.Equal("BOX|NAR|2.5", Sql(psiDb, "SELECT FactorName, UnitQualifier, Factor FROM NetMassFactors;"))
+
+                Dim formulas As FormulaListActor = List(Of FormulaListActor)(s, "StatisticalFormulas")
+                f = Details(formulas, "Add")
+                Dim formula As Global.IDEP.FieldSets.FormulaRecord = CType(f.Actor, FormulaActor).FieldSet
+                formula.KeyField.Value = "CIF"
+                formula.UseAnExpression.Value = True
+                formula.Variable.Value = "A*(1.1"
+                Assert.False(Save(f, formula))
+                formula.Variable.Value = "1.1*A+50"
+                Assert.True(Save(f, formula), Problem(f))
+                Assert.Equal("CIF|1.1*A+50", Sql(psiDb, "SELECT FormulaName, Formula FROM StatisticalFormulas;"))
+
+                s.Menu("Edit")
+                Command(s.ListActor(Of ReturnListActor)().View, "Add")
+                Dim header As Global.IDEP.Views.ReturnDetails = s.Window(Of Global.IDEP.Views.ReturnDetails)()
+                With CType(header.Actor, ReturnActor).FieldSet
+                  .ReturnType.Value = "1"
+                  .ReturnFlow.Value = "D"
+                  .ReturnPeriod.Value = "202611"
+                End With
+                header.OkButton.PerformClick()
+                Application.DoEvents()
+                Dim lines As LineListActor = s.ListActor(Of LineListActor)()
+                Dim ld As Global.IDEP.Views.LineDetails = s.Window(Of Global.IDEP.Views.LineDetails)()
+                If ld Is Nothing Then
+                  Command(lines.View, "Add")
+                  ld = s.Window(Of Global.IDEP.Views.LineDetails)()
+                End If
+                Dim line As Global.IDEP.FieldSets.LineRecord = CType(ld.Actor, LineActor).LineRecord
+                line.CN8Code.Value = "84713000"
+                line.InvoiceValue.Value = 1000D
+                line.FormulaName.Value = "CIF"
+                Assert.Equal(1150D, line.StatisticalValue.Value)
+                line.Reset()
+                ld.Close()
+              End Sub)
+      End Using
+    End Sub
+
+
+    ' Job 36 (DK with ETS: the DK-ETS variant's ms.xml): Export > Country codes and Transaction
+    ' codes write this year's code lists for ERP systems, as XML or as text.
+    <Fact>
+    Public Sub ErpCodeListsExported()
+      Using s As New Session()
+        Dim built As String = Path.GetDirectoryName(GetType(Global.IDEP.Main).Assembly.Location)
+        If Not Directory.Exists(Path.Combine(s.BaseFolder, "DK")) Then CopyFolder(built, s.BaseFolder)
+        File.Copy(Path.Combine(s.BaseFolder, "Variants", "DK-ETS", "DK", "ms.xml"), Path.Combine(s.BaseFolder, "DK", "ms.xml"), True)
+        Prepare(s, "DK")
+        Dim folder As String = Path.Combine(s.BaseFolder, "Export")
+        Directory.CreateDirectory(folder)
+        AnswerFileDialogs(s, New Queue(Of String)({Path.Combine(folder, "CountryCodes.xml"), Path.Combine(folder, "TransactionCodes.txt")}))
+        s.Run(Sub()
+                s.Menu("CountryCodes")
+                s.Menu("TransactionCodes")
+              End Sub)
+        Dim countries As String = File.ReadAllText(Path.Combine(folder, "CountryCodes.xml"))
+        Assert.Matches("<c:code>DE</c:code>\s*<c:eu>true</c:eu>", countries)
+        Assert.Matches("<c:code>CH</c:code>\s*<c:eu>false</c:eu>", countries)
+        Dim codes As String() = File.ReadAllLines(Path.Combine(folder, "TransactionCodes.txt"))
+        Assert.True(codes.Length > 1)
+        Assert.Equal(2, s.Messages.Where(Function(m) m.Contains(folder)).Count())
+      End Using
+    End Sub
+
+
+    ' Job 32: PSI lists > PSI partners (DK: the partner VAT number applies). The VAT component
+    ' can't load here, so a new partner's VAT number checks invalid and is refused; a partner the
+    ' declarant already has is listed and can be deleted.
+    <Fact>
+    Public Sub PartnersListedNewVatRefused()
+      Using s As New Session()
+        Dim psiDb As String = Prepare(s, "DK")
+        Sql(psiDb, "INSERT INTO PsiPartners (IsValid, PartnerVat, PartnerName) VALUES (-1, 'DE123456789', 'Kunde GmbH');")
+        s.Run(Sub()
+                Dim partners As PartnerListActor = List(Of PartnerListActor)(s, "PsiPartners")
+                Dim f As ViewX.ManagedForm = Details(partners, "Add")
+                Dim partner As Global.IDEP.FieldSets.PartnerRecord = CType(f.Actor, PartnerActor).FieldSet
+                partner.KeyField.Value = "SE556677889901"
+                partner.PartnerName.Value = "Kund AB"
+                Assert.False(Save(f, partner))
+                f.Close()
+                s.Answers.Enqueue(DialogResult.Yes)
+                SelectRow(partners, "DE123456789")
+                Command(partners.View, "Delete")
+                Assert.Equal("0", Sql(psiDb, "SELECT count(*) FROM PsiPartners WHERE PartnerVat IN ('DE123456789', 'SE556677889901');"))
+              End Sub)
+      End Using
+    End Sub
+
+  End Class
+
+End Namespace

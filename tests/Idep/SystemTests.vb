@@ -1,0 +1,265 @@
+Imports System.Diagnostics
+
+Namespace Idep
+
+  ''' <summary>
+  ''' System > Preferences and Edit views (job 44), the Window and Help menus, the interface
+  ''' language and Exit (job 45), and the work the main window starts in the background, run from
+  ''' the program's start as the user runs them. Variants (LU, DA) are copied over the base folder
+  ''' and the other member states removed, so the login offers one member state.
+  ''' </summary>
+  Public Class SystemTests
+
+    Private Const Psi As String = "12345678"
+
+    ''' <summary>
+    ''' The member state folder ms (after copying the variant, if any) as the only one, with the
+    ''' declarant 12345678 and its empty database.
+    ''' </summary>
+    Private Shared Function Prepare(ByVal s As Session, ByVal ms As String, Optional ByVal overlay As String = Nothing) As String
+      If overlay IsNot Nothing Then CopyFolder(Path.Combine(s.BaseFolder, "Variants", overlay), s.BaseFolder)
+      For Each other As String In New String() {"DK", "SE", "PT", "BE", "LU"}
+        If other <> ms AndAlso Directory.Exists(Path.Combine(s.BaseFolder, other)) Then Directory.Delete(Path.Combine(s.BaseFolder, other), True)
+      Next
+      Dim folder As String = Path.Combine(s.BaseFolder, ms)
+      Directory.CreateDirectory(Path.Combine(folder, "psi"))
+      File.Copy(Path.Combine(folder, "Templates", "psi.mdb"), Path.Combine(folder, "psi", Psi & ".mdb"))
+      Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & Psi & "', 'Org', '2', '2');")
+      Return folder
+    End Function
+
+    Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
+      Directory.CreateDirectory(target)
+      For Each f As String In Directory.GetFiles(from)
+        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
+      Next
+      For Each d As String In Directory.GetDirectories(from)
+        CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
+      Next
+    End Sub
+
+    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
+      Dim info As New ProcessStartInfo("sqlite3", """" & file & """")
+      info.UseShellExecute = False
+      info.RedirectStandardInput = True
+      info.RedirectStandardOutput = True
+      Using p As Process = Process.Start(info)
+        p.StandardInput.Write(text)
+        p.StandardInput.Close()
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim()
+      End Using
+    End Function
+
+    ''' <summary>Job 44: System > Preferences; the choices are stored and take effect at once.</summary>
+    <Fact>
+    Public Sub PreferencesAreStoredAndApplied()
+      Using s As New Session()
+        Prepare(s, "DK")
+        s.OnDialog(Of Global.IDEP.Views.Preferences)(
+          Sub(f)
+            Session.FindControl(Of CheckBox)(f, "chkCentering").Checked = False
+            Session.FindControl(Of CheckBox)(f, "chkAutomaticBackup").Checked = False
+            f.OkButton.PerformClick()
+          End Sub)
+        s.Run(Sub()
+                Assert.True(Gui.Grid.ColumnStyles.Centering)
+                s.Menu("Preferences")
+                Assert.Contains(s.Dialogs, Function(d) d.StartsWith("Preferences|"))
+                Assert.False(Gui.Grid.ColumnStyles.Centering)
+                Dim stored As New Global.IDEP.Settings.Preferences()
+                Assert.False(stored.Centering)
+                Assert.False(stored.AutomaticBackup)
+              End Sub)
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 44, LU: System > Edit views moves the unused columns into the user's view of category 2;
+    ''' OK writes Config/ADMIN-Views.xml and the lines list's view (ViewManager.GetView) has them.
+    ''' </summary>
+    <Fact>
+    Public Sub LuUserEditsTheListColumnView()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "LU", "LU")
+        s.OnDialog(Of Global.IDEP.Extensions.View.ViewEditor)(
+          Sub(f)
+            DirectCast(Session.FindControl(Of Control)(f, "btnAddAll"), IButtonControl).PerformClick()
+            f.OkButton.PerformClick()
+          End Sub)
+        s.Run(Sub()
+                Dim fields As New List(Of String)
+                For Each item As Global.IDEP.Extensions.View.ViewItem In Global.IDEP.Extensions.View.ViewManager.GetView(Global.IDEP.Types.ReturnCategory.Detailed, Date.Today.Year)
+                  fields.Add(item.FieldName)
+                Next
+                Assert.DoesNotContain("GoodsDescription", fields)
+                s.Menu("EditViews")
+                fields.Clear()
+                For Each item As Global.IDEP.Extensions.View.ViewItem In Global.IDEP.Extensions.View.ViewManager.GetView(Global.IDEP.Types.ReturnCategory.Detailed, Date.Today.Year)
+                  fields.Add(item.FieldName)
+                Next
+                Assert.Contains("GoodsDescription", fields)
+                Assert.Equal("CN8Code", fields(1))
+              End Sub)
+        Assert.Contains("<Field>GoodsDescription</Field>", File.ReadAllText(Path.Combine(folder, "Config", "ADMIN-Views.xml")))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 45: Window > Cascade, Tile vertical and Close all on the open lists; Exit keeps the work
+    ''' area (the lists open at the end) for the next start.
+    ''' </summary>
+    <Fact>
+    Public Sub WindowMenuAndWorkAreaKeptAtExit()
+      Using s As New Session()
+        Prepare(s, "DK")
+        s.Run(Sub()
+                s.Menu("Users")
+                Dim children As Form() = s.Mdi.MdiChildren
+                Assert.True(children.Length >= 2)
+                s.Menu("TileVertical")
+                Assert.Equal(1, children.Select(Function(f) f.Top).Distinct().Count())
+                Assert.Equal(children.Length, children.Select(Function(f) f.Left).Distinct().Count())
+                s.Menu("Cascade")
+                Assert.Equal(children.Length, children.Select(Function(f) f.Top).Distinct().Count())
+                s.Menu("CloseAll")
+                Assert.Empty(s.Mdi.MdiChildren)
+                s.Menu("Users")
+              End Sub)
+        Assert.Equal(New String() {"Users"}, New Configuration.UserSettings("WorkArea", True, True).GetValueNames())
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 45: the interface language switches through Window > UI language (DK in Danish and
+    ''' English, Variants/DA): captions change, the open lists come back and the choice is the next
+    ''' login's language.
+    ''' </summary>
+    <Fact>
+    Public Sub LanguageSwitchesFromDanishToEnglish()
+      Using s As New Session()
+        Prepare(s, "DK", "DA")
+        s.OnDialog(Of Global.IDEP.Prompting.Views.PromptView)(
+          Sub(f)
+            f.SelectedOption = "EN"
+            f.OkButton.PerformClick()
+          End Sub)
+        s.Run(Sub()
+                Assert.Equal(Culture.EU.Language.Danish, Global.IDEP.Deployment.Language)
+                Assert.Equal("&Vindue", MenuHandling.MenuHandler.FindMenuItem("Window", s.Mdi.Menu).Text)
+                s.Menu("Users")
+                s.Menu("UILanguage")
+                Assert.Equal(Culture.EU.Language.English, Global.IDEP.Deployment.Language)
+                Assert.Equal("&Window", MenuHandling.MenuHandler.FindMenuItem("Window", s.Mdi.Menu).Text)
+                Assert.Contains(s.Mdi.MdiChildren, Function(f) TypeOf f Is ViewX.ListForm AndAlso DirectCast(f, ViewX.ManagedForm).ContextName = "Users")
+              End Sub)
+        Assert.Equal("EN", New Configuration.UserSettings("Login", False, False).GetString("DefaultLanguage", String.Empty))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 45: the Help menu holds the entries of help.xml, About shows; without a help file (.chm)
+    ''' Help > Contents says so; without bin/ideptest.exe there is no Diagnostics.
+    ''' </summary>
+    <Fact>
+    Public Sub HelpMenuWithItsEntriesAndAbout()
+      Using s As New Session()
+        Prepare(s, "DK")
+        s.Run(Sub()
+                ' Mono lists the open windows in the Window menu as plain menu items, which the
+                ' menu search can't pass: the lists are closed first.
+                s.Menu("CloseAll")
+                Assert.False(s.MenuEnabled("Diagnostics"))
+                Assert.True(s.MenuEnabled("EN\Guide.txt"))
+                Assert.True(s.MenuEnabled("http://127.0.0.1:8080/"))
+                s.Menu("HelpContents")
+                s.Menu("HelpAbout")
+                Assert.Contains(s.Dialogs, Function(d) d.StartsWith("About|"))
+              End Sub)
+        Assert.Contains(s.Messages, Function(m) m.Contains("|No help."))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 45, safe mode (no local database): Help offers MdacFix (bin/MdacFix.exe, program 003),
+    ''' which starts after the confirmation.
+    ''' </summary>
+    <Fact>
+    Public Sub SafeModeStartsMdacFixFromHelp()
+      Using s As New Session()
+        File.Delete(Path.Combine(s.BaseFolder, "DK", "local.mdb"))
+        Dim started As Process = Nothing
+        s.Run(Sub()
+                Assert.True(Global.IDEP.Context.OverallContext.SafeMode)
+                s.Answers.Enqueue(DialogResult.Yes)
+                s.Menu("MdacFix")
+                Session.WaitFor(Function()
+                                  started = Process.GetProcesses().FirstOrDefault(Function(p) CommandLine(p).Contains(Path.GetFileName(s.BaseFolder)) AndAlso CommandLine(p).Contains("MdacFix.exe"))
+                                  Return started IsNot Nothing
+                                End Function)
+              End Sub)
+        Assert.NotNull(started)
+        started.Kill()
+      End Using
+    End Sub
+
+    Private Shared Function CommandLine(ByVal p As Process) As String
+      Try
+        Return File.ReadAllText("/proc/" & p.Id & "/cmdline").Replace(ChrW(0), " "c)
+      Catch ex As Exception
+        Return String.Empty
+      End Try
+    End Function
+
+    ''' <summary>
+    ''' The background work at start on the shipped data: locks left by a crashed session are
+    ''' purged, logs older than six months removed, the deadline warning given (last month's
+    ''' declaration is not sent) and the automatic backup of the day made (so no reminder).
+    ''' </summary>
+    <Fact>
+    Public Sub StartUpWorkOnShippedData()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK")
+        Dim oldLog As String = Path.Combine(folder, "log", "IDEP_01012020.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(oldLog))
+        File.WriteAllText(oldLog, "old")
+        File.SetLastWriteTime(oldLog, New Date(2020, 1, 1))
+        Dim psiFile As String = Path.Combine(folder, "psi", Psi & ".mdb")
+        Sql(psiFile, "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (1, '" & Date.Today.Year & "01', 'A', '1', '2', 0, 0, -1, 'N', 0, 0, 0, 0, 0, 0, 0);")
+        Dim started As Date = Date.Now.AddSeconds(-1)
+        s.Run(Sub()
+              End Sub)
+        Assert.Equal("0", Sql(psiFile, "SELECT IsLocked FROM ReturnHeaders;"))
+        Assert.False(File.Exists(oldLog))
+        Assert.Contains(s.Messages, Function(m) m.EndsWith("|Dead line."))
+        Dim backup As String = Path.Combine(Global.IDEP.Maintenance.BackupRestore.BackupDirectory, "DK_IDEPBAK_" & Date.Today.ToString("yyyyMMdd") & ".pritalor")
+        Assert.True(File.Exists(backup) AndAlso File.GetLastWriteTime(backup) >= started, backup)
+        Assert.DoesNotContain(s.Messages, Function(m) m.EndsWith("|Remind backup."))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' The announcement of the language file, the upgrade request when the year is past the last
+    ''' ms_YYYY, and the backup reminder when the automatic backup is off (BackupSize 0).
+    ''' </summary>
+    <Fact>
+    Public Sub AnnouncementUpgradeRequestAndBackupReminder()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK")
+        Dim last As Integer = Date.Today.Year - 1
+        File.Delete(Path.Combine(folder, "ms_" & Date.Today.Year & ".xml"))
+        File.WriteAllText(Path.Combine(folder, "ms.xml"), File.ReadAllText(Path.Combine(folder, "ms.xml")).Replace("<MS N=""ToYear"" V=""" & Date.Today.Year & """/>", "<MS N=""ToYear"" V=""" & last & """/>"))
+        Dim gui As String = Path.Combine(folder, "EN", "Gui.xml")
+        File.WriteAllText(gui, File.ReadAllText(gui).Replace("<CP M=""BackupSize"" T=""300""/>", "<CP M=""BackupSize"" T=""0""/>").Replace("</Gui>", "  <MS M=""Announcement"" N=""900"" T=""Office closed on Friday.""/>" & vbLf & "</Gui>"))
+        s.Run(Sub()
+              End Sub)
+        Assert.Contains(s.Messages, Function(m) m.EndsWith("|Office closed on Friday."))
+        Assert.Contains(s.Messages, Function(m) m.EndsWith("|Request upgrade."))
+        Assert.Contains(s.Messages, Function(m) m.EndsWith("|Remind backup."))
+      End Using
+    End Sub
+
+  End Class
+
+End Namespace
