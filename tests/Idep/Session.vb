@@ -58,7 +58,7 @@ Namespace Idep
     ''' <summary>The built base folder: where IDEP.exe was loaded from, else the App build output.</summary>
     Private Shared Function BuiltBaseFolder(ByVal source As String) As String
       Dim here As String = Path.GetDirectoryName(GetType(Global.IDEP.Main).Assembly.Location)
-      If File.Exists(Path.Combine(here, "DK", "ms.xml")) Then Return here
+      If File.Exists(Path.Combine(here, "DK", "Templates", "psi.mdb")) Then Return here
       Dim repo As String = Path.GetDirectoryName(Path.GetDirectoryName(Path.GetDirectoryName(source)))
       Return Path.Combine(repo, "001_IDEP", "src", "bin", "Debug", "net48")
     End Function
