@@ -71,6 +71,13 @@ Namespace Idep
       End Using
     End Function
 
+    ' The program exits after an install; with one member state it does not show the login again.
+    Private Shared Sub OnlyDK(ByVal s As Session)
+      For Each other As String In {"PT", "SE"}
+        If Directory.Exists(Path.Combine(s.BaseFolder, other)) Then Directory.Delete(Path.Combine(s.BaseFolder, other), True)
+      Next
+    End Sub
+
     Private Shared Function StubLog() As String
       Dim log As String = Environment.GetEnvironmentVariable("STUB_LOG")
       If log Is Nothing OrElse Not File.Exists(log) Then Return String.Empty
@@ -221,33 +228,27 @@ Namespace Idep
     <Fact>
     Public Sub CheckForUpgradesAndInstallFeatures()
       Using s As New Session()
-        s.TimeoutSeconds = 60
-        Dim dumper As New Threading.Thread(Sub()
-                                             For i As Integer = 1 To 20
-                                               Threading.Thread.Sleep(5000)
-                                               Console.WriteLine("MSGS " & i & " " & String.Join(" / ", s.Messages.ToArray()).Replace(vbLf, " ") & " DLG " & String.Join(" / ", s.Dialogs.ToArray()))
-                                             Next
-                                           End Sub)
-        dumper.IsBackground = True
-        dumper.Start()
+        OnlyDK(s)
         s.Run(Sub()
                 s.Menu("CheckForUpgrades")
                 Assert.Contains("No upgrade available", s.Messages.Last(), StringComparison.OrdinalIgnoreCase)
                 s.Menu("CfuDuringStart")
                 Assert.False(New Global.IDEP.Settings.Features().CfuDuringStart)
-                s.Menu("InstallFeatures")
+                ' Run from the message loop once the test body is done: the program exits after it.
+                s.Mdi.BeginInvoke(New MethodInvoker(Sub() s.Menu("InstallFeatures")))
               End Sub)
         Assert.True(s.LoggedIn)
         Assert.Matches("GetRelease /l EN /t .*idep_\w+ /f", StubLog())
       End Using
       Using s As New Session()
+        OnlyDK(s)
         Dim installed As String = Path.Combine(s.BaseFolder, "DK", "setup", "idep.ini")
         File.WriteAllText(installed, "[IDEP]" & vbCrLf & "IniVersion=V0-9-0" & vbCrLf)
         s.Answers.Enqueue(DialogResult.No)
         s.Run(Sub()
                 Assert.Contains("Install upgrade", s.Messages.Last(), StringComparison.OrdinalIgnoreCase)
                 s.Answers.Enqueue(DialogResult.Yes)
-                s.Menu("CheckForUpgrades")
+                s.Mdi.BeginInvoke(New MethodInvoker(Sub() s.Menu("CheckForUpgrades")))
               End Sub)
         Assert.True(s.LoggedIn)
         Assert.Matches("GetRelease /l EN /t .*idep_\w+ /u", StubLog())

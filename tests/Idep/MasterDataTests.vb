@@ -19,8 +19,6 @@ Namespace Idep
     ''' first start inflates and fills local.mdb; the declarant is added after it.
     ''' </summary>
     Private Shared Function Prepare(ByVal s As Session, ByVal ms As String) As String
-      ' The harness finds the built base folder by DK/local.mdb, which now ships zipped.
-      If Not Directory.Exists(Path.Combine(s.BaseFolder, "DK")) Then CopyFolder(Path.GetDirectoryName(GetType(Global.IDEP.Main).Assembly.Location), s.BaseFolder)
       ' One member state only: with several, the program's exit shows the login again.
       For Each other As String In Directory.GetDirectories(s.BaseFolder)
         If File.Exists(Path.Combine(other, "ms.xml")) AndAlso Path.GetFileName(other) <> ms Then Directory.Delete(other, True)
@@ -35,16 +33,6 @@ Namespace Idep
       Sql(local, "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & Psi & "', 'Org', '2', '2');")
       Return Path.Combine(folder, "psi", Psi & ".mdb")
     End Function
-
-    Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
-      Directory.CreateDirectory(target)
-      For Each f As String In Directory.GetFiles(from)
-        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
-      Next
-      For Each d As String In Directory.GetDirectories(from)
-        CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
-      Next
-    End Sub
 
     Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
       Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
@@ -102,6 +90,18 @@ Namespace Idep
       form.OkButton.PerformClick()
       Application.DoEvents()
       Return True
+    End Function
+
+    ''' <summary>
+    ''' A file to export to, not there yet. Not in the program's folder, which the program refuses,
+    ''' nor in a session's folder: the file dialog starts in the last folder used, which must still
+    ''' exist (Mono's dialog spins on a deleted folder).
+    ''' </summary>
+    Private Shared Function ExportFile(ByVal name As String) As String
+      Dim folder As String = Path.Combine(Path.GetTempPath(), "idep_exports")
+      Directory.CreateDirectory(folder)
+      If File.Exists(Path.Combine(folder, name)) Then File.Delete(Path.Combine(folder, name))
+      Return Path.Combine(folder, name)
     End Function
 
     ''' <summary>What a detail window shows as wrong (for a failed assertion).</summary>
@@ -208,9 +208,7 @@ Namespace Idep
             codes.SelectedIndex = 1
             f.OkButton.PerformClick()
           End Sub)
-        ' Not in the program's folder itself, which the program refuses.
-        Dim export As String = Path.Combine(s.BaseFolder, "Export", "codes.txt")
-        Directory.CreateDirectory(Path.GetDirectoryName(export))
+        Dim export As String = ExportFile("codes.txt")
         AnswerFileDialogs(s, New Queue(Of String)({export}))
         s.Run(Sub()
                 Dim codes As GoodsCodeListActor = List(Of GoodsCodeListActor)(s, "PsiGoodsCodes")
@@ -357,13 +355,10 @@ Namespace Idep
     <Fact>
     Public Sub ErpCodeListsExported()
       Using s As New Session()
-        Dim built As String = Path.GetDirectoryName(GetType(Global.IDEP.Main).Assembly.Location)
-        If Not Directory.Exists(Path.Combine(s.BaseFolder, "DK")) Then CopyFolder(built, s.BaseFolder)
         File.Copy(Path.Combine(s.BaseFolder, "Variants", "DK-ETS", "DK", "ms.xml"), Path.Combine(s.BaseFolder, "DK", "ms.xml"), True)
         Prepare(s, "DK")
-        Dim folder As String = Path.Combine(s.BaseFolder, "Export")
-        Directory.CreateDirectory(folder)
-        AnswerFileDialogs(s, New Queue(Of String)({Path.Combine(folder, "CountryCodes.xml"), Path.Combine(folder, "TransactionCodes.txt")}))
+        Dim folder As String = Path.GetDirectoryName(ExportFile("CountryCodes.xml"))
+        AnswerFileDialogs(s, New Queue(Of String)({ExportFile("CountryCodes.xml"), ExportFile("TransactionCodes.txt")}))
         s.Run(Sub()
                 s.Menu("CountryCodes")
                 s.Menu("TransactionCodes")

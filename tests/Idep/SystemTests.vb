@@ -24,6 +24,9 @@ Namespace Idep
       Dim folder As String = Path.Combine(s.BaseFolder, ms)
       Directory.CreateDirectory(Path.Combine(folder, "psi"))
       File.Copy(Path.Combine(folder, "Templates", "psi.mdb"), Path.Combine(folder, "psi", Psi & ".mdb"))
+      ' local.mdb ships zipped: inflated here (the zip dropped) as a first start does.
+      Dim zip As String = Path.Combine(folder, "local.mdb.zip")
+      If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, folder) Then File.Delete(zip)
       Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & Psi & "', 'Org', '2', '2');")
       Return folder
     End Function
@@ -189,6 +192,7 @@ Namespace Idep
     Public Sub SafeModeStartsMdacFixFromHelp()
       Using s As New Session()
         File.Delete(Path.Combine(s.BaseFolder, "DK", "local.mdb"))
+        File.Delete(Path.Combine(s.BaseFolder, "DK", "local.mdb.zip"))
         Dim started As Process = Nothing
         s.Run(Sub()
                 Assert.True(Global.IDEP.Context.OverallContext.SafeMode)
