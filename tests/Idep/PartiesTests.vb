@@ -15,6 +15,9 @@ Namespace Idep
     Private Shared Sub AddDeclarants(ByVal s As Session, ByVal ParamArray ids() As String)
       Dim ms As String = Path.Combine(s.BaseFolder, "DK")
       Directory.CreateDirectory(Path.Combine(ms, "psi"))
+      ' local.mdb ships zipped: inflated here (the zip dropped) as a first start does.
+      Dim zip As String = Path.Combine(ms, "local.mdb.zip")
+      If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, ms) Then File.Delete(zip)
       For Each id As String In ids
         File.Copy(Path.Combine(ms, "Templates", "psi.mdb"), PsiFile(s, id))
         Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Org " & id & "', '2', '2');")
