@@ -5,7 +5,8 @@
 #   GET  /path  serves the file FOLDER/path (404 if there is none)
 #   POST /path  stores the request: each uploaded file of a multipart/form-data body as
 #               FOLDER/received/<name>, the other form fields in FOLDER/received/<name>.fields, any
-#               other body as FOLDER/received/post-<n>; answers 200 "OK"
+#               other body as FOLDER/received/post-<n>; answers 200 with a ticket: the number
+#               of posts received so far (OneGate keeps it as the declarant's file's ticket)
 # Usage: receiver.py FOLDER [PORT]
 import email.parser, email.policy, http.server, os, sys
 
@@ -16,6 +17,8 @@ os.makedirs(received, exist_ok=True)
 
 
 class Handler(http.server.SimpleHTTPRequestHandler):
+    tickets = 0
+
     def __init__(self, *args, **kwargs):
         super().__init__(*args, directory=root, **kwargs)
 
@@ -41,11 +44,13 @@ class Handler(http.server.SimpleHTTPRequestHandler):
         else:
             with open(os.path.join(received, "post-%d" % len(os.listdir(received))), "wb") as f:
                 f.write(body)
+        Handler.tickets += 1
+        ticket = str(Handler.tickets).encode()
         self.send_response(200)
         self.send_header("Content-Type", "text/plain")
-        self.send_header("Content-Length", "2")
+        self.send_header("Content-Length", str(len(ticket)))
         self.end_headers()
-        self.wfile.write(b"OK")
+        self.wfile.write(ticket)
 
 
 http.server.ThreadingHTTPServer(("127.0.0.1", port), Handler).serve_forever()

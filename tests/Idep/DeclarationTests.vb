@@ -117,7 +117,8 @@ Namespace Idep
       Application.DoEvents()
     End Sub
 
-    ' Job 8: Main > Edit opens the returns list; Add, View header, Modify header, Modify, Consult.
+    ' Job 8: Main > Edit opens the returns list; Add (a second header of a flow and period is
+    ' announced and may be left unsaved), View header, Modify header, Modify, Consult.
     <Fact>
     Public Sub HeadersAddViewModify()
       Using s As New Session()
@@ -133,6 +134,17 @@ Namespace Idep
                 AddHeader(s, "D", "202610")
                 CloseLines(s)
                 Assert.Equal("1|A|202611|1|2" & vbLf & "2|D|202610|1|2", Psi(s, "11111111", "SELECT ReturnNumber, ReturnFlow, ReturnPeriod, ReturnType, ReturnCategory FROM ReturnHeaders ORDER BY 1;"))
+
+                ' A second arrival header for the same period is announced; the user does not save it.
+                s.Answers.Enqueue(DialogResult.OK)
+                s.Answers.Enqueue(DialogResult.No)
+                AddHeader(s, "A", "202611")
+                Assert.Contains(s.Messages, Function(m) m.Contains("Have previous declaration"))
+                Assert.Equal("2", Psi(s, "11111111", "SELECT count(*) FROM ReturnHeaders;"))
+                Dim refused As Views.ReturnDetails = s.Window(Of Views.ReturnDetails)()
+                CType(refused.Actor, Actors.ReturnActor).FieldSet.Reset()
+                refused.Close()
+                Application.DoEvents()
 
                 SelectRow(list, 1)
                 Command(list.View, "ViewHeader")
@@ -160,8 +172,9 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 9: line entry with its checks, copy line, clear, models, copy lines from another return,
-    ' the error view and the totals.
+    ' Job 9: line entry with its checks, copy line, clear, CN8 look-up (F2), models, the error
+    ' view (a line mended there), totals, copy lines from another return, the aggregated and
+    ' detailed views of an approved return.
     <Fact>
     Public Sub LinesEntryAndTools()
       Using s As New Session()
@@ -201,6 +214,16 @@ Namespace Idep
                 Command(ld, "Clear")
                 Assert.True(String.IsNullOrEmpty(line.CN8Code.Value))
 
+                ' F2 on the goods code opens the CN8 browser; the code chosen there fills the field.
+                Session.FindControl(Of Button)(ld.fldGoodsCode, "btnDropDown").PerformClick()
+                Application.DoEvents()
+                Dim browser As CN8.Views.List = s.Window(Of CN8.Views.List)()
+                Dim codes As DataView = browser.Grid.DataView
+                browser.Grid.ForceSelect(Enumerable.Range(0, codes.Count).First(Function(i) codes(i).Row(0).ToString() = "0102 21 10"))
+                Application.DoEvents()
+                Command(browser, "SelectAndQuit")
+                Assert.Equal("01022110", line.CN8Code.Value)
+
                 ' Save as model (F12), then apply it to the new line (F9).
                 line.CN8Code.Value = "84713000"
                 line.PartnerCountry.Value = "FR"
@@ -222,10 +245,23 @@ Namespace Idep
                 ' The error view shows only the wrong line; the totals group by reference.
                 Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
                 SelectRow(list, 1)
+                ' Job 10's mistake: a return with a wrong line can't be approved.
+                Assert.False(Enabled(list.View, "Approve"))
                 Command(list.View, "Modify")
                 Dim lines As Actors.LineListActor = s.ListActor(Of Actors.LineListActor)()
                 Command(lines.View, "Errors")
-                Assert.Equal(1, CType(lines.View, ViewX.ListForm).Grid.DataView.Count)
+                Dim grid As Gui.Grid.ListGrid = CType(lines.View, ViewX.ListForm).Grid
+                Assert.Equal(1, grid.DataView.Count)
+                ' The line mended from the error view leaves it when its window closes.
+                grid.ForceSelect(0)
+                Command(lines.View, "Modify")
+                ld = s.Window(Of Views.LineDetails)()
+                CType(ld.Actor, Actors.LineActor).LineRecord.CN8Code.Value = "84713000"
+                ld.OkButton.PerformClick()
+                Application.DoEvents()
+                If Not ld.IsDisposed Then ld.Close()
+                Application.DoEvents()
+                Assert.Equal(0, grid.DataView.Count)
                 Command(lines.View, "Errors")
                 Assert.Equal(3, CType(lines.View, ViewX.ListForm).Grid.DataView.Count)
                 Command(lines.View, "TotalsByReference")
@@ -238,8 +274,25 @@ Namespace Idep
                 CloseLines(s)
                 Assert.Equal("1|84713000" & vbLf & "2|01022110", Psi(s, "11111111", "SELECT LineNumber, CN8Code FROM ReturnLines WHERE ReturnNumber = 2;"))
                 Assert.Equal("-1|2|1750", Psi(s, "11111111", "SELECT IsCorrect, LineCount, InvoiceTotal FROM ReturnHeaders WHERE ReturnNumber = 2;"))
+
+                ' Approved, the return's lines show aggregated (one per code); F8 shows the
+                ' detailed lines of one aggregated line.
+                SelectRow(list, 2)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Approve")
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Consult")
+                Dim aggregated As Actors.LineListActor = s.ListActor(Of Actors.LineListActor)()
+                Assert.True(aggregated.Aggregated)
+                Assert.Equal(2, CType(aggregated.View, ViewX.ListForm).Grid.DataView.Count)
+                CType(aggregated.View, ViewX.ListForm).Grid.ForceSelect(0)
+                Command(aggregated.View, "DetailedLines")
+                Dim detailed As ViewX.ListForm = Application.OpenForms.OfType(Of ViewX.ListForm)().First(Function(f) TypeOf f.Actor Is Actors.LineListActor AndAlso f.Actor IsNot aggregated)
+                Assert.Equal(1, detailed.Grid.DataView.Count)
               End Sub)
         Assert.True(s.LoggedIn)
+        ' Closing line windows (also from the error view) reports no error.
+        Assert.DoesNotContain(s.Messages, Function(m) m.Contains("Unrecoverable"))
       End Using
     End Sub
 
@@ -386,28 +439,36 @@ Namespace Idep
         End Sub)
     End Sub
 
-    ' Job 13: Maintenance > Archive moves sent returns into a chosen file (headers stay, marked);
-    ' DeArchive brings them back; AnalyseArchive registers another archive file.
+    ' Job 13: Maintenance > Archive moves sent returns into a chosen file (headers stay, marked),
+    ' never into the program's folder; DeArchive brings them back; AnalyseArchive registers
+    ' another archive file.
     <Fact>
     Public Sub ArchiveDeArchiveAnalyse()
       Using s As New Session()
         AddDeclarants(s, "11111111")
-        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent, LineCount) VALUES (1, '202611', 'A', '1', -1, -1, -1, 1), (2, '202610', 'A', '1', -1, -1, 0, 1);" &
-                 "INSERT INTO ReturnLines (ReturnNumber, LineNumber, CN8Code) VALUES (1, 1, '84713000'), (2, 1, '01022110');")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent, LineCount) VALUES (1, '202611', 'A', '1', -1, -1, -1, 1), (2, '202610', 'A', '1', -1, -1, 0, 1), (3, '202609', 'D', '1', -1, -1, -1, 1);" &
+                 "INSERT INTO ReturnLines (ReturnNumber, LineNumber, CN8Code) VALUES (1, 1, '84713000'), (2, 1, '01022110'), (3, 1, '84714900');")
         Dim folder As String = Path.Combine(Path.GetTempPath(), "archives_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Dim archive As String = Path.Combine(folder, "a.mdb")
         Dim copy As String = Path.Combine(folder, "b.mdb")
-        AnswerFileDialogs(s, New Queue(Of String)({archive, copy}))
+        AnswerFileDialogs(s, New Queue(Of String)({Path.Combine(s.BaseFolder, "a.mdb"), archive, copy}))
         s.Run(Sub()
                 s.Menu("Archive")
                 Dim list As Actors.OverviewListActor = Overview(s)
-                Assert.Equal(1, list.DataSet.Tables(0).Rows.Count)
+                Assert.Equal(2, list.DataSet.Tables(0).Rows.Count)
+                Dim grid As Gui.Grid.ListGrid = CType(list.View, ViewX.ListForm).Grid
+                grid.ForceSelect(0)
+                grid.[Select](1)
                 s.Answers.Enqueue(DialogResult.Yes)
                 Command(list.View, "Archive")
-                Assert.Equal("1|-1" & vbLf & "2|0", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
+                Assert.Contains(s.Messages, Function(m) m.Contains("Illegal file") AndAlso m.Contains("a.mdb"))
+                Assert.Equal("0", Psi(s, "11111111", "SELECT count(*) FROM ReturnHeaders WHERE IsArchived <> 0;"))
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Archive")
+                Assert.Equal("1|-1" & vbLf & "2|0" & vbLf & "3|-1", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
                 Assert.Equal("2", Psi(s, "11111111", "SELECT ReturnNumber FROM ReturnLines;"))
-                Assert.Equal("1|84713000", Sql(archive, "SELECT ReturnNumber, CN8Code FROM ReturnLines_11111111;"))
+                Assert.Equal("1|84713000" & vbLf & "3|84714900", Sql(archive, "SELECT ReturnNumber, CN8Code FROM ReturnLines_11111111 ORDER BY 1;"))
                 list.View.Close()
 
                 s.Menu("DeArchive")
@@ -415,8 +476,8 @@ Namespace Idep
                 CType(archives.View, ViewX.ListForm).Grid.ForceSelect(0)
                 s.Answers.Enqueue(DialogResult.Yes)
                 Command(archives.View, "DeArchive")
-                Assert.Equal("1|0" & vbLf & "2|0", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
-                Assert.Equal("1|84713000" & vbLf & "2|01022110", Psi(s, "11111111", "SELECT ReturnNumber, CN8Code FROM ReturnLines ORDER BY 1;"))
+                Assert.Equal("1|0" & vbLf & "2|0" & vbLf & "3|0", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
+                Assert.Equal("1|84713000" & vbLf & "2|01022110" & vbLf & "3|84714900", Psi(s, "11111111", "SELECT ReturnNumber, CN8Code FROM ReturnLines ORDER BY 1;"))
 
                 File.Copy(archive, copy)
                 Command(archives.View, "AnalyseArchive")

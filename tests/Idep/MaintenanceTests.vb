@@ -83,7 +83,7 @@ Namespace Idep
     ' Job 38: the automatic backup at start (once a day, into the backup folder), Maintenance >
     ' Backup into a chosen file (not into the base folder itself), and the reminder the start
     ' gives when automatic backups are off (again only after its interval).
-    <Fact(Skip:="Unfinished: the seeded declarants and the zipped local.mdb of a clean build, and the upgrade check waiting in CI; being finished")>
+    <Fact>
     Public Sub BackupManualAutomaticAndReminder()
       Using s As New Session()
         AddDeclarant(Path.Combine(s.BaseFolder, "DK"), "11111111", Date.Today.Year & "01")
@@ -124,8 +124,9 @@ Namespace Idep
     End Sub
 
     ' Job 39: Maintenance > Restore lists the backups of the maintenance log; restoring one puts
-    ' the databases back as they were (a return deleted since comes back), then the program exits.
-    <Fact(Skip:="Unfinished: the seeded declarants and the zipped local.mdb of a clean build, and the upgrade check waiting in CI; being finished")>
+    ' the databases back as they were (a return deleted since comes back) and the program goes on
+    ' with them (only an older-generation backup asks for an exit).
+    <Fact>
     Public Sub RestoreBackup()
       Using s As New Session()
         Dim psi As String = Path.Combine(s.BaseFolder, "DK", "psi", "11111111.mdb")
@@ -158,7 +159,7 @@ Namespace Idep
     ' Job 40: Maintenance > Compact and Repair rebuild local.mdb and every psi database (keeping a
     ' .bak copy; repair also keeps the damaged one as .sav) with their data; in safe mode too
     ' (here: ms.xml's years do not match ms_YYYY.xml), where every psi database of the folder is taken.
-    <Fact(Skip:="Unfinished: the seeded declarants and the zipped local.mdb of a clean build, and the upgrade check waiting in CI; being finished")>
+    <Fact>
     Public Sub CompactAndRepairAllDatabases()
       For Each safe As Boolean In {False, True}
         Using s As New Session()
@@ -186,8 +187,8 @@ Namespace Idep
 
     ' Job 41: Maintenance > Download from another installation's member state folder: a new
     ' declarant comes with its database, a known one gets the other's returns under new numbers;
-    ' its log tells what was done.
-    <Fact(Skip:="Unfinished: the seeded declarants and the zipped local.mdb of a clean build, and the upgrade check waiting in CI; being finished")>
+    ' its log tells what was done, and Maintenance > Download log shows it.
+    <Fact>
     Public Sub DownloadFromOtherInstallation()
       Using s As New Session()
         Dim ms As String = Path.Combine(s.BaseFolder, "DK")
@@ -212,6 +213,9 @@ Namespace Idep
                 Assert.Contains("33333333", log)
                 Assert.Contains("Download: " & Localisation.Constants.Yes, log)
                 Assert.False(File.Exists(Path.Combine(other, "download.mem")))
+                ' Maintenance > Download log opens the log (through explorer, the stand-in on PATH).
+                s.Menu("DownloadLog")
+                Assert.True(Session.WaitFor(Function() StubLog().Contains("explorer " & Path.Combine(ms, "log", "DownloadLog.txt"))))
               End Sub)
         Assert.True(s.LoggedIn)
       End Using
@@ -219,39 +223,34 @@ Namespace Idep
 
     ' Job 42: Maintenance > Check for upgrades and Install features against the upgrade site. The
     ' installed release (DK/setup/idep.ini) is the site's: no upgrade; installing features runs the
-    ' site's installer with /f. An older installation is offered the upgrade at start (declined
-    ' here) and installs it (the installer with /u). The menu commands then exit the program (under
-    ' the harness that exit hangs, so the tests call the UpgradeManager the commands use).
-    <Fact(Skip:="Unfinished: the seeded declarants and the zipped local.mdb of a clean build, and the upgrade check waiting in CI; being finished")>
+    ' site's installer with /f, then the program exits. An older installation is offered the
+    ' upgrade at start; it installs it (the installer with /u) and starts again.
+    <Fact>
     Public Sub CheckForUpgradesAndInstallFeatures()
       Using s As New Session()
-        s.Run(Sub()
-                s.Menu("CheckForUpgrades")
-                Assert.Contains("No upgrade available", s.Messages.Last(), StringComparison.OrdinalIgnoreCase)
-                s.Menu("CfuDuringStart")
-                Assert.False(New Global.IDEP.Settings.Features().CfuDuringStart)
-                ' What Install features runs (the menu command then exits the program).
-                Using upgrader As New UpgradeManager(OverallContext.BaseUrl)
-                  Assert.True(upgrader.Install(False))
-                End Using
-              End Sub)
+        Dim code As Integer = s.Run(
+          Sub()
+            s.Menu("CheckForUpgrades")
+            Assert.Contains("No upgrade available", s.Messages.Last(), StringComparison.OrdinalIgnoreCase)
+            s.Menu("CfuDuringStart")
+            Assert.False(New Global.IDEP.Settings.Features().CfuDuringStart)
+            s.Menu("InstallFeatures")
+          End Sub)
         Assert.True(s.LoggedIn)
-        Assert.Matches("GetRelease /l EN /t .*idep_\w+ /f", StubLog())
+        Assert.Equal(1, code)
+        Assert.Contains("GetRelease /l EN /t " & s.BaseFolder & " /f", StubLog())
+        Assert.Contains("Exit after download", s.Messages.Last())
       End Using
       Using s As New Session()
         Dim installed As String = Path.Combine(s.BaseFolder, "DK", "setup", "idep.ini")
         File.WriteAllText(installed, "[IDEP]" & vbCrLf & "IniVersion=V0-9-0" & vbCrLf)
-        s.Answers.Enqueue(DialogResult.No)
+        s.Answers.Enqueue(DialogResult.Yes)
         s.Run(Sub()
-                Assert.Contains("Install upgrade", s.Messages.Last(), StringComparison.OrdinalIgnoreCase)
-                s.Answers.Enqueue(DialogResult.Yes)
-                Using upgrader As New UpgradeManager(OverallContext.BaseUrl)
-                  Assert.True(upgrader.Install(True))
-                End Using
+                Assert.Contains(s.Messages, Function(m) m.IndexOf("Install upgrade", StringComparison.OrdinalIgnoreCase) >= 0)
+                Assert.Contains("IniVersion=V1-0-0", File.ReadAllText(installed))
               End Sub)
         Assert.True(s.LoggedIn)
-        Assert.Matches("GetRelease /l EN /t .*idep_\w+ /u", StubLog())
-        Assert.Contains("IniVersion=V1-0-0", File.ReadAllText(installed))
+        Assert.Contains("GetRelease /l EN /t " & s.BaseFolder & " /u", StubLog())
       End Using
     End Sub
 

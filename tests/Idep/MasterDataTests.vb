@@ -173,9 +173,10 @@ Namespace Idep
 
     ''' <summary>
     ''' The file dialogs: the user types the next name and clicks Save; other modal windows of
-    ''' the program (not a file dialog) are cancelled.
+    ''' the program (not a file dialog) are cancelled. With browse, the user first opens the
+    ''' name's folder in the dialog, then types the name alone.
     ''' </summary>
-    Private Shared Sub AnswerFileDialogs(ByVal s As Session, ByVal names As Queue(Of String))
+    Private Shared Sub AnswerFileDialogs(ByVal s As Session, ByVal names As Queue(Of String), Optional ByVal browse As Boolean = False)
       s.OnDialog(Of Form)(
         Sub(f)
           Dim owner As Object = f.GetType().GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
@@ -183,7 +184,14 @@ Namespace Idep
             f.DialogResult = DialogResult.Cancel
           Else
             Dim name As String = names.Dequeue()
-            Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = name
+            Dim nameBox As ComboBox = Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            If browse AndAlso Path.IsPathRooted(name) Then
+              Dim folders As ListView = Session.Controls(Of ListView)(f).First()
+              folders.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = Path.GetFileName(Path.GetDirectoryName(name))).Selected = True
+              DirectCast(f.AcceptButton, Button).PerformClick()
+              name = Path.GetFileName(name)
+            End If
+            nameBox.Text = name
             ' The file type: the filter of the name's extension.
             Dim types As ComboBox = Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList)
             Dim wanted As Object = types.Items.Cast(Of Object)().FirstOrDefault(Function(i) i.ToString().Contains("*" & Path.GetExtension(name)))
@@ -193,8 +201,8 @@ Namespace Idep
         End Sub)
     End Sub
 
-    ' Job 31: PSI lists > PSI goods codes: add, modify, delete and export the declarant's codes.
-    ' A code known only last year is valid but flagged; the transposition button offers this
+    ' Job 31: PSI lists > PSI goods codes: add (a code twice refused), modify, delete and export
+    ' the declarant's codes (text, XML, database). A code known only last year is valid but flagged; the transposition button offers this
     ' year's codes of DK/Trans_<year>.xml and the chosen one replaces it.
     <Fact>
     Public Sub GoodsCodesKeptAndTransposed()
@@ -208,8 +216,16 @@ Namespace Idep
             codes.SelectedIndex = 1
             f.OkButton.PerformClick()
           End Sub)
-        Dim export As String = ExportFile("codes.txt")
-        AnswerFileDialogs(s, New Queue(Of String)({export}))
+        ' The user goes into a folder of the documents (where the dialog first opens) to export;
+        ' the next export dialog opens there and the user types a name only.
+        Dim documents As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+        Dim export As String = Path.Combine(documents, "codes_" & Guid.NewGuid().ToString("N"), "codes.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(export))
+        Dim exportDb As String = Path.Combine(documents, "codes.mdb")
+        If File.Exists(exportDb) Then File.Delete(exportDb)
+        ' The program remembers the last file chosen while it runs; this start is a fresh one.
+        GetType(FileSystem.Prompt).GetField("_mruFile", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        AnswerFileDialogs(s, New Queue(Of String)({export, "codes.xml", "codes.mdb"}), True)
         s.Run(Sub()
                 Dim codes As GoodsCodeListActor = List(Of GoodsCodeListActor)(s, "PsiGoodsCodes")
                 Dim f As ViewX.ManagedForm = Details(codes, "Add")
@@ -221,8 +237,10 @@ Namespace Idep
 
                 f = Details(codes, "Add")
                 rec = CType(f.Actor, GoodsCodeActor).FieldSet
-                rec.KeyField.Value = "SYSTEM"
+                rec.KeyField.Value = "LAPTOP"
                 rec.Cn8Code.Value = "84714100"
+                Assert.False(Save(f, rec))
+                rec.KeyField.Value = "SYSTEM"
                 rec.EvaluateAll()
                 Assert.Equal("CodeOfLastYear", rec.TranspositionStatus)
                 Assert.True(rec.NeedsValidation.Value, "NeedsValidation")
@@ -247,13 +265,23 @@ Namespace Idep
                 Command(codes.View, "Export")
                 Assert.True(File.Exists(export), String.Join(" ", s.Messages))
                 Assert.Contains("01022110", File.ReadAllText(export))
+                Command(codes.View, "Export")
+                Assert.Contains("01022110", File.ReadAllText(Path.ChangeExtension(export, ".xml")))
+
+                ' That folder is gone: the dialog opens in the user's documents (not in the
+                ' program's folder, which refuses the name) and the database is saved there.
+                Directory.Delete(Path.GetDirectoryName(export), True)
+                Command(codes.View, "Export")
+                Assert.True(File.Exists(exportDb), String.Join(" ", s.Messages))
+                Assert.Equal("LAPTOP|01022110", Sql(exportDb, "SELECT PsiGoodsCode, CN8Code FROM PsiGoodsCodes;"))
               End Sub)
       End Using
     End Sub
 
 
+
     ' Job 33: PSI lists > Line models: a dispatch model with its goods code is saved (incomplete
-    ' models may be kept); its name is taken for that flow. Min/max ranges: one range per goods
+    ' models may be kept); its name is taken for that flow, another is saved. Min/max ranges: one range per goods
     ' code, a second range for the same code refused.
     <Fact>
     Public Sub LineModelsAndRanges()
@@ -273,7 +301,9 @@ Namespace Idep
                 model.ModelFlow.Value = "D"
                 model.ModelName.Value = "Laptops"
                 Assert.False(Save(f, model))
-                f.Close()
+                model.ModelName.Value = "Desktops"
+                Assert.True(Save(f, model), Problem(f))
+                Assert.Equal("Desktops Laptops", Sql(psiDb, "SELECT ModelName FROM LineModels ORDER BY ModelName;"))
 
                 Dim ranges As MinMaxRangeListActor = List(Of MinMaxRangeListActor)(s, "MinMaxRanges")
                 f = Details(ranges, "Add")
@@ -351,15 +381,20 @@ Namespace Idep
 
 
     ' Job 36 (DK with ETS: the DK-ETS variant's ms.xml): Export > Country codes and Transaction
-    ' codes write this year's code lists for ERP systems, as XML or as text.
+    ' codes write this year's code lists for ERP systems, as XML or as text, but not into the
+    ' program's own folder.
     <Fact>
     Public Sub ErpCodeListsExported()
       Using s As New Session()
         File.Copy(Path.Combine(s.BaseFolder, "Variants", "DK-ETS", "DK", "ms.xml"), Path.Combine(s.BaseFolder, "DK", "ms.xml"), True)
         Prepare(s, "DK")
         Dim folder As String = Path.GetDirectoryName(ExportFile("CountryCodes.xml"))
-        AnswerFileDialogs(s, New Queue(Of String)({ExportFile("CountryCodes.xml"), ExportFile("TransactionCodes.txt")}))
+        AnswerFileDialogs(s, New Queue(Of String)({Path.Combine(s.BaseFolder, "CountryCodes.xml"), ExportFile("CountryCodes.xml"), ExportFile("TransactionCodes.txt")}))
         s.Run(Sub()
+                ' Not into the program's own folder.
+                s.Menu("CountryCodes")
+                Assert.Contains(s.Messages, Function(m) m.Contains("Illegal file"))
+                Assert.False(File.Exists(Path.Combine(s.BaseFolder, "CountryCodes.xml")))
                 s.Menu("CountryCodes")
                 s.Menu("TransactionCodes")
               End Sub)
@@ -374,13 +409,13 @@ Namespace Idep
 
 
     ' Job 32: PSI lists > PSI partners (DK: the partner VAT number applies). The VAT component
-    ' can't load here, so a new partner's VAT number checks invalid and is refused; a partner the
-    ' declarant already has is listed and can be deleted.
+    ' can't load here, so a new partner's VAT number checks invalid and is refused; partners the
+    ' declarant already has are listed and one is deleted.
     <Fact>
     Public Sub PartnersListedNewVatRefused()
       Using s As New Session()
         Dim psiDb As String = Prepare(s, "DK")
-        Sql(psiDb, "INSERT INTO PsiPartners (IsValid, PartnerVat, PartnerName) VALUES (-1, 'DE123456789', 'Kunde GmbH');")
+        Sql(psiDb, "INSERT INTO PsiPartners (IsValid, PartnerVat, PartnerName) VALUES (-1, 'DE123456789', 'Kunde GmbH'), (-1, 'FR12345678901', 'Client SA');")
         s.Run(Sub()
                 Dim partners As PartnerListActor = List(Of PartnerListActor)(s, "PsiPartners")
                 Dim f As ViewX.ManagedForm = Details(partners, "Add")
@@ -392,7 +427,7 @@ Namespace Idep
                 s.Answers.Enqueue(DialogResult.Yes)
                 SelectRow(partners, "DE123456789")
                 Command(partners.View, "Delete")
-                Assert.Equal("0", Sql(psiDb, "SELECT count(*) FROM PsiPartners WHERE PartnerVat IN ('DE123456789', 'SE556677889901');"))
+                Assert.Equal("FR12345678901", Sql(psiDb, "SELECT PartnerVat FROM PsiPartners WHERE PartnerVat IN ('DE123456789', 'FR12345678901', 'SE556677889901');"))
               End Sub)
       End Using
     End Sub

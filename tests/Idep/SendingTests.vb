@@ -23,19 +23,30 @@ Namespace Idep
         If other <> ms AndAlso Directory.Exists(Path.Combine(s.BaseFolder, other)) Then Directory.Delete(Path.Combine(s.BaseFolder, other), True)
       Next
       Dim folder As String = Path.Combine(s.BaseFolder, ms)
-      Directory.CreateDirectory(Path.Combine(folder, "psi"))
-      File.Copy(Path.Combine(folder, "Templates", "psi.mdb"), Path.Combine(folder, "psi", Psi & ".mdb"))
       ' local.mdb ships zipped: inflated here (the zip dropped) as the first start does, so the
       ' declarant's row can go in before the start.
       Dim zip As String = Path.Combine(folder, "local.mdb.zip")
       If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, folder) Then File.Delete(zip)
-      Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, ContactPerson, ContactEmail, Recipient, CategoryArrival, CategoryDispatch, AgreementId, AuthenticationCode, SequenceNumber) VALUES ('" & Psi & "', 'Sender Ltd', 'Jens', 'jens@127.0.0.1', '" & ms & "-CC', '2', '2', 'AG1', 'PW1', 1);")
-      Dim period As String = Date.Today.Year & "01"
-      Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (1, '" & period & "', 'A', '1', '2', -1, -1, -1, 'A', 1, 1, 1, 100, 5000, 5000, 10);" & _
-          "INSERT INTO ReturnLines (ReturnNumber, LineNumber, AggregatedLineNumber, IsValid, PartnerCountry, OriginCountry, TransactionCodeA, TransportMode, CN8Code, SupplementaryUnits, NetMass, InvoiceValue, StatisticalValue, GoodsDescription, PartnerVat) VALUES (1, 1, 1, -1, 'DE', 'DE', '1', '3', '01012100', 10, 100, 5000, 5000, 'Horses', 'DE123456789');" & _
-          "INSERT INTO AggregatedLines SELECT * FROM ReturnLines;")
+      AddDeclaration(folder, Psi, 1, 1)
       Return folder
     End Function
+
+    ''' <summary>
+    ''' The approved declaration number (arrivals in month of this year, one line) of the
+    ''' declarant psi, which is added first when it is not there yet.
+    ''' </summary>
+    Private Shared Sub AddDeclaration(ByVal folder As String, ByVal psi As String, ByVal number As Integer, ByVal month As Integer)
+      Dim database As String = Path.Combine(folder, "psi", psi & ".mdb")
+      If Not File.Exists(database) Then
+        Directory.CreateDirectory(Path.Combine(folder, "psi"))
+        File.Copy(Path.Combine(folder, "Templates", "psi.mdb"), database)
+        Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, ContactPerson, ContactEmail, Recipient, CategoryArrival, CategoryDispatch, AgreementId, AuthenticationCode, SequenceNumber) VALUES ('" & psi & "', 'Sender Ltd', 'Jens', 'jens@127.0.0.1', '" & Path.GetFileName(folder) & "-CC', '2', '2', 'AG1', 'PW1', 1);")
+      End If
+      Dim period As String = Date.Today.Year & month.ToString("00")
+      Sql(database, "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (" & number & ", '" & period & "', 'A', '1', '2', -1, -1, -1, 'A', 1, 1, 1, 100, 5000, 5000, 10);" & _
+          "INSERT INTO ReturnLines (ReturnNumber, LineNumber, AggregatedLineNumber, IsValid, PartnerCountry, OriginCountry, TransactionCodeA, TransportMode, CN8Code, SupplementaryUnits, NetMass, InvoiceValue, StatisticalValue, GoodsDescription, PartnerVat) VALUES (" & number & ", 1, 1, -1, 'DE', 'DE', '1', '3', '01012100', 10, 100, 5000, 5000, 'Horses', 'DE123456789');" & _
+          "INSERT INTO AggregatedLines SELECT * FROM ReturnLines WHERE ReturnNumber=" & number & ";")
+    End Sub
 
     Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
       Directory.CreateDirectory(target)
@@ -87,8 +98,8 @@ Namespace Idep
       settings.Save(name, value)
     End Sub
 
-    Private Shared Function IsSent(ByVal folder As String) As String
-      Return Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "SELECT IsSent FROM ReturnHeaders WHERE ReturnNumber=1;")
+    Private Shared Function IsSent(ByVal folder As String, Optional ByVal psi As String = Psi) As String
+      Return Sql(Path.Combine(folder, "psi", psi & ".mdb"), "SELECT group_concat(IsSent) FROM ReturnHeaders;")
     End Function
 
     Private Shared Function Newest(ByVal folder As String, ByVal pattern As String) As String
@@ -118,7 +129,7 @@ Namespace Idep
     ''' </summary>
     <Theory>
     <InlineData("optFtp", "IDEP_FTP_DIR", False)>
-    <InlineData("optFtp", "IDEP_FTP_DIR", True, Skip:="FTP.bat uploads the file, but the output counts as failed (IsSent stays 0) and the session then hangs; not yet looked into")>
+    <InlineData("optFtp", "IDEP_FTP_DIR", True)>
     <InlineData("optPost", "IDEP_POST_DIR", False)>
     <InlineData("optInternet", Nothing, False)>
     <InlineData("optTelecom", Nothing, False)>
@@ -204,6 +215,163 @@ Namespace Idep
         Dim sent As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "*.EDI")
         Assert.NotNull(sent)
         Assert.Contains("::SENDER01+", Unwrap(sent))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' DK with ETS (the DK-ETS variant: ETS on, the fiscal return category): a fiscal return's
+    ''' lines with a partner VAT number make the VIES list for SKAT, left by e-mail (plain file) in
+    ''' the output folder; its records are what the VIES generator writes (header 00 with the
+    ''' sender, line 02 with the period's last day, the declarant, the partner's country and number
+    ''' and the goods and services amounts, total 10).
+    ''' </summary>
+    <Fact>
+    Public Sub DkEtsWritesTheViesListForSkat()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK", "DK-ETS")
+        Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "UPDATE ReturnHeaders SET ReturnCategory='F';")
+        s.Run(Sub() OfficialOutput(s, "optEmail"))
+        Dim sent As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "SKAT_*.dat")
+        Assert.NotNull(sent)
+        Dim records As String() = Enumerable.Range(0, 4).Select(Function(i) File.ReadAllText(sent).Substring(i * 80, 80).TrimEnd()).ToArray()
+        Assert.Equal("00" & Psi & "LISTE", records(0))
+        Assert.Equal("0100001", records(1))
+        Dim year As Integer = Date.Today.Year
+        Assert.Equal("02" & New String(" "c, 10) & (year - 2000).ToString("00") & "0131" & Psi & "DE123456789   000000000005000+0000000000005000+", records(2))
+        Assert.Equal("10000000001000000000010000+", records(3))
+        Assert.Equal("-1", IsSent(folder))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' BE sends by HTTP post through OneGate (job 19): the declaration's OneGate XML is kept in
+    ''' the output folder and posted with the declarant's agreement id and authentication code to
+    ''' the collection centre's site (ms.xml URL, the address the program uses with the setting
+    ''' AdditionalSettings ScreenScrape); what arrives is the file the generator wrote.
+    ''' </summary>
+    <Fact>
+    Public Sub BeSendsTheOneGateMessageByPost()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "BE", "BE")
+        Dim since As DateTime = DateTime.Now.AddSeconds(-1)
+        OneGateOutput(s)
+        Dim kept As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "OneGate_*_" & Psi & ".xml")
+        Assert.NotNull(kept)
+        Dim received As String = Path.Combine(Environment.GetEnvironmentVariable("IDEP_POST_DIR"), "received", Path.GetFileName(kept))
+        Assert.True(File.Exists(received), String.Join(" / ", s.Dialogs.Concat(s.Messages)))
+        Assert.True(File.GetLastWriteTime(received) >= since)
+        Assert.Equal(File.ReadAllBytes(kept), File.ReadAllBytes(received))
+        Assert.Contains("01012100", File.ReadAllText(received))
+        Assert.Equal({"user=AG1", "password=PW1"}, File.ReadAllLines(received & ".fields"))
+        Assert.Equal("-1", IsSent(folder))
+        ' The log keeps the ticket the server answered (ticket * 100 + the message's number).
+        Assert.True(CInt(Sql(Path.Combine(folder, "local.mdb"), "SELECT MessageNumber FROM SentMessages;")) > 100)
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Official output by post (BE: OneGate) with the setting AdditionalSettings ScreenScrape (in
+    ''' IDEP.exe.config), which posts to the collection centre's site of ms.xml URL.
+    ''' </summary>
+    Private Shared Sub OneGateOutput(ByVal s As Session)
+      Dim setting As Reflection.FieldInfo = GetType(Configuration.ApplicationSettings).GetField("_additionalSettings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+      s.Run(Sub()
+              setting.SetValue(Nothing, "ScreenScrape")
+              Try
+                OfficialOutput(s, "optPost")
+              Finally
+                setting.SetValue(Nothing, Nothing)
+              End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' When the OneGate site does not answer, the declaration is not marked as sent and the user
+    ''' is told that the OneGate output failed.
+    ''' </summary>
+    <Fact>
+    Public Sub OneGateWithoutAnswerIsNotMarkedSent()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "BE", "BE")
+        Dim ms As String = Path.Combine(folder, "ms.xml")
+        File.WriteAllText(ms, File.ReadAllText(ms).Replace("<MS N=""URL"" V=""http://127.0.0.1:8080/post""/>", "<MS N=""URL"" V=""http://127.0.0.1:9/post""/>"))
+        OneGateOutput(s)
+        Assert.Equal("0", IsSent(folder))
+        Assert.Contains(s.Messages, Function(m) m.Contains("OneGateDirectNOK"))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 16 for a range of declarations and for all declarants (DK offers both): From 2 To 2
+    ''' sends the declarant's declaration 2 alone; All declarants then sends what each declarant
+    ''' still has to send, in one message.
+    ''' </summary>
+    <Fact>
+    Public Sub RangeThenAllDeclarants()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK")
+        AddDeclaration(folder, Psi, 2, 2)
+        AddDeclaration(folder, "87654321", 1, 1)
+        Dim choose As Action(Of Global.IDEP.Views.OfficialOutput) = Nothing
+        s.OnDialog(Of Global.IDEP.Views.OfficialOutput)(
+          Sub(d)
+            Session.FindControl(Of RadioButton)(d, "optEmail").Checked = True
+            choose(d)
+            d.OkButton.PerformClick()
+          End Sub)
+        s.OnDialog(Of Global.IDEP.Views.SentMessages)(Sub(f) DirectCast(f.CancelButton, Button).PerformClick())
+        Dim range, all, sentAfterRange As String
+        s.Run(Sub()
+                choose = Sub(d)
+                           Dim first As Object = Session.FindControl(Of EntryControls.AnyEntry)(d, "pckFrom").Field : first.Value = "2"
+                           Dim last As Object = Session.FindControl(Of EntryControls.AnyEntry)(d, "pckTo").Field : last.Value = "2"
+                         End Sub
+                s.Menu("OfficialOutput")
+                range = File.ReadAllText(Newest(Path.Combine(s.BaseFolder, "OUT"), "*.xml"))
+                sentAfterRange = IsSent(folder)
+                choose = Sub(d) Session.FindControl(Of RadioButton)(d, "optAllPsis").Checked = True
+                s.Menu("OfficialOutput")
+                all = File.ReadAllText(Newest(Path.Combine(s.BaseFolder, "OUT"), "*.xml"))
+              End Sub)
+        Assert.Equal("0,-1", sentAfterRange)
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(range, "<Declaration>").Count)
+        Assert.Contains("<PSIId>" & Psi & "</PSIId>", range)
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(all, "<Declaration>").Count)
+        Assert.Contains("<PSIId>87654321</PSIId>", all)
+        Assert.Equal("-1,-1", IsSent(folder))
+        Assert.Equal("-1", IsSent(folder, "87654321"))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Job 17 by MAPI: where Windows has a mail client (HKLM Windows Messaging Subsystem Mapi=1),
+    ''' the EDI settings offer MAPI; the message goes as an attachment to the mail client (the
+    ''' stand-in MAPI32 puts each attachment in MAPI_OUTBOX), addressed to the collection centre.
+    ''' </summary>
+    <Fact>
+    Public Sub EmailByMapiHandsTheMessageToTheMailClient()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK")
+        Dim outbox As String = Path.Combine(s.BaseFolder, "outbox")
+        Directory.CreateDirectory(outbox)
+        Const Subsystem As String = "SOFTWARE\Microsoft\Windows Messaging Subsystem"
+        Environment.SetEnvironmentVariable("MAPI_OUTBOX", outbox)
+        Try
+          Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Subsystem).SetValue("Mapi", "1")
+          s.Run(Sub()
+                  EdiSetting("AutoEmail", True)
+                  EdiSetting("Mapi", True)
+                  OfficialOutput(s, "optEmail")
+                End Sub)
+        Finally
+          Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(Subsystem, False)
+          Environment.SetEnvironmentVariable("MAPI_OUTBOX", Nothing)
+        End Try
+        Dim sent As String = Newest(outbox, "*.xml")
+        Assert.True(sent IsNot Nothing, String.Join(" / ", s.Dialogs.Concat(s.Messages)))
+        Assert.Contains("<PSIId>12345678</PSIId>", File.ReadAllText(sent))
+        Assert.Equal("-1", IsSent(folder))
+        Assert.Equal("Mapi|-1", Sql(Path.Combine(folder, "local.mdb"), "SELECT Mnemonic, IsCorrect FROM EdiLog;"))
       End Using
     End Sub
 

@@ -13,8 +13,11 @@ Namespace Idep
   ''' OverallContext, LoadAfterUpgradeData, SetStartPsi, New Mdi, Application.Run) and, once the
   ''' main window is up and its start-up threads are done, the test body runs inside the
   ''' program's message loop. Then the harness exits through the program's Exit and the session's
-  ''' own teardown runs. Modal windows never block: a timer on the loop answers message boxes
-  ''' (the default button, or the next queued Answers entry) and records their texts in Messages;
+  ''' own teardown runs (when the body makes the program exit, e.g. an installed feature, the
+  ''' session ends there; a login dialog shown again after the body is cancelled). With
+  ''' Cn8AtLogin the login dialog's CN8 choice is ticked. Modal windows never block: a timer on
+  ''' the loop answers message boxes (the default button, or the next queued Answers entry) and
+  ''' records their texts in Messages;
   ''' other modal windows go to the action given with OnDialog for their type, else are cancelled
   ''' (their type and title are recorded in Dialogs).
   ''' Each Session starts from a fresh copy of the base folder and with the program's registry
@@ -36,6 +39,8 @@ Namespace Idep
     Public ReadOnly Answers As New Queue(Of DialogResult)
     Public ExitCode As Integer
     Public LoggedIn As Boolean
+    ''' <summary>The user ticks the login dialog's CN8 choice (the stand-alone CN8 browser).</summary>
+    Public Cn8AtLogin As Boolean
     ''' <summary>Seconds a session may take before the harness stops its message loop.</summary>
     Public TimeoutSeconds As Integer = 180
 
@@ -43,7 +48,7 @@ Namespace Idep
     Private ReadOnly _seen As New HashSet(Of Form)
     Private _user, _password As String
     Private _body As Action
-    Private _bodyStarted, _bodyDone, _closing As Boolean
+    Private _bodyStarted, _bodyDone, _closing, _loopEnded As Boolean
     Private _closeAsked As DateTime
     Private _started As DateTime
     Private _readySince As DateTime = DateTime.MaxValue
@@ -99,6 +104,7 @@ Namespace Idep
       _bodyStarted = False
       _bodyDone = False
       _closing = False
+      _loopEnded = False
       LoggedIn = False
       Environment.CurrentDirectory = BaseFolder
       ' The application settings are read once per process; each session has its own base folder.
@@ -129,6 +135,21 @@ Namespace Idep
         End If
       Next
       Dim window As Global.IDEP.Screens.Mdi = Mdi
+      If window IsNot Nothing AndAlso window.IsDisposed Then
+        ' The program closed its main window inside the body (an installed feature exits): Mono
+        ' posts the loop's quit message to the context's main window, which is gone by then, so
+        ' the loop runs on. It is ended here once, through a context without that window.
+        If Not _loopEnded AndAlso (_bodyDone OrElse DateTime.Now > _started.AddSeconds(TimeoutSeconds)) Then
+          _loopEnded = True
+          _closing = True
+          Dim loopThread As Type = GetType(Application).GetNestedType("MWFThread", BindingFlags.NonPublic)
+          Dim current As Object = loopThread.GetProperty("Current", BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+          Dim context As ApplicationContext = CType(loopThread.GetProperty("Context", BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(current), ApplicationContext)
+          context.MainForm = Nothing
+          context.ExitThread()
+        End If
+        Return
+      End If
       If window Is Nothing OrElse Not window.IsHandleCreated Then Return
       If Not _bodyStarted AndAlso Ready(window) Then
         _bodyStarted = True
@@ -222,6 +243,7 @@ Namespace Idep
       Dim password As TextBox = FindControl(Of TextBox)(f, "txtPassword")
       name.Text = _user
       password.Text = _password
+      If Cn8AtLogin AndAlso Not _bodyStarted Then FindControl(Of RadioButton)(f, "optCn8").PerformClick()
       Dim ok As Control = FindControl(Of Control)(f, "btnOk")
       ' With several member states the program shows the login again after the session: cancel it.
       If _bodyStarted Then

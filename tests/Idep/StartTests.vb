@@ -5,7 +5,7 @@ Namespace Idep
   ' rights in its status bar and offers official output to super users only.
   Public Class StartTests
 
-    <Theory(Skip:="Order-dependent: after earlier sessions in the same process the main menu sometimes lacks Main (File), so Official output isn't found (Mono menu merge; being looked into)")>
+    <Theory>
     <InlineData("ADMIN", "ADMIN", "ADMIN - Super user", True)>
     <InlineData("USER", "user", "USER - Modify", False)>
     <InlineData("CONSULT", "CONSULT", "CONSULT - Consult", False)>
@@ -20,6 +20,21 @@ Namespace Idep
         Assert.True(s.LoggedIn)
         Assert.Contains(shown, panels)
         Assert.Equal(official, hasOfficial)
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' A session whose message loop ends without the main window closing (RunGui then disposes
+    ''' it, with a window's actions menu still in its main menu) leaves the next session's main
+    ''' menu whole: Main (File) with Official output.
+    ''' </summary>
+    <Fact>
+    Public Sub NextSessionKeepsTheMainMenu()
+      Using s As New Session()
+        s.Run(Sub() Application.ExitThread())
+        Dim hasOfficial As Boolean
+        s.Run(Sub() hasOfficial = Session.FindMenu("OfficialOutput", s.Mdi.Menu) IsNot Nothing)
+        Assert.True(hasOfficial)
       End Using
     End Sub
 

@@ -162,27 +162,45 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 45: the Help menu holds the entries of help.xml, About shows; without a help file (.chm)
-    ''' Help > Contents says so; without bin/ideptest.exe there is no Diagnostics.
+    ''' Job 45: the Help menu opens the help file (EN/EN_IDEP.chm) in the help viewer (the stand-in
+    ''' chmsee records its calls in STUB_LOG): Contents at its contents page, This form at the page
+    ''' of the active window's topic (Topics.xml), Support, and help.xml's entry for a topic of the
+    ''' help file (@H) at its anchor; help.xml's other entries are offered, About shows, and without
+    ''' bin/ideptest.exe there is no Diagnostics.
     ''' </summary>
     <Fact>
-    Public Sub HelpMenuWithItsEntriesAndAbout()
+    Public Sub HelpMenuOpensTheHelpFileAtItsTopics()
       Using s As New Session()
         Prepare(s, "DK")
+        Dim chm As String = Path.Combine(s.BaseFolder, "DK", "EN", "EN_IDEP.chm")
+        Dim viewed As Func(Of String()) = Function() StubLog().Split(ControlChars.Lf).Where(Function(l) l.StartsWith("chmsee ") AndAlso l.Contains(s.BaseFolder)).Select(Function(l) l.Replace(chm, "CHM").Substring(7)).ToArray()
         s.Run(Sub()
-                ' Mono lists the open windows in the Window menu as plain menu items, which the
-                ' menu search can't pass: the lists are closed first.
+                s.Menu("Users")
+                s.Menu("HelpThisForm")
+                ' Mono lists the open windows in the Window menu as plain menu items: the lists
+                ' are closed for the menu searches below.
                 s.Menu("CloseAll")
+                s.Menu("HelpContents")
+                s.Menu("HelpSupport")
+                s.Menu("@Hsupport#mail")
                 Assert.False(s.MenuEnabled("Diagnostics"))
                 Assert.True(s.MenuEnabled("EN\Guide.txt"))
                 Assert.True(s.MenuEnabled("http://127.0.0.1:8080/"))
-                s.Menu("HelpContents")
                 s.Menu("HelpAbout")
                 Assert.Contains(s.Dialogs, Function(d) d.StartsWith("About|"))
+                Session.WaitFor(Function() viewed().Length >= 5)
               End Sub)
-        Assert.Contains(s.Messages, Function(m) m.Contains("|No help."))
+        ' The viewers run side by side: their calls are compared in sorted order.
+        Assert.Equal(New String() {"CHM", "CHM::/Users.htm", "CHM::/contents.htm", "CHM::/support.htm", "CHM::/support.htm#mail"}, viewed().OrderBy(Function(v) v, StringComparer.Ordinal).ToArray())
+        Assert.DoesNotContain(s.Messages, Function(m) m.Contains("|No help."))
       End Using
     End Sub
+
+    Private Shared Function StubLog() As String
+      Dim log As String = Environment.GetEnvironmentVariable("STUB_LOG")
+      If log Is Nothing OrElse Not File.Exists(log) Then Return String.Empty
+      Return File.ReadAllText(log)
+    End Function
 
     ''' <summary>
     ''' Job 45, safe mode (no local database): Help offers MdacFix (bin/MdacFix.exe, program 003),
@@ -261,6 +279,84 @@ Namespace Idep
         Assert.Contains(s.Messages, Function(m) m.EndsWith("|Office closed on Friday."))
         Assert.Contains(s.Messages, Function(m) m.EndsWith("|Request upgrade."))
         Assert.Contains(s.Messages, Function(m) m.EndsWith("|Remind backup."))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' The declarant checks at start: the current declarant's goods codes are validated once (the
+    ''' invalid one is named, the declarant marked checked, no warning at the next start), and a
+    ''' declarant whose database is missing is named when its locks can't be purged.
+    ''' </summary>
+    <Fact>
+    Public Sub DeclarantChecksAtStart()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK")
+        Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('87654321', 'Gone', '2', '2');")
+        Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code) VALUES (-1, 'BADCODE', '99999999');")
+        s.Run(Sub()
+              End Sub)
+        Assert.Contains(s.Messages, Function(m) m.Contains("|Invalid value.") AndAlso m.Contains("BADCODE"))
+        Assert.Contains(s.Messages, Function(m) m.Contains("|The file does not exist:") AndAlso m.Contains("87654321"))
+        Assert.Equal("-1", Sql(Path.Combine(folder, "local.mdb"), "SELECT Checked FROM Declarants WHERE Declarant='" & Psi & "';"))
+        s.Messages.Clear()
+        s.Run(Sub()
+              End Sub)
+        Assert.DoesNotContain(s.Messages, Function(m) m.Contains("|Invalid value."))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' The reminder to send the e-mail files at start (ms.xml MessageSendEmail): the files still in
+    ''' the output folder (ms.xml TelecomOutputPath, OUT) are offered to the super user, who deletes
+    ''' them; a file named after a declarant counts only with a valid VAT number (never here: no
+    ''' VatCheck); a user without super rights is told the names.
+    ''' </summary>
+    <Fact>
+    Public Sub SendEmailReminderAtStart()
+      Using s As New Session()
+        Prepare(s, "DK")
+        Dim out As String = Path.Combine(s.BaseFolder, "OUT")
+        Directory.CreateDirectory(out)
+        File.WriteAllText(Path.Combine(out, "SKAT_1.XML"), "x")
+        File.WriteAllText(Path.Combine(out, Psi & "_AA261200.xml"), "x")
+        Dim listed As New List(Of String)
+        s.OnDialog(Of Global.IDEP.Views.DeleteFiles)(
+          Sub(f)
+            For Each item As Object In Session.FindControl(Of CheckedListBox)(f, "lstFiles").Items
+              listed.Add(item.ToString().Split(ControlChars.Tab)(0))
+            Next
+            Session.FindControl(Of CheckBox)(f, "chkAll").Checked = True
+            f.OkButton.PerformClick()
+          End Sub)
+        s.Run("USER", "USER", Sub()
+                              End Sub)
+        Assert.Contains(s.Messages, Function(m) m.Contains("|Send email.") AndAlso m.Contains("SKAT_1.XML"))
+        Assert.Empty(listed)
+        s.Run(Sub()
+              End Sub)
+        Assert.Equal(New String() {"SKAT_1.XML"}, listed.ToArray())
+        Assert.False(File.Exists(Path.Combine(out, "SKAT_1.XML")))
+        Assert.True(File.Exists(Path.Combine(out, Psi & "_AA261200.xml")))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' BE: the latest information of the collection centre (ExtraInfo.txt on its site, ms.xml
+    ''' ALT_URL) shows at start and again from Help > Latest info.
+    ''' </summary>
+    <Fact>
+    Public Sub BeLatestInfoAtStartAndFromHelp()
+      Using s As New Session()
+        Prepare(s, "BE", "BE")
+        s.Run(Sub()
+                Dim shown As Func(Of Global.IDEP.Screens.LatestInfo) = Function() s.Mdi.MdiChildren.OfType(Of Global.IDEP.Screens.LatestInfo)().FirstOrDefault()
+                Assert.NotNull(shown())
+                Assert.Contains("New CN8 codes", Session.FindControl(Of TextBox)(shown(), "txtInfo").Text)
+                shown().Close()
+                Assert.Null(shown())
+                s.Menu("LatestInfo")
+                Assert.Contains("New CN8 codes", Session.FindControl(Of TextBox)(shown(), "txtInfo").Text)
+              End Sub)
       End Using
     End Sub
 

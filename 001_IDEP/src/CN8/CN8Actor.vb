@@ -398,8 +398,8 @@ Public Class CN8Actor
             Dim folderLanguage As CultureEU.Language = CultureEU.ConvertLanguage(lang)
 
             ' A language is offered only for folders whose name maps to a known language and which
-            ' hold at least one cn8*.xml file. The current language is preselected.
-            If folderLanguage <> CultureEU.Language.Undefined AndAlso Directory.GetFiles(langFolder, "cn8*.xml").Length > 0 Then
+            ' hold at least one Cn8*.xml file. The current language is preselected.
+            If folderLanguage <> CultureEU.Language.Undefined AndAlso Directory.GetFiles(langFolder, "Cn8*.xml").Length > 0 Then
                 Dim caption As String = CultureEU.NativeLanguageName(folderLanguage)
                 p.AddRadioChoice(caption, False, lang)
                 If _browser.Language = folderLanguage Then

@@ -211,6 +211,21 @@ Namespace EntryControls
             LayoutCaption()
             LayoutField()
         End Sub
+
+        ''' <summary>
+        ''' A window designed at another DPI scales the caption width with the entry; the parts are
+        ''' placed again in the layout that follows the scaling of the child controls.
+        ''' </summary>
+        Protected Overrides Sub ScaleControl(ByVal factor As SizeF, ByVal specified As BoundsSpecified)
+            If (specified And BoundsSpecified.Width) <> 0 Then _captionWidth = CInt(_captionWidth * factor.Width)
+            MyBase.ScaleControl(factor, specified)
+        End Sub
+
+        Protected Overrides Sub OnLayout(ByVal e As LayoutEventArgs)
+            MyBase.OnLayout(e)
+            LayoutCaption()
+            LayoutField()
+        End Sub
 #End Region
 
 #Region " Field "

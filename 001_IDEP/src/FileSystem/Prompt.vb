@@ -306,8 +306,10 @@ Namespace FileSystem
 					Next
 				End If
 
-				' Falls back to the user's Documents folder.
-				If dialog.InitialDirectory = String.Empty Then dialog.InitialDirectory = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+				' Falls back to the user's Documents folder, also when the folder is gone (Mono's
+				' dialog then opens elsewhere: its virtual Desktop, where Save does nothing, or the
+				' current folder, the program's own, which the callers refuse).
+				If Not System.IO.Directory.Exists(dialog.InitialDirectory) Then dialog.InitialDirectory = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal)
 
 				Dim result As String
 				If dialog.ShowDialog() <> DialogResult.Cancel Then

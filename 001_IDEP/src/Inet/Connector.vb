@@ -21,6 +21,8 @@ Namespace Inet
         Private _lastError As String = String.Empty
         Private _responseCode As HttpStatusCode
         Private _webExceptionVerbose As String = String.Empty
+        ' The text of the last successful POST's answer.
+        Private _answer As String
 
         ''' <summary>
         ''' Time allowed for an answer in quick mode (used during the start), in milliseconds.
@@ -196,14 +198,10 @@ Namespace Inet
         Public Function UploadSessionOneGate(ByVal url As Uri, ByVal files As Dictionary(Of String, String), ByVal user As String, ByVal password As String, ByVal progress As Progress) As Boolean
             ClearError()
             If progress IsNot Nothing Then _progressCallback = progress
-            Dim cookies As New CookieContainer
-            For Each entry As KeyValuePair(Of String, String) In files
-                Dim fields As New Specialized.NameValueCollection
-                fields.Add("user", user)
-                fields.Add("password", password)
-                If Not PostOne(url, fields, entry, False, user, password, cookies) Then Return False
-            Next
-            Return True
+            Dim fields As New Specialized.NameValueCollection
+            fields.Add("user", user)
+            fields.Add("password", password)
+            Return PostEach(url, fields, files, False, user, password, New CookieContainer)
         End Function
 
         ''' <summary>
@@ -213,10 +211,28 @@ Namespace Inet
         Public Function UploadSessionOneGateA2A_password(ByVal url As Uri, ByVal files As Dictionary(Of String, String), ByVal user As String, ByVal password As String, ByVal progress As Progress) As Boolean
             ClearError()
             If progress IsNot Nothing Then _progressCallback = progress
-            For Each entry As KeyValuePair(Of String, String) In files
-                If Not PostOne(url, New Specialized.NameValueCollection, entry, True, user, password, Nothing) Then Return False
+            Return PostEach(url, New Specialized.NameValueCollection, files, True, user, password, Nothing)
+        End Function
+
+        ''' <summary>
+        ''' Posts each declarant's file (key => local file). The entry then holds what the server
+        ''' answered (the ticket of the declarant's file), or "$PSIERR$" when the server refused
+        ''' that file. False when no file was taken, or at once when the server did not answer.
+        ''' </summary>
+        Private Function PostEach(ByVal url As Uri, ByVal fields As Specialized.NameValueCollection, ByVal files As Dictionary(Of String, String), ByVal preAuthenticate As Boolean, ByVal user As String, ByVal password As String, ByVal cookies As CookieContainer) As Boolean
+            Dim accepted As Boolean
+            For Each key As String In New List(Of String)(files.Keys)
+                _responseCode = 0
+                If PostOne(url, fields, New KeyValuePair(Of String, String)(key, files(key)), preAuthenticate, user, password, cookies) Then
+                    files(key) = _answer
+                    accepted = True
+                ElseIf _responseCode = 0 Then
+                    Return False
+                Else
+                    files(key) = "$PSIERR$"
+                End If
             Next
-            Return True
+            Return accepted
         End Function
 
         Private Function PostOne(ByVal url As Uri, ByVal fields As Specialized.NameValueCollection, ByVal entry As KeyValuePair(Of String, String), ByVal preAuthenticate As Boolean, ByVal user As String, ByVal password As String, ByVal cookies As CookieContainer) As Boolean
@@ -275,7 +291,10 @@ Namespace Inet
                 End If
                 Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                     _responseCode = response.StatusCode
-                    Log("Answer", CInt(response.StatusCode).ToString(CultureInfo.InvariantCulture), response.StatusDescription)
+                    Using reader As New StreamReader(response.GetResponseStream())
+                        _answer = reader.ReadToEnd().Trim()
+                    End Using
+                    Log("Answer", CInt(response.StatusCode).ToString(CultureInfo.InvariantCulture), response.StatusDescription, _answer)
                     Return CInt(response.StatusCode) >= 200 AndAlso CInt(response.StatusCode) < 300
                 End Using
             Catch ex As Exception

@@ -307,10 +307,12 @@ Namespace MenuHandling
                                 ByVal toolBarButtons() As ToolBarButton, _
                                 ByVal name As String)
 
-      If Not _actionsMenu Is Nothing Then
+      If Not _actionsMenu Is Nothing AndAlso _actionsMenu.Parent Is _mainMenu Then
         ' Only one actions menu is ever in the main menu. The previous one is removed before the
         ' new one is inserted as the second top-level menu. _mainMenu must already be set by
-        ' Initialise.
+        ' Initialise. Mono's Remove takes out whatever item stands at the given item's Index, so
+        ' an actions menu no longer in the main menu (disposed with an earlier main window) is
+        ' left alone.
         _mainMenu.MenuItems.Remove(_actionsMenu)
       End If
 
@@ -354,7 +356,8 @@ Namespace MenuHandling
 
       ' clear the menu?
       If Not _actionsMenu Is Nothing Then
-        _mainMenu.MenuItems.Remove(_actionsMenu)
+        ' Only while it is still in the main menu (see ShowMenu).
+        If _actionsMenu.Parent Is _mainMenu Then _mainMenu.MenuItems.Remove(_actionsMenu)
         ' and remove the handlers
         RemoveHandlers(_actionsMenu)
       End If

@@ -56,6 +56,10 @@ Namespace Printing
                 _format(1) = New StringFormat
                 _format(1).Alignment = StringAlignment.Center
                 _format(1).LineAlignment = StringAlignment.Center
+                ' On a Mono printer page the clip of text drawn in a box hides all of it: no clip.
+                _format(0).FormatFlags = StringFormatFlags.NoClip
+                _format(1).FormatFlags = StringFormatFlags.NoClip
+                _format(2).FormatFlags = StringFormatFlags.NoClip
 
 
             Catch ex As Exception
@@ -470,7 +474,7 @@ Namespace Printing
             If e.Graphics.VisibleClipBounds.Width >= e.PageBounds.Width Then
                 e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAliasGridFit
             End If
-            Dim size As Size = Utility.GetHardPageSize(e.Graphics)
+            Dim size As Size = Utility.GetHardPageSize(e.Graphics, e.PageBounds)
             _bounds = New Rectangle(0, 0, size.Width, size.Height)
             _e = e
             _top = _bounds.Top

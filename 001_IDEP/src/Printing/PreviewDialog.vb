@@ -39,6 +39,10 @@ Namespace Printing
         ' The insertion index depends on the item order of the base dialog's toolbar.
         strip.Items.Insert(8, copiesButton)
       End If
+      ' Mono's dialog has a ToolBar instead, whose print button only logs "do print here".
+      For Each bar As ToolBar In Controls.OfType(Of ToolBar)()
+        AddHandler bar.ButtonClick, AddressOf OnToolBarButtonClick
+      Next
 
       Dim printButton As ToolStripButton = CType(GetControl("printToolStripButton"), ToolStripButton)
       If printButton IsNot Nothing
@@ -224,6 +228,21 @@ Namespace Printing
         Me.PrintPreviewControl.Document.PrinterSettings.Copies = _copies
         _mayClose = True
       End If
+    End Sub
+
+    ' Mono's print button (tag 0): prints the document as the base dialog's button does on
+    ' Windows, with a printing controller in place of the preview's.
+    Private Sub OnToolBarButtonClick(ByVal sender As Object, ByVal e As ToolBarButtonClickEventArgs)
+      If Not (TypeOf e.Button.Tag Is Integer AndAlso CInt(e.Button.Tag) = 0) Then Return
+      Document.PrinterSettings.Copies = _copies
+      _mayClose = True
+      Dim printController As PrintController = Document.PrintController
+      Try
+        Document.PrintController = New StandardPrintController
+        Document.Print
+      Finally
+        Document.PrintController = printController
+      End Try
     End Sub
 
     ' Catch the dropdown item clicked

@@ -37,18 +37,20 @@ Namespace Printing
 
         ''' <summary>
         ''' The printable part of the page, in the units of the graphics (hundredths of an inch
-        ''' when printing), starting at its top left corner.
+        ''' when printing), starting at its top left corner. Mono's printing graphics have an
+        ''' empty clip: then it is the page given (the page bounds of the print event).
         ''' </summary>
-        Public Shared Function GetHardMargins(ByVal g As Graphics) As RectangleF
+        Public Shared Function GetHardMargins(ByVal g As Graphics, Optional ByVal page As Rectangle = Nothing) As RectangleF
             Dim area As RectangleF = g.VisibleClipBounds
+            If area.Width <= 0 OrElse area.Height <= 0 Then area = page
             Return New RectangleF(0, 0, area.Width, area.Height)
         End Function
 
         ''' <summary>
         ''' The size of the printable part of the page.
         ''' </summary>
-        Public Shared Function GetHardPageSize(ByVal g As Graphics) As Size
-            Dim area As RectangleF = GetHardMargins(g)
+        Public Shared Function GetHardPageSize(ByVal g As Graphics, Optional ByVal page As Rectangle = Nothing) As Size
+            Dim area As RectangleF = GetHardMargins(g, page)
             Return New Size(CInt(Math.Floor(area.Width)), CInt(Math.Floor(area.Height)))
         End Function
 

@@ -17,7 +17,9 @@ Namespace SystemSupport
         ''' </summary>
         Public Shared Function CreateProcess(ByVal file As String, ByVal arguments As String, ByRef exitCode As Integer) As Boolean
             Try
-                Dim info As New ProcessStartInfo(file, arguments)
+                ' Mono splits the arguments as a shell does, where a backslash escapes the next
+                ' character; doubled, each backslash of a Windows path reaches the program.
+                Dim info As New ProcessStartInfo(file, arguments.Replace("\", "\\"))
                 info.UseShellExecute = False
                 info.WorkingDirectory = Environment.CurrentDirectory
                 Using p As Process = Process.Start(info)

@@ -120,17 +120,27 @@ Namespace ViewX
 
         Public Shared Function CloseForms(ByVal name As String) As Boolean
             If name Is Nothing OrElse name.Length = 0 Then Return False
-            For Each child As Form In _mdiForm.MdiChildren
-                ' A name ending in a space works as a prefix: all children starting with it are
-                ' closed, without checking whether they stayed open. Otherwise a match by Tag or
-                ' name that stays open stops the loop with False.
-                If name.EndsWith(" ") AndAlso child.Name.StartsWith(name) Then
-                    child.Close()
-                ElseIf name.Equals(child.Tag) OrElse child.Name.Equals(name) Then
-                    child.Close()
-                    If Not child.IsDisposed OrElse child.Created Then Return False
-                End If
-            Next child
+            ' A modal window (the multi-PSI import's) disables the main window and its children, and
+            ' Mono does not close a disabled form or one in a disabled container: they are enabled.
+            Dim enabled As Boolean = _mdiForm.Enabled
+            _mdiForm.Enabled = True
+            Try
+                For Each child As Form In _mdiForm.MdiChildren
+                    ' A name ending in a space works as a prefix: all children starting with it are
+                    ' closed, without checking whether they stayed open. Otherwise a match by Tag or
+                    ' name that stays open stops the loop with False.
+                    If name.EndsWith(" ") AndAlso child.Name.StartsWith(name) Then
+                        child.Enabled = True
+                        child.Close()
+                    ElseIf name.Equals(child.Tag) OrElse child.Name.Equals(name) Then
+                        child.Enabled = True
+                        child.Close()
+                        If Not child.IsDisposed OrElse child.Created Then Return False
+                    End If
+                Next child
+            Finally
+                _mdiForm.Enabled = enabled
+            End Try
             Return True
         End Function
 

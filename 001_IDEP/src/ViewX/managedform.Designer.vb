@@ -98,7 +98,8 @@ Namespace ViewX
 			'
 			'btnOk
 			'
-			Me.btnOk.Anchor = System.Windows.Forms.AnchorStyles.Right
+			' The buttons keep their top: anchored only right, Mono moved them up at each layout of the strip.
+			Me.btnOk.Anchor = CType(System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
 			Me.btnOk.DialogResult = System.Windows.Forms.DialogResult.OK
 			Me.btnOk.FlatStyle = System.Windows.Forms.FlatStyle.Flat
 			Me.btnOk.Location = New System.Drawing.Point(254, 13)
@@ -110,7 +111,7 @@ Namespace ViewX
 			'
 			'btnHelp
 			'
-			Me.btnHelp.Anchor = System.Windows.Forms.AnchorStyles.Right
+			Me.btnHelp.Anchor = CType(System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
 			Me.btnHelp.FlatStyle = System.Windows.Forms.FlatStyle.Flat
 			Me.btnHelp.Location = New System.Drawing.Point(462, 13)
 			Me.btnHelp.Name = "btnHelp"
@@ -120,7 +121,7 @@ Namespace ViewX
 			'
 			'btnCancel
 			'
-			Me.btnCancel.Anchor = System.Windows.Forms.AnchorStyles.Right
+			Me.btnCancel.Anchor = CType(System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
 			Me.btnCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
 			Me.btnCancel.FlatStyle = System.Windows.Forms.FlatStyle.Flat
 			Me.btnCancel.Location = New System.Drawing.Point(358, 13)

@@ -130,15 +130,15 @@ Namespace IDEP.Maintenance
         End Enum
 
         ''' <summary>
-        ''' Opens the log with the program Windows associates with its type. Returns False when the
-        ''' file does not exist or cannot be opened.
+        ''' Opens the log with the program Windows associates with its type, through explorer (Mono
+        ''' opens no document itself). Returns False when the file does not exist or cannot be opened.
         ''' </summary>
         Public Shared Function ShowLog() As Boolean
             Dim logFile As String = Deployment.Deploy("DownloadLog")
 
             Try
                 If File.Exists(logFile) Then
-                    System.Diagnostics.Process.Start(logFile)
+                    System.Diagnostics.Process.Start("explorer", """" & logFile & """")
                     Return True
                 Else
                     Return False

@@ -498,6 +498,9 @@ Namespace IDEP.Views
             ' Unregisters the same callback that StartCN8Selection and KeywordSearch registered,
             ' so a closed form no longer receives selections.
             CN8.Browser.EndSelection(AddressOf FillInCN8Code)
+            ' The list actor is taken first: Mono disposes a closed MDI child (and so its actor)
+            ' inside the base OnClosed.
+            Dim listActor As ActorX.ListActor = myActor.ListActor
             MyBase.OnClosed(e)
 
             ' This refresh is needed so that after the lines are edited from the
@@ -505,8 +508,8 @@ Namespace IDEP.Views
             ' instead of 'No'.
             If Not _isModel Then
                 ' Precondition: a normal line's list actor is a LineListActor.
-                Dim la As LineListActor = myActor.ListActor
-                If la.ErrorMode Then myActor.ListActor.RefreshList(False)
+                Dim la As LineListActor = listActor
+                If la.ErrorMode Then la.RefreshList(False)
             End If
         End Sub
 

@@ -132,7 +132,7 @@ Partial Public Class PrinterSetup
 		e.HasMorePages = False
 
 		Dim drawingArea As Rectangle
-		Dim printerMargins As RectangleF = Printing.Utility.GetHardMargins(e.Graphics)
+		Dim printerMargins As RectangleF = Printing.Utility.GetHardMargins(e.Graphics, e.PageBounds)
 
 		Dim rapport As String = String.Format(CultureInfo.InvariantCulture, "Page bounds: {0}, Hard margins: {1}", e.PageBounds, printerMargins)
 
