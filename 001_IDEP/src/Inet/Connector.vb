@@ -312,6 +312,9 @@ Namespace Inet
             request.Timeout = If(_quickMode, QuickTimeout, NormalTimeout)
             If TypeOf request Is HttpWebRequest Then
                 CType(request, HttpWebRequest).ReadWriteTimeout = If(_quickMode, QuickTimeout, NormalTimeout)
+                ' One connection per request: Mono waits out the whole time-out on a kept-alive
+                ' connection that an HTTP/1.0 server has already closed.
+                CType(request, HttpWebRequest).KeepAlive = False
             End If
             If TypeOf request Is FtpWebRequest Then
                 ' The user and password of "ftp://user:password@host/file".
