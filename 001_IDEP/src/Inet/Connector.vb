@@ -138,8 +138,9 @@ Namespace Inet
             End If
             Dim complete As Boolean
             Dim written As Boolean
+            Dim request As WebRequest = Nothing
             Try
-                Dim request As WebRequest = CreateRequest(url)
+                request = CreateRequest(url)
                 If TypeOf request Is FtpWebRequest Then request.Method = WebRequestMethods.Ftp.DownloadFile
                 Using response As WebResponse = request.GetResponse()
                     If TypeOf response Is HttpWebResponse Then _responseCode = CType(response, HttpWebResponse).StatusCode
@@ -159,6 +160,8 @@ Namespace Inet
                 Return True
             Catch ex As Exception
                 If EH.Handler.IsCritical(ex) Then Throw
+                ' A failed request gives its connection back (Mono keeps it otherwise).
+                If request IsNot Nothing Then request.Abort()
                 Failed(ex)
                 ' A file is only removed when this download had begun to write it.
                 Try
@@ -245,6 +248,7 @@ Namespace Inet
 
         Private Function Post(ByVal url As Uri, ByVal fields As Specialized.NameValueCollection, ByVal files As Dictionary(Of String, String), ByVal names As Dictionary(Of String, String), ByVal user As String, ByVal password As String, ByVal preAuthenticate As Boolean, ByVal cookies As CookieContainer) As Boolean
             Log("Post", url.ToString())
+            Dim request As HttpWebRequest = Nothing
             Try
                 Dim boundary As String = "----------" & DateTime.Now.Ticks.ToString("x", CultureInfo.InvariantCulture)
                 Dim charSet As Encoding = Encoding.GetEncoding(Constants.CharSet)
@@ -268,7 +272,7 @@ Namespace Inet
                 Dim tail As Byte() = charSet.GetBytes("--" & boundary & "--" & ControlChars.CrLf)
                 body.Write(tail, 0, tail.Length)
 
-                Dim request As HttpWebRequest = CType(CreateRequest(url), HttpWebRequest)
+                request = CType(CreateRequest(url), HttpWebRequest)
                 request.Method = "POST"
                 request.ContentType = "multipart/form-data; boundary=" & boundary
                 request.ContentLength = body.Length
@@ -299,6 +303,7 @@ Namespace Inet
                 End Using
             Catch ex As Exception
                 If EH.Handler.IsCritical(ex) Then Throw
+                If request IsNot Nothing Then request.Abort()
                 Failed(ex)
                 Return False
             End Try
