@@ -105,6 +105,10 @@ Namespace Idep
       _bodyDone = False
       _closing = False
       _loopEnded = False
+      ' In use each session is a process of its own: connections that threads of an earlier
+      ' session in this process still hold (e.g. a download waiting on its closed window) must
+      ' not use up the two each server gets.
+      Net.ServicePointManager.DefaultConnectionLimit = 1000
       LoggedIn = False
       Environment.CurrentDirectory = BaseFolder
       ' The application settings are read once per process; each session has its own base folder.

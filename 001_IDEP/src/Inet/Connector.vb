@@ -138,9 +138,8 @@ Namespace Inet
             End If
             Dim complete As Boolean
             Dim written As Boolean
-            Dim request As WebRequest = Nothing
             Try
-                request = CreateRequest(url)
+                Dim request As WebRequest = CreateRequest(url)
                 If TypeOf request Is FtpWebRequest Then request.Method = WebRequestMethods.Ftp.DownloadFile
                 Using response As WebResponse = request.GetResponse()
                     If TypeOf response Is HttpWebResponse Then _responseCode = CType(response, HttpWebResponse).StatusCode
@@ -160,8 +159,6 @@ Namespace Inet
                 Return True
             Catch ex As Exception
                 If EH.Handler.IsCritical(ex) Then Throw
-                ' A failed request gives its connection back (Mono keeps it otherwise).
-                If request IsNot Nothing Then request.Abort()
                 Failed(ex)
                 ' A file is only removed when this download had begun to write it.
                 Try
@@ -248,7 +245,6 @@ Namespace Inet
 
         Private Function Post(ByVal url As Uri, ByVal fields As Specialized.NameValueCollection, ByVal files As Dictionary(Of String, String), ByVal names As Dictionary(Of String, String), ByVal user As String, ByVal password As String, ByVal preAuthenticate As Boolean, ByVal cookies As CookieContainer) As Boolean
             Log("Post", url.ToString())
-            Dim request As HttpWebRequest = Nothing
             Try
                 Dim boundary As String = "----------" & DateTime.Now.Ticks.ToString("x", CultureInfo.InvariantCulture)
                 Dim charSet As Encoding = Encoding.GetEncoding(Constants.CharSet)
@@ -272,7 +268,7 @@ Namespace Inet
                 Dim tail As Byte() = charSet.GetBytes("--" & boundary & "--" & ControlChars.CrLf)
                 body.Write(tail, 0, tail.Length)
 
-                request = CType(CreateRequest(url), HttpWebRequest)
+                Dim request As HttpWebRequest = CType(CreateRequest(url), HttpWebRequest)
                 request.Method = "POST"
                 request.ContentType = "multipart/form-data; boundary=" & boundary
                 request.ContentLength = body.Length
@@ -303,7 +299,6 @@ Namespace Inet
                 End Using
             Catch ex As Exception
                 If EH.Handler.IsCritical(ex) Then Throw
-                If request IsNot Nothing Then request.Abort()
                 Failed(ex)
                 Return False
             End Try
@@ -317,9 +312,6 @@ Namespace Inet
             request.Timeout = If(_quickMode, QuickTimeout, NormalTimeout)
             If TypeOf request Is HttpWebRequest Then
                 CType(request, HttpWebRequest).ReadWriteTimeout = If(_quickMode, QuickTimeout, NormalTimeout)
-                ' One connection per request: Mono waits out the whole time-out on a kept-alive
-                ' connection that an HTTP/1.0 server has already closed.
-                CType(request, HttpWebRequest).KeepAlive = False
             End If
             If TypeOf request Is FtpWebRequest Then
                 ' The user and password of "ftp://user:password@host/file".
