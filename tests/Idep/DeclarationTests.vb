@@ -13,7 +13,7 @@ Namespace Idep
         Sub()
           For Each id As String In ids
             File.Copy(Path.Combine(ms, "Templates", "psi.mdb"), Path.Combine(ms, "psi", id & ".mdb"))
-            Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Org " & id & "', '2', '2');")
+            Session.Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Org " & id & "', '2', '2');")
           Next
         End Sub
       ' local.mdb ships zipped: a first start inflates it and fills it from ms.xml. The declarants
@@ -30,21 +30,7 @@ Namespace Idep
     End Sub
 
     Private Shared Function Psi(ByVal s As Session, ByVal id As String, ByVal text As String) As String
-      Return Sql(Path.Combine(s.BaseFolder, "DK", "psi", id & ".mdb"), text)
-    End Function
-
-    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-      End Using
+      Return Session.Sql(Path.Combine(s.BaseFolder, "DK", "psi", id & ".mdb"), text)
     End Function
 
     Private Shared Sub Command(ByVal form As Form, ByVal key As String)
@@ -468,7 +454,7 @@ Namespace Idep
                 Command(list.View, "Archive")
                 Assert.Equal("1|-1" & vbLf & "2|0" & vbLf & "3|-1", Psi(s, "11111111", "SELECT ReturnNumber, IsArchived FROM ReturnHeaders ORDER BY 1;"))
                 Assert.Equal("2", Psi(s, "11111111", "SELECT ReturnNumber FROM ReturnLines;"))
-                Assert.Equal("1|84713000" & vbLf & "3|84714900", Sql(archive, "SELECT ReturnNumber, CN8Code FROM ReturnLines_11111111 ORDER BY 1;"))
+                Assert.Equal("1|84713000" & vbLf & "3|84714900", Session.Sql(archive, "SELECT ReturnNumber, CN8Code FROM ReturnLines_11111111 ORDER BY 1;"))
                 list.View.Close()
 
                 s.Menu("DeArchive")
@@ -481,7 +467,7 @@ Namespace Idep
 
                 File.Copy(archive, copy)
                 Command(archives.View, "AnalyseArchive")
-                Assert.Equal("A|D|I", Sql(Path.Combine(s.BaseFolder, "DK", "local.mdb"), "SELECT group_concat(Operation, '|') FROM (SELECT Operation FROM Archives ORDER BY TimeStamp);"))
+                Assert.Equal("A|D|I", Session.Sql(Path.Combine(s.BaseFolder, "DK", "local.mdb"), "SELECT group_concat(Operation, '|') FROM (SELECT Operation FROM Archives ORDER BY TimeStamp);"))
               End Sub)
         Assert.True(s.LoggedIn)
       End Using

@@ -4,8 +4,8 @@ Imports System.Runtime.CompilerServices
 Namespace Idep
 
   ''' <summary>
-  ''' Jobs 26-30: import formats, imports of lines into a declaration (text, Excel, Access, and a
-  ''' file read over http and ftp), the multi-declarant import, the master data imports and the
+  ''' Jobs 26-30: import formats, imports of lines into a declaration (text, Excel, Access, XML in
+  ''' BE, and a file read over ftp), the multi-declarant import, the master data imports and the
   ''' last import log. Test files are in tests/data/import.
   ''' </summary>
   Public Class ImportTests
@@ -27,49 +27,37 @@ Namespace Idep
       Next
     End Sub
 
-    ''' <summary>Runs SQL on a database file of the base folder (its engine is SQLite).</summary>
-    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-      End Using
+    ''' <summary>The member state whose folder the test works in.</summary>
+    Private _ms As String = "DK"
+
+    Private Function Local(ByVal s As Session) As String
+      Return Path.Combine(s.BaseFolder, _ms, "local.mdb")
     End Function
 
-    Private Shared Function Local(ByVal s As Session) As String
-      Return Path.Combine(s.BaseFolder, "DK", "local.mdb")
-    End Function
-
-    Private Shared Function PsiFile(ByVal s As Session, ByVal id As String) As String
-      Return Path.Combine(s.BaseFolder, "DK", "psi", id & ".mdb")
+    Private Function PsiFile(ByVal s As Session, ByVal id As String) As String
+      Return Path.Combine(s.BaseFolder, _ms, "psi", id & ".mdb")
     End Function
 
     ''' <summary>
     ''' Declarants as the declarant window stores them (they cannot be typed in here: the VAT
     ''' check refuses every number): a row in local.mdb and a database copied from the template.
     ''' </summary>
-    Private Shared Sub AddDeclarants(ByVal s As Session, ByVal ParamArray ids() As String)
-      Directory.CreateDirectory(Path.Combine(s.BaseFolder, "DK", "psi"))
+    Private Sub AddDeclarants(ByVal s As Session, ByVal ParamArray ids() As String)
+      Directory.CreateDirectory(Path.Combine(s.BaseFolder, _ms, "psi"))
       ' local.mdb ships zipped: inflated here (the zip dropped) as a first start does.
-      Dim zip As String = Path.Combine(s.BaseFolder, "DK", "local.mdb.zip")
-      If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, Path.Combine(s.BaseFolder, "DK")) Then File.Delete(zip)
+      Dim zip As String = Path.Combine(s.BaseFolder, _ms, "local.mdb.zip")
+      If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, Path.Combine(s.BaseFolder, _ms)) Then File.Delete(zip)
       For Each id As String In ids
-        File.Copy(Path.Combine(s.BaseFolder, "DK", "Templates", "psi.mdb"), PsiFile(s, id))
-        Sql(Local(s), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Declarant " & id & "', '2', '2');")
+        File.Copy(Path.Combine(s.BaseFolder, _ms, "Templates", "psi.mdb"), PsiFile(s, id))
+        Session.Sql(Local(s), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Declarant " & id & "', '2', '2');")
       Next
     End Sub
 
     ''' <summary>
     ''' An import definition as the formats window stores it. A field is "Name" (its order is its
-    ''' place in the list) or, for fixed-position files, "Name@start:length".
+    ''' place in the list) or "Name@start:length": in fixed-position files, else its column.
     ''' </summary>
-    Private Shared Sub AddDefinition(ByVal s As Session, ByVal name As String, ByVal type As String, ByVal fileType As String, ByVal file As String, ByVal delimiter As String, ByVal rowsToSkip As Integer, ByVal table As String, ByVal fields As String)
+    Private Sub AddDefinition(ByVal s As Session, ByVal name As String, ByVal type As String, ByVal fileType As String, ByVal file As String, ByVal delimiter As String, ByVal rowsToSkip As Integer, ByVal table As String, ByVal fields As String)
       Dim pathName As String = file
       If Not file.Contains("://") Then pathName = Path.Combine(s.BaseFolder, file)
       Dim text As String = String.Format("INSERT INTO ImportDefinitions (ImportName, ImportType, FileType, PathName, Delimiter, RowsToSkip, TableName, Description, ReturnPeriodFormat, ReturnFlowFormat) VALUES ('{0}', '{1}', '{2}', '{3}', '{4}', {5}, '{6}', '{0}', 'YYYYMM', 'A/D');", name, type, fileType, pathName, delimiter, rowsToSkip, table)
@@ -83,7 +71,7 @@ Namespace Idep
           text &= String.Format("INSERT INTO ImportFields VALUES ('{0}', '{1}', {2}, {3}, NULL);", name, parts(0), parts(1), parts(2))
         End If
       Next
-      Sql(Local(s), text)
+      Session.Sql(Local(s), text)
     End Sub
 
     Private Shared Function Field(ByVal f As Form, ByVal control As String) As Validation.AnyField
@@ -95,8 +83,8 @@ Namespace Idep
     End Sub
 
     ''' <summary>A declaration (return AA000001, arrivals of 2026-11) without lines.</summary>
-    Private Shared Sub AddHeader(ByVal s As Session, ByVal id As String)
-      Sql(PsiFile(s, id), "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, LineCount, LastItemNumber) VALUES (1, '202611', 'A', '1', '2', -1, 0, 0);")
+    Private Sub AddHeader(ByVal s As Session, ByVal id As String)
+      Session.Sql(PsiFile(s, id), "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, LineCount, LastItemNumber) VALUES (1, '202611', 'A', '1', '2', -1, 0, 0);")
     End Sub
 
     ''' <summary>A command of a list window's menu, clicked as the user does.</summary>
@@ -177,7 +165,7 @@ Namespace Idep
             f.OkButton.PerformClick()
           End Sub)
         Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
-                     Rows(Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'MY LINES' ORDER BY FieldOrder;")))
+                     Rows(Session.Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'MY LINES' ORDER BY FieldOrder;")))
       End Using
     End Sub
 
@@ -233,8 +221,8 @@ Namespace Idep
         Assert.Equal(1, _logs(0).SummaryLog(0).ErrorCount)
         Assert.Equal("XX", _logs(0).DetailsLog(0).ErrorValue)
         Assert.Equal(4, _logs(0).DetailsLog(0).ImportLineNumber)
-        Assert.Equal("1|87032110|DE|-1 2|84713000|SE|-1 3|84713000|XX|0", Rows(Sql(PsiFile(s, Psi), "SELECT LineNumber || '|' || CN8Code || '|' || PartnerCountry || '|' || IsValid FROM ReturnLines ORDER BY LineNumber;")))
-        Assert.Equal("3|22800", Sql(PsiFile(s, Psi), "SELECT LineCount || '|' || InvoiceTotal FROM ReturnHeaders;"))
+        Assert.Equal("1|87032110|DE|-1 2|84713000|SE|-1 3|84713000|XX|0", Rows(Session.Sql(PsiFile(s, Psi), "SELECT LineNumber || '|' || CN8Code || '|' || PartnerCountry || '|' || IsValid FROM ReturnLines ORDER BY LineNumber;")))
+        Assert.Equal("3|22800", Session.Sql(PsiFile(s, Psi), "SELECT LineCount || '|' || InvoiceTotal FROM ReturnHeaders;"))
         Assert.Equal("", Errors(s))
       End Using
     End Sub
@@ -257,8 +245,8 @@ Namespace Idep
             Next
           End Sub)
         Assert.Equal(New Integer() {2, 2, 2}, _logs.Select(Function(l) l.SummaryLog(0).LineCount).ToArray())
-        Assert.Equal("6", Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
-        Assert.Equal("87032110|1500|1|20000|DE", Sql(PsiFile(s, Psi), "SELECT CN8Code || '|' || NetMass || '|' || SupplementaryUnits || '|' || InvoiceValue || '|' || OriginCountry FROM ReturnLines WHERE LineNumber = 1;"))
+        Assert.Equal("6", Session.Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
+        Assert.Equal("87032110|1500|1|20000|DE", Session.Sql(PsiFile(s, Psi), "SELECT CN8Code || '|' || NetMass || '|' || SupplementaryUnits || '|' || InvoiceValue || '|' || OriginCountry FROM ReturnLines WHERE LineNumber = 1;"))
         Assert.Equal("", Errors(s))
       End Using
     End Sub
@@ -266,7 +254,8 @@ Namespace Idep
     ''' <summary>
     ''' The file downloaded over ftp (the server .ci/run starts). Over http (.ci/run's server on
     ''' 8082) the same import runs, but in the test process Mono's HttpWebRequest.GetResponse at
-    ''' times never sees the server's answer and the download fails after its 60 s time-out.
+    ''' times never returns though the whole answer has arrived, and the download fails after its
+    ''' 60 s time-out (the start's ExtraInfo download at times waits the same 60 s).
     ''' </summary>
     <Fact>
     Public Sub ImportsFileFromServer()
@@ -280,7 +269,36 @@ Namespace Idep
             s.Menu("ImportInCurrentDeclaration")
           End Sub)
         Assert.Equal(3, _logs.Single().SummaryLog(0).LineCount)
-        Assert.Equal("2", Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
+        Assert.Equal("2", Session.Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' In BE a template whose name holds XML reads an XML declaration file: it is first turned
+    ''' into tab-separated text (declarant, period, flow, then the line's columns), which the
+    ''' format's columns read; the lines land in the current declaration.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportsXmlFileInBelgium()
+      Using s As New Session()
+        s.Overlay("BE")
+        For Each other As String In {"DK", "SE", "PT"}
+          Directory.Delete(Path.Combine(s.BaseFolder, other), True)
+        Next
+        _ms = "BE"
+        AddDeclarants(s, "BE0123456789")
+        AddHeader(s, "BE0123456789")
+        Copy(s, "lines.xml")
+        AddDefinition(s, "XML", "Line", "Text", "lines.xml", "T", 1, "", "PartnerCountry@4:0,TransactionCodeA@5:0,GoodsCode@7:0,NetMass@8:0,SupplementaryUnits@9:0,InvoiceValue@10:0,TransportMode@11:0,OriginCountry@13:0")
+        Session.Sql(Local(s), "UPDATE ImportDefinitions SET IsTemplate = -1 WHERE ImportName = 'XML';")
+        s.Run(
+          Sub()
+            AnswerImports(s, "XML")
+            s.Menu("ImportInCurrentDeclaration")
+          End Sub)
+        Assert.Equal(2, _logs.Single().SummaryLog(0).LineCount)
+        Assert.Equal("1|87032110|DE|1500|-1 2|84713000|SE|20|-1", Rows(Session.Sql(PsiFile(s, "BE0123456789"), "SELECT LineNumber || '|' || CN8Code || '|' || PartnerCountry || '|' || NetMass || '|' || IsValid FROM ReturnLines ORDER BY LineNumber;")))
         Assert.Equal("", Errors(s))
       End Using
     End Sub
@@ -304,9 +322,11 @@ Namespace Idep
             details.OkButton.PerformClick()
           End Sub)
         Assert.Equal(1, _logs.Count)
-        Assert.Equal("1|A|202611|3", Sql(PsiFile(s, Psi), "SELECT ReturnNumber || '|' || ReturnFlow || '|' || ReturnPeriod || '|' || LineCount FROM ReturnHeaders;"))
+        Assert.Equal("1|A|202611|3", Session.Sql(PsiFile(s, Psi), "SELECT ReturnNumber || '|' || ReturnFlow || '|' || ReturnPeriod || '|' || LineCount FROM ReturnHeaders;"))
       End Using
     End Sub
+
+
 
     ' ---- job 28 --------------------------------------------------------------------------------
 
@@ -320,7 +340,7 @@ Namespace Idep
         AddDeclarants(s, Psi, Psi2)
         Copy(s, "multi.csv")
         AddDefinition(s, "MULTI", "MultiPsi", "Text", "multi.csv", ";", 1, "", "Declarant,ReturnPeriod,ReturnFlow," & LineFields)
-        Sql(Local(s), "UPDATE ImportDefinitions SET ReturnFlowFormat = 'AD' WHERE ImportName = 'MULTI';")
+        Session.Sql(Local(s), "UPDATE ImportDefinitions SET ReturnFlowFormat = 'AD' WHERE ImportName = 'MULTI';")
         s.Run(
           Sub()
             AnswerImports(s, "MULTI")
@@ -328,9 +348,9 @@ Namespace Idep
           End Sub)
         Assert.Equal(1, _logs.Count)
         Assert.Equal("99999999", _logs(0).DetailsLog.Single().ErrorValue)
-        Assert.Equal("202610|D|1 202611|A|2", Rows(Sql(PsiFile(s, Psi), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders ORDER BY ReturnPeriod;")))
-        Assert.Equal("202611|A|1", Sql(PsiFile(s, Psi2), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders;"))
-        Assert.Equal("3", Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines;"))
+        Assert.Equal("202610|D|1 202611|A|2", Rows(Session.Sql(PsiFile(s, Psi), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders ORDER BY ReturnPeriod;")))
+        Assert.Equal("202611|A|1", Session.Sql(PsiFile(s, Psi2), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders;"))
+        Assert.Equal("3", Session.Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines;"))
         Assert.Equal("", Errors(s))
       End Using
     End Sub
@@ -357,10 +377,10 @@ Namespace Idep
             s.Menu("ImportPartnerVats")
           End Sub)
         Assert.Equal(3, _logs.Count)
-        Assert.Equal("HORSE|01012100 LAPTOP|84713000", Rows(Sql(PsiFile(s, Psi), "SELECT PsiGoodsCode || '|' || CN8Code FROM PsiGoodsCodes ORDER BY PsiGoodsCode;")))
-        Assert.Equal("SEK|0.65 USD|6.9", Rows(Sql(Local(s), "SELECT CurrencyCode || '|' || ExchangeRate FROM ExchangeRates WHERE CurrencyCode IN ('USD', 'SEK') ORDER BY CurrencyCode;")))
+        Assert.Equal("HORSE|01012100 LAPTOP|84713000", Rows(Session.Sql(PsiFile(s, Psi), "SELECT PsiGoodsCode || '|' || CN8Code FROM PsiGoodsCodes ORDER BY PsiGoodsCode;")))
+        Assert.Equal("SEK|0.65 USD|6.9", Rows(Session.Sql(Local(s), "SELECT CurrencyCode || '|' || ExchangeRate FROM ExchangeRates WHERE CurrencyCode IN ('USD', 'SEK') ORDER BY CurrencyCode;")))
         Assert.Equal("abc", _logs(1).DetailsLog.Single().ErrorValue)
-        Assert.Equal("DE123456789 SE123456789001", Rows(Sql(PsiFile(s, Psi), "SELECT PartnerVat FROM PsiPartners WHERE PartnerVat LIKE 'DE%' OR PartnerVat LIKE 'SE%' ORDER BY PartnerVat;")))
+        Assert.Equal("DE123456789 SE123456789001", Rows(Session.Sql(PsiFile(s, Psi), "SELECT PartnerVat FROM PsiPartners WHERE PartnerVat LIKE 'DE%' OR PartnerVat LIKE 'SE%' ORDER BY PartnerVat;")))
         Assert.Equal("", Errors(s))
       End Using
     End Sub

@@ -21,24 +21,10 @@ Namespace Idep
       ' local.mdb ships zipped: inflated here (the zip dropped) as a first start does.
       Dim zip As String = Path.Combine(ms, "local.mdb.zip")
       If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, ms) Then File.Delete(zip)
-      Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch, LastReturnNumber) VALUES ('" & id & "', 'Org " & id & "', '2', '2', 1);")
-      Sql(Path.Combine(ms, "psi", id & ".mdb"), "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, LastItemNumber, LineCount) VALUES (1, '" & period & "', 'A', '1', '2', 1, 1);" &
+      Session.Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch, LastReturnNumber) VALUES ('" & id & "', 'Org " & id & "', '2', '2', 1);")
+      Session.Sql(Path.Combine(ms, "psi", id & ".mdb"), "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, LastItemNumber, LineCount) VALUES (1, '" & period & "', 'A', '1', '2', 1, 1);" &
           "INSERT INTO ReturnLines (ReturnNumber, LineNumber, AggregatedLineNumber, IsValid, PartnerCountry, CN8Code, NetMass, InvoiceValue, StatisticalValue) VALUES (1, 1, 1, -1, 'DE', '01012100', 100, 5000, 5000);")
     End Sub
-
-    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-      End Using
-    End Function
 
     ''' <summary>
     ''' The file and folder dialogs: the user types the next name and clicks Save or Open, or picks
@@ -138,7 +124,7 @@ Namespace Idep
           Sub()
             s.Answers.Enqueue(DialogResult.Yes)
             s.Menu("Backup")
-            Sql(psi, "DELETE FROM ReturnLines; DELETE FROM ReturnHeaders;")
+            Session.Sql(psi, "DELETE FROM ReturnLines; DELETE FROM ReturnHeaders;")
             s.Menu("Restore")
             Dim restore As Global.IDEP.Actors.RestoreListActor = s.ListActor(Of Global.IDEP.Actors.RestoreListActor)()
             Dim grid As Gui.Grid.ListGrid = CType(restore.View, ViewX.ListForm).Grid
@@ -147,7 +133,7 @@ Namespace Idep
             s.Answers.Enqueue(DialogResult.Yes)
             Command(restore.View, "RestoreSelected")
             Assert.Contains("before.pritalor", s.Messages.Last())
-            Assert.Equal("1|1", Sql(psi, "SELECT count(*) FROM ReturnHeaders; SELECT count(*) FROM ReturnLines;").Replace(vbLf, "|"))
+            Assert.Equal("1|1", Session.Sql(psi, "SELECT count(*) FROM ReturnHeaders; SELECT count(*) FROM ReturnLines;").Replace(vbLf, "|"))
             Assert.Equal("11111111", PsiContext.CurrentId)
             Assert.Contains("Restore", File.ReadAllText(Path.Combine(s.BaseFolder, "DK", "Maintenance.xml")))
           End Sub)
@@ -179,8 +165,8 @@ Namespace Idep
                   Next
                 End Sub)
           Assert.True(s.LoggedIn)
-          Assert.Equal("11111111|22222222", Sql(Path.Combine(ms, "local.mdb"), "SELECT Declarant FROM Declarants ORDER BY 1;").Replace(vbLf, "|"))
-          Assert.Equal("1|1", Sql(Path.Combine(ms, "psi", "22222222.mdb"), "SELECT count(*) FROM ReturnHeaders; SELECT count(*) FROM ReturnLines;").Replace(vbLf, "|"))
+          Assert.Equal("11111111|22222222", Session.Sql(Path.Combine(ms, "local.mdb"), "SELECT Declarant FROM Declarants ORDER BY 1;").Replace(vbLf, "|"))
+          Assert.Equal("1|1", Session.Sql(Path.Combine(ms, "psi", "22222222.mdb"), "SELECT count(*) FROM ReturnHeaders; SELECT count(*) FROM ReturnLines;").Replace(vbLf, "|"))
         End Using
       Next
     End Sub
@@ -205,9 +191,9 @@ Namespace Idep
                 s.Answers.Enqueue(DialogResult.No)
                 s.Menu("Download")
                 Assert.True(OverallContext.CcDeclarants.Contains("33333333"))
-                Assert.Equal(Date.Today.Year & "01|" & Date.Today.Year & "03", Sql(Path.Combine(ms, "psi", "11111111.mdb"), "SELECT ReturnPeriod FROM ReturnHeaders ORDER BY ReturnNumber;").Replace(vbLf, "|"))
-                Assert.Equal("2|2", Sql(Path.Combine(ms, "psi", "11111111.mdb"), "SELECT max(ReturnNumber) FROM ReturnHeaders; SELECT count(*) FROM ReturnLines;").Replace(vbLf, "|"))
-                Assert.Equal("1", Sql(Path.Combine(ms, "psi", "33333333.mdb"), "SELECT count(*) FROM ReturnHeaders;"))
+                Assert.Equal(Date.Today.Year & "01|" & Date.Today.Year & "03", Session.Sql(Path.Combine(ms, "psi", "11111111.mdb"), "SELECT ReturnPeriod FROM ReturnHeaders ORDER BY ReturnNumber;").Replace(vbLf, "|"))
+                Assert.Equal("2|2", Session.Sql(Path.Combine(ms, "psi", "11111111.mdb"), "SELECT max(ReturnNumber) FROM ReturnHeaders; SELECT count(*) FROM ReturnLines;").Replace(vbLf, "|"))
+                Assert.Equal("1", Session.Sql(Path.Combine(ms, "psi", "33333333.mdb"), "SELECT count(*) FROM ReturnHeaders;"))
                 Assert.Contains("Download complete", s.Messages.First(Function(m) m.Contains("33333333*")))
                 Dim log As String = File.ReadAllText(Path.Combine(ms, "log", "DownloadLog.txt"))
                 Assert.Contains("33333333", log)

@@ -34,18 +34,9 @@ Namespace Idep
       Return Path.Combine(folder, "psi", Psi & ".mdb")
     End Function
 
+    ''' <summary>Session.Sql with the output's rows on one line.</summary>
     Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim().Replace(vbLf, " ")
-      End Using
+      Return Session.Sql(file, text).Replace(vbLf, " ")
     End Function
 
     ''' <summary>Clicks a command of a window (its context menu), as the user does.</summary>
@@ -170,7 +161,6 @@ Namespace Idep
       End Using
     End Sub
 
-
     ''' <summary>
     ''' The file dialogs: the user types the next name and clicks Save; other modal windows of
     ''' the program (not a file dialog) are cancelled. With browse, the user first opens the
@@ -278,8 +268,6 @@ Namespace Idep
       End Using
     End Sub
 
-
-
     ' Job 33: PSI lists > Line models: a dispatch model with its goods code is saved (incomplete
     ' models may be kept); its name is taken for that flow, another is saved. Min/max ranges: one range per goods
     ' code, a second range for the same code refused.
@@ -321,7 +309,6 @@ Namespace Idep
               End Sub)
       End Using
     End Sub
-
 
     ' Job 34 (SE, where statistical values apply): PSI lists > Net mass factors and Statistical
     ' formulas: a factor and a formula (an expression of the invoice value A) are saved, a formula
@@ -379,7 +366,6 @@ Namespace Idep
       End Using
     End Sub
 
-
     ' Job 36 (DK with ETS: the DK-ETS variant's ms.xml): Export > Country codes and Transaction
     ' codes write this year's code lists for ERP systems, as XML or as text, but not into the
     ' program's own folder.
@@ -406,7 +392,6 @@ Namespace Idep
         Assert.Equal(2, s.Messages.Where(Function(m) m.Contains(folder)).Count())
       End Using
     End Sub
-
 
     ' Job 32: PSI lists > PSI partners (DK: the partner VAT number applies). The VAT component
     ' can't load here, so a new partner's VAT number checks invalid and is refused; partners the

@@ -154,16 +154,25 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' System > Admin parameters, as the super user opens it: OK and Cancel show in the button
-    ''' strip; an output folder that names a file is refused (OK disabled); a new workstation code
-    ''' with a real folder is saved in local.mdb's settings.
+    ''' System > Admin parameters, as the super user opens it. Cancel: the workstation code the
+    ''' first start corrects is a pending change, so the user confirms the cancel; nothing is saved
+    ''' and the main menu keeps its commands. Then OK and Cancel show in the button strip; an
+    ''' output folder that names a file is refused (OK disabled); a new workstation code with a
+    ''' real folder is saved in local.mdb's settings; the session ends normally.
     ''' </summary>
     <Fact>
     Public Sub AdminParametersSaveAndRefuse()
-      Dim shown, refused, accepted As Boolean
+      Dim shown, refused, accepted, cancelled As Boolean
       Dim saved As Object = Nothing
+      Dim opened As Integer
       Using s As New Session()
         s.OnDialog(Of Global.IDEP.Views.AdminParameters)(Sub(d)
+                                                           opened += 1
+                                                           If opened = 1 Then
+                                                             s.Answers.Enqueue(DialogResult.Yes)
+                                                             DirectCast(d.CancelButton, IButtonControl).PerformClick()
+                                                             Return
+                                                           End If
                                                            Dim ok As Control = d.OkButton
                                                            Dim cancel As Control = DirectCast(d.CancelButton, Control)
                                                            shown = ok.Visible AndAlso ok.Top >= 0 AndAlso ok.Bottom <= ok.Parent.ClientSize.Height AndAlso cancel.Top >= 0 AndAlso cancel.Bottom <= cancel.Parent.ClientSize.Height
@@ -177,14 +186,20 @@ Namespace Idep
                                                            accepted = ok.Enabled
                                                            DirectCast(ok, IButtonControl).PerformClick()
                                                          End Sub)
-        s.Run(Sub()
-                s.Menu("AdminParameters")
-                Dim cmd As New PritalorCommand()
-                cmd.Connection = OverallContext.Connection
-                cmd.CommandText = "SELECT SettingValue FROM LocalSettings WHERE SettingName='Workstation'"
-                saved = cmd.ExecuteScalar()
-              End Sub)
+        Assert.Equal(1, s.Run(Sub()
+                                Dim cmd As New PritalorCommand()
+                                cmd.Connection = OverallContext.Connection
+                                cmd.CommandText = "SELECT SettingValue FROM LocalSettings WHERE SettingName='Workstation'"
+                                Dim before As Object = cmd.ExecuteScalar()
+                                Dim commands As Integer = s.Mdi.Menu.MenuItems.Count
+                                s.Menu("AdminParameters")
+                                cancelled = s.Messages.Any(Function(m) m.Contains("Confirm cancel")) AndAlso Equals(before, cmd.ExecuteScalar()) AndAlso
+                                            s.Mdi.Menu.MenuItems.Count = commands AndAlso s.MenuEnabled("AdminParameters")
+                                s.Menu("AdminParameters")
+                                saved = cmd.ExecuteScalar()
+                              End Sub))
       End Using
+      Assert.True(cancelled, "Cancel: no confirmation, a save or a changed main menu")
       Assert.True(shown, "OK or Cancel lies outside the button strip")
       Assert.True(refused, "a file was taken as the output folder")
       Assert.True(accepted)
@@ -194,7 +209,7 @@ Namespace Idep
     ''' <summary>
     ''' Main > Report, each kind the window offers for DK, on declaration 1 (June, arrivals: line 1
     ''' 84713000 from DE, line 2 01012100 from SE): the report is previewed and printed, and its
-    ''' pages hold the rows of that kind and selection only.
+    ''' pages hold the rows of that kind and selection only, under their column captions.
     ''' </summary>
     <Fact>
     Public Sub ReportsPrintEachKind()
@@ -246,6 +261,9 @@ Namespace Idep
         Assert.True(Text.RegularExpressions.Regex.IsMatch(pages, rows(i, 1)), rows(i, 0) & " lacks its row: " & pages)
         Assert.DoesNotContain(rows(i, 2), pages)
       Next
+      ' Captions too wide for their columns are printed turned a quarter (vertical).
+      Assert.Contains("Net mass", printed("Cn8Code"))
+      Assert.Contains("Declarant reference", printed("TransactionsByPartner"))
     End Sub
 
     ''' <summary>

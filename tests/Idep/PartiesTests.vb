@@ -20,27 +20,12 @@ Namespace Idep
       If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, ms) Then File.Delete(zip)
       For Each id As String In ids
         File.Copy(Path.Combine(ms, "Templates", "psi.mdb"), PsiFile(s, id))
-        Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Org " & id & "', '2', '2');")
+        Session.Sql(Path.Combine(ms, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & id & "', 'Org " & id & "', '2', '2');")
       Next
     End Sub
 
     Private Shared Function PsiFile(ByVal s As Session, ByVal id As String) As String
       Return Path.Combine(s.BaseFolder, "DK", "psi", id & ".mdb")
-    End Function
-
-    ''' <summary>Runs SQL on a database file with the sqlite3 command; returns its output.</summary>
-    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-      End Using
     End Function
 
     ''' <summary>Clicks a command of a window (its context menu), as the user does.</summary>
@@ -194,7 +179,7 @@ Namespace Idep
                 Assert.Equal("22222222", PsiContext.CurrentId)
               End Sub)
         Assert.True(s.LoggedIn)
-        Assert.Equal("22222222", Sql(Path.Combine(s.BaseFolder, "DK", "local.mdb"), "SELECT Declarant FROM Declarants;"))
+        Assert.Equal("22222222", Session.Sql(Path.Combine(s.BaseFolder, "DK", "local.mdb"), "SELECT Declarant FROM Declarants;"))
       End Using
     End Sub
 
@@ -204,9 +189,9 @@ Namespace Idep
     Public Sub CopyMasterData()
       Using s As New Session()
         AddDeclarants(s, "11111111", "22222222")
-        Sql(PsiFile(s, "11111111"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code, GoodsDescription) VALUES (-1, 'G1', '01012100', 'source one'), (-1, 'G2', '04011010', 'source two');" &
+        Session.Sql(PsiFile(s, "11111111"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code, GoodsDescription) VALUES (-1, 'G1', '01012100', 'source one'), (-1, 'G2', '04011010', 'source two');" &
             "INSERT INTO NetMassFactors (IsValid, FactorName, UnitQualifier, Factor) VALUES (-1, 'F1', 'NAR', 2.5);")
-        Sql(PsiFile(s, "22222222"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code, GoodsDescription) VALUES (-1, 'G1', '01012100', 'target one');")
+        Session.Sql(PsiFile(s, "22222222"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code, GoodsDescription) VALUES (-1, 'G1', '01012100', 'target one');")
         Dim discard As New Queue(Of Boolean)({False, True})
         Dim noTable As New List(Of Boolean)
         s.OnDialog(Of Global.IDEP.Views.PsiCopy)(
@@ -227,11 +212,11 @@ Namespace Idep
                 s.Mdi.SwitchPsi("22222222")
                 s.Menu("PsiCopy")
                 Dim target As String = PsiFile(s, "22222222")
-                Assert.Equal("G1|target one" & vbLf & "G2|source two", Sql(target, "SELECT PsiGoodsCode, GoodsDescription FROM PsiGoodsCodes ORDER BY 1;"))
-                Assert.Equal("F1|2.5", Sql(target, "SELECT FactorName, Factor FROM NetMassFactors;"))
+                Assert.Equal("G1|target one" & vbLf & "G2|source two", Session.Sql(target, "SELECT PsiGoodsCode, GoodsDescription FROM PsiGoodsCodes ORDER BY 1;"))
+                Assert.Equal("F1|2.5", Session.Sql(target, "SELECT FactorName, Factor FROM NetMassFactors;"))
                 s.Menu("PsiCopy")
-                Assert.Equal("G1|source one" & vbLf & "G2|source two", Sql(target, "SELECT PsiGoodsCode, GoodsDescription FROM PsiGoodsCodes ORDER BY 1;"))
-                Assert.Equal("F1|2.5", Sql(target, "SELECT FactorName, Factor FROM NetMassFactors;"))
+                Assert.Equal("G1|source one" & vbLf & "G2|source two", Session.Sql(target, "SELECT PsiGoodsCode, GoodsDescription FROM PsiGoodsCodes ORDER BY 1;"))
+                Assert.Equal("F1|2.5", Session.Sql(target, "SELECT FactorName, Factor FROM NetMassFactors;"))
                 Assert.Equal({False, False}, noTable)
                 Assert.All(s.Messages, Sub(m) Assert.Contains("Proceed", m))
               End Sub)

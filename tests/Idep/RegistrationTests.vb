@@ -13,19 +13,9 @@ Namespace Idep
 
     ''' <summary>Leaves only member state ms in the base folder (BE comes from Variants/BE).</summary>
     Private Shared Sub OnlyMemberState(ByVal s As Session, ByVal ms As String)
-      If ms = "BE" Then CopyFolder(Path.Combine(s.BaseFolder, "Variants", "BE"), s.BaseFolder)
+      If ms = "BE" Then s.Overlay("BE")
       For Each other As String In {"DK", "SE", "PT", "BE"}
         If other <> ms AndAlso Directory.Exists(Path.Combine(s.BaseFolder, other)) Then Directory.Delete(Path.Combine(s.BaseFolder, other), True)
-      Next
-    End Sub
-
-    Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
-      Directory.CreateDirectory(target)
-      For Each f As String In Directory.GetFiles(from)
-        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
-      Next
-      For Each d As String In Directory.GetDirectories(from)
-        CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
       Next
     End Sub
 

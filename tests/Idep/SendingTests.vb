@@ -17,7 +17,7 @@ Namespace Idep
     ''' copied over the base folder first.
     ''' </summary>
     Private Shared Function Prepare(ByVal s As Session, ByVal ms As String, Optional ByVal overlay As String = Nothing) As String
-      If overlay IsNot Nothing Then CopyFolder(Path.Combine(s.BaseFolder, "Variants", overlay), s.BaseFolder)
+      If overlay IsNot Nothing Then s.Overlay(overlay)
       ' The login offers every member-state folder; the one under test is the only one left.
       For Each other As String In New String() {"DK", "SE", "PT", "BE"}
         If other <> ms AndAlso Directory.Exists(Path.Combine(s.BaseFolder, other)) Then Directory.Delete(Path.Combine(s.BaseFolder, other), True)
@@ -40,38 +40,13 @@ Namespace Idep
       If Not File.Exists(database) Then
         Directory.CreateDirectory(Path.Combine(folder, "psi"))
         File.Copy(Path.Combine(folder, "Templates", "psi.mdb"), database)
-        Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, ContactPerson, ContactEmail, Recipient, CategoryArrival, CategoryDispatch, AgreementId, AuthenticationCode, SequenceNumber) VALUES ('" & psi & "', 'Sender Ltd', 'Jens', 'jens@127.0.0.1', '" & Path.GetFileName(folder) & "-CC', '2', '2', 'AG1', 'PW1', 1);")
+        Session.Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, ContactPerson, ContactEmail, Recipient, CategoryArrival, CategoryDispatch, AgreementId, AuthenticationCode, SequenceNumber) VALUES ('" & psi & "', 'Sender Ltd', 'Jens', 'jens@127.0.0.1', '" & Path.GetFileName(folder) & "-CC', '2', '2', 'AG1', 'PW1', 1);")
       End If
       Dim period As String = Date.Today.Year & month.ToString("00")
-      Sql(database, "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (" & number & ", '" & period & "', 'A', '1', '2', -1, -1, -1, 'A', 1, 1, 1, 100, 5000, 5000, 10);" & _
+      Session.Sql(database, "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (" & number & ", '" & period & "', 'A', '1', '2', -1, -1, -1, 'A', 1, 1, 1, 100, 5000, 5000, 10);" & _
           "INSERT INTO ReturnLines (ReturnNumber, LineNumber, AggregatedLineNumber, IsValid, PartnerCountry, OriginCountry, TransactionCodeA, TransportMode, CN8Code, SupplementaryUnits, NetMass, InvoiceValue, StatisticalValue, GoodsDescription, PartnerVat) VALUES (" & number & ", 1, 1, -1, 'DE', 'DE', '1', '3', '01012100', 10, 100, 5000, 5000, 'Horses', 'DE123456789');" & _
           "INSERT INTO AggregatedLines SELECT * FROM ReturnLines WHERE ReturnNumber=" & number & ";")
     End Sub
-
-    Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
-      Directory.CreateDirectory(target)
-      For Each f As String In Directory.GetFiles(from)
-        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
-      Next
-      For Each d As String In Directory.GetDirectories(from)
-        CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
-      Next
-    End Sub
-
-    ''' <summary>Runs SQL on a database file (SQLite inside) with the sqlite3 tool; gives its output.</summary>
-    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-      End Using
-    End Function
 
     ''' <summary>File > Official output: the user picks the media (its option's name) and clicks OK.</summary>
     Private Shared Sub OfficialOutput(ByVal s As Session, ByVal media As String)
@@ -99,7 +74,7 @@ Namespace Idep
     End Sub
 
     Private Shared Function IsSent(ByVal folder As String, Optional ByVal psi As String = Psi) As String
-      Return Sql(Path.Combine(folder, "psi", psi & ".mdb"), "SELECT group_concat(IsSent) FROM ReturnHeaders;")
+      Return Session.Sql(Path.Combine(folder, "psi", psi & ".mdb"), "SELECT group_concat(IsSent) FROM ReturnHeaders;")
     End Function
 
     Private Shared Function Newest(ByVal folder As String, ByVal pattern As String) As String
@@ -118,7 +93,7 @@ Namespace Idep
         Assert.Contains("<PSIId>12345678</PSIId>", xml)
         Assert.Contains("<CN8Code>01012100</CN8Code>", xml)
         Assert.Equal("-1", IsSent(folder))
-        Assert.Equal("NAEmail|-1|" & Path.GetFileName(sent), Sql(Path.Combine(folder, "local.mdb"), "SELECT Mnemonic, IsCorrect, Filename FROM EdiLog;"))
+        Assert.Equal("NAEmail|-1|" & Path.GetFileName(sent), Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT Mnemonic, IsCorrect, Filename FROM EdiLog;"))
       End Using
     End Sub
 
@@ -159,7 +134,7 @@ Namespace Idep
         Assert.True(File.GetLastWriteTime(received) >= since, received)
         Assert.Contains("12345678", File.ReadAllText(received))
         Assert.Equal("-1", IsSent(folder))
-        Assert.Equal("-1", Sql(Path.Combine(folder, "local.mdb"), "SELECT IsCorrect FROM EdiLog;"))
+        Assert.Equal("-1", Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT IsCorrect FROM EdiLog;"))
       End Using
     End Sub
 
@@ -210,7 +185,7 @@ Namespace Idep
         Dim folder As String = Prepare(s, "BE", "BE")
         Dim ms As String = Path.Combine(folder, "ms.xml")
         File.WriteAllText(ms, File.ReadAllText(ms).Replace("<MS N=""RoutingAddressUse"" V=""C""/>", "<MS N=""RoutingAddressUse"" V=""P""/>"))
-        Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO LocalSettings (SettingName, SettingValue, SequenceNumber) VALUES ('ReverseRoutingAddress', 'SENDER01', 1);")
+        Session.Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO LocalSettings (SettingName, SettingValue, SequenceNumber) VALUES ('ReverseRoutingAddress', 'SENDER01', 1);")
         s.Run(Sub() OfficialOutput(s, "optEmail"))
         Dim sent As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "*.EDI")
         Assert.NotNull(sent)
@@ -229,7 +204,7 @@ Namespace Idep
     Public Sub DkEtsWritesTheViesListForSkat()
       Using s As New Session()
         Dim folder As String = Prepare(s, "DK", "DK-ETS")
-        Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "UPDATE ReturnHeaders SET ReturnCategory='F';")
+        Session.Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "UPDATE ReturnHeaders SET ReturnCategory='F';")
         s.Run(Sub() OfficialOutput(s, "optEmail"))
         Dim sent As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "SKAT_*.dat")
         Assert.NotNull(sent)
@@ -265,7 +240,7 @@ Namespace Idep
         Assert.Equal({"user=AG1", "password=PW1"}, File.ReadAllLines(received & ".fields"))
         Assert.Equal("-1", IsSent(folder))
         ' The log keeps the ticket the server answered (ticket * 100 + the message's number).
-        Assert.True(CInt(Sql(Path.Combine(folder, "local.mdb"), "SELECT MessageNumber FROM SentMessages;")) > 100)
+        Assert.True(CInt(Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT MessageNumber FROM SentMessages;")) > 100)
       End Using
     End Sub
 
@@ -371,7 +346,7 @@ Namespace Idep
         Assert.True(sent IsNot Nothing, String.Join(" / ", s.Dialogs.Concat(s.Messages)))
         Assert.Contains("<PSIId>12345678</PSIId>", File.ReadAllText(sent))
         Assert.Equal("-1", IsSent(folder))
-        Assert.Equal("Mapi|-1", Sql(Path.Combine(folder, "local.mdb"), "SELECT Mnemonic, IsCorrect FROM EdiLog;"))
+        Assert.Equal("Mapi|-1", Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT Mnemonic, IsCorrect FROM EdiLog;"))
       End Using
     End Sub
 

@@ -53,6 +53,7 @@ Namespace Idep
     Private _started As DateTime
     Private _readySince As DateTime = DateTime.MaxValue
     Private _failure As Exception
+    Private _notReady As String
 
     Public Sub New(<CallerFilePath> Optional ByVal source As String = Nothing)
       BaseFolder = Path.Combine(Path.GetTempPath(), "idep_" & Guid.NewGuid().ToString("N"))
@@ -71,11 +72,16 @@ Namespace Idep
     Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
       Directory.CreateDirectory(target)
       For Each f As String In Directory.GetFiles(from)
-        File.Copy(f, Path.Combine(target, Path.GetFileName(f)))
+        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
       Next
       For Each d As String In Directory.GetDirectories(from)
         CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
       Next
+    End Sub
+
+    ''' <summary>Copies the base folder's Variants/name over the base folder (a member state's other settings).</summary>
+    Public Sub Overlay(ByVal name As String)
+      CopyFolder(Path.Combine(BaseFolder, "Variants", name), BaseFolder)
     End Sub
 
     ''' <summary>The main window while the session runs.</summary>
@@ -105,6 +111,7 @@ Namespace Idep
       _bodyDone = False
       _closing = False
       _loopEnded = False
+      _notReady = Nothing
       ' In use each session is a process of its own: connections that threads of an earlier
       ' session in this process still hold (e.g. a download waiting on its closed window) must
       ' not use up the two each server gets.
@@ -122,6 +129,7 @@ Namespace Idep
       End Using
       If _failure IsNot Nothing Then Throw New Exception("The test body failed: " & _failure.Message, _failure)
       If _bodyStarted AndAlso Not _bodyDone Then Throw New TimeoutException("The session was stopped after " & TimeoutSeconds & " s")
+      If _notReady IsNot Nothing Then Throw New TimeoutException("The main window was not ready after " & TimeoutSeconds & " s; open: " & _notReady)
       Return ExitCode
     End Function
 
@@ -130,13 +138,24 @@ Namespace Idep
     End Function
 
     Private Sub Watch(ByVal sender As Object, ByVal e As EventArgs)
-      For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-        If f.Modal AndAlso f.IsHandleCreated AndAlso Not _seen.Contains(f) Then
-          _seen.Add(f)
-          ' Handled from the form's own message loop (message boxes of start-up threads run on
-          ' their thread), and outside this tick, so a handler may open further dialogs.
-          f.BeginInvoke(New MethodInvoker(Sub() Answer(f)))
-        End If
+      Dim forms As Form()
+      Try
+        forms = Application.OpenForms.Cast(Of Form)().ToArray()
+      Catch ex As InvalidOperationException
+        Return ' another thread opened or closed a form meanwhile: next tick
+      End Try
+      For Each f As Form In forms
+        If Not f.Modal OrElse Not f.IsHandleCreated OrElse f.IsDisposed Then Continue For
+        Try
+          If Not _seen.Contains(f) Then
+            _seen.Add(f)
+            ' Handled from the form's own message loop (message boxes of start-up threads run on
+            ' their thread), and outside this tick, so a handler may open further dialogs.
+            f.BeginInvoke(New MethodInvoker(Sub() Answer(f)))
+          End If
+        Catch ex As InvalidOperationException
+          ' closed meanwhile
+        End Try
       Next
       Dim window As Global.IDEP.Screens.Mdi = Mdi
       If window IsNot Nothing AndAlso window.IsDisposed Then
@@ -163,6 +182,7 @@ Namespace Idep
         _closeAsked = DateTime.Now
         window.BeginInvoke(New MethodInvoker(Sub() window.ExitInvoke(Nothing)))
       ElseIf (_closing AndAlso DateTime.Now > _closeAsked.AddSeconds(20)) OrElse DateTime.Now > _started.AddSeconds(TimeoutSeconds) Then
+        If Not _bodyStarted AndAlso _notReady Is Nothing Then _notReady = String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & "|" & f.Text))
         _closing = True
         _closeAsked = DateTime.Now
         Application.ExitThread()
@@ -228,8 +248,15 @@ Namespace Idep
       Dim text As String = String.Join(" ", Controls(Of Label)(f).Select(Function(l) l.Text))
       Dim monoText As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
       If monoText IsNot Nothing Then text = CStr(monoText.GetValue(f))
-      Messages.Add(f.Text & "|" & text)
       Dim buttons As List(Of Button) = Controls(Of Button)(f)
+      If buttons.Count > 0 AndAlso Not buttons(0).CanSelect Then
+        ' A box that can't be clicked yet (disabled while another thread's box shows) is answered
+        ' once it can.
+        Threading.Thread.Sleep(50)
+        f.BeginInvoke(New MethodInvoker(Sub() Answer(f)))
+        Return
+      End If
+      Messages.Add(f.Text & "|" & text)
       Dim choice As Button = TryCast(f.AcceptButton, Button)
       ' While the harness exits, confirmations take the first button (Yes / OK).
       If _closing AndAlso buttons.Count > 0 Then choice = buttons(0)
@@ -371,6 +398,21 @@ Namespace Idep
         Threading.Thread.Sleep(20)
       End While
       Return True
+    End Function
+
+    ''' <summary>Runs SQL on a database file with the sqlite3 command; returns its output.</summary>
+    Public Shared Function Sql(ByVal file As String, ByVal text As String) As String
+      Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
+      info.UseShellExecute = False
+      info.RedirectStandardInput = True
+      info.RedirectStandardOutput = True
+      Using p As Diagnostics.Process = Diagnostics.Process.Start(info)
+        p.StandardInput.Write(text)
+        p.StandardInput.Close()
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim()
+      End Using
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -17,7 +17,7 @@ Namespace Idep
     ''' declarant 12345678 and its empty database.
     ''' </summary>
     Private Shared Function Prepare(ByVal s As Session, ByVal ms As String, Optional ByVal overlay As String = Nothing) As String
-      If overlay IsNot Nothing Then CopyFolder(Path.Combine(s.BaseFolder, "Variants", overlay), s.BaseFolder)
+      If overlay IsNot Nothing Then s.Overlay(overlay)
       For Each other As String In New String() {"DK", "SE", "PT", "BE", "LU"}
         If other <> ms AndAlso Directory.Exists(Path.Combine(s.BaseFolder, other)) Then Directory.Delete(Path.Combine(s.BaseFolder, other), True)
       Next
@@ -27,32 +27,8 @@ Namespace Idep
       ' local.mdb ships zipped: inflated here (the zip dropped) as a first start does.
       Dim zip As String = Path.Combine(folder, "local.mdb.zip")
       If File.Exists(zip) AndAlso Compression.Utility.Inflate(zip, folder) Then File.Delete(zip)
-      Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & Psi & "', 'Org', '2', '2');")
+      Session.Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('" & Psi & "', 'Org', '2', '2');")
       Return folder
-    End Function
-
-    Private Shared Sub CopyFolder(ByVal from As String, ByVal target As String)
-      Directory.CreateDirectory(target)
-      For Each f As String In Directory.GetFiles(from)
-        File.Copy(f, Path.Combine(target, Path.GetFileName(f)), True)
-      Next
-      For Each d As String In Directory.GetDirectories(from)
-        CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
-      Next
-    End Sub
-
-    Private Shared Function Sql(ByVal file As String, ByVal text As String) As String
-      Dim info As New ProcessStartInfo("sqlite3", """" & file & """")
-      info.UseShellExecute = False
-      info.RedirectStandardInput = True
-      info.RedirectStandardOutput = True
-      Using p As Process = Process.Start(info)
-        p.StandardInput.Write(text)
-        p.StandardInput.Close()
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
-      End Using
     End Function
 
     ''' <summary>Job 44: System > Preferences; the choices are stored and take effect at once.</summary>
@@ -165,7 +141,8 @@ Namespace Idep
     ''' Job 45: the Help menu opens the help file (EN/EN_IDEP.chm) in the help viewer (the stand-in
     ''' chmsee records its calls in STUB_LOG): Contents at its contents page, This form at the page
     ''' of the active window's topic (Topics.xml), Support, and help.xml's entry for a topic of the
-    ''' help file (@H) at its anchor; help.xml's other entries are offered, About shows, and without
+    ''' help file (@H) at its anchor; help.xml's entries for a document and a web address reach the
+    ''' desktop's opener (the stand-in xdg-open records them in STUB_LOG), About shows, and without
     ''' bin/ideptest.exe there is no Diagnostics.
     ''' </summary>
     <Fact>
@@ -174,6 +151,8 @@ Namespace Idep
         Prepare(s, "DK")
         Dim chm As String = Path.Combine(s.BaseFolder, "DK", "EN", "EN_IDEP.chm")
         Dim viewed As Func(Of String()) = Function() StubLog().Split(ControlChars.Lf).Where(Function(l) l.StartsWith("chmsee ") AndAlso l.Contains(s.BaseFolder)).Select(Function(l) l.Replace(chm, "CHM").Substring(7)).ToArray()
+        Dim logged As Integer = StubLog().Length
+        Dim opened As Func(Of String()) = Function() StubLog().Substring(logged).Split(ControlChars.Lf).Where(Function(l) l.StartsWith("xdg-open ")).Select(Function(l) l.Substring(9)).ToArray()
         s.Run(Sub()
                 s.Menu("Users")
                 s.Menu("HelpThisForm")
@@ -184,8 +163,8 @@ Namespace Idep
                 s.Menu("HelpSupport")
                 s.Menu("@Hsupport#mail")
                 Assert.False(s.MenuEnabled("Diagnostics"))
-                Assert.True(s.MenuEnabled("EN\Guide.txt"))
-                Assert.True(s.MenuEnabled("http://127.0.0.1:8080/"))
+                s.Menu("EN\Guide.txt")
+                s.Menu("http://127.0.0.1:8080/")
                 s.Menu("HelpAbout")
                 Assert.Contains(s.Dialogs, Function(d) d.StartsWith("About|"))
                 Session.WaitFor(Function() viewed().Length >= 5)
@@ -193,6 +172,8 @@ Namespace Idep
         ' The viewers run side by side: their calls are compared in sorted order.
         Assert.Equal(New String() {"CHM", "CHM::/Users.htm", "CHM::/contents.htm", "CHM::/support.htm", "CHM::/support.htm#mail"}, viewed().OrderBy(Function(v) v, StringComparer.Ordinal).ToArray())
         Assert.DoesNotContain(s.Messages, Function(m) m.Contains("|No help."))
+        Assert.True(Session.WaitFor(Function() opened().Length >= 2))
+        Assert.Equal(New String() {Path.Combine(s.BaseFolder, "DK", "EN", "Guide.txt"), "http://127.0.0.1:8080/"}, opened().OrderBy(Function(v) v, StringComparer.Ordinal).ToArray())
       End Using
     End Sub
 
@@ -248,11 +229,11 @@ Namespace Idep
         File.WriteAllText(oldLog, "old")
         File.SetLastWriteTime(oldLog, New Date(2020, 1, 1))
         Dim psiFile As String = Path.Combine(folder, "psi", Psi & ".mdb")
-        Sql(psiFile, "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (1, '" & Date.Today.Year & "01', 'A', '1', '2', 0, 0, -1, 'N', 0, 0, 0, 0, 0, 0, 0);")
+        Session.Sql(psiFile, "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, ReturnCategory, IsCorrect, IsApproved, IsLocked, ApprovedStatus, LastItemNumber, LineCount, AggregatedLineCount, NetMassTotal, InvoiceTotal, StatisticalTotal, UnitsTotal) VALUES (1, '" & Date.Today.Year & "01', 'A', '1', '2', 0, 0, -1, 'N', 0, 0, 0, 0, 0, 0, 0);")
         Dim started As Date = Date.Now.AddSeconds(-1)
         s.Run(Sub()
               End Sub)
-        Assert.Equal("0", Sql(psiFile, "SELECT IsLocked FROM ReturnHeaders;"))
+        Assert.Equal("0", Session.Sql(psiFile, "SELECT IsLocked FROM ReturnHeaders;"))
         Assert.False(File.Exists(oldLog))
         Assert.Contains(s.Messages, Function(m) m.EndsWith("|Dead line."))
         Dim backup As String = Path.Combine(Global.IDEP.Maintenance.BackupRestore.BackupDirectory, "DK_IDEPBAK_" & Date.Today.ToString("yyyyMMdd") & ".pritalor")
@@ -291,13 +272,13 @@ Namespace Idep
     Public Sub DeclarantChecksAtStart()
       Using s As New Session()
         Dim folder As String = Prepare(s, "DK")
-        Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('87654321', 'Gone', '2', '2');")
-        Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code) VALUES (-1, 'BADCODE', '99999999');")
+        Session.Sql(Path.Combine(folder, "local.mdb"), "INSERT INTO Declarants (Declarant, Organisation, CategoryArrival, CategoryDispatch) VALUES ('87654321', 'Gone', '2', '2');")
+        Session.Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "INSERT INTO PsiGoodsCodes (IsValid, PsiGoodsCode, CN8Code) VALUES (-1, 'BADCODE', '99999999');")
         s.Run(Sub()
               End Sub)
         Assert.Contains(s.Messages, Function(m) m.Contains("|Invalid value.") AndAlso m.Contains("BADCODE"))
         Assert.Contains(s.Messages, Function(m) m.Contains("|The file does not exist:") AndAlso m.Contains("87654321"))
-        Assert.Equal("-1", Sql(Path.Combine(folder, "local.mdb"), "SELECT Checked FROM Declarants WHERE Declarant='" & Psi & "';"))
+        Assert.Equal("-1", Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT Checked FROM Declarants WHERE Declarant='" & Psi & "';"))
         s.Messages.Clear()
         s.Run(Sub()
               End Sub)

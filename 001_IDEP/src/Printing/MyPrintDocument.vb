@@ -633,7 +633,20 @@ Namespace Printing
                 _e.Graphics.DrawString(index.ToString(System.Globalization.CultureInfo.InvariantCulture), Font, Brushes.Black, layoutRectangle, _format(1))
             Else
                 Dim layoutRectangle As New RectangleF(CSng(_x), CSng(_y), CSng(w), CSng(h - 2))
-                _e.Graphics.DrawString(c.Caption, Font, Brushes.Black, layoutRectangle, _verticalStringFormat)
+                If (_verticalStringFormat.FormatFlags And StringFormatFlags.DirectionVertical) = 0 Then
+                    _e.Graphics.DrawString(c.Caption, Font, Brushes.Black, layoutRectangle, _verticalStringFormat)
+                Else
+                    ' Mono's GDI+ draws no vertical text in a box: the caption is drawn across the
+                    ' box turned a quarter clockwise, aligned the same way and not clipped.
+                    Dim state As Drawing2D.GraphicsState = _e.Graphics.Save()
+                    _e.Graphics.TranslateTransform(layoutRectangle.Right, layoutRectangle.Top)
+                    _e.Graphics.RotateTransform(90.0F)
+                    Using across As New StringFormat(_verticalStringFormat)
+                        across.FormatFlags = StringFormatFlags.NoClip
+                        _e.Graphics.DrawString(c.Caption, Font, Brushes.Black, New RectangleF(0, 0, layoutRectangle.Height, layoutRectangle.Width), across)
+                    End Using
+                    _e.Graphics.Restore(state)
+                End If
             End If
             _x += w
         End Sub

@@ -36,6 +36,17 @@ Namespace SystemSupport
         End Function
 
         ''' <summary>
+        ''' Opens the document or the web or mail address with the desktop's opener (xdg-open), as
+        ''' the Windows shell opens it. Mono's Process.Start with shell execute finds xdg-open for a
+        ''' document or address but never runs it. A path reaches it with slashes.
+        ''' </summary>
+        Public Shared Sub Open(ByVal location As String)
+            Dim info As New ProcessStartInfo("xdg-open", """" & location.Replace("\", "/") & """")
+            info.UseShellExecute = False
+            Process.Start(info).Dispose()
+        End Sub
+
+        ''' <summary>
         ''' Asks every program whose main window has this title to close it.
         ''' </summary>
         Public Shared Sub KillWindow(ByVal title As String)

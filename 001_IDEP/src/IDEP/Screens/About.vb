@@ -98,7 +98,7 @@ Namespace IDEP.Screens
         Private Sub lnkUrl_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkUrl.LinkClicked
             If _url Is Nothing Then Return
             Try
-                Diagnostics.Process.Start(_url.AbsoluteUri)
+                SystemSupport.Utility.Open(_url.AbsoluteUri)
             Catch ex As Exception
                 EH.Handler.Report(ex, _url.AbsoluteUri)
                 If EH.Handler.IsCritical(ex) Then Throw

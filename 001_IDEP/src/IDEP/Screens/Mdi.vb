@@ -1961,7 +1961,7 @@ Namespace IDEP.Screens
         End Function
 
         Private Function AccessWeb_Invoke(ByVal sender As Object) As Boolean
-            Process.Start(mnuAccessWeb.ToolTipText)
+            SystemSupport.Utility.Open(mnuAccessWeb.ToolTipText)
             Return True
         End Function
 
@@ -1998,7 +1998,7 @@ Namespace IDEP.Screens
                 ' Web and mail links go to the shell as they are, without a file check. The
                 ' prefixes are compared case-sensitively.
                 If helpLocation.StartsWith("http:") OrElse helpLocation.StartsWith("https:") OrElse helpLocation.StartsWith("mailto:") Then
-                    Process.Start(helpLocation)
+                    SystemSupport.Utility.Open(helpLocation)
                     Return True
                 End If
 
@@ -2020,7 +2020,7 @@ Namespace IDEP.Screens
                 End If
 
                 If IO.File.Exists(helpLocation) Then
-                    Process.Start(helpLocation)
+                    SystemSupport.Utility.Open(helpLocation)
                 Else
                     Localisation.Message.ShowInformation("NoHelp", helpLocation)
                 End If

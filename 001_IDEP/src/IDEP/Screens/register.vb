@@ -215,7 +215,7 @@ Public Class Register
             ' with the language.
             If _fields.RegistrationCode.IsValid Then
                 s = s & REG_ARG & _fields.RegistrationCode.Value & LANG_ARG & Culture.EU.ConvertLanguage(Deployment.Language)
-                Process.Start(s)
+                SystemSupport.Utility.Open(s)
             End If
         End If
     End Sub     'lnkBuyIdepLicence_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
@@ -485,7 +485,7 @@ Public Class Register
 #Region "Function Instruction_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkClickedEventArgs) Handles Instruction.LinkClicked"
     Private Sub Instruction_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkClickedEventArgs) Handles Instruction.LinkClicked
         Try
-            Process.Start(e.LinkText)
+            SystemSupport.Utility.Open(e.LinkText)
         Catch ex As Exception
             If EH.Handler.IsCritical(ex) Then Throw
             EH.Handler.Log(ex)
@@ -498,7 +498,7 @@ Public Class Register
         Try
             ' Only http and https addresses are passed to the shell.
             If _url IsNot Nothing AndAlso (_url.Scheme = Uri.UriSchemeHttp Or _url.Scheme = Uri.UriSchemeHttps) Then
-                Process.Start(_url.ToString)
+                SystemSupport.Utility.Open(_url.ToString)
             End If
         Catch ex As Exception
             If EH.Handler.IsCritical(ex) Then Throw

@@ -43,7 +43,7 @@ Partial Public Class EdiSettings
 	Private Sub lnkAppPassword_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkAppPassword.LinkClicked
 		Try
 			lnkAppPassword.Links(lnkAppPassword.Links.IndexOf(e.Link)).Visited = True
-			Process.Start(CStr(e.Link.LinkData))
+			SystemSupport.Utility.Open(CStr(e.Link.LinkData))
 		Catch exc As Exception
 			EH.Handler.Report(exc)
 			' Non-critical failures to open the link are reported and swallowed.
@@ -561,7 +561,7 @@ Partial Public Class EdiSettings
 	Private Sub lnkPOST_URL_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkPOST_URL.LinkClicked
 		lnkPOST_URL.Links(lnkPOST_URL.Links.IndexOf(e.Link)).Visited = True
 		Dim url As String = CType(e.Link.LinkData, String)
-		If url IsNot Nothing Then Process.Start(url)
+		If url IsNot Nothing Then SystemSupport.Utility.Open(url)
 	End Sub
 
 End Class

@@ -682,7 +682,7 @@ Public Class Login
         Dim url As String = lnkCnaUrl.Links(0).LinkData.ToString
         ' Only text that starts with "www" or contains "://" after its first character is opened.
         If Not url Is Nothing And (url.StartsWith("www") Or url.IndexOf("://") > 0) Then
-            System.Diagnostics.Process.Start(url)
+            SystemSupport.Utility.Open(url)
         End If
     End Sub
 

@@ -65,7 +65,7 @@ Namespace IDEP.Views
         Private Sub lnkInfo2_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkInfo2.LinkClicked
             If String.IsNullOrEmpty(_link) Then Return
             Try
-                Diagnostics.Process.Start(_link)
+                SystemSupport.Utility.Open(_link)
             Catch ex As Exception
                 EH.Handler.Report(ex, _link)
                 If EH.Handler.IsCritical(ex) Then Throw
@@ -74,7 +74,7 @@ Namespace IDEP.Views
 
         Private Sub btnView_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnView.Click
             Try
-                Diagnostics.Process.Start(_file)
+                SystemSupport.Utility.Open(_file)
             Catch ex As Exception
                 EH.Handler.Report(ex, _file)
                 If EH.Handler.IsCritical(ex) Then Throw

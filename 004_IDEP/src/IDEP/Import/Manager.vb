@@ -250,6 +250,13 @@ Namespace IDEP.Import
                     ' set destinationcolumn in fieldorder cache
                     SetDestinationColumn(_ccFieldOrder, _importDefinition)
 
+                    ' An XML file is first converted to text, as in MultiPsiImport.
+                    If Not PreProcessor.HandleXmlImport(_importDefinition) Then
+                        _logger.AnyError("PathName", .PathName, 0)
+                        Localisation.Message.ShowWarning("ImpFileOpenError", .PathName & " (XML file)")
+                        Exit Sub
+                    End If
+
                     '
                     ' Establish connection to the data source
                     '

@@ -554,7 +554,7 @@ Namespace IDEP.Maintenance
             End If
 
             Try
-                Process.Start(uri.ToString)
+                SystemSupport.Utility.Open(uri.ToString)
                 Message.ShowInformation("DownloadZIPYourself")
             Catch ex As Exception
                 Message.ShowWarning("CantDownloadUpgrade", uri.ToString & " [browser?]")
