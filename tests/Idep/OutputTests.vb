@@ -246,7 +246,7 @@ Namespace Idep
                   Catch ex As Exception
                     Throw New Exception(kind & ": " & String.Join("; ", s.Messages) & " / " & String.Join("; ", s.Dialogs), ex)
                   End Try
-                  Assert.True(Session.WaitFor(Function() window.IsDisposed, 30), kind & ": the window stays open")
+                  Assert.True(Session.WaitFor(Function() window.IsDisposed, 30), kind & ": the window stays open; " & String.Join("; ", s.Messages))
                 Next
               End Sub)
       End Using
