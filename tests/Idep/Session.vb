@@ -138,13 +138,16 @@ Namespace Idep
     End Function
 
     Private Sub Watch(ByVal sender As Object, ByVal e As EventArgs)
-      Dim forms As Form()
       Try
-        forms = Application.OpenForms.Cast(Of Form)().ToArray()
+        WatchForms()
       Catch ex As InvalidOperationException
-        Return ' another thread opened or closed a form meanwhile: next tick
+        ' Another thread opened or closed a form meanwhile (Mono's list of open forms is not
+        ' thread-safe): next tick. Let through, it would end the loop and stop this timer.
       End Try
-      For Each f As Form In forms
+    End Sub
+
+    Private Sub WatchForms()
+      For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
         If Not f.Modal OrElse Not f.IsHandleCreated OrElse f.IsDisposed Then Continue For
         Try
           If Not _seen.Contains(f) Then
