@@ -61,11 +61,9 @@ Namespace Idep
     Private Shared Sub AddHeader(ByVal s As Session, ByVal flow As String, ByVal period As String)
       Command(s.ListActor(Of Actors.ReturnListActor)().View, "Add")
       Dim d As Views.ReturnDetails = s.Window(Of Views.ReturnDetails)()
-      With CType(d.Actor, Actors.ReturnActor).FieldSet
-        .ReturnType.Value = "1"
-        .ReturnFlow.Value = flow
-        .ReturnPeriod.Value = period
-      End With
+      Session.Type(d, "fldReturnType", "1")
+      Session.Type(d, "fldReturnFlow", flow)
+      Session.Type(d, "fldReturnPeriod", period)
       d.OkButton.PerformClick()
       Application.DoEvents()
     End Sub
@@ -77,15 +75,14 @@ Namespace Idep
         Command(lines.View, "Add")
         ld = s.Window(Of Views.LineDetails)()
       End If
-      With CType(ld.Actor, Actors.LineActor).LineRecord
-        .CN8Code.Value = cn8
-        .PartnerCountry.Value = "DE"
-        .TransactionCodeA.Value = "1"
-        .TransportMode.Value = "3"
-        .NetMass.Value = 12D
-        If .SupplementaryUnits IsNot Nothing Then .SupplementaryUnits.Value = 3D
-        .InvoiceValue.Value = value
-      End With
+      Session.Type(ld, "fldGoodsCode", cn8)
+      Session.Type(ld, "pckPartnerCountry", "DE")
+      Session.Type(ld, "pckTransactionCodeA", "1")
+      Session.Type(ld, "pckTransport", "3")
+      Session.Type(ld, "fldNetMass", 12D)
+      ' Codes with a supplementary unit show the units field; the others need none.
+      If Session.Shown(ld.Controls.Find("fldSupplementaryUnits", True)(0)) Then Session.Type(ld, "fldSupplementaryUnits", 3D)
+      Session.Type(ld, "fldInvoiceValue", value)
       ld.OkButton.PerformClick()
       Application.DoEvents()
       Return ld
@@ -189,13 +186,14 @@ Namespace Idep
                 AddHeader(s, "A", "202611")
                 Dim ld As Views.LineDetails = AddLine(s, "84713000", 1500D)
                 AddLine(s, "01022110", 250D)
-                Assert.Equal("1|-1|84713000|1500" & vbLf & "2|-1|01022110|250", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code, InvoiceValue FROM ReturnLines;"))
-                Assert.Equal("-1|2|1750|24", Psi(s, "11111111", "SELECT IsCorrect, LineCount, InvoiceTotal, NetMassTotal FROM ReturnHeaders;"))
+                AddLine(s, "04011010", 50D)
+                Assert.Equal("1|-1|84713000|1500|3" & vbLf & "2|-1|01022110|250|3" & vbLf & "3|-1|04011010|50|", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code, InvoiceValue, SupplementaryUnits FROM ReturnLines;"))
+                Assert.Equal("-1|3|1800|36", Psi(s, "11111111", "SELECT IsCorrect, LineCount, InvoiceTotal, NetMassTotal FROM ReturnHeaders;"))
 
                 ' Copy line (F6) takes the last line without its amounts; Clear (F8) empties it.
                 Dim line As Global.IDEP.FieldSets.LineRecord = CType(ld.Actor, Actors.LineActor).LineRecord
                 Command(ld, "Copy")
-                Assert.Equal("01022110", line.CN8Code.Value)
+                Assert.Equal("04011010", line.CN8Code.Value)
                 Assert.Equal(0D, line.InvoiceValue.Value)
                 Command(ld, "Clear")
                 Assert.True(String.IsNullOrEmpty(line.CN8Code.Value))
@@ -224,9 +222,9 @@ Namespace Idep
                 s.Answers.Enqueue(DialogResult.Yes)
                 AddLine(s, "12345678", 100D)
                 Assert.Contains(s.Messages, Function(m) m.Contains("CN8 code"))
-                Assert.Equal("3|0|12345678", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code FROM ReturnLines WHERE LineNumber = 3;"))
+                Assert.Equal("4|0|12345678", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code FROM ReturnLines WHERE LineNumber = 4;"))
                 CloseLines(s)
-                Assert.Equal("0|3", Psi(s, "11111111", "SELECT IsCorrect, LineCount FROM ReturnHeaders;"))
+                Assert.Equal("0|4", Psi(s, "11111111", "SELECT IsCorrect, LineCount FROM ReturnHeaders;"))
 
                 ' The error view shows only the wrong line; the totals group by reference.
                 Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
@@ -242,14 +240,15 @@ Namespace Idep
                 grid.ForceSelect(0)
                 Command(lines.View, "Modify")
                 ld = s.Window(Of Views.LineDetails)()
-                CType(ld.Actor, Actors.LineActor).LineRecord.CN8Code.Value = "84713000"
+                Session.Type(ld, "fldGoodsCode", "84713000")
+                Session.Type(ld, "fldSupplementaryUnits", 3D)
                 ld.OkButton.PerformClick()
                 Application.DoEvents()
                 If Not ld.IsDisposed Then ld.Close()
                 Application.DoEvents()
                 Assert.Equal(0, grid.DataView.Count)
                 Command(lines.View, "Errors")
-                Assert.Equal(3, CType(lines.View, ViewX.ListForm).Grid.DataView.Count)
+                Assert.Equal(4, CType(lines.View, ViewX.ListForm).Grid.DataView.Count)
                 Command(lines.View, "TotalsByReference")
                 Assert.Contains(s.Dialogs, Function(d) d.StartsWith("ListForm|"))
 

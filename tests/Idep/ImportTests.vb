@@ -124,7 +124,8 @@ Namespace Idep
       Next
       s.OnDialog(Of Global.IDEP.Views.ImportDetails)(
         Sub(f)
-          Field(f, "fldImportName").AnyValue = _formats.Dequeue()
+          Session.Type(f, "fldImportName", _formats.Dequeue())
+          Assert.True(Session.Shown(Session.FindControl(Of Control)(f, "fldPathName")), "The path can't be seen in the import window")
           If Field(f, "fldPathName").AnyValue.ToString().Contains("://") Then Click(f, "btnBrowse")
           Assert.True(f.OkButton.Enabled, "OK is not enabled in the import window")
           f.OkButton.PerformClick()
@@ -153,12 +154,13 @@ Namespace Idep
             s.Menu("Formats")
             Command(s.Mdi.FindActor(GetType(Global.IDEP.Actors.ImportDefinitionListActor)).View, "Add")
             Dim f As Global.IDEP.Views.ImportDefinitionDetails = s.Window(Of Global.IDEP.Views.ImportDefinitionDetails)()
-            Field(f, "fldImportName").AnyValue = "MY LINES"
-            Field(f, "fldImportType").AnyValue = "Line"
-            Field(f, "fldPathName").AnyValue = Path.Combine(s.BaseFolder, "lines.csv")
-            Field(f, "fldRowsToSkip").AnyValue = 1
+            Session.Type(f, "fldImportName", "MY LINES")
+            Session.Type(f, "fldImportType", "Line")
+            Session.Type(f, "fldPathName", Path.Combine(s.BaseFolder, "lines.csv"))
+            Session.Type(f, "fldRowsToSkip", 1)
             Assert.Equal("Text", Field(f, "fldFileType").AnyValue)
             Assert.Equal(";", Field(f, "fldDelimiter").AnyValue)
+            Assert.True(Session.Shown(Session.FindControl(Of Control)(f, "fldTextType")) AndAlso Session.Shown(Session.FindControl(Of Control)(f, "fldDelimiter")))
             Click(f, "btnPreview")
             s.Answers.Enqueue(DialogResult.Yes)
             Click(f, "btnMapFields")
@@ -252,10 +254,8 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' The file downloaded over ftp (the server .ci/run starts). Over http (.ci/run's server on
-    ''' 8082) the same import runs, but in the test process Mono's HttpWebRequest.GetResponse at
-    ''' times never returns though the whole answer has arrived, and the download fails after its
-    ''' 60 s time-out (the start's ExtraInfo download at times waits the same 60 s).
+    ''' The file downloaded over http, then over ftp (the servers .ci/run starts), each format
+    ''' picked among two.
     ''' </summary>
     <Fact>
     Public Sub ImportsFileFromServer()
@@ -263,13 +263,15 @@ Namespace Idep
         AddDeclarants(s, Psi)
         AddHeader(s, Psi)
         AddDefinition(s, "FTP", "Line", "Text", "ftp://127.0.0.1:2122/lines.csv", ";", 1, "", LineFields)
+        AddDefinition(s, "HTTP", "Line", "Text", "http://127.0.0.1:8082/lines.csv", ";", 1, "", LineFields)
         s.Run(
           Sub()
-            AnswerImports(s, "FTP")
+            AnswerImports(s, "HTTP", "FTP")
+            s.Menu("ImportInCurrentDeclaration")
             s.Menu("ImportInCurrentDeclaration")
           End Sub)
-        Assert.Equal(3, _logs.Single().SummaryLog(0).LineCount)
-        Assert.Equal("2", Session.Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
+        Assert.Equal(New Integer() {3, 3}, _logs.Select(Function(l) l.SummaryLog(0).LineCount).ToArray())
+        Assert.Equal("4", Session.Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines WHERE IsValid <> 0;"))
         Assert.Equal("", Errors(s))
       End Using
     End Sub
@@ -315,10 +317,9 @@ Namespace Idep
             AnswerImports(s, "LINES CSV")
             s.Menu("ImportInNewDeclaration")
             Dim details As Global.IDEP.Views.ReturnDetails = s.Window(Of Global.IDEP.Views.ReturnDetails)()
-            Dim header As Global.IDEP.FieldSets.ReturnRecord = DirectCast(details.Actor, Global.IDEP.Actors.ReturnActor).FieldSet
-            header.ReturnType.AnyValue = "1"
-            header.ReturnFlow.AnyValue = "A"
-            header.ReturnPeriod.AnyValue = "202611"
+            Session.Type(details, "fldReturnType", "1")
+            Session.Type(details, "fldReturnFlow", "A")
+            Session.Type(details, "fldReturnPeriod", "202611")
             details.OkButton.PerformClick()
           End Sub)
         Assert.Equal(1, _logs.Count)

@@ -102,10 +102,10 @@ Namespace Idep
                                                         Dim r As Global.IDEP.FieldSets.Gui.DraftOutputRecord = FieldSet(Of Global.IDEP.FieldSets.Gui.DraftOutputRecord)(d)
                                                         r.FromReturn.Value = "1"
                                                         r.ToReturn.Value = "1"
-                                                        r.DraftFormat.Value = If(format, "DRAFT-CSV")
                                                         r.Disk.Value = format IsNot Nothing
                                                         r.Paper.Value = format Is Nothing
-                                                        If format IsNot Nothing Then r.PathName.Value = Path.Combine(target, format & ".xls")
+                                                        Session.Type(d, "pckDraftFormat", If(format, "DRAFT-CSV"))
+                                                        If format IsNot Nothing Then Session.Type(d, "fldPathName", Path.Combine(target, format & ".xls"))
                                                         r.EvaluateAll(True)
                                                         If d.OkButton.Enabled Then d.OkButton.PerformClick() Else d.DialogResult = DialogResult.Cancel
                                                       End Sub)

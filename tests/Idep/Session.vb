@@ -231,6 +231,10 @@ Namespace Idep
           LogIn(f)
         ElseIf f.GetType().Name = "MessageForm" OrElse f.GetType().Name = "MessageBoxForm" Then
           AnswerMessage(f)
+        ElseIf Not CBool(GetType(Form).GetField("shown_raised", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)) Then
+          ' Answered as the user sees it: once shown (its Load done).
+          Threading.Thread.Sleep(20)
+          f.BeginInvoke(New MethodInvoker(Sub() Answer(f)))
         Else
           Dialogs.Add(f.GetType().Name & "|" & f.Text)
           For Each h As KeyValuePair(Of Type, Action(Of Form)) In _handlers
@@ -305,6 +309,29 @@ Namespace Idep
       If found.Length = 0 Then Throw New InvalidOperationException("No control " & name & " on " & parent.GetType().Name)
       Return DirectCast(found(0), T)
     End Function
+
+    ''' <summary>
+    ''' True when the user can see the control: it is visible, has a size and its middle lies in
+    ''' the client area of each container up to its window.
+    ''' </summary>
+    Public Shared Function Shown(ByVal c As Control) As Boolean
+      If Not c.Visible OrElse c.Width <= 0 OrElse c.Height <= 0 Then Return False
+      Dim middle As New Drawing.Point(c.Width \ 2, c.Height \ 2)
+      While Not TypeOf c Is Form
+        middle.Offset(c.Location)
+        If c.Width <= 0 OrElse c.Height <= 0 OrElse Not c.Parent.ClientRectangle.Contains(middle) Then Return False
+        c = c.Parent
+      End While
+      Return True
+    End Function
+
+    ''' <summary>The user types value into the entry named name, which must be shown (Shown).</summary>
+    Public Shared Sub Type(ByVal f As Control, ByVal name As String, ByVal value As Object)
+      Dim entry As EntryControls.AnyEntry = FindControl(Of EntryControls.AnyEntry)(f, name)
+      Assert.True(Shown(entry), name & " can't be seen in " & f.Text)
+      entry.Field.AnyValue = value
+      Application.DoEvents()
+    End Sub
 
     ''' <summary>
     ''' Clicks the command with this mnemonic (key) in the main window's menus, as the user does:

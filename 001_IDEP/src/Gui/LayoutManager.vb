@@ -8,7 +8,8 @@ Namespace Gui
   ''' which, and the gaps between them) but closes the room of hidden controls and follows the
   ''' sizes the controls have now (after AlignCaptions, AutoSizeField, ...), then shrinks the
   ''' container around its contents. Panels, group boxes and tab controls inside are laid out
-  ''' first. A control with Tag "$skip" and a docked control are left where they are.
+  ''' first. A control with Tag "$skip" and a docked control are left where they are. A control
+  ''' shown or hidden once its window is open lays the window's contents out again.
   ''' </summary>
   Public NotInheritable Class LayoutManager
 
@@ -25,8 +26,13 @@ Namespace Gui
     End Enum
 
     Private Shared _spacing As SpacingMode = SpacingMode.Normal
+    Private Shared _relayout As Boolean
+    ''' <summary>Each control's bounds when first laid out, from which every layout starts: later
+    ''' bounds only say where a hidden control's room was closed.</summary>
+    Private Shared ReadOnly _designed As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object)
 
     Private Shared ReadOnly _visibleField As System.Reflection.FieldInfo = GetType(Control).GetField("is_visible", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+    Private Shared ReadOnly _shownRaised As System.Reflection.FieldInfo = GetType(Form).GetField("shown_raised", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
     Private Shared ReadOnly _getState As System.Reflection.MethodInfo = GetType(Control).GetMethod("GetState", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic, Nothing, New System.Type() {GetType(Integer)}, Nothing)
 
     Private Sub New()
@@ -187,6 +193,44 @@ Namespace Gui
     Public Shared Sub LayoutContainer(ByVal container As Control, ByVal last As Control)
       Arrange(container, last)
       ShrinkToFit(container)
+      Watch(container)
+    End Sub
+
+    Private Shared Sub Watch(ByVal container As Control)
+      RemoveHandler container.Layout, AddressOf ContentsShownOrHidden
+      AddHandler container.Layout, AddressOf ContentsShownOrHidden
+    End Sub
+
+    ''' <summary>
+    ''' A control shown or hidden in a laid-out container of a window once it has shown (Mono's
+    ''' shown_raised; the window's own start-up is left alone): the outermost panel,
+    ''' group box or tab control of the window around it is laid out again, the window grows or
+    ''' shrinks as much as its contents, and the window's own layout runs.
+    ''' </summary>
+    Private Shared Sub ContentsShownOrHidden(ByVal sender As Object, ByVal e As LayoutEventArgs)
+      Dim top As Control = DirectCast(sender, Control)
+      Dim form As Form = top.FindForm()
+      If _relayout OrElse e.AffectedControl Is sender OrElse e.AffectedProperty <> "Visible" OrElse form Is Nothing OrElse Not form.Visible OrElse (_shownRaised IsNot Nothing AndAlso Not CBool(_shownRaised.GetValue(form))) Then Return
+      While top.Parent IsNot form AndAlso (IsLayoutContainer(top.Parent) OrElse TypeOf top.Parent Is TabPage)
+        top = top.Parent
+      End While
+      _relayout = True
+      Try
+        Dim before As Size = ContentSize(top)
+        LayoutContainer(top)
+        ' Anchored contents keep the place and size just laid out while the window changes.
+        Dim anchors As Dictionary(Of Control, AnchorStyles) = top.Controls.Cast(Of Control)().Where(Function(c) c.Dock = DockStyle.None).ToDictionary(Function(c) c, Function(c) c.Anchor)
+        For Each c As Control In anchors.Keys
+          c.Anchor = AnchorStyles.Top Or AnchorStyles.Left
+        Next
+        form.ClientSize += ContentSize(top) - before
+        For Each c As Control In anchors.Keys
+          c.Anchor = anchors(c)
+        Next
+        form.PerformLayout(form, "Visible")
+      Finally
+        _relayout = False
+      End Try
     End Sub
 
     ''' <summary>
@@ -228,7 +272,7 @@ Namespace Gui
     Private Class Item
       Public Control As Control
       Public Shown As Boolean
-      ''' <summary>Position and size before the layout.</summary>
+      ''' <summary>Position and size before the first layout.</summary>
       Public Before As Rectangle
       ''' <summary>Size after the layout of its own contents.</summary>
       Public Size As Size
@@ -251,7 +295,7 @@ Namespace Gui
         Dim it As New Item()
         it.Control = c
         it.Shown = IsShown(c)
-        it.Before = c.Bounds
+        it.Before = CType(_designed.GetValue(c, Function(k As Control) k.Bounds), Rectangle)
         it.Index = items.Count
         If c Is last Then lastItem = it Else items.Add(it)
       Next
@@ -263,11 +307,13 @@ Namespace Gui
         If tabs IsNot Nothing Then
           For Each page As TabPage In tabs.TabPages
             Arrange(page, Nothing)
+            Watch(page)
           Next
           ShrinkToFit(tabs)
         ElseIf IsLayoutContainer(c) Then
           Arrange(c, Nothing)
           ShrinkToFit(c)
+          Watch(c)
         End If
       Next
       For Each it As Item In items
