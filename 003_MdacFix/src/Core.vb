@@ -129,7 +129,8 @@ Public NotInheritable Class Core
         If (Directory.Exists(_override)) Then
           _gui.Log("USING USER SUPPLIED DIRECTORY")
           _gui.Log(" " + _override)
-          _commonFilesDir = _override
+          ' Its full path: Mono maps the backslashes of the file names only in a rooted path.
+          _commonFilesDir = Path.GetFullPath(_override)
         Else
           _gui.Log("USER SUPPLIED DIRECTORY DOES NOT EXIST")
           _gui.Log(" " + _override)

@@ -7,6 +7,7 @@ Public Class CheckAndFixTests
 
   Private ReadOnly _log As String = Path.Combine(Path.GetTempPath(), "MdacFixTest_" & Guid.NewGuid().ToString("N") & ".txt")
   Private ReadOnly _stubLog As String = Environment.GetEnvironmentVariable("STUB_LOG")
+  Private ReadOnly _cwd As String = Environment.CurrentDirectory
 
   Public Sub New()
     MdacFix.EH.Handler.Instance.LogFile = _log
@@ -14,6 +15,7 @@ Public Class CheckAndFixTests
 
   Public Sub Dispose() Implements IDisposable.Dispose
     MdacFix.EH.Handler.Instance.LogFile = Nothing
+    Environment.CurrentDirectory = _cwd
   End Sub
 
   Private Shared Function DataFolder(ByVal name As String, <Runtime.CompilerServices.CallerFilePath> Optional ByVal source As String = Nothing) As String
@@ -36,7 +38,9 @@ Public Class CheckAndFixTests
     Dim folder As String = DataFolder("mdac")
     Dim vista As Boolean = Environment.OSVersion.Version.Major = 6
 
-    Dim log As String = RunWindow(folder, True)
+    ' Given relative, as in ./start.sh mdacfix tests/data/mdac.
+    Environment.CurrentDirectory = Path.GetDirectoryName(folder)
+    Dim log As String = RunWindow("mdac", True)
 
     Assert.Contains("USING USER SUPPLIED DIRECTORY", log)
     Assert.Contains("FullInstallVer = 2.81.1117.0", log)
