@@ -210,7 +210,8 @@ Namespace Idep
     ' Job 42: Maintenance > Check for upgrades and Install features against the upgrade site. The
     ' installed release (DK/setup/idep.ini) is the site's: no upgrade; installing features runs the
     ' site's installer with /f, then the program exits. An older installation is offered the
-    ' upgrade at start; it installs it (the installer with /u) and starts again.
+    ' upgrade at start, with the site's message (Message_EN.txt); it installs it (the installer
+    ' with /u) and starts again.
     <Fact>
     Public Sub CheckForUpgradesAndInstallFeatures()
       Using s As New Session()
@@ -232,7 +233,7 @@ Namespace Idep
         File.WriteAllText(installed, "[IDEP]" & vbCrLf & "IniVersion=V0-9-0" & vbCrLf)
         s.Answers.Enqueue(DialogResult.Yes)
         s.Run(Sub()
-                Assert.Contains(s.Messages, Function(m) m.IndexOf("Install upgrade", StringComparison.OrdinalIgnoreCase) >= 0)
+                Assert.Contains(s.Messages, Function(m) m.IndexOf("Install upgrade", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso m.Contains("Release 1.0.0 of the program"))
                 Assert.Contains("IniVersion=V1-0-0", File.ReadAllText(installed))
               End Sub)
         Assert.True(s.LoggedIn)

@@ -82,11 +82,27 @@ Namespace Idep
       Return Directory.GetFiles(folder, pattern, SearchOption.AllDirectories).OrderBy(Function(f) File.GetLastWriteTime(f)).LastOrDefault()
     End Function
 
-    <Fact>
-    Public Sub XmlMessageByPlainEmailIsWrittenLoggedAndMarkedSent()
+    ''' <summary>
+    ''' Job 17, e-mail without Auto email: the message is left in OUT for the user's mail program,
+    ''' logged and marked sent; the link of the window of sent messages opens (xdg-open) the
+    ''' centre's web site (ms.xml URL) or, without one (Variants/DK-MAILTO), a mailto: link to the
+    ''' centre's address.
+    ''' </summary>
+    <Theory>
+    <InlineData(Nothing, "http://127.0.0.1:8080/post")>
+    <InlineData("DK-MAILTO", "mailto:intrastat@127.0.0.1")>
+    Public Sub XmlMessageByPlainEmailIsWrittenLoggedAndMarkedSent(ByVal overlay As String, ByVal link As String)
       Using s As New Session()
-        Dim folder As String = Prepare(s, "DK")
+        Dim folder As String = Prepare(s, "DK", overlay)
+        s.OnDialog(Of Global.IDEP.Views.SentMessages)(
+          Sub(f)
+            Dim label As LinkLabel = Session.FindControl(Of LinkLabel)(f, "lnkInfo2")
+            label.GetType().GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(label, {New LinkLabelLinkClickedEventArgs(label.Links(0))})
+            DirectCast(f.CancelButton, Button).PerformClick()
+          End Sub)
         s.Run(Sub() OfficialOutput(s, "optEmail"))
+        Dim log As String = Environment.GetEnvironmentVariable("STUB_LOG")
+        Assert.True(Session.WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("xdg-open " & link & vbLf)), link)
         Dim sent As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "*.xml")
         Assert.NotNull(sent)
         Dim xml As String = File.ReadAllText(sent)
@@ -99,8 +115,8 @@ Namespace Idep
 
     ''' <summary>
     ''' FTP, also through the SFTP batch file FTP.bat (job 18), HTTP post (19), a dated folder for
-    ''' upload by the user and telecom (20), SMTP e-mail (17): the message reaches the server's
-    ''' folder and the log marks it correct.
+    ''' upload by the user, telecom and diskette (20), SMTP e-mail (17): the message reaches the
+    ''' server's folder (or the drive) and the log marks it correct.
     ''' </summary>
     <Theory>
     <InlineData("optFtp", "IDEP_FTP_DIR", False)>
@@ -109,9 +125,12 @@ Namespace Idep
     <InlineData("optInternet", Nothing, False)>
     <InlineData("optTelecom", Nothing, False)>
     <InlineData("optEmail", "IDEP_MAIL_DIR", False)>
+    <InlineData("optDisk", "IDEP_DRIVE_A", False)>
     Public Sub EachMediaSendsToItsServer(ByVal media As String, ByVal server As String, ByVal ftpBatch As Boolean)
       Using s As New Session()
         Dim folder As String = Prepare(s, "DK")
+        ' The diskette (20): a folder stands in for drive A: (IDEP_DRIVE_A).
+        If media = "optDisk" Then Environment.SetEnvironmentVariable(server, Directory.CreateDirectory(Path.Combine(s.BaseFolder, "A")).FullName)
         Dim since As DateTime = DateTime.Now.AddSeconds(-1)
         s.Run(Sub()
                 OverallContext.OfficialByPost = True
@@ -129,7 +148,7 @@ Namespace Idep
         Else
           target = Path.Combine(s.BaseFolder, "OUT", Date.Today.ToString("yyyyMM"))
         End If
-        Dim received As String = Newest(target, If(media = "optPost", "*.xml", "*"))
+        Dim received As String = Newest(target, If(media = "optPost" OrElse media = "optDisk", "*.xml", "*"))
         Assert.NotNull(received)
         Assert.True(File.GetLastWriteTime(received) >= since, received)
         Assert.Contains("12345678", File.ReadAllText(received))

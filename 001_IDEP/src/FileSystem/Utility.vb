@@ -92,6 +92,7 @@ Namespace FileSystem
         ''' </summary>
         Public Shared Function IsValidDrive(ByVal drive As String, ByVal checkReady As Boolean) As Boolean
             If drive Is Nothing OrElse drive.Length = 0 Then Return False
+            If DriveRoot(drive) <> drive Then Return Directory.Exists(DriveRoot(drive))
             Try
                 Dim wanted As String = NormalisePath(drive).TrimEnd(IO.Path.DirectorySeparatorChar)
                 For Each d As DriveInfo In DriveInfo.GetDrives()
@@ -105,6 +106,17 @@ Namespace FileSystem
                 If Handler.IsCritical(ex) Then Throw
             End Try
             Return False
+        End Function
+
+        ''' <summary>
+        ''' The folder that stands in for the floppy drive A: (this machine has none): the one the
+        ''' environment variable IDEP_DRIVE_A names, with a closing separator. Any other drive, and
+        ''' A: without that setting, is given back as it is.
+        ''' </summary>
+        Public Shared Function DriveRoot(ByVal drive As String) As String
+            Dim folder As String = Environment.GetEnvironmentVariable("IDEP_DRIVE_A")
+            If drive Is Nothing OrElse String.IsNullOrEmpty(folder) OrElse String.Compare(NormalisePath(drive).TrimEnd(IO.Path.DirectorySeparatorChar), "A:", True, CultureInfo.InvariantCulture) <> 0 Then Return drive
+            Return NormalisePath(folder) & IO.Path.DirectorySeparatorChar
         End Function
 
         ''' <summary>

@@ -301,7 +301,7 @@ Public Class DiskOutput
                 If FileSystem.Utility.IsValidDrive("B:\", False) Then
                     drive = Prompting.Predefined.DriveAorB()
                 Else
-                    drive = "A:\"
+                    drive = FileSystem.Utility.DriveRoot("A:\")
                 End If
                 If drive Is Nothing Then
                     Return Nothing
