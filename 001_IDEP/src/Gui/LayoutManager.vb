@@ -27,6 +27,7 @@ Namespace Gui
 
     Private Shared _spacing As SpacingMode = SpacingMode.Normal
     Private Shared _relayout As Boolean
+    Private Shared ReadOnly _pending As New List(Of Control)
     ''' <summary>Each control's bounds when first laid out, from which every layout starts: later
     ''' bounds only say where a hidden control's room was closed.</summary>
     Private Shared ReadOnly _designed As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object)
@@ -203,9 +204,8 @@ Namespace Gui
 
     ''' <summary>
     ''' A control shown or hidden in a laid-out container of a window once it has shown (Mono's
-    ''' shown_raised; the window's own start-up is left alone): the outermost panel,
-    ''' group box or tab control of the window around it is laid out again, the window grows or
-    ''' shrinks as much as its contents, and the window's own layout runs.
+    ''' shown_raised; the window's own start-up is left alone): the outermost panel, group box or
+    ''' tab control of the window around it is laid out again once the change is done.
     ''' </summary>
     Private Shared Sub ContentsShownOrHidden(ByVal sender As Object, ByVal e As LayoutEventArgs)
       Dim top As Control = DirectCast(sender, Control)
@@ -214,6 +214,18 @@ Namespace Gui
       While top.Parent IsNot form AndAlso (IsLayoutContainer(top.Parent) OrElse TypeOf top.Parent Is TabPage)
         top = top.Parent
       End While
+      If _pending.Contains(top) Then Return
+      _pending.Add(top)
+      form.BeginInvoke(New MethodInvoker(Sub() LayoutAgain(form, top)))
+    End Sub
+
+    ''' <summary>
+    ''' Lays top out again; the window grows or shrinks as much as its contents, and its own
+    ''' layout runs.
+    ''' </summary>
+    Private Shared Sub LayoutAgain(ByVal form As Form, ByVal top As Control)
+      _pending.Remove(top)
+      If form.IsDisposed Then Return
       _relayout = True
       Try
         Dim before As Size = ContentSize(top)
