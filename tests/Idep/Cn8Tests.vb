@@ -174,7 +174,7 @@ Namespace Idep
       Assert.DoesNotContain("0102", text)
     End Sub
 
-    ''' <summary>Print: the rows marked in the browser reach the printer (CUPS PDF queue).</summary>
+    ''' <summary>Print: the rows marked in the browser reach the printer (CUPS PDF queue) with their unit qualifier.</summary>
     <Fact>
     Public Sub PrintSendsTheMarkedRowsToThePrinter()
       Dim started As DateTime = DateTime.Now
@@ -194,8 +194,8 @@ Namespace Idep
       End Using
       Dim printed As String = PrintedText(started, "--- For slaughter")
       Assert.NotNull(printed)
-      ' The rows' descriptions reach the paper (the fixed-width code column prints blank under Mono).
-      Assert.Contains("--- For slaughter", printed)
+      ' The rows reach the paper, each code beside its description and unit qualifier.
+      Assert.Contains(printed.Split(ControlChars.Lf), Function(l) l.Contains("0101 29 10") AndAlso l.Contains("--- For slaughter") AndAlso l.Contains("p/st"))
       Assert.Contains("- Asses, pure-bred or not", printed)
       Assert.DoesNotContain("Heifers", printed)
     End Sub
@@ -232,8 +232,22 @@ Namespace Idep
     End Function
 
     ''' <summary>
-    ''' F2 on a line's goods code opens the browser (self-explanatory text) at that code; the
-    ''' user picks a row and Select and quit (F9) puts the code into the line.
+    ''' A key pressed in a control, handed on as the message loop does: first to the shortcuts of
+    ''' its window and of the menus the main window shows, else to the control.
+    ''' </summary>
+    Private Shared Sub PressKey(ByVal c As Control, ByVal key As Keys)
+      c.Focus()
+      Dim m As Message = Message.Create(c.Handle, &H100, New IntPtr(key), IntPtr.Zero)
+      If c.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then
+        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {m})
+      End If
+      Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' F2 pressed in a line's goods code opens the browser (self-explanatory text) at that code;
+    ''' the user picks a row and Select and quit (F9) puts the code into the line. The browser
+    ''' stays open behind the line, and a second F2 there picks again.
     ''' </summary>
     <Fact>
     Public Sub F2PicksACodeIntoTheLine()
@@ -243,15 +257,16 @@ Namespace Idep
                 Dim ld As Global.IDEP.Views.LineDetails = NewLine(s)
                 Dim line As Global.IDEP.FieldSets.LineRecord = CType(ld.Actor, Global.IDEP.Actors.LineActor).LineRecord
                 line.CN8Code.Value = "0101"
-                Dim goods As EntryControls.AnyEntry = Session.FindControl(Of EntryControls.AnyEntry)(ld, "fldGoodsCode")
-                goods.EventHandler.Invoke(goods.Field, EventArgs.Empty)
-                Application.DoEvents()
-                Dim browser As CN8.Views.List = s.Window(Of CN8.Views.List)()
-                Assert.Equal(CN8.ViewMode.SelfExplanatory, CType(browser.Actor, CN8.CN8Actor).ViewMode)
-                browser.Grid.ForceSelect(RowOf("0101 29 10"))
-                Application.DoEvents()
-                Command(browser, "SelectAndQuit")
-                Assert.Equal("01012910", line.CN8Code.Value)
+                Dim goods As TextBox = Session.Controls(Of TextBox)(Session.FindControl(Of EntryControls.AnyEntry)(ld, "fldGoodsCode")).First()
+                For Each code As String In {"0101 29 10", "0101 29 90"}
+                  PressKey(goods, Keys.F2)
+                  Dim browser As CN8.Views.List = s.Window(Of CN8.Views.List)()
+                  Assert.Equal(CN8.ViewMode.SelfExplanatory, CType(browser.Actor, CN8.CN8Actor).ViewMode)
+                  browser.Grid.ForceSelect(RowOf(code))
+                  Application.DoEvents()
+                  Command(browser, "SelectAndQuit")
+                  Assert.Equal(code.Replace(" ", ""), line.CN8Code.Value)
+                Next
                 line.Reset()
                 ld.Close()
               End Sub)
@@ -330,8 +345,22 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' The stand-alone browser (CN8 at login, as IDEP.exe -cn8): CN8 > Introductory text, and
-    ''' Export of the marked rows to an HTML file (.htm).
+    ''' Clicks the command with this key as the user does: the item the main window's menu bar
+    ''' shows (Mono's merged copy of the main menu while a child is maximised).
+    ''' </summary>
+    Private Shared Sub ShownMenu(ByVal s As Session, ByVal key As String)
+      Dim bar As Menu = CType(GetType(Form).GetProperty("ActiveMenu", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(s.Mdi), Menu)
+      Dim text As String = Session.FindMenu(key, s.Mdi.Menu).Text
+      Dim items As Func(Of Menu, IEnumerable(Of MenuItem)) = Nothing
+      items = Function(m) m.MenuItems.Cast(Of MenuItem)().SelectMany(Function(i) {i}.Concat(items(i)))
+      items(bar).First(Function(i) i.Text = text).PerformClick()
+      Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' The stand-alone browser (CN8 at login, as IDEP.exe -cn8), through the menu bar it shows:
+    ''' CN8 > Introductory text, Export of the marked rows to an HTML file (.htm), and File > Exit
+    ''' by its key Alt+F10.
     ''' </summary>
     <Fact>
     Public Sub StandaloneBrowserShowsTheIntroductionAndExports()
@@ -352,9 +381,13 @@ Namespace Idep
         s.Run("CONSULT", "CONSULT",
           Sub()
             Assert.True(Global.IDEP.Main.Cn8Mode)
-            s.Menu("IntroText")
+            ShownMenu(s, "IntroText")
             SelectRows(RowOf("0102 21 10"), RowOf("0102 21 90"))
             Command(s.Window(Of CN8.Views.List)(), "ExportSelText")
+            ' Alt+F10 (File > Exit) as the main window takes a key: through the menus it shows.
+            Dim args As Object() = {Message.Create(s.Mdi.Handle, &H104, New IntPtr(Keys.F10), IntPtr.Zero), Keys.Alt Or Keys.F10}
+            GetType(Form).GetMethod("ProcessCmdKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(s.Mdi, args)
+            Assert.True(s.Mdi.IsDisposed)
           End Sub)
       End Using
       Assert.StartsWith("Introduction.", shown)

@@ -574,7 +574,7 @@ Public Class CN8Actor
                     For Each item As CacheItem In Qualifiers
                         length = Math.Max(length, item.Description.Length())
                     Next
-                    .AddField(importList, "Qualifier", Localisation.ResourceManager.GetCaption("UnitQualifier", IdBase), length)
+                    .AddField(importList, "UnitQualifier", Localisation.ResourceManager.GetCaption("UnitQualifier", IdBase), length)
                     If _viewMode = ViewMode.Official Then
                         length = 0
                         For Each item As CacheItem In NewOrChanged
@@ -630,7 +630,7 @@ Public Class CN8Actor
                         saver.StartRecord()
                         saver.WriteValue("CN8Code", .Item(0).ToString)
                         saver.WriteValue("Description", .Item(1).ToString)
-                        saver.WriteValue("Qualifier", LookupQualifier(.Item(unitPos).ToString))
+                        saver.WriteValue("UnitQualifier", LookupQualifier(.Item(unitPos).ToString))
                         If _viewMode = ViewMode.Official Then
                             saver.WriteValue("IsNewOrChanged", LookupNewOrChanged(.Item(6)))
                         End If
@@ -932,6 +932,9 @@ NoInfo:
         ' The view is sent back before the event, so the calling screen is in front when it
         ' handles Selected.
         View.SendToBack()
+        ' Mono's SendToBack raises no Activated: the window now in front is activated, so its menu
+        ' takes the place of this one's (whose Print would take the next F2).
+        View.MdiParent.ActiveMdiChild.Activate()
         RaiseEvent Selected(Me, Nothing)
         Return True
     End Function

@@ -918,7 +918,7 @@ Public Class MenuItem
 
 #Region " Cloning "
 
-  Public Shadows Sub CloneMenu(ByVal menuItem As MenuItem)
+  Public Overloads Sub CloneMenu(ByVal menuItem As MenuItem)
 
     If menuItem Is Nothing Then Return
 
@@ -935,7 +935,7 @@ Public Class MenuItem
 
   End Sub
 
-  Public Shadows Function CloneMenu() As MenuItem
+  Public Overloads Overrides Function CloneMenu() As System.Windows.Forms.MenuItem
 
     Dim m As New MenuItem
     m.CloneMenu(Me)

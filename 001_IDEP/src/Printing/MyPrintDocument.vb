@@ -394,8 +394,9 @@ Namespace Printing
 
         Private ReadOnly Property FontHeight() As Integer
             Get
-                ' Valid only during printing, because _e is set in PageInitialise.
-                Return CInt(Font.GetHeight(_e.Graphics))
+                ' In hundredths of an inch, the unit pages are laid out in, whatever the page unit
+                ' (points on Mono's printer, see PageInitialise).
+                Return CInt(Font.GetHeight(100.0F))
             End Get
         End Property
 
@@ -473,6 +474,12 @@ Namespace Printing
             ' Anti-aliasing is turned on only when the visible area covers the full page width.
             If e.Graphics.VisibleClipBounds.Width >= e.PageBounds.Width Then
                 e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAliasGridFit
+            End If
+            ' Mono's printer graphics (no clip) draw text in points whatever the page unit: in
+            ' points scaled to hundredths of an inch text and lines land alike.
+            If e.Graphics.VisibleClipBounds.Width <= 0 AndAlso e.Graphics.PageUnit <> GraphicsUnit.Point Then
+                e.Graphics.PageUnit = GraphicsUnit.Point
+                e.Graphics.ScaleTransform(0.72F, 0.72F)
             End If
             Dim size As Size = Utility.GetHardPageSize(e.Graphics, e.PageBounds)
             _bounds = New Rectangle(0, 0, size.Width, size.Height)
