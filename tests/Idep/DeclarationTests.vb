@@ -282,6 +282,24 @@ Namespace Idep
       End Using
     End Sub
 
+    ' Job 9: Tab in the still empty lines list of a new return does nothing.
+    <Fact>
+    Public Sub TabInEmptyLinesList()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        s.Run(Sub()
+                s.Menu("Edit")
+                AddHeader(s, "A", "202611")
+                Dim grid As Gui.Grid.ListGrid = CType(s.ListActor(Of Actors.LineListActor)().View, ViewX.ListForm).Grid
+                ' The key as the message loop hands it to the focused grid.
+                Dim tab As Message = Message.Create(grid.Handle, &H100, New IntPtr(Keys.Tab), IntPtr.Zero)
+                grid.PreProcessMessage(tab)
+                Application.DoEvents()
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
     ''' <summary>A correct return with one line, entered as the user does; its lines list is closed again.</summary>
     Private Shared Sub AddReturn(ByVal s As Session, ByVal period As String)
       AddHeader(s, "A", period)
@@ -333,6 +351,43 @@ Namespace Idep
                 s.Menu("ApproveAll")
                 Assert.Equal("1|-1|0" & vbLf & "2|-1|0", Headers(s, "11111111"))
                 Assert.Equal("1|-1|0", Headers(s, "22222222"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' The user clicks the row and presses the key: Mono's loop hands the key with its modifiers
+    ''' to the focused control's ProcessCmdKey.
+    ''' </summary>
+    Private Shared Sub ClickAndPress(ByVal grid As Gui.Grid.ListGrid, ByVal row As Integer, ByVal key As Keys)
+      Dim cell As Drawing.Rectangle = grid.GetCellBounds(row, 0)
+      Dim at As New IntPtr(((cell.Top + 2) << 16) Or (cell.Left + 2))
+      Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+      GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H201, New IntPtr(1), at)})
+      GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H202, IntPtr.Zero, at)})
+      Dim focused As Control = Session.Controls(Of Control)(grid.FindForm()).FirstOrDefault(Function(c) c.Focused)
+      If focused Is Nothing Then Throw New InvalidOperationException("No control has the keyboard")
+      GetType(Control).GetMethod("ProcessCmdKey", flags).Invoke(focused, {Message.Create(focused.Handle, &H100, New IntPtr(key And Keys.KeyCode), IntPtr.Zero), key})
+      Application.DoEvents()
+    End Sub
+
+    ' Job 10 and 11 by their shortcuts in the returns list (the list opens with a message box):
+    ' Alt+F8 disapproves, F7 deletes.
+    <Fact>
+    Public Sub ShortcutsDisapproveDelete()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent) VALUES (1, '202611', 'A', '1', -1, -1, 0), (2, '202610', 'A', '1', -1, 0, 0);")
+        s.Run(Sub()
+                s.Menu("Edit")
+                Dim grid As Gui.Grid.ListGrid = CType(s.ListActor(Of Actors.ReturnListActor)().View, ViewX.ListForm).Grid
+                s.Answers.Enqueue(DialogResult.Yes)
+                ClickAndPress(grid, 0, Keys.Alt Or Keys.F8)
+                Assert.Equal("1|0|0" & vbLf & "2|0|0", Headers(s, "11111111"))
+                s.Answers.Enqueue(DialogResult.Yes)
+                ClickAndPress(grid, 1, Keys.F7)
+                Assert.Equal("1|0|0", Headers(s, "11111111"))
               End Sub)
         Assert.True(s.LoggedIn)
       End Using
@@ -468,6 +523,29 @@ Namespace Idep
                 File.Copy(archive, copy)
                 Command(archives.View, "AnalyseArchive")
                 Assert.Equal("A|D|I", Session.Sql(Path.Combine(s.BaseFolder, "DK", "local.mdb"), "SELECT group_concat(Operation, '|') FROM (SELECT Operation FROM Archives ORDER BY TimeStamp);"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ' Job 13 from the returns list: Context > Archive moves the selected sent return; the list
+    ' then shows every return again, with no error.
+    <Fact>
+    Public Sub ArchiveFromReturnsList()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent, LineCount) VALUES (1, '202611', 'A', '1', -1, -1, -1, 0), (2, '202610', 'A', '1', -1, -1, -1, 0), (3, '202609', 'D', '1', -1, 0, 0, 0);")
+        AnswerFileDialogs(s, New Queue(Of String)({Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".mdb")}))
+        s.Run(Sub()
+                s.Menu("Edit")
+                Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
+                SelectRow(list, 2)
+                s.Answers.Enqueue(DialogResult.Yes)
+                Command(list.View, "Archive")
+                Assert.Equal("2", Psi(s, "11111111", "SELECT ReturnNumber FROM ReturnHeaders WHERE IsArchived <> 0;"))
+                Assert.Contains(s.Messages, Function(m) m.Contains("Post archive reminder"))
+                Assert.DoesNotContain(s.Messages, Function(m) m.Contains("OnViewAction"))
+                Assert.Equal(3, CType(list.View, ViewX.ListForm).Grid.VisibleRowCount)
               End Sub)
         Assert.True(s.LoggedIn)
       End Using

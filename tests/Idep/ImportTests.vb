@@ -345,7 +345,10 @@ Namespace Idep
             s.Menu("MultiPsiImport")
           End Sub)
         Assert.Equal(1, _logs.Count)
-        Assert.Equal("99999999", _logs(0).DetailsLog.Single().ErrorValue)
+        ' The refused record is filed and counted under no declaration.
+        Dim refused As Global.IDEP.Import.Schemas.ImportLog.DetailsLogRow = _logs(0).DetailsLog.Single()
+        Assert.Equal("99999999||0", refused.ErrorValue & "|" & refused.Declarant & "|" & refused.ReturnNumber)
+        Assert.Equal("0 0 0", String.Join(" ", _logs(0).SummaryLog.Select(Function(r) r.ErrorCount)))
         Assert.Equal("202610|D|1 202611|A|2", Rows(Session.Sql(PsiFile(s, Psi), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders ORDER BY ReturnPeriod;")))
         Assert.Equal("202611|A|1", Session.Sql(PsiFile(s, Psi2), "SELECT ReturnPeriod || '|' || ReturnFlow || '|' || LineCount FROM ReturnHeaders;"))
         Assert.Equal("3", Session.Sql(PsiFile(s, Psi), "SELECT COUNT(*) FROM ReturnLines;"))

@@ -62,8 +62,18 @@ Namespace Idep
     Public Sub LuUserEditsTheListColumnView()
       Using s As New Session()
         Dim folder As String = Prepare(s, "LU", "LU")
+        Dim shown As String = Nothing
         s.OnDialog(Of Global.IDEP.Extensions.View.ViewEditor)(
           Sub(f)
+            ' Category 2 (the declarant's) is selected; the lists show its fields again after
+            ' another category was chosen.
+            Dim categories As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdCategories")
+            Dim used As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsed")
+            Dim unused As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUnused")
+            Dim two As Integer = categories.CurrentRowIndex
+            categories.ForceSelect(If(two = 0, 1, 0))
+            categories.ForceSelect(two)
+            shown = used.VisibleRowCount & "/" & used.DataView.Count & " " & unused.VisibleRowCount & "/" & unused.DataView.Count
             DirectCast(Session.FindControl(Of Control)(f, "btnAddAll"), IButtonControl).PerformClick()
             f.OkButton.PerformClick()
           End Sub)
@@ -81,6 +91,7 @@ Namespace Idep
                 Assert.Contains("GoodsDescription", fields)
                 Assert.Equal("CN8Code", fields(1))
               End Sub)
+        Assert.Matches("^([1-9][0-9]*)/\1 ([1-9][0-9]*)/\2$", shown)
         Assert.Contains("<Field>GoodsDescription</Field>", File.ReadAllText(Path.Combine(folder, "Config", "ADMIN-Views.xml")))
       End Using
     End Sub
@@ -153,6 +164,11 @@ Namespace Idep
         Dim viewed As Func(Of String()) = Function() StubLog().Split(ControlChars.Lf).Where(Function(l) l.StartsWith("chmsee ") AndAlso l.Contains(s.BaseFolder)).Select(Function(l) l.Replace(chm, "CHM").Substring(7)).ToArray()
         Dim logged As Integer = StubLog().Length
         Dim opened As Func(Of String()) = Function() StubLog().Substring(logged).Split(ControlChars.Lf).Where(Function(l) l.StartsWith("xdg-open ")).Select(Function(l) l.Substring(9)).ToArray()
+        Dim about As String = Nothing
+        s.OnDialog(Of Global.IDEP.Screens.About)(Sub(f)
+                                                   about = f.Info & "|" & f.Branding
+                                                   f.DialogResult = DialogResult.Cancel
+                                                 End Sub)
         s.Run(Sub()
                 s.Menu("Users")
                 s.Menu("HelpThisForm")
@@ -172,6 +188,8 @@ Namespace Idep
         ' The viewers run side by side: their calls are compared in sorted order.
         Assert.Equal(New String() {"CHM", "CHM::/Users.htm", "CHM::/contents.htm", "CHM::/support.htm", "CHM::/support.htm#mail"}, viewed().OrderBy(Function(v) v, StringComparer.Ordinal).ToArray())
         Assert.DoesNotContain(s.Messages, Function(m) m.Contains("|No help."))
+        ' About: the version, then release, version, member state and language; no branding.
+        Assert.Matches("^\S[^\r\n]*\r\n\S.* DK \(\w+\)\|$", about)
         Assert.True(Session.WaitFor(Function() opened().Length >= 2))
         Assert.Equal(New String() {Path.Combine(s.BaseFolder, "DK", "EN", "Guide.txt"), "http://127.0.0.1:8080/"}, opened().OrderBy(Function(v) v, StringComparer.Ordinal).ToArray())
       End Using

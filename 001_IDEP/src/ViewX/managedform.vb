@@ -712,6 +712,21 @@ Namespace ViewX
 			End If
 		End Sub
 
+		' Mono's menus take Alt with a key that has the bits of F4 (Alt+F8, Alt+F12) for Alt+F4 and
+		' drop it (its menu bar then takes the Alt release for itself): the window's own menu
+		' item with that shortcut is clicked here.
+		Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
+			If (keyData And Keys.Alt) = Keys.Alt AndAlso Not ContextMenu Is Nothing Then
+				For Each item As MenuItem In ContextMenu.MenuItems
+					If item.Shortcut = CType(keyData, Shortcut) AndAlso item.Enabled Then
+						item.PerformClick()
+						Return True
+					End If
+				Next
+			End If
+			Return MyBase.ProcessCmdKey(msg, keyData)
+		End Function
+
 		Protected Overrides Sub OnKeyPress(ByVal e As System.Windows.Forms.KeyPressEventArgs)
 			If ManagedForm._enterAsTab Then
 				' The carriage return is swallowed so the focused control does not also receive

@@ -22,6 +22,8 @@ Namespace Gui.Grid
         Private _suspendedRow As DataRow
         Private WithEvents _table As DataTable
         Private _firstRowPending As Boolean
+        Private WithEvents _manager As CurrencyManager
+        Private _heldRows As Integer
 
         Public Event SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -250,7 +252,18 @@ Namespace Gui.Grid
             MapStyle()
             Dim view As System.Data.DataView = DataView
             _table = If(view Is Nothing, Nothing, view.Table)
+            ' Mono's grid makes its rows when it binds to another list manager.
+            Dim manager As CurrencyManager = If(DataSource Is Nothing OrElse BindingContext Is Nothing, Nothing, TryCast(BindingContext(DataSource, DataMember), CurrencyManager))
+            If manager IsNot _manager Then _heldRows = If(manager Is Nothing, 0, manager.Count)
+            _manager = manager
             MyBase.OnDataSourceChanged(e)
+        End Sub
+
+        ' Mono's grid renews the rows it holds only when its list manager reports a changed list,
+        ' not at the reset that ends a load (Fill): until then it holds fewer rows than the view,
+        ' and it can't be asked about the others.
+        Private Sub OnListItemChanged(ByVal sender As Object, ByVal e As ItemChangedEventArgs) Handles _manager.ItemChanged
+            If e.Index = -1 Then _heldRows = _manager.Count
         End Sub
 
         ' Mono's grid moves to the first row added to an empty list before it has made the row
@@ -296,7 +309,7 @@ Namespace Gui.Grid
             Get
                 If Not HasSelection Then Return 0
                 Dim count As Integer
-                For i As Integer = 0 To DataView.Count - 1
+                For i As Integer = 0 To Math.Min(DataView.Count, _heldRows) - 1
                     If IsSelected(i) Then count += 1
                 Next
                 If count = 0 Then count = 1
@@ -325,7 +338,7 @@ Namespace Gui.Grid
             Dim rows As New ArrayList()
             Dim lower As Integer = -1
             Dim upper As Integer = -1
-            For i As Integer = 0 To view.Count - 1
+            For i As Integer = 0 To Math.Min(view.Count, _heldRows) - 1
                 If IsSelected(i) Then
                     rows.Add(view(i).Row)
                     If lower < 0 Then lower = i
@@ -473,6 +486,10 @@ Namespace Gui.Grid
         End Sub
 
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+            ' Mono's click focuses a control only when it becomes the window's active control: the
+            ' grid that already was, when its window lost the keyboard (a message box closed with
+            ' no window manager to give it back), stays without it and the shortcuts do nothing.
+            If Not Focused Then Focus()
             Dim hit As HitTestInfo = HitTest(e.X, e.Y)
             Dim onRow As Boolean = e.Button = MouseButtons.Left AndAlso hit.Row >= 0 AndAlso _
                 (hit.Type = HitTestType.Cell OrElse hit.Type = HitTestType.RowHeader)
@@ -513,6 +530,13 @@ Namespace Gui.Grid
                 _anchor = row
             End If
         End Sub
+
+        ' Mono's grid moves its current cell on Tab and the arrow keys even when it holds no row,
+        ' and fails there: keys on an empty grid do nothing.
+        Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+            If _heldRows = 0 Then Return False
+            Return MyBase.ProcessDialogKey(keyData)
+        End Function
 
         ''' <summary>Ctrl+A selects every row and raises SelectionChanged with info "ctrl-a".</summary>
         Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As Keys) As Boolean

@@ -83,13 +83,17 @@ Namespace IDEP.Import
         End Sub
 
         ''' <summary>
-        ''' An error outside a line; info, when given, is the declarant it concerns.
+        ''' An error outside a line; info, when given, is the declarant it concerns. A record refused
+        ''' for its declarant (one not known) is filed and counted under no declaration.
         ''' </summary>
         Public Sub AnyError(ByVal field As String, ByVal value As String, ByVal recordNumber As Integer, ByVal info As String)
+            Dim current As Schemas.ImportLog.SummaryLogRow = _current
+            If field = "Declarant" Then _current = Nothing
             Dim psi As String = info
             If psi Is Nothing OrElse psi.Length = 0 Then psi = CurrentPsi()
             AddDetail(psi, field, value, recordNumber, 0, String.Empty)
             CountError()
+            _current = current
         End Sub
 
         Public Sub LineError(ByVal field As String, ByVal value As String, ByVal recordNumber As Integer, ByVal lineNumber As Integer, ByVal reference As String)

@@ -274,13 +274,19 @@ Public Class ViewEditor
             If category Is Nothing Then
                 category = "niks"
             End If
+            ' Mono's grids show the rows a new filter brings only when bound again (as ListGrid
+            ' does for the first row of an empty list).
+            grdUsed.SuspendUpdating()
+            grdUnused.SuspendUpdating()
             _usedView.RowFilter = "Category = '" & category & "' AND Used = True"
             _usedView.Sort = "Order"
+            grdUsed.ResumeUpdating()
 
             grdUsed.Refresh()
 
             _unusedView.RowFilter = "Category = '" & category & "' AND Used = False"
             _unusedView.Sort = "Field"
+            grdUnused.ResumeUpdating()
             grdUnused.Refresh()
         End If
     End Sub
