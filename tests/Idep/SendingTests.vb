@@ -154,6 +154,8 @@ Namespace Idep
         Assert.Contains("12345678", File.ReadAllText(received))
         Assert.Equal("-1", IsSent(folder))
         Assert.Equal("-1", Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT IsCorrect FROM EdiLog;"))
+        ' The result box names the media in words, not by a text key the language file lacks.
+        Assert.DoesNotContain(s.Messages, Function(m) m.Contains(Localisation.ResourceManager.NoMatchIndicator))
       End Using
     End Sub
 
@@ -291,7 +293,7 @@ Namespace Idep
         File.WriteAllText(ms, File.ReadAllText(ms).Replace("<MS N=""URL"" V=""http://127.0.0.1:8080/post""/>", "<MS N=""URL"" V=""http://127.0.0.1:9/post""/>"))
         OneGateOutput(s)
         Assert.Equal("0", IsSent(folder))
-        Assert.Contains(s.Messages, Function(m) m.Contains("OneGateDirectNOK"))
+        Assert.Contains(s.Messages, Function(m) m.Contains("One gate direct not OK"))
       End Using
     End Sub
 
@@ -391,6 +393,7 @@ Namespace Idep
                 s.Menu("Log")
                 Dim log As Global.IDEP.Actors.EdiLogListActor = s.ListActor(Of Global.IDEP.Actors.EdiLogListActor)()
                 logged = log.DataSet.Tables(0).Rows.Count
+                Assert.DoesNotContain(CType(log.View, ViewX.ListForm).Grid.TableStyles(0).GridColumnStyles.Cast(Of DataGridColumnStyle)(), Function(c) c.HeaderText.StartsWith(Localisation.ResourceManager.NoMatchIndicator))
                 s.OnDialog(Of Global.IDEP.Views.DeleteFiles)(
                   Sub(d)
                     Session.FindControl(Of CheckBox)(d, "chkAll").Checked = True
