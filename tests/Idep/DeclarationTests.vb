@@ -81,7 +81,7 @@ Namespace Idep
       Session.Type(ld, "pckTransport", "3")
       Session.Type(ld, "fldNetMass", 12D)
       ' Codes with a supplementary unit show the units field; the others need none.
-      If Session.Shown(ld.Controls.Find("fldSupplementaryUnits", True)(0)) Then Session.Type(ld, "fldSupplementaryUnits", 3D)
+      If Session.Shown(Session.FindControl(Of Control)(ld, "fldSupplementaryUnits")) Then Session.Type(ld, "fldSupplementaryUnits", 3D)
       Session.Type(ld, "fldInvoiceValue", value)
       ld.OkButton.PerformClick()
       Application.DoEvents()

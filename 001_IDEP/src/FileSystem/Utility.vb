@@ -92,7 +92,8 @@ Namespace FileSystem
         ''' </summary>
         Public Shared Function IsValidDrive(ByVal drive As String, ByVal checkReady As Boolean) As Boolean
             If drive Is Nothing OrElse drive.Length = 0 Then Return False
-            If DriveRoot(drive) <> drive Then Return Directory.Exists(DriveRoot(drive))
+            Dim root As String = DriveRoot(drive)
+            If root <> drive Then Return Directory.Exists(root)
             Try
                 Dim wanted As String = NormalisePath(drive).TrimEnd(IO.Path.DirectorySeparatorChar)
                 For Each d As DriveInfo In DriveInfo.GetDrives()
