@@ -367,7 +367,8 @@ Namespace Idep
       GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H202, IntPtr.Zero, at)})
       Dim focused As Control = Session.Controls(Of Control)(grid.FindForm()).FirstOrDefault(Function(c) c.Focused)
       If focused Is Nothing Then Throw New InvalidOperationException("No control has the keyboard")
-      GetType(Control).GetMethod("ProcessCmdKey", flags).Invoke(focused, {Message.Create(focused.Handle, &H100, New IntPtr(key And Keys.KeyCode), IntPtr.Zero), key})
+      Dim down As Integer = If((key And Keys.Alt) = Keys.Alt, &H104, &H100)
+      GetType(Control).GetMethod("ProcessCmdKey", flags).Invoke(focused, {Message.Create(focused.Handle, down, New IntPtr(key And Keys.KeyCode), IntPtr.Zero), key})
       Application.DoEvents()
     End Sub
 
@@ -387,6 +388,41 @@ Namespace Idep
                 s.Answers.Enqueue(DialogResult.Yes)
                 ClickAndPress(grid, 1, Keys.F7)
                 Assert.Equal("1|0|0", Headers(s, "11111111"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
+    ' Job 10 by its shortcuts, the keys down and up as the user's come: F8 approves, Alt+F8
+    ' disapproves, and then F8 approves again and, where Approve isn't offered, leaves the Window
+    ' menu closed (Mono's main menu stayed in the keyboard mode of the Alt press; F8 has W's code).
+    <Fact>
+    Public Sub ShortcutsApproveAfterDisapprove()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        s.Run(Sub()
+                s.Menu("Edit")
+                AddReturn(s, "202611")
+                Dim grid As Gui.Grid.ListGrid = CType(s.ListActor(Of Actors.ReturnListActor)().View, ViewX.ListForm).Grid
+                Dim windowMenu As MenuItem = s.Mdi.Menu.MenuItems.Cast(Of MenuItem)().First(Function(m) m.MdiList)
+                Dim opened As Boolean
+                AddHandler windowMenu.Popup, Sub() opened = True
+                s.Answers.Enqueue(DialogResult.Yes)
+                ClickAndPress(grid, 0, Keys.F8)
+                Assert.Equal("1|-1|0", Headers(s, "11111111"))
+                ClickAndPress(grid, 0, Keys.Alt Or Keys.Menu)
+                s.Answers.Enqueue(DialogResult.Yes)
+                ClickAndPress(grid, 0, Keys.Alt Or Keys.F8)
+                Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                For Each key As Keys In {Keys.Menu, Keys.F8}
+                  GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H101, New IntPtr(key), IntPtr.Zero)})
+                Next
+                Assert.Equal("1|0|0", Headers(s, "11111111"))
+                s.Answers.Enqueue(DialogResult.Yes)
+                ClickAndPress(grid, 0, Keys.F8)
+                Assert.Equal("1|-1|0", Headers(s, "11111111"))
+                ClickAndPress(grid, 0, Keys.F8)
+                Assert.False(opened, "F8 opened the Window menu")
               End Sub)
         Assert.True(s.LoggedIn)
       End Using

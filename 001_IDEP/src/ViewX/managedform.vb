@@ -713,12 +713,15 @@ Namespace ViewX
 		End Sub
 
 		' Mono's menus take Alt with a key that has the bits of F4 (Alt+F8, Alt+F12) for Alt+F4 and
-		' drop it (its menu bar then takes the Alt release for itself): the window's own menu
-		' item with that shortcut is clicked here.
+		' drop it, and leave the main menu in the keyboard mode the Alt press began (letters
+		' underlined, the next key taken for a letter: F8 has the code of W, the Window menu): the
+		' window's own menu item with that shortcut is clicked here, after an Escape through the
+		' same keys ends that mode.
 		Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 			If (keyData And Keys.Alt) = Keys.Alt AndAlso Not ContextMenu Is Nothing Then
 				For Each item As MenuItem In ContextMenu.MenuItems
 					If item.Shortcut = CType(keyData, Shortcut) AndAlso item.Enabled Then
+						MyBase.ProcessCmdKey(msg, Keys.Escape)
 						item.PerformClick()
 						Return True
 					End If
