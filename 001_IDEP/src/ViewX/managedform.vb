@@ -715,8 +715,8 @@ Namespace ViewX
 		' Mono's menus take Alt with a key that has the bits of F4 (Alt+F8, Alt+F12) for Alt+F4 and
 		' drop it, and leave the main menu in the keyboard mode the Alt press began (letters
 		' underlined, the next key taken for a letter: F8 has the code of W, the Window menu): the
-		' window's own menu item with that shortcut is clicked here, after an Escape through the
-		' same keys ends that mode.
+		' window's own menu item with that shortcut is clicked here, once an Escape, handed on the
+		' way this key would be, has ended that mode.
 		Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 			If (keyData And Keys.Alt) = Keys.Alt AndAlso Not ContextMenu Is Nothing Then
 				For Each item As MenuItem In ContextMenu.MenuItems
