@@ -274,6 +274,32 @@ Namespace Idep
     End Sub
 
     ''' <summary>
+    ''' Minimal hierarchy (F5) on a code far down the list shows the code and its parents; a click
+    ''' then selects the row clicked (issue 30: Mono's grid kept the long list's selected row).
+    ''' </summary>
+    <Fact>
+    Public Sub MinimalHierarchyOfACodeFarDownTheList()
+      Using s As New Session()
+        s.Run(Sub()
+                s.Menu("OfficialText")
+                Dim browser As CN8.Views.List = s.Window(Of CN8.Views.List)()
+                Session.FindControl(Of Gui.Controls.FlatText)(browser, "txtCn8Code").Value = "84716060"
+                Application.DoEvents()
+                PressKey(browser.Grid, Keys.F5)
+                Assert.Equal({"", "", "8471", "8471 60", "8471 60 60"}, Codes())
+                Dim cell As Drawing.Rectangle = browser.Grid.GetCellBounds(2, 0)
+                Dim at As New IntPtr(((cell.Top + 2) << 16) Or (cell.Left + 2))
+                For Each m As Integer In {&H201, &H202}
+                  GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(browser.Grid, {Message.Create(browser.Grid.Handle, m, New IntPtr(If(m = &H201, 1, 0)), at)})
+                Next
+                Application.DoEvents()
+                Assert.Equal("8471", browser.Grid.CurrentRow(0).ToString())
+              End Sub)
+        Assert.DoesNotContain(s.Messages, Function(m) m.Contains("MinimalHierarchy"))
+      End Using
+    End Sub
+
+    ''' <summary>
     ''' The CN8 completer (CN8 > Cn8Completer) follows the goods code typed in a line: it lists
     ''' the codes that complete it, and a click on one puts it into the line.
     ''' </summary>

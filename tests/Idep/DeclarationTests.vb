@@ -392,6 +392,29 @@ Namespace Idep
       End Using
     End Sub
 
+    ' F7 deletes the last header; a click on another then makes it current, and the window's
+    ' menu follows it (issue 30: Mono's grid stayed on the deleted row until Refresh).
+    <Fact>
+    Public Sub ClickAfterDeletingTheLastHeader()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved, IsSent) VALUES (1, '202611', 'A', '1', -1, -1, 0), (2, '202610', 'A', '1', -1, 0, 0), (3, '202609', 'A', '1', -1, 0, 0);")
+        s.Run(Sub()
+                s.Menu("Edit")
+                Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
+                Dim grid As Gui.Grid.ListGrid = CType(list.View, ViewX.ListForm).Grid
+                s.Answers.Enqueue(DialogResult.Yes)
+                ClickAndPress(grid, 2, Keys.F7)
+                Assert.Equal("1|-1|0" & vbLf & "2|0|0", Headers(s, "11111111"))
+                ClickAndPress(grid, 0, Keys.None)
+                Assert.Equal(1, CInt(grid.CurrentRow(0)))
+                Assert.False(Enabled(list.View, "Modify"))
+                Assert.True(Enabled(list.View, "DisApprove"))
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
     Private Shared Function Overview(ByVal s As Session) As Actors.OverviewListActor
       Return s.ListActor(Of Actors.OverviewListActor)()
     End Function

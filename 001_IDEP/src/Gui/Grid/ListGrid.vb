@@ -24,6 +24,8 @@ Namespace Gui.Grid
         Private _firstRowPending As Boolean
         Private WithEvents _manager As CurrencyManager
         Private _heldRows As Integer
+        Private Shared ReadOnly _monoSelectedRows As Reflection.FieldInfo = GetType(DataGrid).GetField("selected_rows", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Private Shared ReadOnly _monoRows As Reflection.FieldInfo = GetType(DataGrid).GetField("rows", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
 
         Public Event SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -256,6 +258,15 @@ Namespace Gui.Grid
             Dim manager As CurrencyManager = If(DataSource Is Nothing OrElse BindingContext Is Nothing, Nothing, TryCast(BindingContext(DataSource, DataMember), CurrencyManager))
             If manager IsNot _manager Then _heldRows = If(manager Is Nothing, 0, manager.Count)
             _manager = manager
+            ' It also keeps the numbers of the rows selected in the list it was bound to before:
+            ' one past its new rows makes every ResetSelection fail (no move or click then works in
+            ' a list bound again with fewer rows). Those numbers are dropped.
+            If _monoSelectedRows IsNot Nothing Then
+                Dim selected As Hashtable = CType(_monoSelectedRows.GetValue(Me), Hashtable)
+                For Each row As Integer In New ArrayList(selected.Keys)
+                    If row >= CType(_monoRows.GetValue(Me), Array).Length Then selected.Remove(row)
+                Next
+            End If
             MyBase.OnDataSourceChanged(e)
         End Sub
 
@@ -281,6 +292,15 @@ Namespace Gui.Grid
             If Not _firstRowPending Then Return
             _firstRowPending = False
             ResumeUpdating()
+        End Sub
+
+        ' Mono's grid (without a row for new entries) stays on its last row when the list loses
+        ' it; its next move (at the reset that ends a save) then fails inside the CurrentCell
+        ' setter, which stays blocked: a click highlights a row but no longer makes it current.
+        ' The grid moves up from the last row before a row goes.
+        Private Sub OnRowDeleting(ByVal sender As Object, ByVal e As DataRowChangeEventArgs) Handles _table.RowDeleting
+            If _suspendCount > 0 OrElse DataSource Is Nothing Then Return
+            If CurrentRowIndex > 0 AndAlso CurrentRowIndex = DataView.Count - 1 Then CurrentRowIndex -= 1
         End Sub
 
 #End Region
