@@ -172,6 +172,108 @@ Namespace Idep
     End Sub
 
     ''' <summary>
+    ''' The user presses the mouse on a row of a field list, moves it onto row onto of target
+    ''' (target Nothing: a click) and lets go. The press starts the list's drag, whose loop (Mono's)
+    ''' follows the pointer and drops on the list under it.
+    ''' </summary>
+    Private Shared Sub DragRow(ByVal source As Gui.Grid.ListGrid, ByVal row As Integer, ByVal target As Gui.Grid.ListGrid, ByVal onto As Integer)
+      Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+      Dim cell As Drawing.Rectangle = source.GetCellBounds(row, 0)
+      Dim at As New IntPtr(((cell.Top + 2) << 16) Or (cell.Left + 2))
+      Dim forms As Assembly = GetType(Control).Assembly
+      Dim release As MethodInvoker = Sub() forms.GetType("System.Windows.Forms.XplatUI").GetMethod("PostMessage", BindingFlags.NonPublic Or BindingFlags.Static, Nothing, {GetType(IntPtr), forms.GetType("System.Windows.Forms.Msg"), GetType(IntPtr), GetType(IntPtr)}, Nothing).Invoke(Nothing, {source.Handle, [Enum].ToObject(forms.GetType("System.Windows.Forms.Msg"), &H202), IntPtr.Zero, at})
+      Cursor.Position = source.PointToScreen(cell.Location + New Drawing.Size(2, 2))
+      If target Is Nothing Then
+        release()
+      Else
+        Dim moved As New Timer With {.Interval = 500}
+        AddHandler moved.Tick, Sub()
+                                 moved.Stop()
+                                 release()
+                               End Sub
+        source.BeginInvoke(Sub()
+                             Cursor.Position = target.PointToScreen(target.GetCellBounds(onto, 0).Location + New Drawing.Size(2, 2))
+                             moved.Start()
+                           End Sub)
+      End If
+      GetType(Control).GetMethod("WndProc", flags).Invoke(source, {Message.Create(source.Handle, &H201, New IntPtr(1), at)})
+      Application.DoEvents()
+    End Sub
+
+    ''' <summary>The user clicks the control with the mouse: pressed and released on it.</summary>
+    Private Shared Sub MouseClick(ByVal c As Control)
+      For Each button As Integer In {&H201, &H202}
+        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {Message.Create(c.Handle, button, New IntPtr(If(button = &H201, 1, 0)), New IntPtr(&H50005))})
+      Next
+      Application.DoEvents()
+    End Sub
+
+    ''' <summary>Import > Formats, Modify the format, Preview and Map fields (Yes): the window.</summary>
+    Private Shared Function ModifyAndMap(ByVal s As Session) As Global.IDEP.Views.ImportDefinitionDetails
+      s.Menu("Formats")
+      Command(s.Mdi.FindActor(GetType(Global.IDEP.Actors.ImportDefinitionListActor)).View, "Modify")
+      Dim f As Global.IDEP.Views.ImportDefinitionDetails = s.Window(Of Global.IDEP.Views.ImportDefinitionDetails)()
+      Click(f, "btnPreview")
+      s.Answers.Enqueue(DialogResult.Yes)
+      Click(f, "btnMapFields")
+      Return f
+    End Function
+
+    ''' <summary>
+    ''' After Map fields the user drags the first used field onto the third and clicks it: the two
+    ''' swap places, the row dropped on stays selected, and Modify (Yes: always the same file) saves
+    ''' them.
+    ''' </summary>
+    <Fact>
+    Public Sub DragsUsedFieldOntoAnother()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", LineFields)
+        s.Run(
+          Sub()
+            Dim f As Global.IDEP.Views.ImportDefinitionDetails = ModifyAndMap(s)
+            Dim used As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
+            DragRow(used, 0, used, 2)
+            ' Mono's drop may come after the drag has ended; then the user clicks the row.
+            Assert.True(Session.WaitFor(Function() used.Item(2)(1).ToString() = "GoodsCode"), "The fields were not swapped")
+            DragRow(used, 2, Nothing, 0)
+            Assert.Equal(2, used.CurrentRowIndex)
+            s.Answers.Enqueue(DialogResult.Yes)
+            MouseClick(f.OkButton)
+          End Sub)
+        Assert.Equal("TransactionCodeA|1 GoodsCode|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
+                     Rows(Session.Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'LINES CSV' ORDER BY FieldOrder;")))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Modify, Preview, Map fields and the user clicks Modify (Yes: always the same file): the
+    ''' mapped fields are saved and the window closes without an error box.
+    ''' </summary>
+    <Fact>
+    Public Sub ModifiesMappedFormatWithoutError()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", LineFields)
+        Dim closed As Boolean
+        s.Run(
+          Sub()
+            Dim f As Global.IDEP.Views.ImportDefinitionDetails = ModifyAndMap(s)
+            s.Answers.Enqueue(DialogResult.Yes)
+            MouseClick(f.OkButton)
+            closed = f.IsDisposed OrElse Not f.Visible
+          End Sub)
+        Assert.True(closed, "The window stayed open")
+        Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
+                     Rows(Session.Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'LINES CSV' ORDER BY FieldOrder;")))
+        Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ''' <summary>
     ''' The fields a format offers: an import takes the goods code as GoodsCode, a draft format
     ''' the line's columns CN8Code and PsiGoodsCode; a multi-declarant import adds the header keys.
     ''' </summary>

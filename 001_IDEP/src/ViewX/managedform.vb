@@ -712,6 +712,12 @@ Namespace ViewX
 			End If
 		End Sub
 
+		' Mono's Close validates every control of the window, .NET's only the one the focus is in,
+		' which a click on OK has validated already: Validated handlers would run after the save.
+		Public Overrides Function ValidateChildren() As Boolean
+			Return True
+		End Function
+
 		' Mono's menus take Alt with a key that has the bits of F4 (Alt+F8, Alt+F12) for Alt+F4 and
 		' drop it (its menu bar then takes the Alt release for itself): the window's own menu
 		' item with that shortcut is clicked here.

@@ -18,6 +18,7 @@ Namespace Gui.Grid
         Private _selecting As Boolean
         Private _savedRow As DataRow
         Private _suspendCount As Integer
+        Private _raising As Integer
         Private _suspendedSource As Object
         Private _suspendedRow As DataRow
         Private WithEvents _table As DataTable
@@ -355,10 +356,18 @@ Namespace Gui.Grid
 
         Public Sub RaiseSelectionChanged(ByVal info As String)
             If _suspendCount > 0 Then Return
-            RaiseEvent SelectionChanged(Me, New SelectionEventArgs(info))
+            _raising += 1
+            Try
+                RaiseEvent SelectionChanged(Me, New SelectionEventArgs(info))
+            Finally
+                _raising -= 1
+            End Try
         End Sub
 
-        ''' <summary>Makes that row the current and only selected one, and raises SelectionChanged.</summary>
+        ''' <summary>
+        ''' Makes that row the current and only selected one, and raises SelectionChanged; not from
+        ''' a SelectionChanged handler of the grid, which made the change itself.
+        ''' </summary>
         Public Sub ForceSelect(ByVal row As Integer)
             Dim view As System.Data.DataView = DataView
             If view Is Nothing OrElse row < 0 OrElse row >= view.Count Then Return
@@ -371,7 +380,7 @@ Namespace Gui.Grid
             Finally
                 _selecting = False
             End Try
-            RaiseSelectionChanged(String.Empty)
+            If _raising = 0 Then RaiseSelectionChanged(String.Empty)
         End Sub
 
         ''' <summary>
