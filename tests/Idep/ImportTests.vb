@@ -186,15 +186,16 @@ Namespace Idep
       If target Is Nothing Then
         release()
       Else
-        Dim moved As New Timer With {.Interval = 500}
+        ' Let go a moment after the list under the pointer has taken the drag over it.
+        Dim moved As New Timer With {.Interval = 200}
+        Dim over As DragEventHandler = Sub() moved.Start()
+        AddHandler target.DragOver, over
         AddHandler moved.Tick, Sub()
                                  moved.Stop()
+                                 RemoveHandler target.DragOver, over
                                  release()
                                End Sub
-        source.BeginInvoke(Sub()
-                             Cursor.Position = target.PointToScreen(target.GetCellBounds(onto, 0).Location + New Drawing.Size(2, 2))
-                             moved.Start()
-                           End Sub)
+        source.BeginInvoke(Sub() Cursor.Position = target.PointToScreen(target.GetCellBounds(onto, 0).Location + New Drawing.Size(2, 2)))
       End If
       GetType(Control).GetMethod("WndProc", flags).Invoke(source, {Message.Create(source.Handle, &H201, New IntPtr(1), at)})
       Application.DoEvents()
