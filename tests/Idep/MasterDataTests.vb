@@ -310,6 +310,27 @@ Namespace Idep
       End Using
     End Sub
 
+    ' Job 33: a line model's description, saved, shows again when the model is modified.
+    <Fact>
+    Public Sub LineModelDescriptionShownInModify()
+      Using s As New Session()
+        Prepare(s, "DK")
+        s.Run(Sub()
+                Dim models As LineModelListActor = List(Of LineModelListActor)(s, "LineModels")
+                Dim f As ViewX.ManagedForm = Details(models, "Add")
+                Session.Type(f, "fldReturnFlow", "D")
+                Session.Type(f, "fldModelName", "Laptops")
+                Session.Type(f, "fldDescription", "Portable computers")
+                Assert.True(Save(f, CType(f.Actor, LineModelActor).FieldSet), Problem(f))
+                SelectRow(models, "Laptops")
+                f = Details(models, "Modify")
+                Dim shown As TextBox = Session.FindControl(Of TextBox)(Session.FindControl(Of Control)(f, "fldDescription"), "txtField")
+                Assert.Equal("Portable computers", shown.Text)
+                f.Close()
+              End Sub)
+      End Using
+    End Sub
+
     ' Job 34 (SE, where statistical values apply): PSI lists > Net mass factors and Statistical
     ' formulas: a factor and a formula (an expression of the invoice value A) are saved, a formula
     ' with a syntax error refused; on a dispatch line the chosen formula computes the statistical

@@ -109,6 +109,7 @@ Public Class LineModelRecord : Inherits InfluenceGroup
 		' Captured so that keeping the loaded name is not taken as a duplicate of itself.
 		_originalModelName = _modelName.Value
 		LoadField(_modelFlow, row, 1)
+		LoadField(_modelDescription, row, 30)
 		If _lineRecord Is Nothing Then Return True
 		Return _lineRecord.LoadDataRow(row)
 	End Function
