@@ -299,6 +299,21 @@ Namespace Idep
       End Using
     End Sub
 
+    ' Job 9: the line window's title names the line by its number and its return's.
+    <Fact>
+    Public Sub LineWindowTitleShowsLineNumber()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        s.Run(Sub()
+                s.Menu("Edit")
+                AddHeader(s, "A", "202611")
+                ' Line 1 saved, the window waits for line 2 of return AA000001 (workstation AA).
+                Assert.Equal("Add Detail line 2-AA000001", AddLine(s, "84713000", 1500D).Text)
+                CloseLines(s)
+              End Sub)
+      End Using
+    End Sub
+
     ''' <summary>A correct return with one line, entered as the user does; its lines list is closed again.</summary>
     Private Shared Sub AddReturn(ByVal s As Session, ByVal period As String)
       AddHeader(s, "A", period)
