@@ -207,6 +207,7 @@ Namespace System.Data.OleDb
             If tables IsNot Nothing Then
                 For Each table As DataTable In tables
                     YesNoNullable(table)
+                    AliasesOutOfKey(table, command)
                 Next
             End If
             Return tables
@@ -215,6 +216,7 @@ Namespace System.Data.OleDb
         Protected Overrides Function FillSchema(ByVal dataTable As DataTable, ByVal schemaType As SchemaType, ByVal command As IDbCommand, ByVal behavior As CommandBehavior) As DataTable
             Dim table As DataTable = MyBase.FillSchema(dataTable, schemaType, command, behavior)
             YesNoNullable(table)
+            AliasesOutOfKey(table, command)
             Return table
         End Function
 
@@ -223,6 +225,29 @@ Namespace System.Data.OleDb
             For Each column As DataColumn In table.Columns
                 If column.DataType Is GetType(Boolean) AndAlso Array.IndexOf(table.PrimaryKey, column) < 0 Then column.AllowDBNull = True
             Next
+        End Sub
+
+        ''' <summary>
+        ''' As Jet gives it: a second name for a key column of the result (FieldOrder AS FieldValue
+        ''' beside FieldOrder) is not part of the primary key.
+        ''' </summary>
+        Private Shared Sub AliasesOutOfKey(ByVal table As DataTable, ByVal command As IDbCommand)
+            If table Is Nothing OrElse table.PrimaryKey.Length < 2 Then Return
+            Dim opened As Boolean = command.Connection.State = ConnectionState.Closed
+            If opened Then command.Connection.Open()
+            Try
+                Using reader As IDataReader = command.ExecuteReader(CommandBehavior.SchemaOnly Or CommandBehavior.KeyInfo)
+                    For Each row As DataRow In reader.GetSchemaTable().Rows
+                        Dim name As String = row("ColumnName").ToString()
+                        Dim base As String = row("BaseColumnName").ToString()
+                        If Not String.Equals(name, base, StringComparison.OrdinalIgnoreCase) AndAlso table.Columns.Contains(base) AndAlso table.Columns.Contains(name) Then
+                            table.PrimaryKey = table.PrimaryKey.Where(Function(c) c IsNot table.Columns(name)).ToArray()
+                        End If
+                    Next
+                End Using
+            Finally
+                If opened Then command.Connection.Close()
+            End Try
         End Sub
 
         ''' <summary>Adds the rows of an ADO Recordset (from its current row on) to dataTable.</summary>

@@ -250,15 +250,16 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Modify, Preview, Map fields and the user clicks Modify (Yes: always the same file): the
-    ''' mapped fields are saved and the window closes without an error box.
+    ''' Modify a format whose goods code and transaction columns were swapped, Preview, Map fields
+    ''' (which gives the two rows each other's field) and the user clicks Modify (Yes: always the
+    ''' same file): the mapped fields are saved and the window closes without an error box.
     ''' </summary>
     <Fact>
     Public Sub ModifiesMappedFormatWithoutError()
       Using s As New Session()
         AddDeclarants(s, Psi)
         Copy(s, "lines.csv")
-        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", LineFields)
+        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", "TransactionCodeA,PartnerCountry,GoodsCode,TransportMode,NetMass,SupplementaryUnits,InvoiceValue,OriginCountry")
         Dim closed As Boolean
         s.Run(
           Sub()

@@ -82,7 +82,7 @@ CREATE TABLE ImportFields (
   FieldOrder SMALLINT,
   FieldLength SMALLINT,
   SequenceNumber INT,
-  PRIMARY KEY (ImportName, FieldName)
+  PRIMARY KEY (ImportName, FieldOrder)
 );
 
 CREATE TABLE Archives (
