@@ -172,6 +172,113 @@ Namespace Idep
     End Sub
 
     ''' <summary>
+    ''' Import > Formats > Add in a main window the size of the screen, filled in for the sample file
+    ''' as in MakesFormatFromSampleFile, then Preview: the window it leaves open.
+    ''' </summary>
+    Private Shared Function PreviewSampleFormat(ByVal s As Session) As Global.IDEP.Views.ImportDefinitionDetails
+      s.Mdi.Bounds = Screen.PrimaryScreen.WorkingArea
+      s.Menu("Formats")
+      Command(s.Mdi.FindActor(GetType(Global.IDEP.Actors.ImportDefinitionListActor)).View, "Add")
+      Dim f As Global.IDEP.Views.ImportDefinitionDetails = s.Window(Of Global.IDEP.Views.ImportDefinitionDetails)()
+      Session.Type(f, "fldImportName", "MY LINES")
+      Session.Type(f, "fldImportType", "Line")
+      Session.Type(f, "fldPathName", Path.Combine(s.BaseFolder, "lines.csv"))
+      Session.Type(f, "fldRowsToSkip", 1)
+      Click(f, "btnPreview")
+      Session.WaitFor(Function() False, 1)
+      Return f
+    End Function
+
+    ''' <summary>
+    ''' After Preview the formats window, laid out again, stays inside the main window: Add, Cancel
+    ''' and Help can be reached, and the six buttons between the field lists are whole, beside the
+    ''' unused fields.
+    ''' </summary>
+    <Fact>
+    Public Sub FormatWindowKeepsItsButtonsInViewAfterPreview()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        s.Run(
+          Sub()
+            Dim f As Global.IDEP.Views.ImportDefinitionDetails = PreviewSampleFormat(s)
+            Assert.True(f.Parent.ClientRectangle.Contains(f.Bounds), "The window " & f.Bounds.ToString() & " leaves the main window's " & f.Parent.ClientRectangle.ToString())
+            For Each name As String In {"btnOk", "btnCancel", "btnHelp"}
+              Assert.True(Session.Shown(Session.FindControl(Of Control)(f, name)), name & " can't be seen")
+            Next
+            Dim unused As Control = Session.FindControl(Of Control)(f, "grdUnUsedFields")
+            For Each name As String In {"btnUp", "btnAdd", "btnAddAll", "btnRemoveAll", "btnRemove", "btnDown"}
+              Dim b As Control = Session.FindControl(Of Control)(f, name)
+              Dim place As Drawing.Rectangle = b.RectangleToScreen(b.ClientRectangle)
+              Assert.True(Session.Shown(b) AndAlso b.Parent.ClientRectangle.Contains(b.Bounds) AndAlso Not unused.RectangleToScreen(unused.ClientRectangle).IntersectsWith(place), name & " is not whole: " & b.Bounds.ToString() & " in " & b.Parent.Bounds.ToString())
+            Next
+          End Sub)
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' After Preview, Map fields shows right under Preview, both with their captions, and the used
+    ''' fields' column header "Field order" is whole.
+    ''' </summary>
+    <Fact>
+    Public Sub MapFieldsShowsUnderPreviewWithCaptions()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        s.Run(
+          Sub()
+            Dim f As Global.IDEP.Views.ImportDefinitionDetails = PreviewSampleFormat(s)
+            Dim preview As Control = Session.FindControl(Of Control)(f, "btnPreview")
+            Dim map As Control = Session.FindControl(Of Control)(f, "btnMapFields")
+            Dim p As Drawing.Rectangle = preview.RectangleToScreen(preview.ClientRectangle)
+            Dim m As Drawing.Rectangle = map.RectangleToScreen(map.ClientRectangle)
+            Assert.True(Session.Shown(map) AndAlso m.Left = p.Left AndAlso m.Top >= p.Bottom AndAlso m.Top - p.Bottom <= 6, "Map fields " & m.ToString() & " is not under Preview " & p.ToString())
+            For Each b As Control In {preview, map}
+              ' The caption's dark pixels, inside the border.
+              Dim ink As Integer = 0
+              Using picture As New Drawing.Bitmap(b.Width, b.Height)
+                b.DrawToBitmap(picture, New Drawing.Rectangle(0, 0, b.Width, b.Height))
+                For x As Integer = 3 To b.Width - 4
+                  For y As Integer = 3 To b.Height - 4
+                    If picture.GetPixel(x, y).GetBrightness() < 0.4 Then ink += 1
+                  Next
+                Next
+              End Using
+              Assert.True(ink > 20, b.Name & " shows no caption")
+            Next
+            Dim grid As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
+            Dim order As DataGridColumnStyle = grid.Column("FieldOrder")
+            Assert.True(TextRenderer.MeasureText(order.HeaderText, grid.HeaderFont, Drawing.Size.Empty, TextFormatFlags.NoPadding).Width <= order.Width, order.HeaderText & " is cut at " & order.Width)
+          End Sub)
+      End Using
+    End Sub
+
+    ''' <summary>The caption "Import goods code", aligned right, keeps its gap before the field.</summary>
+    <Fact>
+    Public Sub GoodsCodeCaptionKeepsItsGap()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        Copy(s, "lines.csv")
+        s.Run(
+          Sub()
+            Dim f As Global.IDEP.Views.ImportDefinitionDetails = PreviewSampleFormat(s)
+            Dim caption As Control = Session.FindControl(Of Control)(Session.FindControl(Of Control)(f, "fldContainsPsiGC"), "lblCaption")
+            ' The rightmost column of the caption's dark pixels.
+            Dim ink As Integer = -1
+            Using picture As New Drawing.Bitmap(caption.Width, caption.Height)
+              caption.DrawToBitmap(picture, New Drawing.Rectangle(0, 0, caption.Width, caption.Height))
+              For x As Integer = 0 To caption.Width - 1
+                For y As Integer = 0 To caption.Height - 1
+                  If picture.GetPixel(x, y).GetBrightness() < 0.4 Then ink = x
+                Next
+              Next
+            End Using
+            Assert.True(Session.Shown(caption) AndAlso ink >= 0 AndAlso ink < caption.Width - 3, "The caption ends at " & ink & " of " & caption.Width)
+          End Sub)
+      End Using
+    End Sub
+
+    ''' <summary>
     ''' The fields a format offers: an import takes the goods code as GoodsCode, a draft format
     ''' the line's columns CN8Code and PsiGoodsCode; a multi-declarant import adds the header keys.
     ''' </summary>
@@ -226,6 +333,47 @@ Namespace Idep
         Assert.Equal("1|87032110|DE|-1 2|84713000|SE|-1 3|84713000|XX|0", Rows(Session.Sql(PsiFile(s, Psi), "SELECT LineNumber || '|' || CN8Code || '|' || PartnerCountry || '|' || IsValid FROM ReturnLines ORDER BY LineNumber;")))
         Assert.Equal("3|22800", Session.Sql(PsiFile(s, Psi), "SELECT LineCount || '|' || InvoiceTotal FROM ReturnHeaders;"))
         Assert.Equal("", Errors(s))
+      End Using
+    End Sub
+
+    ''' <summary>
+    ''' Import > Import in current declaration, an Excel format picked among two: the window shows
+    ''' the format's sheet beside External name, and the button beside the path is in view.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportWindowShowsSheetOfExcelFormat()
+      Using s As New Session()
+        AddDeclarants(s, Psi)
+        AddHeader(s, Psi)
+        Copy(s, "lines.csv", "lines.xls")
+        AddDefinition(s, "LINES CSV", "Line", "Text", "lines.csv", ";", 1, "", LineFields)
+        AddDefinition(s, "XLS", "Line", "Excel", "lines.xls", "", 1, "Lines", LineFields)
+        Dim sheet As String = Nothing, screenColour As Integer, colour As Integer, browse As Boolean
+        s.OnDialog(Of Global.IDEP.Views.ImportDetails)(
+          Sub(f)
+            Session.Type(f, "fldImportName", "XLS")
+            Session.WaitFor(Function() False, 1)
+            Dim combo As Control = Session.FindControl(Of Control)(Session.FindControl(Of Control)(f, "fldTableName"), "cboField")
+            sheet = Field(f, "fldTableName").AnyValue.ToString()
+            colour = combo.BackColor.ToArgb()
+            ' What the screen shows there, right of the sheet's name.
+            Dim place As Drawing.Rectangle = combo.RectangleToScreen(combo.ClientRectangle)
+            Using picture As New Drawing.Bitmap(1, 1)
+              Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+                g.CopyFromScreen(place.Left + place.Width * 2 \ 3, place.Top + place.Height \ 2, 0, 0, New Drawing.Size(1, 1))
+              End Using
+              screenColour = picture.GetPixel(0, 0).ToArgb()
+            End Using
+            browse = Session.Shown(Session.FindControl(Of Control)(f, "btnBrowse"))
+            f.Close()
+          End Sub)
+        s.Run(
+          Sub()
+            s.Menu("ImportInCurrentDeclaration")
+          End Sub)
+        Assert.Equal("Lines", sheet)
+        Assert.True(colour = screenColour, "The sheet field is not on the screen")
+        Assert.True(browse, "The button beside the path can't be seen")
       End Using
     End Sub
 

@@ -103,12 +103,16 @@ Namespace EntryControls
             End Set
         End Property
 
+        ''' <summary>
+        ''' Alignment of the caption. Aligned right, it keeps the gap before the value part.
+        ''' </summary>
         Public Property TextAlign() As ContentAlignment
             Get
                 Return lblCaption.TextAlign
             End Get
             Set(ByVal value As ContentAlignment)
                 lblCaption.TextAlign = value
+                If value = ContentAlignment.MiddleRight OrElse value = ContentAlignment.TopRight OrElse value = ContentAlignment.BottomRight Then lblCaption.Padding = New System.Windows.Forms.Padding(0, 0, CaptionPadding, 0) Else lblCaption.Padding = System.Windows.Forms.Padding.Empty
             End Set
         End Property
 

@@ -8,8 +8,10 @@ Namespace Gui
   ''' which, and the gaps between them) but closes the room of hidden controls and follows the
   ''' sizes the controls have now (after AlignCaptions, AutoSizeField, ...), then shrinks the
   ''' container around its contents. Panels, group boxes and tab controls inside are laid out
-  ''' first. A control with Tag "$skip" and a docked control are left where they are. A control
-  ''' shown or hidden once its window is open lays the window's contents out again.
+  ''' first. A control with Tag "$skip" and a docked control are left where they are, as is one
+  ''' the window's code moved since it was laid out (others make room for it when it shows); one
+  ''' placed with Position is placed so again. A control shown or hidden once its window is open
+  ''' lays the window's contents out again.
   ''' </summary>
   Public NotInheritable Class LayoutManager
 
@@ -31,9 +33,18 @@ Namespace Gui
     ''' <summary>Each control's bounds when first laid out, from which every layout starts: later
     ''' bounds only say where a hidden control's room was closed.</summary>
     Private Shared ReadOnly _designed As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object)
+    ''' <summary>Where the last layout put each control, and whether it was shown then.</summary>
+    Private Shared ReadOnly _laid As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Laid)
+    ''' <summary>The control and side each control was last Positioned at.</summary>
+    Private Shared ReadOnly _attached As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object())
+    ''' <summary>The caption width AlignCaptions gave a container's entries.</summary>
+    Private Shared ReadOnly _captionWidth As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object)
+    ''' <summary>The entries given it.</summary>
+    Private Shared ReadOnly _aligned As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object)
 
     Private Shared ReadOnly _visibleField As System.Reflection.FieldInfo = GetType(Control).GetField("is_visible", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
     Private Shared ReadOnly _shownRaised As System.Reflection.FieldInfo = GetType(Form).GetField("shown_raised", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+    Private Shared ReadOnly _xplatUI As System.Type = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI")
     Private Shared ReadOnly _getState As System.Reflection.MethodInfo = GetType(Control).GetMethod("GetState", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic, Nothing, New System.Type() {GetType(Integer)}, Nothing)
 
     Private Sub New()
@@ -111,9 +122,12 @@ Namespace Gui
     ''' container yet), ctl goes inside it: TopLeft in the top left corner, Left to the left edge,
     ''' Right to the right edge and Below to the top row. A control in no container yet that goes
     ''' Left is also put below the container's contents. Otherwise ctl goes left of, right of
-    ''' (both level with the top of reference), below (same left) or onto reference.
+    ''' (both level with the top of reference), below (same left) or onto reference. Each layout
+    ''' of its container places ctl so again.
     ''' </summary>
     Public Shared Sub Position(ByVal ctl As Control, ByVal reference As Control, ByVal where As AttachPosition)
+      _attached.Remove(ctl)
+      _attached.Add(ctl, New Object() {reference, where})
       If ctl.Parent Is Nothing OrElse reference Is ctl.Parent Then
         Select Case where
           Case AttachPosition.TopLeft
@@ -168,6 +182,43 @@ Namespace Gui
       End Using
       For Each entry As EntryControls.AnyEntry In entries
         entry.ResizeCaption(width)
+        _aligned.Remove(entry)
+        _aligned.Add(entry, Nothing)
+      Next
+      _captionWidth.Remove(container)
+      _captionWidth.Add(container, width)
+    End Sub
+
+    ''' <summary>
+    ''' An entry with a caption that was hidden when the captions of its container (in top, or top
+    ''' itself) were aligned gets their width once it shows.
+    ''' </summary>
+    Private Shared Sub AlignShownCaptions(ByVal top As Control)
+      Dim given As Object = Nothing
+      If _captionWidth.TryGetValue(top, given) Then
+        Dim entries As New List(Of EntryControls.AnyEntry)
+        CollectEntries(top, entries)
+        Dim shown As New List(Of EntryControls.AnyEntry)
+        Dim width As Integer = CInt(given)
+        Using g As Graphics = top.CreateGraphics()
+          For Each entry As EntryControls.AnyEntry In entries
+            Dim done As Object = Nothing
+            If _aligned.TryGetValue(entry, done) OrElse entry.PreferredCaptionWidth(g) = 0 Then Continue For
+            shown.Add(entry)
+            width = Math.Max(width, entry.PreferredCaptionWidth(g))
+          Next
+        End Using
+        ' A wider caption widens them all.
+        For Each entry As EntryControls.AnyEntry In If(width > CInt(given), entries, shown)
+          entry.ResizeCaption(width)
+          _aligned.Remove(entry)
+          _aligned.Add(entry, Nothing)
+        Next
+        _captionWidth.Remove(top)
+        _captionWidth.Add(top, width)
+      End If
+      For Each c As Control In top.Controls
+        If IsShown(c) AndAlso (IsLayoutContainer(c) OrElse TypeOf c Is TabPage) Then AlignShownCaptions(c)
       Next
     End Sub
 
@@ -220,25 +271,27 @@ Namespace Gui
     End Sub
 
     ''' <summary>
-    ''' Lays top out again; the window grows or shrinks as much as its contents, and its own
-    ''' layout runs.
+    ''' Lays top out again; the window grows or shrinks as much as its contents (as shown when it
+    ''' was last laid out), but not past its main window's client area or the screen's work area,
+    ''' and its own layout runs.
     ''' </summary>
     Private Shared Sub LayoutAgain(ByVal form As Form, ByVal top As Control)
       _pending.Remove(top)
       If form.IsDisposed Then Return
       _relayout = True
       Try
-        Dim before As Size = ContentSize(top)
-        LayoutContainer(top)
-        ' Anchored contents keep the place and size just laid out while the window changes.
-        Dim anchors As Dictionary(Of Control, AnchorStyles) = top.Controls.Cast(Of Control)().Where(Function(c) c.Dock = DockStyle.None).ToDictionary(Function(c) c, Function(c) c.Anchor)
-        For Each c As Control In anchors.Keys
-          c.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        Next
-        form.ClientSize += ContentSize(top) - before
-        For Each c As Control In anchors.Keys
-          c.Anchor = anchors(c)
-        Next
+        Dim before As Size = ContentSize(top, True)
+        AlignShownCaptions(top)
+        Reparent(top)
+        ' A docked top gets its size from the window.
+        Arrange(top, Nothing)
+        If top.Dock = DockStyle.None Then ShrinkToFit(top)
+        Dim size As Size = form.Size + ContentSize(top) - before
+        ' Anchored contents keep the place and size just laid out while the window changes, and
+        ' give back what the window can't have.
+        KeepPlaces(top, Sub() form.Size = size)
+        Dim area As Rectangle = If(form.IsMdiChild, form.Parent.ClientRectangle, Screen.FromControl(form).WorkingArea)
+        form.Size = New Size(Math.Min(size.Width, area.Right - form.Left), Math.Min(size.Height, area.Bottom - form.Top))
         form.PerformLayout(form, "Visible")
       Finally
         _relayout = False
@@ -246,10 +299,45 @@ Namespace Gui
     End Sub
 
     ''' <summary>
+    ''' Mono can leave the window of a control (the combo of a field hidden when its window opened)
+    ''' outside its container's window, unseen: each window in c that is elsewhere is put back
+    ''' into its container's.
+    ''' </summary>
+    Private Shared Sub Reparent(ByVal c As Control)
+      If _xplatUI Is Nothing Then Return
+      Dim flags As System.Reflection.BindingFlags = System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.NonPublic
+      For Each child As Control In c.Controls
+        If child.IsHandleCreated AndAlso c.IsHandleCreated AndAlso CType(_xplatUI.GetMethod("GetParent", flags).Invoke(Nothing, New Object() {child.Handle, False}), IntPtr) <> c.Handle Then
+          _xplatUI.GetMethod("SetParent", flags).Invoke(Nothing, New Object() {child.Handle, c.Handle})
+        End If
+        Reparent(child)
+      Next
+    End Sub
+
+    ''' <summary>
     ''' Makes the container just large enough for its shown controls plus its margins. A tab
     ''' control gets the size of its largest page.
     ''' </summary>
     Public Shared Sub ShrinkToFit(ByVal container As Control)
+      KeepPlaces(container, Sub() FitContents(container))
+    End Sub
+
+    ''' <summary>
+    ''' Runs change (a new size of container) with its contents anchored top left, so they keep
+    ''' their places and sizes.
+    ''' </summary>
+    Private Shared Sub KeepPlaces(ByVal container As Control, ByVal change As Action)
+      Dim anchors As Dictionary(Of Control, AnchorStyles) = container.Controls.Cast(Of Control)().Where(Function(c) c.Dock = DockStyle.None AndAlso Not TypeOf c Is TabPage).ToDictionary(Function(c) c, Function(c) c.Anchor)
+      For Each c As Control In anchors.Keys
+        c.Anchor = AnchorStyles.Top Or AnchorStyles.Left
+      Next
+      change()
+      For Each c As Control In anchors.Keys
+        c.Anchor = anchors(c)
+      Next
+    End Sub
+
+    Private Shared Sub FitContents(ByVal container As Control)
       Dim tabs As TabControl = TryCast(container, TabControl)
       If tabs IsNot Nothing Then
         Dim width As Integer = 0
@@ -263,19 +351,37 @@ Namespace Gui
         tabs.Size = New Size(width + tabs.Width - display.Width, height + tabs.Height - display.Height)
         Return
       End If
+      ' At least a pixel: Mono keeps a window of no size at its former size and gives that back.
       Dim content As Size = ContentSize(container)
-      container.Size = New Size(content.Width + container.Width - container.ClientSize.Width, content.Height + container.Height - container.ClientSize.Height)
+      container.Size = New Size(Math.Max(1, content.Width + container.Width - container.ClientSize.Width), Math.Max(1, content.Height + container.Height - container.ClientSize.Height))
     End Sub
 
-    Private Shared Function ContentSize(ByVal container As Control) As Size
+    ''' <summary>The extent of the shown controls, or with laid, of those shown at the last layout.</summary>
+    Private Shared Function ContentSize(ByVal container As Control, Optional ByVal laid As Boolean = False) As Size
       Dim right As Integer = 0
       Dim bottom As Integer = 0
       For Each c As Control In container.Controls
-        If Not IsShown(c) OrElse c.Dock <> DockStyle.None Then Continue For
+        Dim prior As Laid = Nothing
+        If Not If(laid AndAlso _laid.TryGetValue(c, prior), prior.Shown, IsShown(c)) OrElse c.Dock <> DockStyle.None Then Continue For
         right = Math.Max(right, c.Right)
         bottom = Math.Max(bottom, c.Bottom)
       Next
       Return New Size(right + HorizontalMargin(container), bottom + VerticalMargin(container))
+    End Function
+
+    Private Class Laid
+      Public Location As Point
+      Public Shown As Boolean
+    End Class
+
+    ''' <summary>
+    ''' The window's code moved c since the last layout: it is elsewhere than it was put. A control
+    ''' anchored to the right edge only is not counted: Mono moves it as its container's width
+    ''' changes, also while it is hidden.
+    ''' </summary>
+    Private Shared Function Moved(ByVal c As Control) As Boolean
+      Dim prior As Laid = Nothing
+      Return _laid.TryGetValue(c, prior) AndAlso prior.Location <> c.Location AndAlso (c.Anchor And (AnchorStyles.Left Or AnchorStyles.Right)) <> AnchorStyles.Right
     End Function
 
     ''' <summary>
@@ -284,7 +390,9 @@ Namespace Gui
     Private Class Item
       Public Control As Control
       Public Shown As Boolean
-      ''' <summary>Position and size before the first layout.</summary>
+      ''' <summary>Placed by the window's code: it stays.</summary>
+      Public Fixed As Boolean
+      ''' <summary>Position and size before the first layout (a fixed control's own).</summary>
       Public Before As Rectangle
       ''' <summary>Size after the layout of its own contents.</summary>
       Public Size As Size
@@ -303,11 +411,16 @@ Namespace Gui
       Dim items As New List(Of Item)
       Dim lastItem As Item = Nothing
       For Each c As Control In container.Controls
-        If Skipped(c) OrElse c.Dock <> DockStyle.None Then Continue For
+        ' A control the window's code moved since the last layout keeps its place; shown, the
+        ' others make room for it.
+        Dim moved As Boolean = LayoutManager.Moved(c)
+        Dim attached As Object() = Nothing
+        If Skipped(c) OrElse c.Dock <> DockStyle.None OrElse (moved AndAlso Not IsShown(c)) OrElse _attached.TryGetValue(c, attached) Then Continue For
         Dim it As New Item()
         it.Control = c
         it.Shown = IsShown(c)
-        it.Before = CType(_designed.GetValue(c, Function(k As Control) k.Bounds), Rectangle)
+        it.Fixed = moved
+        it.Before = If(moved, c.Bounds, CType(_designed.GetValue(c, Function(k As Control) k.Bounds), Rectangle))
         it.Index = items.Count
         If c Is last Then lastItem = it Else items.Add(it)
       Next
@@ -359,6 +472,7 @@ Namespace Gui
         Else
           c.Left = Math.Max(c.Before.Left, startX)
         End If
+        If c.Fixed Then c.Left = c.Before.Left
         If c.Shown Then c.OutRight = c.Left + c.Size.Width Else c.OutRight = c.Left - gap
       Next
 
@@ -386,11 +500,8 @@ Namespace Gui
         Else
           c.Top = Math.Max(c.Before.Top, startY)
         End If
+        If c.Fixed Then c.Top = c.Before.Top
         If c.Shown Then c.OutBottom = c.Top + c.Size.Height Else c.OutBottom = c.Top - gap
-      Next
-
-      For Each it As Item In items
-        If it.Control.Left <> it.Left OrElse it.Control.Top <> it.Top Then it.Control.Location = New Point(it.Left, it.Top)
       Next
 
       If lastItem IsNot Nothing Then
@@ -398,8 +509,20 @@ Namespace Gui
         For Each it As Item In items
           If it.Shown Then bottom = Math.Max(bottom, it.OutBottom)
         Next
-        lastItem.Control.Location = New Point(startX, bottom + VerticalSpacing)
+        lastItem.Left = startX
+        lastItem.Top = bottom + VerticalSpacing
+        items.Add(lastItem)
       End If
+
+      For Each it As Item In items.Where(Function(i) Not i.Fixed)
+        If it.Control.Left <> it.Left OrElse it.Control.Top <> it.Top Then it.Control.Location = New Point(it.Left, it.Top)
+        _laid.Remove(it.Control)
+        _laid.Add(it.Control, New Laid With {.Location = it.Control.Location, .Shown = it.Shown})
+      Next
+      For Each c As Control In container.Controls
+        Dim attached As Object() = Nothing
+        If _attached.TryGetValue(c, attached) Then Position(c, CType(attached(0), Control), CType(attached(1), AttachPosition))
+      Next
     End Sub
 
     ''' <summary>

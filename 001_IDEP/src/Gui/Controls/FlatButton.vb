@@ -61,6 +61,18 @@ Namespace Gui.Controls
     End Sub
 
     ''' <summary>
+    ''' Mono draws the text of a flat button only when a whole line fits inside 9 pixels of its
+    ''' height (border and margin), so a 20-pixel button of the program's forms showed none: the
+    ''' text is drawn here then, in the middle.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+      MyBase.OnPaint(e)
+      If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Me.FlatStyle = FlatStyle.Flat AndAlso Me.Image Is Nothing AndAlso Me.ClientSize.Height - 9 < Me.Font.GetHeight(e.Graphics) Then
+        TextRenderer.DrawText(e.Graphics, Me.Text, Me.Font, Me.ClientRectangle, If(Me.Enabled, Me.ForeColor, SystemColors.GrayText), TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine)
+      End If
+    End Sub
+
+    ''' <summary>
     ''' Makes the button just wide enough for its text and image, with 8 pixels on each side. The
     ''' height stays.
     ''' </summary>

@@ -883,7 +883,7 @@ Namespace IDEP.Views
                     _currentSampleRow = _tryDataTable.Rows(CInt(myFieldSet.RowsToSkip.Value))
                     Me.grdUsedFields.TableStyles(0).GridColumnStyles(3).MappingName = "FieldValue"
                     Me.grdUsedFields.Column("FieldValue").Width = 75
-                    Me.grdUsedFields.Column("FieldOrder").Width = 65
+                    Me.grdUsedFields.Column("FieldOrder").Width = 70
                     If Context.OverallContext.NoImportAutoMapping = False Then
                         Me.btnMapFields.Left = Me.btnPreview.Left + Me.btnPreview.Parent.Left
                         Me.btnMapFields.Top = Me.btnPreview.Parent.Top + Me.btnPreview.Height + 3
