@@ -199,17 +199,22 @@ Namespace Gui
         Dim entries As New List(Of EntryControls.AnyEntry)
         CollectEntries(top, entries)
         Dim shown As New List(Of EntryControls.AnyEntry)
+        Dim captioned As New List(Of EntryControls.AnyEntry)
         Dim width As Integer = CInt(given)
         Using g As Graphics = top.CreateGraphics()
           For Each entry As EntryControls.AnyEntry In entries
             Dim done As Object = Nothing
-            If _aligned.TryGetValue(entry, done) OrElse entry.PreferredCaptionWidth(g) = 0 Then Continue For
-            shown.Add(entry)
-            width = Math.Max(width, entry.PreferredCaptionWidth(g))
+            If _aligned.TryGetValue(entry, done) Then
+              captioned.Add(entry)
+            ElseIf entry.PreferredCaptionWidth(g) > 0 Then
+              captioned.Add(entry)
+              shown.Add(entry)
+              width = Math.Max(width, entry.PreferredCaptionWidth(g))
+            End If
           Next
         End Using
         ' A wider caption widens them all.
-        For Each entry As EntryControls.AnyEntry In If(width > CInt(given), entries, shown)
+        For Each entry As EntryControls.AnyEntry In If(width > CInt(given), captioned, shown)
           entry.ResizeCaption(width)
           _aligned.Remove(entry)
           _aligned.Add(entry, Nothing)
@@ -272,8 +277,8 @@ Namespace Gui
 
     ''' <summary>
     ''' Lays top out again; the window grows or shrinks as much as its contents (as shown when it
-    ''' was last laid out), but not past its main window's client area or the screen's work area,
-    ''' and its own layout runs.
+    ''' was last laid out), but a window inside its main window's client area (or the screen's work
+    ''' area) stays inside, and its own layout runs.
     ''' </summary>
     Private Shared Sub LayoutAgain(ByVal form As Form, ByVal top As Control)
       _pending.Remove(top)
@@ -287,11 +292,12 @@ Namespace Gui
         Arrange(top, Nothing)
         If top.Dock = DockStyle.None Then ShrinkToFit(top)
         Dim size As Size = form.Size + ContentSize(top) - before
-        ' Anchored contents keep the place and size just laid out while the window changes, and
-        ' give back what the window can't have.
-        KeepPlaces(top, Sub() form.Size = size)
         Dim area As Rectangle = If(form.IsMdiChild, form.Parent.ClientRectangle, Screen.FromControl(form).WorkingArea)
-        form.Size = New Size(Math.Min(size.Width, area.Right - form.Left), Math.Min(size.Height, area.Bottom - form.Top))
+        Dim inside As Boolean = area.Contains(form.Bounds)
+        ' Anchored contents keep the place and size just laid out while the window changes, and
+        ' give back what a window that was inside its area can't have.
+        KeepPlaces(top, Sub() form.Size = size)
+        If inside Then form.Size = New Size(Math.Min(size.Width, area.Right - form.Left), Math.Min(size.Height, area.Bottom - form.Top))
         form.PerformLayout(form, "Visible")
       Finally
         _relayout = False
