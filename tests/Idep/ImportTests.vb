@@ -164,6 +164,22 @@ Namespace Idep
             Click(f, "btnPreview")
             s.Answers.Enqueue(DialogResult.Yes)
             Click(f, "btnMapFields")
+            ' The field mapped to column 3 shows on the screen at once.
+            Session.WaitFor(Function() False, 1)
+            Dim used As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
+            Dim cell As Drawing.Rectangle = used.RectangleToScreen(used.GetCellBounds(2, 1))
+            Dim ink As Integer = 0
+            Using picture As New Drawing.Bitmap(cell.Width, cell.Height)
+              Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+                g.CopyFromScreen(cell.Location, Drawing.Point.Empty, cell.Size)
+              End Using
+              For x As Integer = 0 To cell.Width - 1
+                For y As Integer = 0 To cell.Height - 1
+                  If picture.GetPixel(x, y).GetBrightness() < 0.4 Then ink += 1
+                Next
+              Next
+            End Using
+            Assert.True(ink > 20, "The mapped field doesn't show")
             f.OkButton.PerformClick()
           End Sub)
         Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",

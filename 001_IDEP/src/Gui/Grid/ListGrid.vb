@@ -278,6 +278,13 @@ Namespace Gui.Grid
             If e.Index = -1 Then _heldRows = _manager.Count
         End Sub
 
+        ' Mono's grid paints a row again when its values change only while its list manager edits
+        ' it: values set in code (Map fields) stayed unseen until the row was painted for another
+        ' reason.
+        Private Sub OnListChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ListChangedEventArgs) Handles _manager.ListChanged
+            If e.ListChangedType = System.ComponentModel.ListChangedType.ItemChanged Then Invalidate()
+        End Sub
+
         ' Mono's grid moves to the first row added to an empty list before it has made the row
         ' (its cell bounds then fail inside the CurrentCell setter, which stays blocked, so the
         ' current row never moves again). The grid lets go of the empty list while that row is
