@@ -180,6 +180,13 @@ Namespace Gui
           width = Math.Max(width, entry.PreferredCaptionWidth(g))
         Next
       End Using
+      GiveCaptionWidth(container, entries, width)
+    End Sub
+
+    ''' <summary>
+    ''' Gives the entries that caption width and notes it as the one aligned in container.
+    ''' </summary>
+    Private Shared Sub GiveCaptionWidth(ByVal container As Control, ByVal entries As List(Of EntryControls.AnyEntry), ByVal width As Integer)
       For Each entry As EntryControls.AnyEntry In entries
         entry.ResizeCaption(width)
         _aligned.Remove(entry)
@@ -214,13 +221,7 @@ Namespace Gui
           Next
         End Using
         ' A wider caption widens them all.
-        For Each entry As EntryControls.AnyEntry In If(width > CInt(given), captioned, shown)
-          entry.ResizeCaption(width)
-          _aligned.Remove(entry)
-          _aligned.Add(entry, Nothing)
-        Next
-        _captionWidth.Remove(top)
-        _captionWidth.Add(top, width)
+        GiveCaptionWidth(top, If(width > CInt(given), captioned, shown), width)
       End If
       For Each c As Control In top.Controls
         If IsShown(c) AndAlso (IsLayoutContainer(c) OrElse TypeOf c Is TabPage) Then AlignShownCaptions(c)
