@@ -108,6 +108,17 @@ Namespace Idep
       Return text.Replace(vbLf, " ")
     End Function
 
+    ''' <summary>The dark pixels of picture (text drawn on it), margin pixels in from its edges.</summary>
+    Private Shared Function Ink(ByVal picture As Drawing.Bitmap, ByVal margin As Integer) As Integer
+      Dim count As Integer = 0
+      For x As Integer = margin To picture.Width - 1 - margin
+        For y As Integer = margin To picture.Height - 1 - margin
+          If picture.GetPixel(x, y).GetBrightness() < 0.4 Then count += 1
+        Next
+      Next
+      Return count
+    End Function
+
     ''' <summary>The formats to pick in the next import windows, in order.</summary>
     Private ReadOnly _formats As New Queue(Of String)
     ''' <summary>The logs the imports showed, in order.</summary>
@@ -168,18 +179,12 @@ Namespace Idep
             Session.WaitFor(Function() False, 1)
             Dim used As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
             Dim cell As Drawing.Rectangle = used.RectangleToScreen(used.GetCellBounds(2, 1))
-            Dim ink As Integer = 0
             Using picture As New Drawing.Bitmap(cell.Width, cell.Height)
               Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
                 g.CopyFromScreen(cell.Location, Drawing.Point.Empty, cell.Size)
               End Using
-              For x As Integer = 0 To cell.Width - 1
-                For y As Integer = 0 To cell.Height - 1
-                  If picture.GetPixel(x, y).GetBrightness() < 0.4 Then ink += 1
-                Next
-              Next
+              Assert.True(Ink(picture, 0) > 20, "The mapped field doesn't show")
             End Using
-            Assert.True(ink > 20, "The mapped field doesn't show")
             f.OkButton.PerformClick()
           End Sub)
         Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
@@ -286,10 +291,12 @@ Namespace Idep
     ''' <summary>
     ''' After Preview the formats window, laid out again, stays inside the main window: Add, Cancel
     ''' and Help can be reached, and the six buttons between the field lists are whole, beside the
-    ''' unused fields.
+    ''' unused fields. Map fields shows right under Preview, both with their captions, the used
+    ''' fields' column header "Field order" is whole, and the caption "Import goods code", aligned
+    ''' right, keeps its gap before the field.
     ''' </summary>
     <Fact>
-    Public Sub FormatWindowKeepsItsButtonsInViewAfterPreview()
+    Public Sub FormatWindowIsWholeAfterPreview()
       Using s As New Session()
         AddDeclarants(s, Psi)
         Copy(s, "lines.csv")
@@ -306,6 +313,33 @@ Namespace Idep
               Dim place As Drawing.Rectangle = b.RectangleToScreen(b.ClientRectangle)
               Assert.True(Session.Shown(b) AndAlso b.Parent.ClientRectangle.Contains(b.Bounds) AndAlso Not unused.RectangleToScreen(unused.ClientRectangle).IntersectsWith(place), name & " is not whole: " & b.Bounds.ToString() & " in " & b.Parent.Bounds.ToString())
             Next
+            Dim preview As Control = Session.FindControl(Of Control)(f, "btnPreview")
+            Dim map As Control = Session.FindControl(Of Control)(f, "btnMapFields")
+            Dim p As Drawing.Rectangle = preview.RectangleToScreen(preview.ClientRectangle)
+            Dim m As Drawing.Rectangle = map.RectangleToScreen(map.ClientRectangle)
+            Assert.True(Session.Shown(map) AndAlso m.Left = p.Left AndAlso m.Top >= p.Bottom AndAlso m.Top - p.Bottom <= 6, "Map fields " & m.ToString() & " is not under Preview " & p.ToString())
+            For Each b As Control In {preview, map}
+              ' The caption's dark pixels, inside the border.
+              Using picture As New Drawing.Bitmap(b.Width, b.Height)
+                b.DrawToBitmap(picture, New Drawing.Rectangle(0, 0, b.Width, b.Height))
+                Assert.True(Ink(picture, 3) > 20, b.Name & " shows no caption")
+              End Using
+            Next
+            Dim grid As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
+            Dim order As DataGridColumnStyle = grid.Column("FieldOrder")
+            Assert.True(TextRenderer.MeasureText(order.HeaderText, grid.HeaderFont, Drawing.Size.Empty, TextFormatFlags.NoPadding).Width <= order.Width, order.HeaderText & " is cut at " & order.Width)
+            Dim caption As Control = Session.FindControl(Of Control)(Session.FindControl(Of Control)(f, "fldContainsPsiGC"), "lblCaption")
+            ' The rightmost column of the caption's dark pixels.
+            Dim rightmost As Integer = -1
+            Using picture As New Drawing.Bitmap(caption.Width, caption.Height)
+              caption.DrawToBitmap(picture, New Drawing.Rectangle(0, 0, caption.Width, caption.Height))
+              For x As Integer = 0 To caption.Width - 1
+                For y As Integer = 0 To caption.Height - 1
+                  If picture.GetPixel(x, y).GetBrightness() < 0.4 Then rightmost = x
+                Next
+              Next
+            End Using
+            Assert.True(Session.Shown(caption) AndAlso rightmost >= 0 AndAlso rightmost < caption.Width - 3, "The caption ends at " & rightmost & " of " & caption.Width)
           End Sub)
       End Using
     End Sub
@@ -333,68 +367,6 @@ Namespace Idep
         Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
                      Rows(Session.Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'LINES CSV' ORDER BY FieldOrder;")))
         Assert.Equal("", Errors(s))
-      End Using
-    End Sub
-
-    ''' <summary>
-    ''' After Preview, Map fields shows right under Preview, both with their captions, and the used
-    ''' fields' column header "Field order" is whole.
-    ''' </summary>
-    <Fact>
-    Public Sub MapFieldsShowsUnderPreviewWithCaptions()
-      Using s As New Session()
-        AddDeclarants(s, Psi)
-        Copy(s, "lines.csv")
-        s.Run(
-          Sub()
-            Dim f As Global.IDEP.Views.ImportDefinitionDetails = PreviewSampleFormat(s)
-            Dim preview As Control = Session.FindControl(Of Control)(f, "btnPreview")
-            Dim map As Control = Session.FindControl(Of Control)(f, "btnMapFields")
-            Dim p As Drawing.Rectangle = preview.RectangleToScreen(preview.ClientRectangle)
-            Dim m As Drawing.Rectangle = map.RectangleToScreen(map.ClientRectangle)
-            Assert.True(Session.Shown(map) AndAlso m.Left = p.Left AndAlso m.Top >= p.Bottom AndAlso m.Top - p.Bottom <= 6, "Map fields " & m.ToString() & " is not under Preview " & p.ToString())
-            For Each b As Control In {preview, map}
-              ' The caption's dark pixels, inside the border.
-              Dim ink As Integer = 0
-              Using picture As New Drawing.Bitmap(b.Width, b.Height)
-                b.DrawToBitmap(picture, New Drawing.Rectangle(0, 0, b.Width, b.Height))
-                For x As Integer = 3 To b.Width - 4
-                  For y As Integer = 3 To b.Height - 4
-                    If picture.GetPixel(x, y).GetBrightness() < 0.4 Then ink += 1
-                  Next
-                Next
-              End Using
-              Assert.True(ink > 20, b.Name & " shows no caption")
-            Next
-            Dim grid As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
-            Dim order As DataGridColumnStyle = grid.Column("FieldOrder")
-            Assert.True(TextRenderer.MeasureText(order.HeaderText, grid.HeaderFont, Drawing.Size.Empty, TextFormatFlags.NoPadding).Width <= order.Width, order.HeaderText & " is cut at " & order.Width)
-          End Sub)
-      End Using
-    End Sub
-
-    ''' <summary>The caption "Import goods code", aligned right, keeps its gap before the field.</summary>
-    <Fact>
-    Public Sub GoodsCodeCaptionKeepsItsGap()
-      Using s As New Session()
-        AddDeclarants(s, Psi)
-        Copy(s, "lines.csv")
-        s.Run(
-          Sub()
-            Dim f As Global.IDEP.Views.ImportDefinitionDetails = PreviewSampleFormat(s)
-            Dim caption As Control = Session.FindControl(Of Control)(Session.FindControl(Of Control)(f, "fldContainsPsiGC"), "lblCaption")
-            ' The rightmost column of the caption's dark pixels.
-            Dim ink As Integer = -1
-            Using picture As New Drawing.Bitmap(caption.Width, caption.Height)
-              caption.DrawToBitmap(picture, New Drawing.Rectangle(0, 0, caption.Width, caption.Height))
-              For x As Integer = 0 To caption.Width - 1
-                For y As Integer = 0 To caption.Height - 1
-                  If picture.GetPixel(x, y).GetBrightness() < 0.4 Then ink = x
-                Next
-              Next
-            End Using
-            Assert.True(Session.Shown(caption) AndAlso ink >= 0 AndAlso ink < caption.Width - 3, "The caption ends at " & ink & " of " & caption.Width)
-          End Sub)
       End Using
     End Sub
 
