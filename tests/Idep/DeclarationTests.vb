@@ -307,12 +307,35 @@ Namespace Idep
         s.Run(Sub()
                 s.Menu("Edit")
                 AddHeader(s, "A", "202611")
-                ' Line 1 saved, the window waits for line 2 of return AA000001 (workstation AA).
-                Assert.Equal("Add Detail line 2-AA000001", AddLine(s, "84713000", 1500D).Text)
+                Command(s.ListActor(Of Actors.LineListActor)().View, "Add")
+                ' The CN8 completer opens with the line, over its title bar: the user closes it.
+                s.Window(Of Views.Cn8Completer)().Close()
+                Dim title As String = TitleBar(s.Window(Of Views.LineDetails)())
+                ' Line 1 saved, the window waits for line 2 of return AA000001 (workstation AA),
+                ' and its title bar shows so at once.
+                Dim ld As Views.LineDetails = AddLine(s, "84713000", 1500D)
+                Assert.Equal("Add Detail line 2-AA000001", ld.Text)
+                Assert.True(TitleBar(ld) <> title, "The title bar still shows line 1")
                 CloseLines(s)
               End Sub)
       End Using
     End Sub
+
+    ''' <summary>
+    ''' Where the left part of a window's title bar shows white (its text) on the screen, once
+    ''' drawn; not its colours, which change with the window's width.
+    ''' </summary>
+    Private Shared Function TitleBar(ByVal f As Form) As String
+      Session.WaitFor(Function() False, 1)
+      Dim bar As Drawing.Rectangle = f.Parent.RectangleToScreen(f.Bounds)
+      bar.Size = New Drawing.Size(300, f.RectangleToScreen(f.ClientRectangle).Top - bar.Top)
+      Using picture As New Drawing.Bitmap(bar.Width, bar.Height)
+        Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+          g.CopyFromScreen(bar.Location, Drawing.Point.Empty, bar.Size)
+        End Using
+        Return String.Join(",", From x In Enumerable.Range(0, bar.Width) From y In Enumerable.Range(0, bar.Height) Where picture.GetPixel(x, y).GetBrightness() > 0.9 Select x & ":" & y)
+      End Using
+    End Function
 
     ''' <summary>A correct return with one line, entered as the user does; its lines list is closed again.</summary>
     Private Shared Sub AddReturn(ByVal s As Session, ByVal period As String)

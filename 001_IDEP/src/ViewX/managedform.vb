@@ -390,6 +390,8 @@ Namespace ViewX
 				Else
 					MyBase.Text = Nothing
 				End If
+				' Mono draws an MDI child's title bar itself and doesn't draw it again for a new text.
+				If Me.IsMdiChild AndAlso Me.IsHandleCreated Then GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI")?.GetMethod("InvalidateNC", System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.NonPublic)?.Invoke(Nothing, New Object() {Me.Handle})
 			End Set
 		End Property
 
