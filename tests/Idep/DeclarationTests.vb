@@ -185,6 +185,12 @@ Namespace Idep
                 s.Menu("Edit")
                 AddHeader(s, "A", "202611")
                 Dim ld As Views.LineDetails = AddLine(s, "84713000", 1500D)
+                ' The invoice value stands under the net mass, in its column, inside the main window's client area.
+                Dim mass As Control = Session.FindControl(Of Control)(ld, "fldNetMass")
+                Dim panel As Control = Session.FindControl(Of Control)(ld, "pnlInvoiceValue")
+                Dim value As Drawing.Rectangle = panel.RectangleToScreen(panel.ClientRectangle)
+                Dim corner As Drawing.Point = mass.PointToScreen(New Drawing.Point(0, mass.Height))
+                Assert.True(Math.Abs(value.Left - corner.X) <= 16 AndAlso value.Top >= corner.Y AndAlso ld.Parent.RectangleToScreen(ld.Parent.ClientRectangle).Contains(value), "Invoice value at " & value.ToString() & ", net mass ends at " & corner.ToString())
                 AddLine(s, "01022110", 250D)
                 AddLine(s, "04011010", 50D)
                 Assert.Equal("1|-1|84713000|1500|3" & vbLf & "2|-1|01022110|250|3" & vbLf & "3|-1|04011010|50|", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code, InvoiceValue, SupplementaryUnits FROM ReturnLines;"))

@@ -156,9 +156,10 @@ Namespace IDEP.Views
 
         ''' <summary>
         ''' Wraps the currency picker and one value panel in a single panel so they lay out as one
-        ''' block. The invoice panel is preferred, then the statistical panel. No glue panel is
-        ''' built when the record has neither field. Example: a 256x48 invoice panel plus a 24-high
-        ''' picker gives a 256x72 glue panel.
+        ''' block at the picker's designed place, the picker on top and the value panel under it.
+        ''' The invoice panel is preferred, then the statistical panel. No glue panel is built when
+        ''' the record has neither field. Example: a 256x48 invoice panel plus a 24-high picker
+        ''' gives a 256x72 glue panel.
         ''' </summary>
         Private Sub GlueCurrencyCode()
             ' The second pnl is either pnlInvoiceValue or pnlStatisticalValue
@@ -179,7 +180,12 @@ Namespace IDEP.Views
                 Dim pnlGlueCurrencyCode As New Panel
                 pnlGlueCurrencyCode.Name = "pnlGlueCurrencyCode"
                 pnlGlueCurrencyCode.Size = New Size(pnlX.Width, pnlX.Height + pckCurrency.Height)
-                pnlGlueCurrencyCode.Location = pckCurrency.Location
+                ' A rebuild (ResetForm) finds the picker at its place inside the glue panel, so the
+                ' designed place is kept from the first call.
+                Static place As Point = pckCurrency.Location
+                pnlGlueCurrencyCode.Location = place
+                pckCurrency.Location = Point.Empty
+                pnlX.Location = New Point(0, pckCurrency.Height)
                 pnlGlueCurrencyCode.Controls.Add(pckCurrency)
                 pnlGlueCurrencyCode.Controls.Add(pnlX)
                 PanelContents.Controls.Add(pnlGlueCurrencyCode)
