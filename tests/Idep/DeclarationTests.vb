@@ -371,15 +371,15 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' The user clicks the row and presses the key: Mono's loop hands the key with its modifiers
-    ''' to the focused control's ProcessCmdKey.
+    ''' The user clicks the row (none for row -1) and presses the key: Mono's loop hands the key
+    ''' with its modifiers to the focused control's ProcessCmdKey.
     ''' </summary>
     Private Shared Sub ClickAndPress(ByVal grid As Gui.Grid.ListGrid, ByVal row As Integer, ByVal key As Keys)
-      Dim cell As Drawing.Rectangle = grid.GetCellBounds(row, 0)
+      Dim cell As Drawing.Rectangle = grid.GetCellBounds(Math.Max(row, 0), 0)
       Dim at As New IntPtr(((cell.Top + 2) << 16) Or (cell.Left + 2))
       Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-      GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H201, New IntPtr(1), at)})
-      GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H202, IntPtr.Zero, at)})
+      If row >= 0 Then GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H201, New IntPtr(1), at)})
+      If row >= 0 Then GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H202, IntPtr.Zero, at)})
       Dim focused As Control = Session.Controls(Of Control)(grid.FindForm()).FirstOrDefault(Function(c) c.Focused)
       If focused Is Nothing Then Throw New InvalidOperationException("No control has the keyboard")
       Dim down As Integer = If((key And Keys.Alt) = Keys.Alt, &H104, &H100)
@@ -411,6 +411,7 @@ Namespace Idep
     ' Job 10 by its shortcuts, the keys down and up as the user's come: F8 approves, Alt+F8
     ' disapproves, and then F8 approves again and, where Approve isn't offered, leaves the Window
     ' menu closed (Mono's main menu stayed in the keyboard mode of the Alt press; F8 has W's code).
+    ' After each box the keys go on without a click (Mono gave the keyboard back to no control).
     <Fact>
     Public Sub ShortcutsApproveAfterDisapprove()
       Using s As New Session()
@@ -425,18 +426,18 @@ Namespace Idep
                 s.Answers.Enqueue(DialogResult.Yes)
                 ClickAndPress(grid, 0, Keys.F8)
                 Assert.Equal("1|-1|0", Headers(s, "11111111"))
-                ClickAndPress(grid, 0, Keys.Alt Or Keys.Menu)
+                ClickAndPress(grid, -1, Keys.Alt Or Keys.Menu)
                 s.Answers.Enqueue(DialogResult.Yes)
-                ClickAndPress(grid, 0, Keys.Alt Or Keys.F8)
+                ClickAndPress(grid, -1, Keys.Alt Or Keys.F8)
                 Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
                 For Each key As Keys In {Keys.Menu, Keys.F8}
                   GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H101, New IntPtr(key), IntPtr.Zero)})
                 Next
                 Assert.Equal("1|0|0", Headers(s, "11111111"))
                 s.Answers.Enqueue(DialogResult.Yes)
-                ClickAndPress(grid, 0, Keys.F8)
+                ClickAndPress(grid, -1, Keys.F8)
                 Assert.Equal("1|-1|0", Headers(s, "11111111"))
-                ClickAndPress(grid, 0, Keys.F8)
+                ClickAndPress(grid, -1, Keys.F8)
                 Assert.False(opened, "F8 opened the Window menu")
               End Sub)
         Assert.True(s.LoggedIn)

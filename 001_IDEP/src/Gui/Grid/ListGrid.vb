@@ -523,8 +523,9 @@ Namespace Gui.Grid
 
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             ' Mono's click focuses a control only when it becomes the window's active control: the
-            ' grid that already was, when its window lost the keyboard (a message box closed with
-            ' no window manager to give it back), stays without it and the shortcuts do nothing.
+            ' grid that already was, when its window has no keyboard (after a message box that opened
+            ' while no control had it, e.g. as the list opened), stays without it and the shortcuts
+            ' do nothing.
             If Not Focused Then Focus()
             Dim hit As HitTestInfo = HitTest(e.X, e.Y)
             Dim onRow As Boolean = e.Button = MouseButtons.Left AndAlso hit.Row >= 0 AndAlso _

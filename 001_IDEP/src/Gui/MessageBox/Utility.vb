@@ -42,17 +42,31 @@ Namespace Gui.MessageBox
     ''' example Yes, No, Cancel); Nothing or a missing entry keeps the standard caption.
     ''' </summary>
     Public Shared Function Show(ByVal message As String, ByVal title As String, ByVal icon As MessageBoxIcon, ByVal buttons As MessageBoxButtons, ByVal buttonCaptions As String(), ByVal defaultButton As MessageBoxDefaultButton) As DialogResult
+      ' Mono, without a window manager, knows no active form and gives the keyboard back to no
+      ' control when the box closes: the control that had it (in the active MDI child) gets it again.
+      Dim window As Form = If(Form.ActiveForm, _mainForm)
+      Dim focused As Control = Nothing
+      If window IsNot Nothing AndAlso Not window.InvokeRequired AndAlso window.ContainsFocus Then focused = If(window.ActiveMdiChild, window)
+      While TypeOf focused Is ContainerControl AndAlso CType(focused, ContainerControl).ActiveControl IsNot Nothing
+        focused = CType(focused, ContainerControl).ActiveControl
+      End While
       Using box As New MessageForm(message, title, icon, buttons, buttonCaptions, defaultButton)
         If _useSounds Then PlaySound(icon)
         Dim owner As Form = _mainForm
         If owner IsNot Nothing AndAlso (owner.IsDisposed OrElse Not owner.Visible) Then owner = Nothing
         If owner Is Nothing Then
           box.StartPosition = FormStartPosition.CenterScreen
-          Return box.ShowDialog()
+          Return GiveBack(box.ShowDialog(), focused)
         End If
         box.StartPosition = FormStartPosition.CenterParent
-        Return box.ShowDialog(owner)
+        Return GiveBack(box.ShowDialog(owner), focused)
       End Using
+    End Function
+
+    ' The control that had the keyboard before the box gets it again (its window stayed active).
+    Private Shared Function GiveBack(ByVal result As DialogResult, ByVal focused As Control) As DialogResult
+      If focused IsNot Nothing Then focused.Focus()
+      Return result
     End Function
 
     Private Shared Sub PlaySound(ByVal icon As MessageBoxIcon)
