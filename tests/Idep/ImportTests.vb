@@ -119,6 +119,28 @@ Namespace Idep
       Return count
     End Function
 
+    ''' <summary>The dark pixels the screen shows in place, margin pixels in from its edges.</summary>
+    Private Shared Function InkOnScreen(ByVal place As Drawing.Rectangle, ByVal margin As Integer) As Integer
+      Using picture As New Drawing.Bitmap(place.Width, place.Height)
+        Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+          g.CopyFromScreen(place.Location, Drawing.Point.Empty, place.Size)
+        End Using
+        Return Ink(picture, margin)
+      End Using
+    End Function
+
+    ''' <summary>
+    ''' The delimiter box of the formats window stands right of the text type's combo, whole, takes
+    ''' a click at its middle and shows its value.
+    ''' </summary>
+    Private Shared Sub AssertDelimiterShown(ByVal f As Form)
+      Dim type As Control = Session.FindControl(Of Control)(f, "fldTextType")
+      Dim box As Control = Session.FindControl(Of Control)(f, "fldDelimiter")
+      Dim middle As New Drawing.Point(box.Left + box.Width \ 2, box.Top + box.Height \ 2)
+      Assert.True(Session.Shown(box) AndAlso box.Left >= type.Right AndAlso box.Right <= box.Parent.ClientSize.Width AndAlso box.Parent.GetChildAtPoint(middle) Is box, "The delimiter " & box.Bounds.ToString() & " is not whole right of the text type " & type.Bounds.ToString())
+      Assert.True(InkOnScreen(box.RectangleToScreen(box.ClientRectangle), 3) > 1, "The delimiter doesn't show")
+    End Sub
+
     ''' <summary>The formats to pick in the next import windows, in order.</summary>
     Private ReadOnly _formats As New Queue(Of String)
     ''' <summary>The logs the imports showed, in order.</summary>
@@ -178,13 +200,7 @@ Namespace Idep
             ' The field mapped to column 3 shows on the screen at once.
             Session.WaitFor(Function() False, 1)
             Dim used As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
-            Dim cell As Drawing.Rectangle = used.RectangleToScreen(used.GetCellBounds(2, 1))
-            Using picture As New Drawing.Bitmap(cell.Width, cell.Height)
-              Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
-                g.CopyFromScreen(cell.Location, Drawing.Point.Empty, cell.Size)
-              End Using
-              Assert.True(Ink(picture, 0) > 20, "The mapped field doesn't show")
-            End Using
+            Assert.True(InkOnScreen(used.RectangleToScreen(used.GetCellBounds(2, 1)), 0) > 20, "The mapped field doesn't show")
             f.OkButton.PerformClick()
           End Sub)
         Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
@@ -292,8 +308,8 @@ Namespace Idep
     ''' After Preview the formats window, laid out again, stays inside the main window: Add, Cancel
     ''' and Help can be reached, and the six buttons between the field lists are whole, beside the
     ''' unused fields. Map fields shows right under Preview, both with their captions, the used
-    ''' fields' column header "Field order" is whole, and the caption "Import goods code", aligned
-    ''' right, keeps its gap before the field.
+    ''' fields' column header "Field order" is whole, the caption "Import goods code", aligned
+    ''' right, keeps its gap before the field, and the detected delimiter shows.
     ''' </summary>
     <Fact>
     Public Sub FormatWindowIsWholeAfterPreview()
@@ -340,14 +356,17 @@ Namespace Idep
               Next
             End Using
             Assert.True(Session.Shown(caption) AndAlso rightmost >= 0 AndAlso rightmost < caption.Width - 3, "The caption ends at " & rightmost & " of " & caption.Width)
+            AssertDelimiterShown(f)
           End Sub)
       End Using
     End Sub
 
     ''' <summary>
     ''' Modify a format whose goods code and transaction columns were swapped, Preview, Map fields
-    ''' (which gives the two rows each other's field) and the user clicks Modify (Yes: always the
-    ''' same file): the mapped fields are saved and the window closes without an error box.
+    ''' (which gives the two rows each other's field): the used fields show the sample values
+    ''' (column Field value) and the delimiter shows. The user types another delimiter and clicks
+    ''' Modify (Yes: always the same file): the mapped fields and the delimiter are saved and the
+    ''' window closes without an error box.
     ''' </summary>
     <Fact>
     Public Sub ModifiesMappedFormatWithoutError()
@@ -359,6 +378,14 @@ Namespace Idep
         s.Run(
           Sub()
             Dim f As Global.IDEP.Views.ImportDefinitionDetails = ModifyAndMap(s)
+            Session.WaitFor(Function() False, 1)
+            Dim used As Gui.Grid.ListGrid = Session.FindControl(Of Gui.Grid.ListGrid)(f, "grdUsedFields")
+            Dim value As Drawing.Rectangle = used.GetCellBounds(0, 3)
+            ' The grid's cells end before its scroll bar.
+            Dim hit As DataGrid.HitTestInfo = used.HitTest(value.Right - 1, value.Top + 2)
+            Assert.True(hit.Type = DataGrid.HitTestType.Cell AndAlso hit.Column = 3 AndAlso value.Right <= used.ClientSize.Width AndAlso InkOnScreen(used.RectangleToScreen(value), 0) > 20, "The sample value " & value.ToString() & " doesn't show in " & used.ClientSize.ToString())
+            AssertDelimiterShown(f)
+            Session.Type(f, "fldDelimiter", ",")
             s.Answers.Enqueue(DialogResult.Yes)
             MouseClick(f.OkButton)
             closed = f.IsDisposed OrElse Not f.Visible
@@ -366,6 +393,7 @@ Namespace Idep
         Assert.True(closed, "The window stayed open")
         Assert.Equal("GoodsCode|1 TransactionCodeA|3 TransportMode|4 NetMass|5 SupplementaryUnits|6 InvoiceValue|7 OriginCountry|8",
                      Rows(Session.Sql(Local(s), "SELECT FieldName || '|' || FieldOrder FROM ImportFields WHERE ImportName = 'LINES CSV' ORDER BY FieldOrder;")))
+        Assert.Equal(",", Session.Sql(Local(s), "SELECT Delimiter FROM ImportDefinitions WHERE ImportName = 'LINES CSV';"))
         Assert.Equal("", Errors(s))
       End Using
     End Sub

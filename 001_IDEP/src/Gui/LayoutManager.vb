@@ -30,8 +30,9 @@ Namespace Gui
     Private Shared _spacing As SpacingMode = SpacingMode.Normal
     Private Shared _relayout As Boolean
     Private Shared ReadOnly _pending As New List(Of Control)
-    ''' <summary>Each control's bounds when first laid out, from which every layout starts: later
-    ''' bounds only say where a hidden control's room was closed.</summary>
+    ''' <summary>Each control's bounds when first laid out (an aligned entry's width with the caption
+    ''' width it was aligned to since), from which every layout starts: later bounds only say where
+    ''' a hidden control's room was closed.</summary>
     Private Shared ReadOnly _designed As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Object)
     ''' <summary>Where the last layout put each control, and whether it was shown then.</summary>
     Private Shared ReadOnly _laid As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Control, Laid)
@@ -168,7 +169,8 @@ Namespace Gui
     ''' <summary>
     ''' Gives every shown entry in the container (and in the panels, group boxes and tab pages
     ''' inside it) the caption width of the widest caption, so their value parts line up. Entries
-    ''' with the caption above the value (caption width 0) and those tagged "$skip" keep theirs.
+    ''' with the caption above the value (caption width 0), those without caption text and those
+    ''' tagged "$skip" keep theirs.
     ''' </summary>
     Public Shared Sub AlignCaptions(ByVal container As Control)
       Dim entries As New List(Of EntryControls.AnyEntry)
@@ -176,6 +178,7 @@ Namespace Gui
       If entries.Count = 0 Then Return
       Dim width As Integer = 0
       Using g As Graphics = container.CreateGraphics()
+        entries.RemoveAll(Function(entry) entry.PreferredCaptionWidth(g) = 0)
         For Each entry As EntryControls.AnyEntry In entries
           width = Math.Max(width, entry.PreferredCaptionWidth(g))
         Next
@@ -184,10 +187,20 @@ Namespace Gui
     End Sub
 
     ''' <summary>
-    ''' Gives the entries that caption width and notes it as the one aligned in container.
+    ''' Gives the entries that caption width and notes it as the one aligned in container. An
+    ''' entry aligned and laid out before counts as designed with the new width, so the controls
+    ''' right of it stand where they would had it been aligned so before its first layout.
     ''' </summary>
     Private Shared Sub GiveCaptionWidth(ByVal container As Control, ByVal entries As List(Of EntryControls.AnyEntry), ByVal width As Integer)
       For Each entry As EntryControls.AnyEntry In entries
+        Dim designed As Object = Nothing
+        Dim done As Object = Nothing
+        If _aligned.TryGetValue(entry, done) AndAlso _designed.TryGetValue(entry, designed) Then
+          Dim r As Rectangle = CType(designed, Rectangle)
+          r.Width += width - entry.CaptionWidth
+          _designed.Remove(entry)
+          _designed.Add(entry, r)
+        End If
         entry.ResizeCaption(width)
         _aligned.Remove(entry)
         _aligned.Add(entry, Nothing)

@@ -197,6 +197,21 @@ Namespace Gui.Grid
             style.SelectionForeColor = SelectionForeColor
             MapStyle(True)
             TableStyles.Add(style)
+            For Each column As DataGridColumnStyle In style.GridColumnStyles
+                RemoveHandler column.MappingNameChanged, AddressOf OnColumnMappingNameChanged
+                AddHandler column.MappingNameChanged, AddressOf OnColumnMappingNameChanged
+            Next
+        End Sub
+
+        ' Mono's grid finds the field of each column only while it binds: a column mapped to
+        ' another field (or to none) in a bound grid stayed shown, or hidden, as it was (Preview's
+        ' sample values unseen, with no scroll bar for them). The style is attached again, which
+        ' binds its columns anew.
+        Private Sub OnColumnMappingNameChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+            Dim style As DataGridTableStyle = CType(sender, DataGridColumnStyle).DataGridTableStyle
+            If DataSource Is Nothing OrElse Not TableStyles.Contains(style) Then Return
+            TableStyles.Remove(style)
+            TableStyles.Add(style)
         End Sub
 
         ''' <summary>The column of the grid's styles mapped to that field, or Nothing.</summary>
