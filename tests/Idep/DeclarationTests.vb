@@ -191,6 +191,13 @@ Namespace Idep
                 Dim value As Drawing.Rectangle = panel.RectangleToScreen(panel.ClientRectangle)
                 Dim corner As Drawing.Point = mass.PointToScreen(New Drawing.Point(0, mass.Height))
                 Assert.True(Math.Abs(value.Left - corner.X) <= 16 AndAlso value.Top >= corner.Y AndAlso ld.Parent.RectangleToScreen(ld.Parent.ClientRectangle).Contains(value), "Invoice value at " & value.ToString() & ", net mass ends at " & corner.ToString())
+                ' A code with units shows its qualifier under the supplementary units field, inside it too.
+                Session.Type(ld, "fldGoodsCode", "84713000")
+                Dim units As Control = Session.FindControl(Of Control)(ld, "fldSupplementaryUnits")
+                Dim unit As Control = Session.FindControl(Of Control)(ld, "lblQualifier")
+                Dim field As Drawing.Rectangle = units.RectangleToScreen(units.ClientRectangle)
+                Dim qualifier As Drawing.Rectangle = unit.RectangleToScreen(unit.ClientRectangle)
+                Assert.True(Session.Shown(unit) AndAlso qualifier.Top >= field.Bottom AndAlso qualifier.Left >= field.Left AndAlso qualifier.Right <= field.Right AndAlso ld.Parent.RectangleToScreen(ld.Parent.ClientRectangle).Contains(qualifier), "Qualifier at " & qualifier.ToString() & ", supplementary units at " & field.ToString())
                 AddLine(s, "01022110", 250D)
                 AddLine(s, "04011010", 50D)
                 Assert.Equal("1|-1|84713000|1500|3" & vbLf & "2|-1|01022110|250|3" & vbLf & "3|-1|04011010|50|", Psi(s, "11111111", "SELECT LineNumber, IsValid, CN8Code, InvoiceValue, SupplementaryUnits FROM ReturnLines;"))

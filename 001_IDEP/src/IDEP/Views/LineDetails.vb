@@ -444,10 +444,10 @@ Namespace IDEP.Views
         End Sub
 
         ''' <summary>
-        ''' Forces one layout pass, then puts the qualifier under the supplementary units field by
-        ''' doubling the panel height (24 becomes 48). It sizes the form to the left column plus the
-        ''' supplementary column, with 8 pixels under the column. After that it lays out again and
-        ''' widens the client area if the top group needs more room.
+        ''' Forces one layout pass, then puts the qualifier under the supplementary units field, its
+        ''' text right-aligned, in a panel of twice the height (24 becomes 48). It sizes the form to
+        ''' the left column plus the supplementary column, with 8 pixels under the column. After that
+        ''' it lays out again and widens the client area if the top group needs more room.
         ''' </summary>
         Private Sub AutoSizeForm()
             LineDetails_Layout(Nothing, Nothing)
@@ -457,6 +457,7 @@ Namespace IDEP.Views
             Else
                 pnlSupplementaryUnits.Height = 2 * fldSupplementaryUnits.Height
                 lblQualifier.Width = fldSupplementaryUnits.Width - 17
+                lblQualifier.Location = New Point(fldSupplementaryUnits.Left, fldSupplementaryUnits.Bottom)
                 lblQualifier.TextAlign = ContentAlignment.TopRight
 
                 Dim width As Integer
@@ -478,6 +479,14 @@ Namespace IDEP.Views
                 width = TopBoxWidth()
                 If width > ClientWidth Then ClientWidth = width
             End If
+        End Sub
+
+        ''' <summary>
+        ''' The qualifier stays 17 pixels narrower than the supplementary units field, as AutoSizeForm
+        ''' made it, also when the field's caption is aligned later (once the field shows).
+        ''' </summary>
+        Private Sub fldSupplementaryUnits_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles fldSupplementaryUnits.Resize
+            lblQualifier.Width = fldSupplementaryUnits.Width - 17
         End Sub
 
         ''' <summary>
