@@ -342,10 +342,7 @@ Namespace Idep
       Session.WaitFor(Function() False, 1)
       Dim bar As Drawing.Rectangle = f.Parent.RectangleToScreen(f.Bounds)
       bar.Size = New Drawing.Size(300, f.RectangleToScreen(f.ClientRectangle).Top - bar.Top)
-      Using picture As New Drawing.Bitmap(bar.Width, bar.Height)
-        Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
-          g.CopyFromScreen(bar.Location, Drawing.Point.Empty, bar.Size)
-        End Using
+      Using picture As Drawing.Bitmap = Session.Screenshot(bar)
         Return String.Join(",", From x In Enumerable.Range(0, bar.Width) From y In Enumerable.Range(0, bar.Height) Where picture.GetPixel(x, y).GetBrightness() > 0.9 Select x & ":" & y)
       End Using
     End Function
@@ -414,8 +411,10 @@ Namespace Idep
       Dim cell As Drawing.Rectangle = grid.GetCellBounds(Math.Max(row, 0), 0)
       Dim at As New IntPtr(((cell.Top + 2) << 16) Or (cell.Left + 2))
       Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-      If row >= 0 Then GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H201, New IntPtr(1), at)})
-      If row >= 0 Then GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H202, IntPtr.Zero, at)})
+      If row >= 0 Then
+        GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H201, New IntPtr(1), at)})
+        GetType(Control).GetMethod("WndProc", flags).Invoke(grid, {Message.Create(grid.Handle, &H202, IntPtr.Zero, at)})
+      End If
       Dim focused As Control = Session.Controls(Of Control)(grid.FindForm()).FirstOrDefault(Function(c) c.Focused)
       If focused Is Nothing Then Throw New InvalidOperationException("No control has the keyboard")
       Dim down As Integer = If((key And Keys.Alt) = Keys.Alt, &H104, &H100)

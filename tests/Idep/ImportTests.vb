@@ -121,10 +121,7 @@ Namespace Idep
 
     ''' <summary>The dark pixels the screen shows in place, margin pixels in from its edges.</summary>
     Private Shared Function InkOnScreen(ByVal place As Drawing.Rectangle, ByVal margin As Integer) As Integer
-      Using picture As New Drawing.Bitmap(place.Width, place.Height)
-        Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
-          g.CopyFromScreen(place.Location, Drawing.Point.Empty, place.Size)
-        End Using
+      Using picture As Drawing.Bitmap = Session.Screenshot(place)
         Return Ink(picture, margin)
       End Using
     End Function

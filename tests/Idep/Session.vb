@@ -430,6 +430,15 @@ Namespace Idep
       Return True
     End Function
 
+    ''' <summary>What the screen shows in place, as a picture.</summary>
+    Public Shared Function Screenshot(ByVal place As Drawing.Rectangle) As Drawing.Bitmap
+      Dim picture As New Drawing.Bitmap(place.Width, place.Height)
+      Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+        g.CopyFromScreen(place.Location, Drawing.Point.Empty, place.Size)
+      End Using
+      Return picture
+    End Function
+
     ''' <summary>Runs SQL on a database file with the sqlite3 command; returns its output.</summary>
     Public Shared Function Sql(ByVal file As String, ByVal text As String) As String
       Dim info As New Diagnostics.ProcessStartInfo("sqlite3", """" & file & """")
