@@ -172,7 +172,7 @@ Namespace ActorX
             Catch e As Exception
                 Handler.Report(e)
                 If Handler.IsCritical(e) Then Throw
-                Return True
+                Return False
             Finally
                 Busy(False)
             End Try
