@@ -218,6 +218,10 @@ Public Class Browser
             ' until a year is set again or Show picks the last year.
             Initialise()
             _year = 0
+            If _dataSource IsNot Nothing Then
+                _dataSource.Dispose()
+                _dataSource = Nothing
+            End If
         End Set
     End Property
     Public ReadOnly Property MdiParent() As Form
