@@ -233,6 +233,7 @@ Public Class CN8Actor
         If fromOutside Then
             If GotoCode(cn8Code) Then
                 CType(View, CN8.Views.List).Cn8Code = cn8Code
+                Return True
             Else
                 CType(View, CN8.Views.List).Cn8Code = Nothing
             End If
@@ -784,6 +785,7 @@ Public Class CN8Actor
         noItems = ExportSelection(output, theType, lowerBound, upperBound, pattern)
 
 NoInfo:
+        If noItems < 0 Then Return False
         If noItems = 0 Then
             Localisation.Message.ShowInformation("NoInformation", pattern)
             Return False
