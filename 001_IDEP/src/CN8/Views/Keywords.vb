@@ -233,7 +233,7 @@ Public Class Keywords
       If Not addMode OrElse CBool(dtrRow(2)) Then
         found = False
         Dim i As Integer = 0
-        Dim description As String = dtrRow(1).ToString
+        Dim description As String = ReplaceSpecials(dtrRow(1).ToString)
         Dim ndesc As String = NormaliseString(description)
         ' Runs at least once, so _words must hold selectedWordCount entries and at least one.
         ' Stops at the first word not found, because every word must match.
