@@ -316,6 +316,7 @@ Public Class XmlLoadSave
         Dim startPos As Int32 = -1
         Dim endPos As Int32 = -1
         If FindExcludedParts(line, startPos, endPos) Then
+            If endPos < 0 Then endPos = line.Length - 1
             line = line.Substring(0, startPos) & line.Substring(endPos + 1)
         End If
         Return line
@@ -701,6 +702,10 @@ Public Class XmlLoadSave
                 EH.Handler.Log(ex)
                 FileSystem.Utility.DeleteFile(chapterFile)
                 Return Nothing
+            Catch ex As System.Xml.XmlException
+                EH.Handler.Log(ex)
+                FileSystem.Utility.DeleteFile(chapterFile)
+                Return Nothing
             Finally
                 If ds IsNot Nothing Then
                     ds.Dispose()
@@ -719,9 +724,14 @@ Public Class XmlLoadSave
             Dim xmlProc As New Jalvedor.Xml.XmlProcessor(6)
             ' StoreChapters writes into _chapterData, so it is set only while the file is read.
             _chapterData = chapters
-            xmlProc.AddTable(shtOfficialText, New Jalvedor.Xml.StoreProcedure(AddressOf StoreChapters), New String() {"O", "D", "H"})
-            xmlProc.Read(fullFile)
-            _chapterData = Nothing
+            Try
+                xmlProc.AddTable(shtOfficialText, New Jalvedor.Xml.StoreProcedure(AddressOf StoreChapters), New String() {"O", "D", "H"})
+                xmlProc.Read(fullFile)
+            Finally
+                _chapterData = Nothing
+                xmlProc.Close()
+                xmlProc.Dispose()
+            End Try
             SaveChapters(chapters, Cn8Type.Chapters)
         End If
         LoadSelectedChapters()
@@ -976,7 +986,7 @@ Public Class XmlLoadSave
 
     Private Sub StoreFootNoteCodes(ByVal tableName As String, ByVal stringDictionary As StringDictionary)
         ' When loading the full file, only footnote codes of selected chapters are kept.
-        If _loadType <> Cn8Type.Full OrElse _selectedChapters.Contains(stringDictionary(shtOffKey).PadLeft(13, "0"c).Substring(0, 2)) Then
+        If _loadType <> Cn8Type.Full OrElse _selectedChapters Is Nothing OrElse _selectedChapters.Contains(stringDictionary(shtOffKey).PadLeft(13, "0"c).Substring(0, 2)) Then
             Dim newRow As Schemas.Cn8Data.FootNoteCodesRow = _cn8Data.FootNoteCodes.NewFootNoteCodesRow
             newRow.OffKey = Convert.ToDecimal(stringDictionary(shtOffKey), CultureInfo.InvariantCulture)
             newRow.RefLiteral = stringDictionary(shtRefLiteral)
@@ -1011,7 +1021,7 @@ Public Class XmlLoadSave
 #Region " StoreOfficialText "
 
     Private Sub StoreOfficialText(ByVal tableName As String, ByVal stringDictionary As StringDictionary)
-        Dim offKey As String = stringDictionary(shtOffKey).PadLeft(13, "0"c)
+        Dim offKey As String = If(stringDictionary(shtOffKey), String.Empty).PadLeft(13, "0"c)
         If _loadType <> Cn8Type.Full OrElse _selectedChapters Is Nothing OrElse _selectedChapters.Contains(offKey.Substring(0, 2)) Then
             Dim newRow As Schemas.Cn8Data.OfficialTextRow = _cn8Data.OfficialText.NewOfficialTextRow
             With newRow
