@@ -301,7 +301,7 @@ Namespace Caching
             Get
                 ' DBNull counts as no key, so a database field value can be passed directly.
                 If key Is Nothing OrElse key Is Convert.DBNull Then Return Nothing
-                Return DirectCast(_cache(key), CacheItem)
+                Return DirectCast(_cache(Convert.ToString(key, CultureInfo.InvariantCulture)), CacheItem)
             End Get
         End Property
 
@@ -438,6 +438,12 @@ Namespace Caching
                     ' Binary search. Assume values are unique.
                     Dim value As String
                     Dim column As CacheColumn = _compareColumnValue.SortingColumn
+                    If _compareColumnValue.SortDescending Then
+                        view = New ArrayList(view)
+                        view.Reverse()
+                    End If
+                    max = view.Count - 1
+                    If max < 0 Then Return ""
                     ' This is the same search on the view. It finds a row by its column value but
                     ' returns that row's Key.
                     Do
