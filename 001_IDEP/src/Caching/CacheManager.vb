@@ -164,6 +164,7 @@ Namespace Caching
 
 
             _refreshing = True
+            Try
             For Each cacheDescriptor As CacheDescriptor In _dynCaches
 
               ' AndAlso binds tighter than OrElse, so a stop request ends even a forced refresh.
@@ -183,7 +184,9 @@ Namespace Caching
               End If
 
             Next
-            _refreshing = False
+            Finally
+              _refreshing = False
+            End Try
           End SyncLock
 
         Catch ex As Exception
@@ -243,10 +246,10 @@ Namespace Caching
           _mainCmd.Connection = connection
         End If
         FillCache(cacheDescriptor.Cache, selectSql, _mainCmd, False, extraObjectFiller)
+        If type = CacheType.Dynamic Then
+          _dynCaches.Add(cacheDescriptor)
+        End If
       End SyncLock
-      If type = CacheType.Dynamic Then
-        _dynCaches.Add(cacheDescriptor)
-      End If
       Return cacheDescriptor.Cache
     End Function
 
@@ -293,19 +296,22 @@ Namespace Caching
         ' Example with LastUpdated = 500: a max of 650 reloads everything, while 560 fetches only
         ' rows with SequenceNumber > 500. A max of 450 fetches nothing, and LastUpdated becomes
         ' 450.
+        Dim previousUpdate As Long = theCache.LastUpdated
+        Dim filled As Boolean = True
         If maxKey > theCache.LastUpdated + 100 Or (maxKey = -1 And theCache.LastUpdated > -1) Then
           ' the difference is above acceptable limit.
           ' either the maxKey decreased, or has been set to NULL
           ' we must purge the cache and reload it entirely
-          FillCache(theCache, selectSql, sourceCmd, False, extraObjectFiller)
+          filled = FillCache(theCache, selectSql, sourceCmd, False, extraObjectFiller)
         ElseIf maxKey <> theCache.LastUpdated Then
           ' if it has got bigger, we just add to the current cache
           ' if it has got smaller or set to NULL we crop it.
           maxSql = String.Concat("SELECT * FROM (", selectSql, " ) WHERE SequenceNumber > ", theCache.LastUpdated.ToString(System.Globalization.CultureInfo.InvariantCulture))
-          FillCache(theCache, maxSql, sourceCmd, True, extraObjectFiller)
+          filled = FillCache(theCache, maxSql, sourceCmd, True, extraObjectFiller)
         End If
-        ' This overrides the value FillCache stored in its Finally block.
-        theCache.LastUpdated = maxKey
+        ' This overrides the value FillCache stored in its Finally block. After a failed fill the
+        ' previous value is kept, so the next tick fetches again.
+        If filled Then theCache.LastUpdated = maxKey Else theCache.LastUpdated = previousUpdate
 
         Return True  ' success
 
@@ -418,6 +424,7 @@ Namespace Caching
 
       If disposing Then
         Try
+          SyncLock _semaphore
           StopRefreshment()
           If _refreshCmd IsNot Nothing Then
             _refreshCmd.Dispose()
@@ -439,6 +446,7 @@ Namespace Caching
             _dynCaches.Clear()
             _dynCaches = Nothing
           End If
+          End SyncLock
         Catch te As Threading.ThreadAbortException
           EH.Handler.Ignore(te)
           EH.Handler.Log(te)
