@@ -126,7 +126,15 @@ Namespace Compression
                 If EH.Handler.IsCritical(ex) Then Throw New EH.AppException(ex, possibleProblemFile, toFile)
                 Return False
             Finally
-                If zipStream IsNot Nothing Then zipStream = Nothing
+                If zipStream IsNot Nothing Then
+                    Try
+                        zipStream.Close()
+                    Catch ex As Exception
+                        If EH.Handler.IsCritical(ex) Then Throw
+                        EH.Handler.Log(ex)
+                    End Try
+                    zipStream = Nothing
+                End If
                 If streamReader IsNot Nothing Then
                     streamReader.Close()
                     streamReader = Nothing
