@@ -152,8 +152,9 @@ Namespace Configuration
         ''' Handles any common exception except symbol not found.
         ''' </remarks>
         Public Shared Function SaveSetting(ByVal section As String, ByVal name As String, ByVal value As Object) As Boolean
+            Dim key As RegistryKey = Nothing
             Try
-                Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(section, True)
+                key = Registry.CurrentUser.OpenSubKey(section, True)
                 If key Is Nothing Then key = Registry.CurrentUser.CreateSubKey(section)
                 If key IsNot Nothing Then
                     If value Is Nothing Then
@@ -161,13 +162,14 @@ Namespace Configuration
                     Else
                         key.SetValue(name, value)
                     End If
-                    key.Close()
                 End If
 
                 Return True
             Catch ex As Exception
                 If Not HandleCommonExceptions(ex, section, name, value) Then Throw New EH.AppException(ex, section, name, value)
                 Return False
+            Finally
+                If key IsNot Nothing Then key.Close()
             End Try
         End Function
 
@@ -187,8 +189,9 @@ Namespace Configuration
         ''' might be important.
         ''' </remarks>
         Public Shared Function Delete(ByVal section As String, ByVal name As String) As Boolean
+            Dim key As RegistryKey = Nothing
             Try
-                Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(section, True)
+                key = Registry.CurrentUser.OpenSubKey(section, True)
                 If key Is Nothing Then
                     Return True
                 Else
@@ -197,12 +200,13 @@ Namespace Configuration
                         subKey.Close()
                         key.DeleteSubKeyTree(name)
                     End If
-                    key.Close()
                     Return True
                 End If
             Catch ex As Exception
                 If Not HandleCommonExceptions(ex, section, name) Then Throw New EH.AppException(ex, section, name)
                 Return False
+            Finally
+                If key IsNot Nothing Then key.Close()
             End Try
         End Function
 
