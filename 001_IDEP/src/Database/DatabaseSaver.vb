@@ -157,7 +157,7 @@ Namespace Database
 		''' False for all other types.</returns>
 		Private Shared Function Nullable(ByVal dataType As ADOX.DataTypeEnum) As Boolean
 			Select Case dataType
-				Case ADOX.DataTypeEnum.adCurrency, ADOX.DataTypeEnum.adInteger, ADOX.DataTypeEnum.adDate, ADOX.DataTypeEnum.adVarWChar
+				Case ADOX.DataTypeEnum.adCurrency, ADOX.DataTypeEnum.adInteger, ADOX.DataTypeEnum.adDate, ADOX.DataTypeEnum.adVarWChar, ADOX.DataTypeEnum.adLongVarWChar
 					Return True
 				Case Else
 					Return False
