@@ -66,6 +66,7 @@ Namespace Database
 				Me._writer.WriteEndElement()
 				Me._writer.WriteEndElement()
 				Me._writer.Close()
+				Me._writer = Nothing
 			End If
 		End Sub
 
