@@ -34,9 +34,7 @@ Namespace Database
                 _filename = fileName
             Catch ex As Exception
                 EH.Handler.Report(ex, fileName)
-                If EH.Handler.IsCritical(ex) Then
-                    Throw New EH.AppException(ex, fileName)
-                End If
+                Throw New EH.AppException(ex, fileName)
             End Try
         End Sub
 
@@ -150,8 +148,9 @@ Namespace Database
             ElseIf TypeOf value Is String Then
                 Dim s As String = value.ToString
 
-                If _escaping AndAlso s.IndexOf(_delimiter) >= 0 Then
-                    s = """" & s & """"
+                If _escaping AndAlso (s.IndexOf(_delimiter) >= 0 OrElse s.IndexOf(""""c) >= 0 _
+                        OrElse s.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}) >= 0) Then
+                    s = """" & s.Replace("""", """""") & """"
                 End If
                 _writer(_tableIndex).Write(s)
             Else
