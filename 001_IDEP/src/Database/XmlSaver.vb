@@ -144,6 +144,7 @@ Namespace Database
                 ' been ended first.
                 _writer.WriteEndElement()
                 _writer.Close()
+                _writer = Nothing
             End If
 
         End Sub
