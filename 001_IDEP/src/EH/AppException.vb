@@ -31,6 +31,7 @@ Namespace EH
 
 		Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
 			MyBase.New(info, context)
+			_parameters = CType(info.GetValue("Parameters", GetType(Object())), Object())
 		End Sub
 
 		<SecurityPermission(SecurityAction.Demand, SerializationFormatter:=True)>
