@@ -70,7 +70,7 @@ Namespace Encryption
             End Try
         End Function
 #If Not DUMP_TOOL Then
-        Public Shared Function Encrypt(ByVal fromFile As String, ByVal toFile As String, ByVal info As EncryptInfo) As Boolean
+        Public Shared Function Encrypt(ByVal fromFile As String, ByVal toFile As String, ByRef info As EncryptInfo) As Boolean
             Dim currentDir As String = Nothing
             Try
                 currentDir = Environment.CurrentDirectory
@@ -113,7 +113,7 @@ Namespace Encryption
             End Try
         End Function
 #End If
-        Public Shared Function Encrypt(ByVal fileName As String, ByVal info As EncryptInfo) As Boolean
+        Public Shared Function Encrypt(ByVal fileName As String, ByRef info As EncryptInfo) As Boolean
             Dim tempFile As String = FileSystem.Utility.GetTempFileName("enc")
             If tempFile Is Nothing Then Return False
             If Not Encrypt(fileName, tempFile, info) Then Return False
