@@ -158,7 +158,7 @@ Public Class EnumEntry
         End If
       End If
       cboField.Invalidate()
-      If _field.Visible Then
+      If _field IsNot Nothing AndAlso _field.Visible Then
         cboField.ControlColor = ControlColor
         cboField.Enabled = _field.Enabled
       End If
@@ -278,7 +278,7 @@ Public Class EnumEntry
       ' on the highlight colour. The length is clamped to the shown text, so typed "ABCD" over
       ' "AB" highlights 2. _firstField keeps the shown text for Copy, the arrow keys and
       ' TextClick.
-      If (e.State And (DrawItemState.ComboBoxEdit Or DrawItemState.Focus)) = (DrawItemState.ComboBoxEdit Or DrawItemState.Focus) Then
+      If firstCol IsNot Nothing AndAlso (e.State And (DrawItemState.ComboBoxEdit Or DrawItemState.Focus)) = (DrawItemState.ComboBoxEdit Or DrawItemState.Focus) Then
         _firstField = firstCol
         If _typed.Length = 0 Then
           hiliteLength = firstCol.Length
@@ -509,7 +509,7 @@ Public Class EnumEntry
       Dim current As String = String.Empty
       ' Keeps the key rather than the index, because entries may shift position after the refill.
       If cboField.SelectedItem IsNot Nothing AndAlso cboField.SelectedIndex < _field.PickList.Count Then
-        current = _field.PickList.View(cboField.SelectedIndex).Key
+        current = _field.Value
         cboField.SelectedItem = Nothing
       End If
       FillDropDown()
@@ -576,6 +576,7 @@ Public Class EnumEntry
           If i > 500 Then Exit For
         Next
       End If
+      g.Dispose()
       ' Drop-down width is the widest second column plus the first column plus the scroll bar, for
       ' example 40 + 80 + 17 = 137.
       overallLength += _firstColWidth
