@@ -174,7 +174,7 @@ Namespace Excel
     End Sub
 
     Public Sub Save()
-      _workbook.GetType().InvokeMember("SaveAs", Reflection.BindingFlags.InvokeMethod, Nothing, _workbook, Nothing)
+      _workbook.GetType().InvokeMember("Save", Reflection.BindingFlags.InvokeMethod, Nothing, _workbook, Nothing)
     End Sub
 
     Public Sub SaveAs(ByVal fileName As String)
