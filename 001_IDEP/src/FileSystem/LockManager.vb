@@ -162,8 +162,13 @@ Namespace FileSystem
 				' and this constructor shares for reading only, so other instances cannot delete
 				' the file while it is held.
 				Dim f As FileStream = New FileStream(lockFile, FileMode.Create)
-				f.Write(content, 0, content.Length)
-				f.Flush()
+				Try
+					f.Write(content, 0, content.Length)
+					f.Flush()
+				Catch
+					f.Close()
+					Throw
+				End Try
 				_locks.Add(name, f)
 
 			Catch exception As UnauthorizedAccessException
@@ -180,6 +185,7 @@ Namespace FileSystem
 				Else
 					Handler.Ignore(exception)
 				End If
+				Return False
 
 			Catch exception As IOException
 				If _logging Then
