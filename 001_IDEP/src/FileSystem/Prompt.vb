@@ -188,6 +188,7 @@ Namespace FileSystem
 		End Function
 
 		Private Shared Function GetFile(ByVal initialValue As String, ByVal caption As String, ByVal filter As String, ByVal save As Boolean, ByVal defaultExtension As String) As String
+			Dim dialog As FileDialog = Nothing
 			Try
 
 				' A Nothing value falls back to the last result of this method, which is itself
@@ -201,7 +202,6 @@ Namespace FileSystem
 				' Reset so that cancelled calls and open dialogs leave Unknown.
 				_selectedType = FileType.Unknown
 
-				Dim dialog As FileDialog
 				If save Then
 					dialog = New SaveFileDialog
 				Else
@@ -322,6 +322,7 @@ Namespace FileSystem
 						' Checked first because this description also contains "Excel", which
 						' would otherwise match FileType.Excel.
 						If t.StartsWith("New Excel", StringComparison.OrdinalIgnoreCase) Then
+							_selectedType = FileType.ExcelFull
 							result = Utility.ChangeExtension(result, FileType.ExcelFull)
 						Else
 							' The first enum name found in the description wins, with
@@ -353,6 +354,11 @@ Namespace FileSystem
 				Handler.Report(exception)
 				If Handler.IsCritical(exception) Then Throw New AppException(exception)
 				Return Nothing
+			Finally
+				If dialog IsNot Nothing Then
+					dialog.Dispose()
+					dialog = Nothing
+				End If
 			End Try
 		End Function
 
