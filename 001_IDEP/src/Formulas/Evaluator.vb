@@ -408,7 +408,7 @@ Namespace Formulas
 
                 ' A trailing operator or sign, as in "2+", is reported at an index equal to the
                 ' formula length.
-                If state = STATE_OPERATOR Or state = STATE_UNARYOP Then
+                If state = STATE_NONE Or state = STATE_OPERATOR Or state = STATE_UNARYOP Then
                     _errorMessage = "OperExp" 'Operator expected
                     Return i
                 ElseIf parenthesesLevel > 0 Then
