@@ -39,6 +39,7 @@ Namespace Gui.Controls
     End Sub 'New
 
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
+      MyBase.OnResize(e)
       Repaint()
     End Sub
 
@@ -61,7 +62,7 @@ Namespace Gui.Controls
       Dim g As Graphics = e.Graphics
       ' This is the filled fraction of the range. For example, min 0, max 100 and val 25 give
       ' 0.25, so a 128 px wide control fills 32 px.
-      Dim tempRatio As Single = CSng(val - min) / CSng(max - min)
+      Dim tempRatio As Single = If(max = min, 0.0F, CSng(val - min) / CSng(max - min))
       Dim tempRectangle As Rectangle = Me.ClientRectangle
       tempRectangle.Width *= tempRatio
       g.FillRectangle(_brush, tempRectangle)
@@ -169,11 +170,11 @@ Namespace Gui.Controls
         'Neuer Wert:
         Dim NewRectangle = Me.ClientRectangle
         Dim OldRectangle = Me.ClientRectangle
-        tmp = (val - min) / (max - min)
+        tmp = If(max = min, 0.0F, CSng(val - min) / CSng(max - min))
         NewRectangle.Width *= tmp
         '
         'Alter Wert:
-        tmp = CSng(oldValue - min) / CSng(max - min)
+        tmp = If(max = min, 0.0F, CSng(oldValue - min) / CSng(max - min))
         OldRectangle.Width *= tmp
         '
         'Invalid Rectangle berechnen:
