@@ -579,7 +579,7 @@ Namespace IDEP.Actors
       ' Offered only to a super user while no declarant exists yet.
       If Context.OverallContext.User.IsSuperUser AndAlso Context.OverallContext.CcDeclarants.Count = 0 Then
         If Me.DataSet IsNot Nothing Then
-          Me.ShowDetails(ActorX.Mode.Add)
+          Return Me.ShowDetails(ActorX.Mode.Add)
         End If
       End If
     End Function
@@ -721,6 +721,7 @@ Namespace IDEP.Actors
         If selection Is Nothing Then
           Return False
         End If
+        descriptor = Rows.Utility.GetString(selection.Row, 0)
       End If
       ' In multi-user mode a declarant cannot be modified, so the form opens read-only with a
       ' warning.
