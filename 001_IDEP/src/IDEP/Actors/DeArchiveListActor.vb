@@ -136,15 +136,15 @@ Namespace IDEP.Actors
                 Message.ShowInformation("NoInformation", ResourceManager.GetCaption("DeArchive"), zFileName)
                 Return False
             End If
+            ' Only one restore can run at a time. Once acquired, the lock is released in Finally
+            ' on every path.
+            If Not Operations.Support.AcquireLock("DeArchive") Then
+                Return False
+            End If
             Try
-                ' Only one restore can run at a time. The lock is released in Finally on every
-                ' path.
-                If Not Operations.Support.AcquireLock("DeArchive") Then
-                    Return False
-                End If
 
                 'only ask all/selected psi(s) if more than 1 psi or DK tpd piece
-                Dim iAllPsisFlag As Boolean
+                Dim iAllPsisFlag As Boolean = True
                 ' The all-or-current question is asked only when the archive holds more than one
                 ' declarant, TPD is active, or the member state is DK. Otherwise a plain
                 ' confirmation is enough.
@@ -164,7 +164,7 @@ Namespace IDEP.Actors
                         Case Else
                             Return False
                     End Select
-                ElseIf Not Message.Confirm("StartOperation", ResourceManager.GetCaption("DeArchive", zFileName)) Then
+                ElseIf Not Message.Confirm("StartOperation", ResourceManager.GetCaption("DeArchive"), zFileName) Then
                     Return False
                 End If
                 Dim iArchiveUpdated As Boolean
@@ -353,16 +353,17 @@ Namespace IDEP.Actors
                     If iTableName.StartsWith("ReturnHeaders_") Then
                         Dim iHeaders As New ArrayList()
                         Dim iPsi As String = Strings.Utility.AfterFirst(iTableName, "_")
-                        Dim iCombo As New Jalvedor.Database.PritalorCommand
-                        iCombo.Connection = iImportConnection.Connection
-                        iCombo.CommandText = String.Format(System.Globalization.CultureInfo.InvariantCulture, _
-                            "SELECT ReturnNumber FROM [{0}]", iTableName)
-                        Dim iDataReader As Jalvedor.Database.PritalorDataReader = iCombo.ExecuteReader()
-                        While iDataReader.Read()
-                            iHeaders.Add(CInt(iDataReader(0)))
-                        End While
-                        iDataReader.Close()
-                        iDataReader.Dispose()
+                        Using iCombo As New Jalvedor.Database.PritalorCommand
+                            iCombo.Connection = iImportConnection.Connection
+                            iCombo.CommandText = String.Format(System.Globalization.CultureInfo.InvariantCulture, _
+                                "SELECT ReturnNumber FROM [{0}]", iTableName)
+                            Using iDataReader As Jalvedor.Database.PritalorDataReader = iCombo.ExecuteReader()
+                                While iDataReader.Read()
+                                    iHeaders.Add(CInt(iDataReader(0)))
+                                End While
+                                iDataReader.Close()
+                            End Using
+                        End Using
                         iHashtable.Add(iPsi, iHeaders)
                     End If
                 Next
