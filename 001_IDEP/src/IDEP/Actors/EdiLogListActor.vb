@@ -210,10 +210,11 @@ Public Class EdiLogListActor
     End Sub
 
     Private Shared Function IsItSent(ByVal value As Object) As String
-        ' Any non-integer value, or an integer above zero, counts as sent; the ticket is the value
-        ' without its last two digits, e.g. 4207 gives "Ticket:42". Only an integer of zero or
-        ' less shows No.
-        If (Not TypeOf value Is Integer) OrElse (CInt(value) > 0) Then
+        ' Any non-integer value counts as sent, shown without a ticket. For an integer above zero
+        ' the ticket is the value without its last two digits, e.g. 4207 gives "Ticket:42". Only
+        ' an integer of zero or less shows No.
+        If Not TypeOf value Is Integer Then Return Localisation.Constants.Yes
+        If CInt(value) > 0 Then
             Return String.Concat(Localisation.Constants.Yes, " (Ticket:", (CInt(value) \ 100).ToString(), ")")
         End If
         Return Localisation.Constants.No
