@@ -307,7 +307,7 @@ Namespace IDEP.Actors
                     If View.DefaultText.IndexOf("{"c) >= 0 AndAlso View.DefaultText.IndexOf("}"c) >= 0 Then
 
                         _title = String.Format(InvariantCulture, View.DefaultText, modeText, OverallContext.Workstation, ReturnNumber)
-                        If _aggregated AndAlso _aggregatedLineNumber <> 0 AndAlso _aggregatedLineNumber <> 0 Then _title += " " + Localisation.ResourceManager.GetCaption("AggregatedLineNumber") + " " + Formatters.FormatLineNumber(_aggregatedLineNumber)
+                        If Not _aggregated AndAlso _aggregatedLineNumber <> 0 Then _title += " " + Localisation.ResourceManager.GetCaption("AggregatedLineNumber") + " " + Formatters.FormatLineNumber(_aggregatedLineNumber)
                     End If
 
                     If _headerContext.PeriodMismatch Then
@@ -375,9 +375,9 @@ Namespace IDEP.Actors
             Dim sourceAdapter As ReturnLinesAdapter = Nothing
             Dim sourceDataSet As DataSet = Nothing
             Dim sourceLine As LineRecord = Nothing
+            Dim sourceConnection As PritalorDataConnection = Nothing
 
             Try
-                Dim sourceConnection As PritalorDataConnection
                 If fromPsi = _psiContext.Id Then sourceConnection = _psiContext.Connection Else sourceConnection = New PritalorDataConnection("Psi", fromPsi)
                 sourceLine = New LineRecord(_headerContext, _psiContext)
 
@@ -485,6 +485,10 @@ Namespace IDEP.Actors
                 If Not sourceLine Is Nothing Then
                     sourceLine.Dispose()
                     sourceLine = Nothing
+                End If
+                If fromPsi <> _psiContext.Id AndAlso sourceConnection IsNot Nothing Then
+                    sourceConnection.Dispose()
+                    sourceConnection = Nothing
                 End If
             End Try
 
@@ -691,7 +695,7 @@ Namespace IDEP.Actors
 
         Public Overrides Function RefreshList(ByVal sender As Object) As Boolean
             ' A Boolean sender is passed through; any other sender refreshes with True.
-            If TypeOf sender Is Boolean Then MyBase.RefreshList(sender) Else MyBase.RefreshList(True)
+            If TypeOf sender Is Boolean Then Return MyBase.RefreshList(sender) Else Return MyBase.RefreshList(True)
         End Function
 
         Public Function ImportLines(ByVal sender As Object) As Boolean
@@ -746,6 +750,7 @@ Namespace IDEP.Actors
 
             Me.Update()
 
+            Return True
         End Function
 
         Protected Overrides Function ShowDetails(ByVal showMode As ActorX.Mode) As Boolean
@@ -817,6 +822,7 @@ Namespace IDEP.Actors
             Main.ProgressBar.Configure(0, ListView.Grid.SelectionCount, 1, Localisation.ResourceManager.GetCaption("Delete", Name))
 
             Dim firstLine As Integer
+            Dim deleted As Boolean = True
             Try
 
                 Dim sel As Gui.Grid.Selection = SelectionGetter.Invoke(Gui.Grid.SelectionKind.MultipleRows)
@@ -847,7 +853,7 @@ Namespace IDEP.Actors
 
                 EH.Handler.Report(ex)
                 If EH.Handler.IsCritical(ex) Then Throw New EH.AppException(ex)
-                Return True
+                deleted = False
 
             Finally
 
@@ -864,7 +870,7 @@ Namespace IDEP.Actors
 
             If firstLine > 0 Then CType(Me.View, Views.LineList).FindAndSelect(firstLine.ToString(InvariantCulture))
 
-            Return True
+            Return deleted
         End Function
 
         Public Function DeleteCurrent(ByVal rowPosition As Integer) As Boolean
@@ -942,7 +948,7 @@ Namespace IDEP.Actors
                 ' No recalculation runs on this path; the return has no lines left, so the totals
                 ' are set to zero directly.
                 _headerContext.LineCount = 0
-                _headerContext.IsCorrect = Not _headerContext.YearInfo.CcReturnCategory.Contains(TypeConverter.ToString(ReturnCategory.Null))
+                _headerContext.IsCorrect = Not ((_headerContext.YearInfo.CcReturnType.Contains(TypeConverter.ToString(ReturnType.Null)) OrElse (OverallContext.EtsEnabled AndAlso _headerContext.ReturnCategory = ReturnCategory.Fiscal)) AndAlso _headerContext.ReturnType <> ReturnType.Null)
                 _headerContext.InvoiceTotal = Decimal.Zero
                 _headerContext.StatisticalTotal = Decimal.Zero
                 _headerContext.NetMassTotal = Decimal.Zero
