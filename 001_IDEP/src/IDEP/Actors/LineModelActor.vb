@@ -387,6 +387,7 @@ Namespace IDEP.Actors
             ' The filter runs on the rows already loaded, so the database is not queried again.
             ListView.Grid.DataView.RowFilter = filter
             Update()
+            Return True
         End Function
         ' Prompt for a filter value and reload the list if accepted.
         Private Function Filter(ByVal sender As Object) As Boolean
