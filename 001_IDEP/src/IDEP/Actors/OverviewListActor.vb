@@ -674,7 +674,7 @@ Namespace IDEP.Actors
 									End If
 								End If
 							Else
-								If field.Value < record._fromPeriod.Value Then
+								If Not field.IsEmpty AndAlso field.Value < record._fromPeriod.Value Then
 									.IsValid = False
 								End If
 							End If
