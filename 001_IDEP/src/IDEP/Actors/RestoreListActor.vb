@@ -267,7 +267,16 @@ Public Class RestoreListActor
         ' Accepting removes the deleted rows before the log is rewritten, so they are no longer
         ' listed.
         Me.DataSet.AcceptChanges()
-        Me.DataSet.WriteXml(Deployment.Deploy("MaintenanceLog"))
+        ' The marker is only for display, so it is stripped from a copy before the log is written.
+        Dim logData As DataSet = Me.DataSet.Copy()
+        For Each row As DataRow In logData.Tables(0).Rows
+            Dim storedName As String = row.Item("FileName").ToString()
+            If storedName.StartsWith(MISSING_BACKUP_MARKER, System.StringComparison.Ordinal) Then
+                row.Item("FileName") = storedName.Substring(MISSING_BACKUP_MARKER.Length)
+            End If
+        Next
+        logData.WriteXml(Deployment.Deploy("MaintenanceLog"))
+        Return True
     End Function
 End Class
 
