@@ -175,7 +175,7 @@ Public Class ReturnActor
                     ' exceed it.
                     If yearThreshold = 0 Then yearThreshold = Decimal.MaxValue
                     Dim ContextYear As MsYearContext
-                    Dim PreviousYearthreshold As Decimal
+                    Dim PreviousYearthreshold As Decimal = Decimal.MaxValue
                     ContextYear = OverallContext.YearContext(OverallContext.LatestYearInfo.Year - 1)
                     If Not (ContextYear Is Nothing) Then
                         PreviousYearthreshold = ContextYear.ThresholdCategory(categoryType)(flow)
