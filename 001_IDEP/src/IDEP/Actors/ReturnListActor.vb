@@ -215,7 +215,7 @@ Namespace IDEP.Actors
 
         ''' <summary> Refresh the list </summary>
         Public Overrides Function RefreshList(ByVal sender As Object) As Boolean
-            MyBase.RefreshList(True)
+            Return MyBase.RefreshList(True)
         End Function
 
 
