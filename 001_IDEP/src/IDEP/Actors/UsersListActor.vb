@@ -122,9 +122,9 @@ Namespace IDEP.Actors
                             Me._usersFile = New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                         End If
                     Catch innerEx As Exception
-                        EH.Handler.Report(ex)
+                        EH.Handler.Report(innerEx)
 
-                        If EH.Handler.IsCritical(ex) Then Throw New EH.AppException(ex)
+                        If EH.Handler.IsCritical(innerEx) Then Throw New EH.AppException(innerEx)
                     End Try
                 Else
                     EH.Handler.Report(ex)
