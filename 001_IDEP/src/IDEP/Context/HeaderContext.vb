@@ -89,6 +89,8 @@ Namespace IDEP.Context
                 _isArchived = Rows.Utility.GetBoolean(row, 9)
                 _isSent = Rows.Utility.GetBoolean(row, 10)
                 _sendDate = Rows.Utility.GetDateTime(row, 11)
+                If row.IsNull(12) Then _sendUser = Nothing Else _sendUser = Rows.Utility.GetString(row, 12)
+                If row.IsNull(13) Then _sendMedium = Nothing Else _sendMedium = Rows.Utility.GetString(row, 13)
 
                 _invoiceTotal = Rows.Utility.GetDecimal(row, 23)
                 _statisticalTotal = Rows.Utility.GetDecimal(row, 24)
@@ -194,7 +196,7 @@ Namespace IDEP.Context
                 _lineCount = 0
             Finally
                 If (oRs IsNot Nothing) Then
-                    oRs.Close()
+                    If (oRs.State = ADODB.ObjectStateEnum.adStateOpen) Then oRs.Close()
                     oRs = Nothing
                 End If
             End Try
