@@ -507,7 +507,7 @@ Namespace IDEP.Context
             ' Only a call that finds no cache starts a load. The cache object exists as soon as
             ' the load starts filling it, before it is complete, so check Ready before reading
             ' CcCN8GoodsCodes.
-            If _ccCN8GoodsCodes IsNot Nothing Then Return
+            If Threading.Interlocked.CompareExchange(_ccCN8GoodsCodes, New Caching.Cache("CN8GoodsCodes"), Nothing) IsNot Nothing Then Return
             Try
                 If _threadedLoadCn8 Then
                     Dim workThread As Threading.Thread = New Threading.Thread(AddressOf DoLoadCN8GoodsCodes)
@@ -539,7 +539,7 @@ Namespace IDEP.Context
                 If _threadedLoadCn8 Then Threading.Thread.Sleep(500)
                 Dim xmlProc As New XmlProcessor(2)
 
-                _ccCN8GoodsCodes = New Caching.Cache("CN8GoodsCodes")
+                If _ccCN8GoodsCodes Is Nothing Then _ccCN8GoodsCodes = New Caching.Cache("CN8GoodsCodes")
                 xmlProc.AddTable("CG", AddressOf StoreCN8GoodsCodes, "C", "Q", "R", "U", "V", "W", "X", "Y", "Z", "I", "N")
                 _ccChapter98Codes = New Caching.Cache("Chapter98Codes")
                 xmlProc.AddTable("CN", AddressOf StoreChapter98Codes, "S", "E")
@@ -893,8 +893,9 @@ Namespace IDEP.Context
                 EH.Handler.Report(e, fileName)
                 If EH.Handler.IsCritical(e) Then Throw
                 _safeMode = True
-                If xmlProc IsNot Nothing Then xmlProc.Dispose()
                 Return False
+            Finally
+                If xmlProc IsNot Nothing Then xmlProc.Dispose()
             End Try
         End Function
 
