@@ -620,7 +620,7 @@ Public NotInheritable Class OverallContext
 
   Public Shared ReadOnly Property DisketteOutputExtension() As String
     Get
-      If _disketteOutputExtension.Length = 0 Then Return "EDI"
+      If String.IsNullOrEmpty(_disketteOutputExtension) Then Return "EDI"
       Return _disketteOutputExtension
     End Get
   End Property
@@ -1533,6 +1533,7 @@ Public NotInheritable Class OverallContext
         result = LoadExchangeRatesResult.NothingToDo
       End If
     Catch ex As Exception
+      result = LoadExchangeRatesResult.Failed
       Localisation.Message.ShowWarning("ErrorAction", forced)
       EH.Handler.Log(ex, forced)
       If EH.Handler.IsCritical(ex) Then Throw
@@ -2021,7 +2022,8 @@ Public NotInheritable Class OverallContext
         _cacheManager.ForceRefresh()
 
       Catch ex As Exception
-        EH.Handler.Log(Nothing, "Could not update setting using command", sqlCommand)
+        Localisation.Message.ShowWarning("ErrorAction", name)
+        EH.Handler.Log(ex, "Could not update setting using command", sqlCommand)
         If EH.Handler.IsCritical(ex) Then Throw
       Finally
         If Not command Is Nothing Then
