@@ -162,11 +162,11 @@ Public NotInheritable Class Exporter
 								isIncome = "Y"
 								isExpense = "N"
 							Case "E"
-								isIncome = "Y"
+								isIncome = "N"
 								isExpense = "Y"
 							Case "B"
 								isIncome = "Y"
-								isExpense = "N"
+								isExpense = "Y"
 						End Select
 
 						recordSet.Add(New String() _
@@ -262,9 +262,9 @@ Public NotInheritable Class Exporter
 						End If
 
 						If "ZZZ".Equals(cn8Object.UnitQualifier) Then
-							suN = "Y"
-						Else
 							suN = "N"
+						Else
+							suN = "Y"
 						End If
 
 						recordSet.Add(New String() _
@@ -309,6 +309,7 @@ Public NotInheritable Class Exporter
 		End Select
 
 		Dim saver As Database.ISaver = Nothing
+		Try
 		Select Case exportType
 			' Only this branch reads fieldSizes. For Excel and Access, fieldSizes needs at least
 			' as many entries as fieldNames.
@@ -365,7 +366,6 @@ Public NotInheritable Class Exporter
 
 		Dim fieldCount As Integer = fieldNames.Length - 1
 
-		Try
 			Dim recordsPerBatch As Integer = 100
 			Dim batchCounter As Integer
 
@@ -566,6 +566,7 @@ Public NotInheritable Class Exporter
 							theMonth = 9
 						Case -4
 							theMonth = 12
+						Case 1 To 12
 						Case Else
 							theMonth = 1
 					End Select
