@@ -549,6 +549,9 @@ Public Class ViewEditor
         ' Only a cancel with pending changes asks. Declining the prompt keeps the dialog open.
         If DialogResult = System.Windows.Forms.DialogResult.Cancel AndAlso HasChanges() Then
             e.Cancel = Not Localisation.Message.Confirm("ConfirmCancel", Me.Text)
+            If Not e.Cancel Then
+                _userTable.RejectChanges()
+            End If
         End If
     End Sub
 
@@ -568,8 +571,12 @@ Public Class ViewEditor
             _usedView.Sort = "Order"
             grdUsed.Refresh()
 
+            Dim rows(_usedView.Count - 1) As System.Data.DataRow
             For i As Integer = 0 To _usedView.Count - 1
-                _usedView.Item(i).Row("Order") = i + 1
+                rows(i) = _usedView.Item(i).Row
+            Next
+            For i As Integer = 0 To rows.Length - 1
+                rows(i)("Order") = i + 1
             Next
 
             grdUsed.Refresh()
