@@ -234,6 +234,7 @@ Namespace IDEP.FieldSets
                 ' AndAlso binds tighter than OrElse, so each channel is tested as a null check
                 ' paired with its value.
                 If group._officialByEmail IsNot Nothing AndAlso group._officialByEmail.Value OrElse
+                    group._officialByFtp IsNot Nothing AndAlso group._officialByFtp.Value OrElse
                     group._officialByTelecom IsNot Nothing AndAlso group._officialByTelecom.Value OrElse
                     group._officialByInternet IsNot Nothing AndAlso group._officialByInternet.Value Then
                     field.Visible = True
