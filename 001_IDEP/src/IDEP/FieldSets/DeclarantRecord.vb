@@ -1044,7 +1044,6 @@ Namespace IDEP.FieldSets
                     If field.Value Is Nothing Then
                         field.Value = prefix
                     ElseIf Not field.Value.StartsWith(prefix) Then
-                        field.Value = prefix
                         If field.Value.Length < 2 Then
                             field.Value = prefix
                         Else
@@ -1311,34 +1310,33 @@ Namespace IDEP.FieldSets
                 If Not String.IsNullOrEmpty(field.Value) Then
                     ' Get certificate, validate, and return expiry date
 
-                    Dim cert As X509Certificate2
+                    Dim cert As X509Certificate2 = Nothing
 
                     Try
-                        ' PersistKeySet together with MachineKeySet keeps the private key in the
-                        ' machine key store. This happens on every evaluation with a non-empty
-                        ' password.
+                        ' The private key is loaded into a temporary key set, which is released
+                        ' again when the certificate is reset below.
                         cert = New X509Certificate2(rec.Recipient.Value, _
                                 field.Value, _
-                                X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.MachineKeySet)
+                                X509KeyStorageFlags.DefaultKeySet)
 
                         ' verify the validity of the certificate
                         If Not ValidateCertificate(cert) Then
                             field.IsValid = False
                             rec._Message = Localisation.ResourceManager.GetCaption("UnableRetrieveCertValidity")
                             rec._MessageColor = System.Drawing.Color.Red
-                        End If
-
-                        ' Get Expiry date, and post it to the message label.
-                        Dim ValidityDate As Date = GetCertificateExpiryDate(cert)
-                        ' GetCertificateExpiryDate returns Date.MinValue when the date cannot be
-                        ' read.
-                        If ValidityDate <> Date.MinValue Then
-                            rec._Message = Localisation.ResourceManager.GetCaption("CertValidity") & String.Format(" {0}", ValidityDate)
-                            rec._MessageColor = System.Drawing.Color.Green
                         Else
-                            rec.RecipientReference.IsValid = False
-                            rec._Message = Localisation.ResourceManager.GetCaption("UnableRetrieveCertValidity")
-                            rec._MessageColor = System.Drawing.Color.Red
+                            ' Get Expiry date, and post it to the message label.
+                            Dim ValidityDate As Date = GetCertificateExpiryDate(cert)
+                            ' GetCertificateExpiryDate returns Date.MinValue when the date cannot be
+                            ' read.
+                            If ValidityDate <> Date.MinValue Then
+                                rec._Message = Localisation.ResourceManager.GetCaption("CertValidity") & String.Format(" {0}", ValidityDate)
+                                rec._MessageColor = System.Drawing.Color.Green
+                            Else
+                                rec.RecipientReference.IsValid = False
+                                rec._Message = Localisation.ResourceManager.GetCaption("UnableRetrieveCertValidity")
+                                rec._MessageColor = System.Drawing.Color.Red
+                            End If
                         End If
 
                     Catch ex As Exception
@@ -1348,7 +1346,9 @@ Namespace IDEP.FieldSets
                         rec._Message = Localisation.ResourceManager.GetCaption("CertPasswordIncorrect")
                         rec._MessageColor = System.Drawing.Color.Red
                     Finally
-
+                        If Not cert Is Nothing Then
+                            cert.Reset()
+                        End If
                     End Try
 
                 End If
@@ -1412,7 +1412,8 @@ Namespace IDEP.FieldSets
                 ' that toggle changed or the record is being added.
                 If Context.OverallContext.EtsEnabled Then
                     Dim rec As DeclarantRecord = CType(Field.InfluenceGroup, DeclarantRecord)
-                    If Not rec._intrastatArrivalEnabled Is Nothing AndAlso _
+                    If Field Is rec._categoryArrival AndAlso _
+                        Not rec._intrastatArrivalEnabled Is Nothing AndAlso _
                         (Field.IsInfluencedBy(rec._intrastatArrivalEnabled) _
                             OrElse rec._addMode) Then
 
@@ -1422,7 +1423,8 @@ Namespace IDEP.FieldSets
                             Field.Value = Convert.ToChar(48)
                         End If
 
-                    ElseIf Not rec._intrastatDispatchEnabled Is Nothing AndAlso _
+                    ElseIf Field Is rec._categoryDispatch AndAlso _
+                        Not rec._intrastatDispatchEnabled Is Nothing AndAlso _
                         (Field.IsInfluencedBy(rec._intrastatDispatchEnabled) _
                             OrElse rec._addMode) Then
 
