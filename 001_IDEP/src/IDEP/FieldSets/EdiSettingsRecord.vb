@@ -418,13 +418,15 @@ Public Class EdiSettingsRecord
    ''' <summary>Returns the contact email address of the collecting centre of the given recipient.</summary>
    Public Function ComputeEmailAddress(ByVal recipient As String) As String
       ' Fallback order for the recipient: the given one, then the TPD recipient when TPD is
-      ' active, then the first collecting centre. For the address: that centre's contact e-mail,
+      ' active (the current PSI's with UsePsiRecipient) or else the current PSI's, then the first
+      ' collecting centre. For the address: that centre's contact e-mail,
       ' then Email/Address from inet.xml.
       If (recipient Is Nothing) OrElse (recipient.Length = 0) Then
          Dim psiRecipient As String = Nothing
+         If IDEP.Context.PsiContext.IsPresent Then psiRecipient = IDEP.Context.PsiContext.Current.Recipient
          If IDEP.Context.OverallContext.TpdActive Then
             recipient = IDEP.Context.OverallContext.LocalSetting("TpdRecipient")
-            If IDEP.Context.OverallContext.AllowUsePsiRecipient AndAlso IDEP.Context.OverallContext.UsePsiRecipient Then
+            If IDEP.Context.OverallContext.AllowUsePsiRecipient AndAlso IDEP.Context.OverallContext.UsePsiRecipient AndAlso Not String.IsNullOrEmpty(psiRecipient) Then
                recipient = psiRecipient
             End If
          Else
