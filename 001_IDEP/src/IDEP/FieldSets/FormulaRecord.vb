@@ -124,12 +124,12 @@ Namespace IDEP.FieldSets
                 _variable.Value = s(4)
                 _useAnExpression.Value = False
             Else
-                _multInvoice.Cleared = True
+                _multInvoice.Cleared = True : _multInvoice.Value = 0D
                 ' These three are reset explicitly because the record may have been loaded with
                 ' another row before.
-                _multNetMass.Cleared = False  ' reset
-                _multUnits.Cleared = False    ' reset
-                _constant.Cleared = False     ' reset
+                _multNetMass.Cleared = True : _multNetMass.Value = 0D   ' reset
+                _multUnits.Cleared = True : _multUnits.Value = 0D       ' reset
+                _constant.Cleared = True : _constant.Value = 0D         ' reset
                 _variable.Value = ms
                 _useAnExpression.Value = True
             End If
@@ -222,25 +222,25 @@ Namespace IDEP.FieldSets
                     ' An expression may hold up to 90 characters, and a plain variable up to 20.
                     [field].MaxLength = 90
                     ' On switching into expression mode, an expression is built from the
-                    ' coefficients: A invoice, B units, C net mass, D the existing variable. ">
-                    ' Nothing" is "> 0" for decimals, so zero and negative coefficients are
+                    ' coefficients: A invoice, B units, C net mass, D the existing variable. "<>
+                    ' Nothing" is "<> 0" for decimals, so zero coefficients are
                     ' dropped. For example, invoice 2, units 0.5 and a non-empty variable give
                     ' "2*A+0.5*B+D", with the local decimal separator.
                     If [field].IsInfluencedBy(rec.UseAnExpression) Then
                         Dim s As String = String.Empty
-                        If rec.MultInvoice.Value > Nothing Then
+                        If rec.MultInvoice.Value <> Nothing Then
                             s = rec.MultInvoice.Value.ToString(Culture.Settings.LocalCulture) & "*A"
                         End If
-                        If rec.MultUnits.Value > Nothing Then
-                            If s <> "" Then s &= "+"
+                        If rec.MultUnits.Value <> Nothing Then
+                            If s <> "" AndAlso rec.MultUnits.Value > 0 Then s &= "+"
                             s &= rec.MultUnits.Value.ToString(Culture.Settings.LocalCulture) & "*B"
                         End If
-                        If rec.MultNetMass.Value > Nothing Then
-                            If s <> "" Then s &= "+"
+                        If rec.MultNetMass.Value <> Nothing Then
+                            If s <> "" AndAlso rec.MultNetMass.Value > 0 Then s &= "+"
                             s &= rec.MultNetMass.Value.ToString(Culture.Settings.LocalCulture) & "*C"
                         End If
-                        If rec.Constant.Value > Nothing Then
-                            If s <> "" Then s &= "+"
+                        If rec.Constant.Value <> Nothing Then
+                            If s <> "" AndAlso rec.Constant.Value > 0 Then s &= "+"
                             s &= rec.Constant.Value.ToString(Culture.Settings.LocalCulture)
                         End If
                         If [field].Value <> String.Empty Then
