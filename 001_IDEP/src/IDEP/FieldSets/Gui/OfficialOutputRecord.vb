@@ -78,7 +78,8 @@ Namespace IDEP.FieldSets.Gui
 							' Changing the scope option resets the range to the whole list: From
 							' gets the first item of the view and To the last.
 							If field.IsInfluencedBy(record.CurrentPsi) _
-								Or field.IsInfluencedBy(record.SelectedReturns) Or field.IsInfluencedBy(record.AllPsis) Then
+								Or field.IsInfluencedBy(record.SelectedReturns) Or field.IsInfluencedBy(record.AllPsis) _
+								Or field.IsInfluencedBy(record.AllReturns) Then
 								If field.Name = "From" Then
 									nextIndex = 0
 								Else
