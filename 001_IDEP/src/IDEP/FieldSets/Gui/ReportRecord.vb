@@ -396,7 +396,7 @@ Public Class ReportRecord
                     If [field].IsInfluencedBy(record._usePsiGoodsCode) Then ' It changed!
                         [field].Clear()
                     End If
-                    entry.AssignShowFields(New Caching.CacheColumn(0) {})
+                    If Not record._psiGoodsCodeMode Then entry.AssignShowFields(New Caching.CacheColumn(0) {})
                 ElseIf record.TransactionsByPartner IsNot Nothing AndAlso record.TransactionsByPartner.Value Then
                     ' Only make visible for the 'D' flow
                     If OverallContext.UsePsiPartners AndAlso record.ReturnFlow.Value = "D" Then
