@@ -389,8 +389,8 @@ Public Class ImportDefinitionRecord
         ' For a DK key ending in INTRA-DK the format fields are hidden by their validators. They
         ' are made visible again before SaveField.
         If ExDK1HideFormatsForIntraDK(Me) Then
-            _periodFormat.Visible = True
-            _returnFlowFormat.Visible = True
+            If _periodFormat IsNot Nothing Then _periodFormat.Visible = True
+            If _returnFlowFormat IsNot Nothing Then _returnFlowFormat.Visible = True
         End If
 
         SaveField(_periodFormat, row, 15)
@@ -921,11 +921,11 @@ Public Class ImportDefinitionRecord
                         ' is restored so that this derived value does not count as an edit.
                         Dim hadChanges As Boolean = definitionRecord.HasChanges
                         .Value = System.IO.Path.GetFileNameWithoutExtension(definitionRecord.PathName.Value)
-                        definitionRecord.HasChanges = hadChanges
 
                         If (.Value.Length > 8) Then
                             .Value = .Value.Substring(0, 8)
                         End If
+                        definitionRecord.HasChanges = hadChanges
                         .Visible = False
                     Else
                         .Visible = False
