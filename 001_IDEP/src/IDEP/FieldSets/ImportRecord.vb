@@ -338,6 +338,7 @@ Namespace IDEP.FieldSets
                         ' A definition path of the form "*.ext" gives no default file and only
                         ' records the extension, so "*.csv" gives "csv". A path containing "#"
                         ' keeps the part before it as a folder, so "C:\Data#x" gives "C:\Data\".
+                        dom._defaultExtension = Nothing
                         If dom.CurDefinition.PathName.StartsWith("*.", System.StringComparison.OrdinalIgnoreCase) Then
                             dom._defaultExtension = dom.CurDefinition.PathName.Substring(2)
                             .Value = String.Empty
