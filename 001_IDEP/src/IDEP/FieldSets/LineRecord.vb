@@ -1686,7 +1686,7 @@ Namespace IDEP.FieldSets
             If String.IsNullOrEmpty(_transactionCodeA.Value) Then Return False
             If Not _transactionCodeA.IsValid Then Return False
 
-            If ("13,19,21,22,23,29,41,42,51,52,61,62,63,64,92,99").Contains(_transactionCodeA.Value) Then
+            If Array.IndexOf(("13,19,21,22,23,29,41,42,51,52,61,62,63,64,92,99").Split(","c), _transactionCodeA.Value) >= 0 Then
                 Return True
             Else
                 Return False
