@@ -492,23 +492,29 @@ Public Class ReturnRecord
 
             Case TypeConverter.ToString(Types.ReturnType.Delete)
 
-                ' Delete and Replace read the referenced return from _referenceReturnsCache, so
-                ' the reference value must be a key that CreateReferenceReturnsCache put there. A
-                ' delete copies all totals and line counts from it and marks the header correct.
+                ' Delete and Replace read the referenced return from _referenceReturnsCache. A
+                ' delete copies all totals and line counts from it when the entry holds the
+                ' referenced return, otherwise the loaded values stay; it marks the header correct.
                 Dim head As ReturnsCacheObject = CType(_referenceReturnsCache(_referenceReturn.Value).Obj, ReturnsCacheObject)
-                row(23) = head.InvoiceTotal
-                row(24) = head.StatisticalTotal
-                row(22) = head.NetMassTotal
-                row(21) = head.UnitsTotal
+                If head IsNot Nothing Then
+                    row(23) = head.InvoiceTotal
+                    row(24) = head.StatisticalTotal
+                    row(22) = head.NetMassTotal
+                    row(21) = head.UnitsTotal
+                End If
                 row(7) = True
-                row(19) = head.LineCount
-                row(20) = head.AggregatedLineCount
+                If head IsNot Nothing Then
+                    row(19) = head.LineCount
+                    row(20) = head.AggregatedLineCount
+                End If
 
             Case TypeConverter.ToString(Types.ReturnType.Replace)
 
                 Dim head As ReturnsCacheObject = CType(_referenceReturnsCache(_referenceReturn.Value).Obj, ReturnsCacheObject)
-                row(19) = head.LineCount
-                row(20) = head.AggregatedLineCount
+                If head IsNot Nothing Then
+                    row(19) = head.LineCount
+                    row(20) = head.AggregatedLineCount
+                End If
 
                 ' A replacement keeps the referenced line counts. It takes the header context's
                 ' category unless that category is Undefined.
@@ -797,8 +803,8 @@ Public Class ReturnRecord
 
             If field.Value <> String.Empty And CType(field.InfluenceGroup, ReturnRecord)._mode = ActorX.Mode.Add Then
 
-                ' Convert.ToInt16 throws an OverflowException for reference numbers above 32767.
-                Dim refReturn As Integer = Convert.ToInt16(field.Value, CultureInfo.InvariantCulture)
+                ' The reference number is read as a 32-bit integer.
+                Dim refReturn As Integer = Convert.ToInt32(field.Value, CultureInfo.InvariantCulture)
                 ' In Add, a reference that another header already points to is rejected.
                 ' ModifyReferenced tells callers why the field is invalid.
                 If CType(field.InfluenceGroup, ReturnRecord).CheckModified(refReturn) Then
