@@ -74,8 +74,9 @@ Namespace IDEP
                 Return String.Empty
             End If
 
+            Dim dt As DateTime
             Try
-                Dim dt As DateTime = CDate(value)
+                dt = CDate(value)
                 ' Year 1899 and the DateTime default both count as no date. They return Nothing,
                 ' unlike null input, which returns an empty string.
                 If dt.Year = 1899 OrElse dt = Nothing Then
@@ -85,8 +86,8 @@ Namespace IDEP
                 Return Nothing
             End Try
 
-            ' The original value is formatted, with the local culture supplying the separators.
-            Return String.Format(Culture.Settings.LocalCulture, pattern, value)
+            ' The converted date is formatted, with the local culture supplying the separators.
+            Return String.Format(Culture.Settings.LocalCulture, pattern, dt)
         End Function
 
         Public Shared Function FormatReturnNumber(ByVal value As Object) As String
@@ -334,7 +335,7 @@ Namespace IDEP
             If month < 0 Then
                 ' A negative month is a quarter. It is rebuilt as "year-month" text so the ETS
                 ' branch of FormatReturnPeriod handles it.
-                Return FormatReturnPeriod(String.Concat(year, "-", month))
+                Return FormatReturnPeriod(String.Format(Globalization.CultureInfo.InvariantCulture, QuarterFormat, year, -month))
             End If
             Return String.Format( _
                 Globalization.CultureInfo.InvariantCulture, _
