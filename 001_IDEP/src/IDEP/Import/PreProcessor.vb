@@ -109,9 +109,9 @@ Namespace IDEP.Import
                             errorPath = -3
                             For Each adminNode As System.Xml.XmlNode In element.ChildNodes
                                 ' check
-                                Dim adminElement As XmlElement = CType(adminNode, XmlElement)
+                                Dim adminElement As XmlElement = TryCast(adminNode, XmlElement)
                                 ' initially we had the country from the declarationId tag
-                                If adminElement.Name = "From" AndAlso adminElement.FirstChild IsNot Nothing AndAlso adminElement.FirstChild.Value IsNot Nothing Then
+                                If adminElement IsNot Nothing AndAlso adminElement.Name = "From" AndAlso adminElement.FirstChild IsNot Nothing AndAlso adminElement.FirstChild.Value IsNot Nothing Then
                                     country = adminElement.FirstChild.Value.Trim
                                     ' A sender that already starts with BE is kept as trimmed,
                                     ' dots included. Otherwise dots are removed and BE is added,
@@ -132,6 +132,7 @@ Namespace IDEP.Import
                             period = element.GetAttribute("date")
                             ' get the first child
                             Dim arrivalNode As XmlElement = CType(element.FirstChild, System.Xml.XmlElement)
+                            If arrivalNode Is Nothing Then Continue For
 
                             errorPath = 0
                             For Each singleLine As XmlElement In arrivalNode.ChildNodes
