@@ -245,6 +245,7 @@ Namespace IDEP.Maintenance
 
                 ' From here on, a failure still needs the saved work area restored.
                 If Not ViewX.Manager.CloseAllForms() Then
+                    restoreWindows = True
                     Return False
                 End If
 
@@ -290,7 +291,7 @@ Namespace IDEP.Maintenance
                 End If
                 _info.Append(Environment.NewLine)
 
-                sw = New StreamWriter(_logFile, False, System.Text.Encoding.Default)
+                sw = New StreamWriter(_logFile, True, System.Text.Encoding.Default)
                 sw.WriteLine(_info.ToString)
                 sw.Close()
                 sw = Nothing
@@ -344,8 +345,8 @@ Namespace IDEP.Maintenance
         End Function
 
         ''' <summary>
-        ''' Returns -1 when a file is missing or an error occurs, 0 when the declarant database
-        ''' cannot be opened, and otherwise the highest return number now in use. The caller stores
+        ''' Returns -1 when a file is missing, an error occurs or the declarant database cannot be
+        ''' opened, and otherwise the highest return number now in use. The caller stores
         ''' anything not below zero as LastReturnNumber.
         ''' </summary>
         Private Function MergePsi(ByVal psi As String, ByVal source As String, ByVal target As String) As Integer
@@ -393,7 +394,7 @@ Namespace IDEP.Maintenance
 
                 If clientDb.State <> ConnectionState.Open Then
                     Localisation.Message.ShowWarning("NoPermission", psi)
-                    Return 0
+                    Return -1
                 End If
 
                 value = clientDb.Execute("SELECT MAX(ReturnNumber) FROM ReturnHeaders")
@@ -713,7 +714,7 @@ Namespace IDEP.Maintenance
 
                 If dbLift.State <> ConnectionState.Open Then
                     Localisation.Message.ShowWarning("NoPermission", Path.Combine(_directory, "local.mdb"))
-                    Return True
+                    Return False
                 End If
 
                 command = New Jalvedor.Database.PritalorCommand
