@@ -377,8 +377,12 @@ fileFound:
 
               ' Perform Fixes after restore
               For Each PsiFile As String In Directory.GetFiles(Path.GetDirectoryName(psi), "*.mdb")
-                UpgradePsi.FixServiceCodesAndNoTA(PsiFile)
-                UpgradePsi.AddInfoToReturnHeaders(PsiFile)
+                Try
+                  UpgradePsi.FixServiceCodesAndNoTA(PsiFile)
+                  UpgradePsi.AddInfoToReturnHeaders(PsiFile)
+                Catch ex As AppException When Not EH.Handler.IsCritical(ex.InnerException)
+                  ' Already logged by UpgradePsi; the restore goes on.
+                End Try
               Next
               UpgradePsi.FixNetLocalDatabase(Deploy("Local"))
 

@@ -451,6 +451,7 @@ Public NotInheritable Class UpgradePsi
     Catch ex As Exception
       If Handler.IsCritical(ex) Then Throw New AppException(ex)
       Handler.Log(ex)
+      Throw New AppException(ex)
 
     Finally
       If cmd IsNot Nothing Then
@@ -493,6 +494,7 @@ Public NotInheritable Class UpgradePsi
     Catch ex As Exception
       If Handler.IsCritical(ex) Then Throw New AppException(ex)
       Handler.Log(ex)
+      Throw New AppException(ex)
     Finally
       If Not (itemTable Is Nothing) Then itemTable.Dispose()
       If Not (cmd Is Nothing) Then cmd.Dispose()
@@ -738,7 +740,7 @@ Public NotInheritable Class UpgradePsi
       tpdIso = cmd.ExecuteScalar()
       ' "*USE_PSI*" in TpdRecipient becomes UsePsiRecipient True. This must run after the Tpd
       ' settings are inserted above.
-      If tpdIso IsNot Nothing AndAlso DirectCast(tpdIso, String) = "*USE_PSI*" Then
+      If TypeOf tpdIso Is String AndAlso DirectCast(tpdIso, String) = "*USE_PSI*" Then
         usePsiRecipient = "True"
       Else
         usePsiRecipient = "False"
@@ -1107,7 +1109,7 @@ Public NotInheritable Class UpgradePsi
       If oldRow IsNot Nothing Then
         importName = oldRow(0).ToString
         oldRow.Delete()
-        For Each fieldRow In _fieldTable.Rows
+        For Each fieldRow In _fieldTable.Select()
           If importName.Equals(fieldRow(0).ToString) Then fieldRow.Delete()
         Next
       End If
