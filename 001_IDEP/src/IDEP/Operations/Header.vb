@@ -137,7 +137,8 @@ Namespace IDEP.Operations
                 Dim lineCount As Integer
                 ' With aggregation the line limit is checked against the AggregatedLines count,
                 ' not the detail line count.
-                If UseAggregation(hc) AndAlso (hc.ReturnType <> ReturnType.Null) Then
+                If UseAggregation(hc) AndAlso (hc.ReturnType <> ReturnType.Null) _
+                  AndAlso (hc.ReturnType <> ReturnType.Change Or hc.YearInfo.UseChangeReturnAggregation) Then
                     sqlString = String.Format(Globalization.CultureInfo.InvariantCulture, _
                         "SELECT COUNT(*) FROM AggregatedLines WHERE ReturnNumber={0}", _
                         hc.ReturnNumber)
@@ -174,7 +175,8 @@ Namespace IDEP.Operations
                         statvar = "InvoiceValue"
                     End If
                     Dim currentTable As String
-                    If UseAggregation(hc) Then
+                    If UseAggregation(hc) AndAlso _
+                      (hc.ReturnType <> ReturnType.Change Or hc.YearInfo.UseChangeReturnAggregation) Then
                         currentTable = "AggregatedLines"
                     Else
                         currentTable = "ReturnLines"
@@ -336,10 +338,11 @@ Namespace IDEP.Operations
                 .CursorType = CursorTypeEnum.adOpenKeyset,
                 .LockType = LockTypeEnum.adLockOptimistic
             }
+            Dim aggLineCount As Integer = 1
+            Try
             rsAgg.Open("AggregatedLines", , , , CommandTypeEnum.adCmdTableDirect)
             ' ReSharper restore RedundantAssignment
 
-            Dim aggLineCount As Integer = 1
             Do Until rsDet.EOF
                 If Not supressProgressBar Then Main.ProgressBar.Increment()
                 ' EditMode adEditAdd means an aggregate row has been started with AddNew and not
@@ -364,8 +367,14 @@ Namespace IDEP.Operations
                   hc.ReturnCategory, aggLineCount, hc.Year)
             End If
 
-            rsAgg.Close()
-            rsDet.Close() : rsDet = Nothing : rsAgg = Nothing
+            Finally
+                If rsAgg.State <> ObjectStateEnum.adStateClosed Then
+                    If Not rsAgg.EOF AndAlso rsAgg.EditMode <> EditModeEnum.adEditNone Then rsAgg.CancelUpdate()
+                    rsAgg.Close()
+                End If
+                If Not rsDet.EOF AndAlso rsDet.EditMode <> EditModeEnum.adEditNone Then rsDet.CancelUpdate()
+                rsDet.Close() : rsDet = Nothing : rsAgg = Nothing
+            End Try
             hc.AggregatedLineCount = Math.Max(aggLineCount - 1, 0)
 
             If Not supressProgressBar Then Main.ProgressBar.Reset()
@@ -440,7 +449,7 @@ Namespace IDEP.Operations
 
         Private Shared Sub AddDetLineToAggLine(ByVal rsDet As Recordset, ByVal rsAgg As Recordset, _
           ByVal sumFields As ArrayList, ByVal roundFields As ArrayList, ByVal hc As Context.HeaderContext, _
-          ByVal aggLineCount As Integer)
+          ByRef aggLineCount As Integer)
 
             Dim fieldName As String
             For Each fieldName In sumFields
@@ -467,7 +476,7 @@ Namespace IDEP.Operations
                rsDet.Fields(Common.FieldMaps.LineFields.DeliveryFreeText).Value.ToString().Length > 0 Then
 
                   rsAgg.Fields(Common.FieldMaps.LineFields.DeliveryFreeText).Value = rsDet.Fields(Common.FieldMaps.LineFields.DeliveryFreeText).Value
-                  SavePendingEdits(rsAgg, sumFields, roundFields, _
+                  aggLineCount = SavePendingEdits(rsAgg, sumFields, roundFields, _
                   hc.ReturnCategory, aggLineCount, hc.Year)
             End If
 
@@ -550,6 +559,10 @@ Namespace IDEP.Operations
             Dim invoiceValueZero As Boolean = (NullToZero(rsAgg.Fields(Common.FieldMaps.LineFields.InvoiceValue).Value) = 0)
 
             If rsAgg.Fields(Common.FieldMaps.LineFields.Procedure).Value Is Nothing Then Return False
+            If rsAgg.Fields(Common.FieldMaps.LineFields.Procedure).Value Is DBNull.Value Then
+                rsAgg.Update()
+                Return True
+            End If
 
             Dim updateAggline As Boolean
 
@@ -657,6 +670,7 @@ Namespace IDEP.Operations
 
                     ' ReSharper disable RedundantAssignment
                     ' PVCS 0007440
+                    rs.Close()
                     rs = db.Execute(sql)
                     ' ReSharper restore RedundantAssignment
                     If Not rs.EOF Then
@@ -681,6 +695,7 @@ Namespace IDEP.Operations
             hc.UnitsTotal = supUnits
             hc.NetMassTotal = netMass
 
+            rs.Close()
             rs = Nothing : db = Nothing
 
         End Sub
