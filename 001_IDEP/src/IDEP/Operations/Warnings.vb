@@ -226,7 +226,7 @@ Namespace IDEP.Operations
                                 ' are always listed. Files from later patterns are filtered only
                                 ' when an underscore follows at least one character; files without
                                 ' one are listed as they are.
-                                If tryNext AndAlso filePath.IndexOf("_"c) > 0 Then
+                                If tryNext AndAlso IO.Path.GetFileNameWithoutExtension(filePath).IndexOf("_"c) > 0 Then
                                     Dim candidate As String
                                     ' Belgium puts the identifier after the last underscore; other
                                     ' states put it before the first.
