@@ -32,7 +32,7 @@ Public Class DiskOutput
 
     Public Sub New(ByVal diskette As Boolean, ByVal datedDirectory As Boolean)
         Me.New(diskette)
-        If datedDirectory Then
+        If datedDirectory AndAlso Not _diskette Then
             ' The subfolder is named year then month as six digits, formatted invariantly so it
             ' does not depend on the user's culture.
             _subDir = System.DateTime.Now.ToString("yyyyMM", CultureInfo.InvariantCulture)
@@ -114,7 +114,7 @@ Public Class DiskOutput
                         Dim zipName As String = Path.ChangeExtension(fileName, "zip")
                         If Compression.Utility.Compress(fileName, zipName) AndAlso _
                                 FileSystem.Utility.CopyFile(zipName, _directory) Then
-                            FileSystem.Utility.DeleteFile(Path.Combine(_directory, Path.GetFileName(zipName)))
+                            FileSystem.Utility.DeleteFile(zipName)
                         End If
                     End If
                 Catch ex As Exception
@@ -262,7 +262,7 @@ Public Class DiskOutput
                 If n = 25 Then
                     Exit While
                 End If
-                bytesRead = source.Read(buffer, 0, bytesRead)
+                bytesRead = source.Read(buffer, 0, blockSize)
             End While
             If Not (source Is Nothing) Then
                 source.Close()
