@@ -301,13 +301,20 @@ Namespace IDEP.Output.Edi
             .Connection = _connection,
             .CommandText = q
           }
-          Dim rdr1 As PritalorDataReader = cmd1.ExecuteReader
-          If rdr1.Read Then
-            _data.HeaderContext.InvoiceTotal -= CDec(rdr1.GetDouble(0))
-            _data.HeaderContext.StatisticalTotal -= CDec(rdr1.GetDouble(1))
-            _data.HeaderContext.NetMassTotal -= CDec(rdr1.GetDouble(2))
-          End If
-          cmd1.Dispose()
+          Dim rdr1 As PritalorDataReader = Nothing
+          Try
+            rdr1 = cmd1.ExecuteReader
+            If rdr1.Read Then
+              _data.HeaderContext.InvoiceTotal -= CDec(rdr1.GetDouble(0))
+              _data.HeaderContext.StatisticalTotal -= CDec(rdr1.GetDouble(1))
+              _data.HeaderContext.NetMassTotal -= CDec(rdr1.GetDouble(2))
+            End If
+          Finally
+            If rdr1 IsNot Nothing Then
+              rdr1.Close()
+            End If
+            cmd1.Dispose()
+          End Try
         End If
 
         ' Runs before numbering, so a rejected PT return consumes no document number or message
@@ -369,6 +376,9 @@ Namespace IDEP.Output.Edi
           lineCount = 0
         Else
           lineCount = CType(rs.Fields(0).Value, Integer)
+        End If
+        If rs IsNot Nothing Then
+          rs.Close()
         End If
         obj = _connection.Execute(q)
         If obj Is Nothing OrElse obj Is Convert.DBNull Then
