@@ -196,8 +196,7 @@ Namespace IDEP.Output.Edi
           AndAlso _data.HeaderContext.Year >= 2019 _
           AndAlso _data.HeaderContext.ReturnFlow = ReturnFlow.Dispatch Then
           WriteElement(elementName, o.ToString())
-        End If
-        If _data(fieldName) Then
+        ElseIf _data(fieldName) Then
           WriteElement(elementName, o.ToString)
         End If
       End If
