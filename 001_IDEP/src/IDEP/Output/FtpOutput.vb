@@ -28,6 +28,9 @@ Public Class FtpOutput
     ' Remote file
     Private _remoteFileName As String
 
+    ' Remote file name was taken from the local file name
+    Private _remoteFileNameDerived As Boolean
+
     ' Logging
     Private _logging As Boolean
 
@@ -121,11 +124,11 @@ Public Class FtpOutput
         End If
 
         ' Set remote filename if needed.
-        If _remoteFileName Is Nothing OrElse _remoteFileName.Length = 0 Then
-            ' Only an empty remote name is replaced, and the result stays in the field. A reused
-            ' instance keeps the first file's name: "C:\out\decl.xml" gives "decl.xml" for this
-            ' call and all later ones.
+        If _remoteFileName Is Nothing OrElse _remoteFileName.Length = 0 OrElse _remoteFileNameDerived Then
+            ' An empty remote name, or one taken from an earlier local file, is replaced and the
+            ' result stays in the field: "C:\out\decl.xml" gives "decl.xml" for this call.
             _remoteFileName = Path.GetFileName(fileName)
+            _remoteFileNameDerived = True
         End If
 
         ' Create logger if needed
@@ -392,6 +395,7 @@ Public Class FtpOutput
         End Get
         Set(ByVal Value As String)
             _remoteFileName = Value
+            _remoteFileNameDerived = False
         End Set
     End Property
 
