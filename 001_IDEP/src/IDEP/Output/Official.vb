@@ -334,6 +334,7 @@ Namespace IDEP.Output
 					Else
 						If ediDriver.MessageCount = 0 Then
 							Localisation.Message.ShowWarning("NoOutput", Localisation.ResourceManager.GetCaption("OfficialOutput"))
+							result = False
 						Else
 							If OutputFile(ediDriver, media, False, True) Then
 								result = True
@@ -493,12 +494,14 @@ Namespace IDEP.Output
 			' ETS: outputs the EDI file, then the VIES file
 			Dim ediFilename As String = Nothing
 			Dim ediInfo As String = Nothing
+			Dim ediMnemonic As String = Nothing
 			_aborted = False
 			Dim result As Boolean = True
 			If ediDriver.MessageCount <> 0 Then
 				result = OutputFile(ediDriver, media, False, False)
 				ediFilename = _outputFilename
 				ediInfo = _outputInfo
+				ediMnemonic = _outputMnemonic
 			End If
 
 			' skat VIES file is sent via E-Mail only
@@ -524,7 +527,7 @@ Namespace IDEP.Output
 			' is committed with its own media.
 			If result AndAlso Not _aborted Then
 				If ediDriver.MessageCount <> 0 Then
-					ediDriver.Logger.LogSession(_outputMnemonic, result, _outputFilename, _outputInfo)
+					ediDriver.Logger.LogSession(ediMnemonic, result, _outputFilename, _outputInfo)
 					ediDriver.Logger.Commit(result, media)
 				End If
 				If viesDriver.Data.TotalLineCount <> 0 Then
