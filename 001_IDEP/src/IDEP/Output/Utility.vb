@@ -261,6 +261,7 @@ Namespace IDEP.Output
 
       Dim saver As Daba.ISaver = Nothing
 
+      Try
       Select Case fileType
 
         Case Files.FileType.Excel, Files.FileType.Access
@@ -321,6 +322,12 @@ Namespace IDEP.Output
           saver = New Daba.XmlSaver(selection, contextName, "Item")
 
       End Select
+      Catch
+        If saver IsNot Nothing Then
+          saver.Close()
+        End If
+        Throw
+      End Try
 
       ' ===== Do export. =======================================================================================
 
@@ -369,7 +376,7 @@ Namespace IDEP.Output
         Main.ProgressBar.Reset()
       End Try
 
-      Return True
+      Return False
 
     End Function
 
