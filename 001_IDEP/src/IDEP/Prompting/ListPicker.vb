@@ -321,7 +321,7 @@ Public NotInheritable Class ListPicker
 
       ' Tables without a case show a message and return Nothing.
       Case Else
-        Msg.ShowInformation("Not supported", "Pick: " & suppliedCache.Name)
+        Msg.ShowInformation("Not supported", "Pick: " & If(suppliedCache Is Nothing, table.ToString(), suppliedCache.Name))
         Return Nothing
 
     End Select
