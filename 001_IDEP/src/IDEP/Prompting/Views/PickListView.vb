@@ -223,7 +223,7 @@ Namespace IDEP.Prompting.Views
             End If
             ' Currency lists always search the CurrencyCode column, overriding the selection made
             ' above.
-            If _cache.Name = "WorldCurrencies" Then
+            If _cache IsNot Nothing AndAlso _cache.Name = "WorldCurrencies" Then
                 If _value <> String.Empty Then
                     grdList.FindAndSelect(_value, True, "CurrencyCode")
                 Else
