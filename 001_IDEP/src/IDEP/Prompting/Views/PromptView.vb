@@ -94,19 +94,19 @@ Namespace IDEP.Prompting.Views
             Dim g As System.Drawing.Graphics = choice.CreateGraphics()
             With choice
                 .Location = New System.Drawing.Point(0, 0)
-                ' Width is the measured caption plus 50 px. The height fills one field row minus a
-                ' pixel.
-                .Size = g.MeasureString(caption, choice.Font).ToSize()
-                .Width += 50
-                .Height = Gui.LayoutManager.FieldSpacing - 1
-                ' The name holds the user data, and SelectedOption returns it, so user data values
-                ' must be unique within a prompt.
-                .Name = userData
                 If translate Then
                     .Text = Localisation.ResourceManager.GetCaptionUI(caption, Me.ContextName)
                 Else
                     .Text = caption
                 End If
+                ' Width is the measured caption plus 50 px. The height fills one field row minus a
+                ' pixel.
+                .Size = g.MeasureString(.Text, choice.Font).ToSize()
+                .Width += 50
+                .Height = Gui.LayoutManager.FieldSpacing - 1
+                ' The name holds the user data, and SelectedOption returns it, so user data values
+                ' must be unique within a prompt.
+                .Name = userData
                 .Tag = "@"
                 .TabIndex = _tabIndex
                 _tabIndex += 1
