@@ -73,7 +73,7 @@ Namespace IDEP
         End Sub
 
         ''' <summary>
-        ''' Chunk que se está desplegando, de 0 en adelante
+        ''' Chunk que se está desplegando, de 1 en adelante
         ''' </summary>
         ''' <value></value>
         ''' <returns></returns>
@@ -83,8 +83,8 @@ Namespace IDEP
                 Return _currentChunkPage
             End Get
             Set(ByVal value As Integer)
-                If value < 0 Then
-                    _currentChunkPage = 0
+                If value < 1 Then
+                    _currentChunkPage = 1
                 ElseIf value > _chunks Then
                     _currentChunkPage = _chunks
                 Else
@@ -169,7 +169,7 @@ Namespace IDEP
                 End If
                 Return Nothing
             Finally
-                If Not reader Is Nothing Then
+                If Not reader Is Nothing AndAlso reader.State <> ADODB.ObjectStateEnum.adStateClosed Then
                     reader.Close()
                     reader = Nothing
                 End If
@@ -231,7 +231,7 @@ Namespace IDEP
                         ' Cleared so a new page replaces the old one instead of being added to it.
                         table.Clear()
                     End If
-                    reader.Open(sql, , , , ADODB.CommandTypeEnum.adCmdTableDirect)
+                    reader.Open(sql, , , , ADODB.CommandTypeEnum.adCmdText)
 
                     ' Returns -1 after a non-critical error and 0 for a Nothing dataset.
                     Return CType(Me.Adapter, OleDbDataAdapter).Fill(table, reader)
@@ -242,7 +242,7 @@ Namespace IDEP
                     End If
                     Return -1
                 Finally
-                    If Not reader Is Nothing Then
+                    If Not reader Is Nothing AndAlso reader.State <> ADODB.ObjectStateEnum.adStateClosed Then
                         reader.Close()
                         reader = Nothing
                     End If
@@ -271,12 +271,11 @@ Namespace IDEP
             End If
             ' Calculamos la página de chunk
             ' La fila a seleccionar
-            Dim rowIndex As Integer = lineNumber Mod _chunkSize - linesInLastChunk - 1
-            If rowIndex < 0 Then
-                CurrentChunkPage = lineNumber \ _chunkSize + 1
-                rowIndex = rowIndex + _chunkSize
+            Dim rowIndex As Integer = (lineNumber - linesInLastChunk - 1) Mod _chunkSize
+            If linesInLastChunk = 0 Then
+                CurrentChunkPage = (lineNumber - 1) \ _chunkSize + 1
             Else
-                CurrentChunkPage = lineNumber \ _chunkSize + 2
+                CurrentChunkPage = (lineNumber - linesInLastChunk - 1) \ _chunkSize + 2
             End If
             Return rowIndex
         End Function
@@ -322,6 +321,7 @@ Namespace IDEP
                     ' Actualizando filas
                     Dim firstModifiedLine As Integer = 0
                     Dim deletedAffectedRows As Integer = 0
+                    Dim updatedRows As Integer = 0
                     Dim bookmark As Object = Nothing
 
                     Dim modifiedLine As Integer
@@ -354,9 +354,11 @@ Namespace IDEP
                                 Case DataRowState.Added
                                     reader.AddNew(fields, row.ItemArray)
                                     reader.Update()
+                                    updatedRows += 1
                                 Case DataRowState.Modified
-                                    reader.Seek(New Object() {returnNumber, row(_lineNumberField)})
+                                    reader.Seek(New Object() {returnNumber, row(_lineNumberField, DataRowVersion.Original)})
                                     reader.Update(fields, row.ItemArray)
+                                    updatedRows += 1
                             End Select
 
                             ' _deletedRows is matched by DataRow reference. The Original line
@@ -427,6 +429,7 @@ Namespace IDEP
                     ElseIf _deleteAll Then
                         CalculateLinesAndChunks()
                     End If
+                    Return updatedRows + deletedAffectedRows
 
 
                 Catch ex As Exception
@@ -437,7 +440,7 @@ Namespace IDEP
                     Return -1
                 Finally
                     table = Nothing
-                    If Not reader Is Nothing Then
+                    If Not reader Is Nothing AndAlso reader.State <> ADODB.ObjectStateEnum.adStateClosed Then
                         reader.Close()
                         reader = Nothing
                     End If
