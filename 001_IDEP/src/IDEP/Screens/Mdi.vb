@@ -1398,6 +1398,7 @@ Namespace IDEP.Screens
             ' check has passed.
             If Not Operations.Support.MaintenanceOperationPossible("ApproveAll") Then Return False
 
+            Dim saveWorkarea As Boolean = WorkArea.Active
             Try
                 Caching.CacheManager.SuspendPeriodicRefresh = True
                 ProgressBar.Configure(0, OverallContext.CcDeclarants.Count, 1, operationDescription)
@@ -1405,7 +1406,6 @@ Namespace IDEP.Screens
                 ' Keeps SwitchPsi from showing deadline warnings and running checks for every PSI
                 ' visited.
                 _suppressWarnings = True
-                Dim saveWorkarea As Boolean = WorkArea.Active
                 Dim startPsi As String = PsiContext.CurrentId
 
                 WorkArea.Active = False
@@ -1462,6 +1462,7 @@ Namespace IDEP.Screens
                 Operations.Support.ReleaseLock()
                 ProgressBar.Reset()
                 _suppressWarnings = False
+                WorkArea.Active = saveWorkarea
             End Try
             Return True
         End Function
@@ -1808,6 +1809,7 @@ Namespace IDEP.Screens
                 szOperation = Localisation.ResourceManager.GetCaption("Compact", _contextName)
                 If Not Operations.Support.MaintenanceOperationPossible("Compact") Then Return False
             End If
+            Dim connectionsClosed As Boolean
             Try
                 If Not Localisation.Message.Confirm("StartOperation", szOperation) Then Return False
                 ' Order matters: the work area is saved, all forms are closed and all connections
@@ -1817,6 +1819,7 @@ Namespace IDEP.Screens
                 '1:close everything-------------------------------- 
                 If Not CloseAllForms() Then Return False
                 If Not OverallContext.CloseConnections() Then Return False
+                connectionsClosed = True
 
                 '2:tell IDEP to compact local database and all PSI databases---------
                 '2:the compact prior to backup does not convert to Belux;
@@ -1857,6 +1860,7 @@ Namespace IDEP.Screens
                 ' Connections reopen after the loop, also after an interrupt. Line counts are then
                 ' fixed if needed and the layout restored.
                 OverallContext.ReopenConnections()
+                connectionsClosed = False
                 'database FixLineCount in case of fatal crash/restore
                 Operations.Psi.FixLineCountIfNeeded()
                 WorkArea.Restore()
@@ -1877,6 +1881,7 @@ Namespace IDEP.Screens
             Finally
                 ' Runs on every path, including a declined confirmation: re-enables the UI, resets
                 ' progress and releases the lock.
+                If connectionsClosed Then OverallContext.ReopenConnections()
                 Enable(True)
                 ProgressBar.Reset()
                 Operations.Support.ReleaseLock()
@@ -2617,14 +2622,14 @@ Namespace IDEP.Screens
                 t = New Thread(AddressOf PerformStartupActions_2)
                 t.Name = "Actions2"
                 t.IsBackground = False
+                _thread2Busy = True
                 t.Start()
 
                 t = New Thread(AddressOf PerformStartupActions_3)
                 t.Name = "Actions3"
                 t.IsBackground = False
-                ' The short pause before starting this thread gives Actions2 time to set
-                ' _thread2Busy, which is its first statement. Actions3 polls that flag right away
-                ' and would otherwise find it still False and go straight on to the backup.
+                ' _thread2Busy is set before Actions2 starts, so Actions3, which polls that flag
+                ' right away, waits for Actions2 however late it is scheduled.
                 Thread.Sleep(250)
                 t.Start()
             Catch ex As Exception
