@@ -133,9 +133,16 @@ Public Class WorkArea : Implements IWorkArea, IDisposable
             If _formNames.Contains(name) Then
                 _formNames.Remove(name)
             End If
-            ' ManagedForm windows store their current bounds and state even when they are not
-            ' Normal.
-            g = New Gui.Geometry(form.Location, form.ClientSize, form.WindowState)
+            ' ManagedForm windows that are not Normal keep the bounds saved last time, if any, and
+            ' store their current state with them.
+            Dim saved As String = Nothing
+            If form.WindowState <> FormWindowState.Normal Then saved = New Configuration.UserSettings(GeometryKey, True, True).GetString(name)
+            If saved IsNot Nothing Then
+                g = New Gui.Geometry(saved)
+                g.WindowState = form.WindowState
+            Else
+                g = New Gui.Geometry(form.Location, form.ClientSize, form.WindowState)
+            End If
         Else
             name = form.Name
             mode = RestoreKind.SizeAndLocation
