@@ -229,7 +229,7 @@ Partial Public Class DraftOutput
 
 		End If
 
-		If (Not disk AndAlso Me.lblPrinter.Text.Length = 0) Then
+		If (Not disk AndAlso (Me.lblPrinter.Text.Length = 0 OrElse Me.lblPrinter.Text = Localisation.ResourceManager.GetMessage("NoPrinter"))) Then
 			Localisation.Message.ShowInformation("NoPrinter")
 
 			Exit Sub
