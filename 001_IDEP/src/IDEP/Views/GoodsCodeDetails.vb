@@ -198,6 +198,7 @@ Public Class GoodsCodeDetails
                             ' button reflect the new state.
                             Me.myFieldSet.EvaluateAll()
                         End If
+                        trans.Dispose()
                     End If
             End Select
         End If
