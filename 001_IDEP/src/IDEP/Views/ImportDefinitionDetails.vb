@@ -1095,7 +1095,7 @@ Namespace IDEP.Views
                                                 CacheTest(Context.OverallContext.LatestYearInfo.CcDStatisticalProcedures, value, col, c, Context.OverallContext.FieldLength("Procedure"), fields, 10)
                                             End If
                                         Case "NationalPort"
-                                            CacheTest(Context.OverallContext.LatestYearInfo.CcNationalPorts, value, col, c, Context.OverallContext.FieldLength("StatisticalProcedure"), fields, 20)
+                                            CacheTest(Context.OverallContext.LatestYearInfo.CcNationalPorts, value, col, c, Context.OverallContext.FieldLength("Port"), fields, 20)
                                         Case "ServiceCode"
                                             CacheTest(Context.OverallContext.LatestYearInfo.CcServiceCodes, value, col, c, -1, fields, 30)
                                         Case "Region"
@@ -1274,7 +1274,7 @@ Namespace IDEP.Views
                             fields(currentCol, 0) = ALREADYASSIGNED
                             'Found a winner. Find a row and update
                             Dim usedRow As DataRow = Nothing
-                            For i As Integer = 0 To Me.grdUsedFields.DataView.Count
+                            For i As Integer = 0 To Me.grdUsedFields.DataView.Count - 1
                                 usedRow = Me.grdUsedFields.Item(i)
                                 If CInt(usedRow(0)) = currentCol + 1 Then
                                     Exit For
@@ -1578,6 +1578,7 @@ Namespace IDEP.Views
                         ' Dropping an existing used field on empty space moves it past the current
                         ' highest order.
                         sourceRow(0) = Me.GetHighestOrder() + 1
+                        sourceRow(4) = sourceRow(0)
                     Else
                         insertList = CInt(Me.grdUsedFields.Item(selectedRow).Item(0))
                         'Put it in the place
