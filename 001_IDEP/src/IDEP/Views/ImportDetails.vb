@@ -186,6 +186,7 @@ Namespace IDEP.Views
                     btnBrowse.BackColor = Gui.Colours.BackgroundColor(Gui.Colours.ColorIndex.Invalid)
                 End If
 
+                Cursor = Cursors.Default
                 _progressBar.Reset()
                 ' A URL never opens the file dialog.
                 Exit Sub
@@ -276,7 +277,15 @@ Namespace IDEP.Views
                 'Switch the current psi and lock the multipsi import; then continue.
                 _activePsi = Context.PsiContext.CurrentId
                 ' OrElse means the lock is only requested once the switch has succeeded.
-                If (Not Main.MainWindow.SwitchPsi(Nothing)) OrElse (Not Operations.Support.AcquireLock("MultiPsiImport")) Then
+                If (Not Main.MainWindow.SwitchPsi(Nothing)) Then
+                    MayClose = True
+                    Exit Sub
+                End If
+                If (Not Operations.Support.AcquireLock("MultiPsiImport")) Then
+                    Main.MainWindow.SuppressWarnings = True
+                    Main.MainWindow.SwitchPsi(_activePsi)
+                    Main.MainWindow.SuppressWarnings = False
+                    MayClose = True
                     Exit Sub
                 End If
             End If
@@ -292,6 +301,7 @@ Namespace IDEP.Views
 
             PanelContents.Enabled = False
             OkButton.Enabled = False
+            Dim gridSuspended As Boolean = False
 
             Try
                 _importHandler.Logger = New Import.ImportLogger(_importHandler.ImportDefinition, myFieldSet.PathName.Value)
@@ -307,6 +317,7 @@ Namespace IDEP.Views
                         ' Grid updating stays suspended for the whole import and is resumed in
                         ' AfterImport.
                         _importHandler.ConnectedGrid.SuspendUpdating()
+                        gridSuspended = True
                     End If
 
                     _thread = New Threading.ThreadStart(AddressOf _importHandler.Import)
@@ -321,23 +332,39 @@ Namespace IDEP.Views
                 ' The import never started, so release the lock taken above; AfterImport will not
                 ' run to do it.
                 MayClose = True
+                _busy = False
+                _progressBar.Reset()
+                Cursor = Cursors.Default
+                PanelContents.Enabled = True
+                OkButton.Enabled = True
+                If (gridSuspended) Then
+                    _importHandler.ConnectedGrid.ResumeUpdating()
+                End If
                 If (_multiPsiMode) Then
+                    Main.MainWindow.SuppressWarnings = True
+                    Main.MainWindow.SwitchPsi(_activePsi)
+                    Main.MainWindow.SuppressWarnings = False
                     FileSystem.LockManager.ReleaseLock("MultiPsiImport")
                 End If
             End Try
         End Sub
 
         Private Sub AfterImport(ByVal ar As IAsyncResult)
+            Dim cleanupReached As Boolean = False
             Try
                 If Not (_thread Is Nothing) Then
                     ' EndInvoke rethrows any exception the import raised. It is reported in the
-                    ' Catch below, and in that case the UI cleanup in AfterImport() is not
-                    ' reached.
+                    ' Catch below, and in that case the UI cleanup in AfterImport() is run from
+                    ' there.
                     _thread.EndInvoke(ar)
                 End If
+                cleanupReached = True
                 AfterImport()
             Catch ex As Exception
                 EH.Handler.Report(ex)
+                If (Not cleanupReached) Then
+                    AfterImport()
+                End If
                 If EH.Handler.IsCritical(ex) Then
                     Throw New EH.AppException(ex)
                 End If
