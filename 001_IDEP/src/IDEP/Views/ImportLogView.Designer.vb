@@ -10,12 +10,12 @@ Namespace IDEP.Views
                 If Not (components Is Nothing) Then
                     components.Dispose()
                 End If
-            End If
-            If _summaryCols IsNot Nothing Then
-                _summaryCols.Dispose()
-            End If
-            If _detailsCols IsNot Nothing Then
-                _detailsCols.Dispose()
+                If _summaryCols IsNot Nothing Then
+                    _summaryCols.Dispose()
+                End If
+                If _detailsCols IsNot Nothing Then
+                    _detailsCols.Dispose()
+                End If
             End If
             MyBase.Dispose(disposing)
         End Sub
