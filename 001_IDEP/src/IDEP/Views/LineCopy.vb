@@ -100,14 +100,14 @@ Partial Public Class LineCopy
 
     Private Sub AfterCopy(ByVal ar As IAsyncResult)
         Try
-            ' EndInvoke rethrows any exception from StartCopy. In that case AfterCopy() is skipped
-            ' and the exception is reported here instead.
+            ' EndInvoke rethrows any exception from StartCopy. In that case the exception is
+            ' reported here and AfterCopy() still runs.
             CType(ar.AsyncState, StartCopyDelegate).EndInvoke(ar)
-
-            AfterCopy()
         Catch ex As Exception
             EH.Handler.Report(ex)
             If EH.Handler.IsCritical(ex) Then Throw New EH.AppException(ex)
+        Finally
+            AfterCopy()
         End Try
     End Sub
 
@@ -129,7 +129,7 @@ Partial Public Class LineCopy
             If _success Then
                 DialogResult = System.Windows.Forms.DialogResult.OK
             Else
-                DialogResult = System.Windows.Forms.DialogResult.OK
+                DialogResult = System.Windows.Forms.DialogResult.Cancel
             End If
             Me.Close()
         Catch ex As Exception
