@@ -893,7 +893,7 @@ Namespace IDEP.Views
             pnlLeftColumn.Controls.SetChildIndex(pckPsiGoodsCode, 13)
             pnlLeftColumn.Controls.SetChildIndex(pnlCN8, 14)
             pnlLeftColumn.Controls.SetChildIndex(pckServiceCode, 15)
-            pnlLeftColumn.Controls.SetChildIndex(fldGoodsDescription, 15)
+            pnlLeftColumn.Controls.SetChildIndex(fldGoodsDescription, 16)
 
             PanelContents.Controls.SetChildIndex(pnlLeftColumn, 0)
             PanelContents.Controls.SetChildIndex(pnlSupplementaryUnits, 1)
@@ -1430,6 +1430,7 @@ Namespace IDEP.Views
                             Message = String.Format(Culture.Settings.LocalCulture, tipCn8CodeReplaced, newcode, myFieldSet.HeaderContext.Year, myFieldSet.CN8Code.Value)
                         End If
                     End If
+                    selectionForm.Dispose()
                 End If
                 'If an InvalidCN8-Code is found in the manual entry,
                 'Try and offer a transposition via a popup
