@@ -58,6 +58,7 @@ Partial Public Class LineList : Inherits ViewX.ListForm
         Else
             lblIsSent.Visible = False
             lblIsApproved.Visible = True
+            lblIsCorrect.Visible = True
             If header.IsApproved Then
                 lblIsApproved.TextValue = Localisation.Constants.Yes
             Else
@@ -130,10 +131,10 @@ Partial Public Class LineList : Inherits ViewX.ListForm
         _allSelected = False
         ' With one chunk, or while the pager is locked, only the loaded rows are searched and the
         ' chunk is never switched.
-        If (_adapter.Chunks <= 1) OrElse (Not scrlPages.Enabled) Then
+        If (_adapter Is Nothing) OrElse (_adapter.Chunks <= 1) OrElse (Not scrlPages.Enabled) Then
             Me.Grid.FindAndSelect(value)
         ElseIf (Me.Grid.SortField.Length = 0) OrElse (Me.Grid.SortField.IndexOf("LineNumber") >= 0) Then
-            If Double.TryParse(value, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, parsed) Then
+            If Double.TryParse(value, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, parsed) AndAlso parsed >= Integer.MinValue AndAlso parsed <= Integer.MaxValue Then
                 lineNumber = Convert.ToInt32(value, Globalization.CultureInfo.InvariantCulture)
             End If
             ' Text that does not parse as an integer leaves lineNumber at 0, so nothing is
