@@ -56,6 +56,7 @@ Public Class Login
     ''' </summary>
     Public Sub New(ByVal defaultMemberState As EU.MemberState, ByVal defaultLanguage As EU.Language, ByVal defaultUserName As String, ByVal logOnChecker As LoginHandler)
         Me.New()
+        _fontCn8Languages = New Font("Microsoft Sans Serif", 7.0F, FontStyle.Regular, GraphicsUnit.Point, 0)
         GetMemberStatesAndLanguages()
 
         _loginHandler = logOnChecker
@@ -106,8 +107,6 @@ Public Class Login
             lblNoData.Visible = True
             pnlMain.Controls.Add(lblNoData)
         End If
-
-        _fontCn8Languages = New Font("Microsoft Sans Serif", 7.0F, FontStyle.Regular, GraphicsUnit.Point, 0)
     End Sub
 
     Public ReadOnly Property SelectedMemberState() As EU.MemberState
@@ -329,7 +328,7 @@ Public Class Login
                 If radioButton IsNot Nothing Then RemoveHandler radioButton.CheckedChanged, AddressOf LanguageChanged
             Next
             If _grpCn8Languages IsNot Nothing Then
-                For Each ctl As Control In grpLanguages.Controls
+                For Each ctl As Control In _grpCn8Languages.Controls
                     Dim radioButton As Gui.Controls.FlatRadioButton = TryCast(ctl, Gui.Controls.FlatRadioButton)
                     If radioButton Is Nothing Then
                         Dim checkBox As Gui.Controls.FlatCheckBox = TryCast(ctl, Gui.Controls.FlatCheckBox)
@@ -338,8 +337,14 @@ Public Class Login
                         RemoveHandler radioButton.CheckedChanged, AddressOf Cn8LanguageChecked
                     End If
                 Next
+                For i As Integer = _grpCn8Languages.Controls.Count - 1 To 0 Step -1
+                    _grpCn8Languages.Controls(i).Dispose()
+                Next
                 _grpCn8Languages.Controls.Clear()
             End If
+            For i As Integer = grpLanguages.Controls.Count - 1 To 0 Step -1
+                If grpLanguages.Controls(i) IsNot _grpCn8Languages Then grpLanguages.Controls(i).Dispose()
+            Next
             grpLanguages.Controls.Clear()
 
             y = 0
@@ -556,9 +561,9 @@ Public Class Login
             If Not IO.File.Exists(copyRightFile) Then
                 Dim message As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, "Copyright file '{0}' is missing;" + ControlChars.CrLf + "installation may be incomplete.", copyRightFile)
                 Dim bmp As Bitmap = New Bitmap(470, 250)
-                With Graphics.FromImage(bmp)
-                    .DrawString(message, txtUsername.Font, SystemBrushes.WindowText, 10, 10)
-                End With
+                Using g As Graphics = Graphics.FromImage(bmp)
+                    g.DrawString(message, txtUsername.Font, SystemBrushes.WindowText, 10, 10)
+                End Using
                 imgCopyRight.Image = bmp
             Else
                 imgCopyRight.Image = Resource.Utility.ImageFromFile(copyRightFile)
@@ -566,9 +571,9 @@ Public Class Login
 
                     Dim message As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, "Error loading Copyright file '{0}'!", copyRightFile)
                     Dim bmp As Bitmap = New Bitmap(470, 250)
-                    With Graphics.FromImage(bmp)
-                        .DrawString(message, txtUsername.Font, SystemBrushes.WindowText, 10, 10)
-                    End With
+                    Using g As Graphics = Graphics.FromImage(bmp)
+                        g.DrawString(message, txtUsername.Font, SystemBrushes.WindowText, 10, 10)
+                    End Using
                     imgCopyRight.Image = bmp
 
                 End If
@@ -671,6 +676,7 @@ Public Class Login
         If MaxRetriesExceeded() Then
             _passed = False
             Close()
+            Return
         End If
         ' The password is upper-cased before checking, so case typed by the user never matters.
         _selectedPassword = txtPassword.Text.ToUpper(System.Globalization.CultureInfo.InvariantCulture)
