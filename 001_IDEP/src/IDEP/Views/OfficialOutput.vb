@@ -229,7 +229,7 @@ Partial Public Class OfficialOutput
 		grpMedia.Height = maxHeight
 		grpPsi.Height = maxHeight
 
-		pckRecipient.Top = grpSelectReturns.Top + LayoutManager.FieldSpacing
+		pckRecipient.Top = grpSelectReturns.Bottom + LayoutManager.FieldSpacing
 		pckRecipient.Left = grpSelectReturns.Left
 
 		' Released before ShrinkToFit because all measuring is done by this point.
