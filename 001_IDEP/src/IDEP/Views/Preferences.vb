@@ -325,10 +325,12 @@ Public Class Preferences
 
         Dim colourIndex As Integer
         For colourIndex = 0 To 2
+            If Not _preferences(colourIndex).Equals(lblListColour(colourIndex).BackColor) Then
+                _listsAffected = True
+            End If
             _preferences(colourIndex) = lblListColour(colourIndex).BackColor
             ' Also updates the shared grid colours at once, not only the stored preferences.
             Gui.Grid.ListGrid.ListColour(colourIndex) = lblListColour(colourIndex).BackColor
-            _listsAffected = True
         Next
 
         _preferences.UseWorkArea = chkUseWorkArea.Checked
