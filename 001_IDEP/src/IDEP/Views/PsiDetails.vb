@@ -111,7 +111,7 @@ Public Class PsiDetails
             If myRec.Recipient Is Nothing AndAlso myRec.RecipientReference Is Nothing AndAlso _
                 myRec.AgreementId Is Nothing AndAlso myRec.AuthenticationCode Is Nothing Then
                 'Remark: Panel recipient is still not cleared, but hidden.
-                pnlRecipient.Visible = True
+                pnlRecipient.Visible = False
                 PanelContents.Controls.Remove(pnlRecipient)
 
             End If
