@@ -190,7 +190,7 @@ Partial Public Class Report
         ' The outputter may report completion from another thread; Invoke re-enters this function
         ' on the UI thread before any control or message box is touched.
         If (Me.InvokeRequired) Then
-            Me.Invoke(New Output.OutputFinishedCallback(AddressOf AfterReport))
+            Return CBool(Me.Invoke(New Output.OutputFinishedCallback(AddressOf AfterReport)))
         Else
             _busy = False
             OkButton.Enabled = True
@@ -206,6 +206,7 @@ Partial Public Class Report
                 Return False
             Else
                 Me.Close()
+                Return True
                 End If
 
             End If
@@ -222,7 +223,7 @@ Partial Public Class Report
         ' notice and leaves the dialog open.
         Me.MayClose = False
 
-        If (lblPrinter.Text.Length = 0) Then
+        If (lblPrinter.Text.Length = 0) OrElse (lblPrinter.Text = Localisation.ResourceManager.GetMessage("NoPrinter")) Then
             Localisation.Message.ShowInformation("NoPrinter")
             Return
             End If
