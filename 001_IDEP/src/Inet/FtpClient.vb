@@ -78,6 +78,7 @@ Namespace Inet
             Log("Current directory", Environment.CurrentDirectory)
             Log("Logging in", _server, _port)
 
+            CloseConnection()
             _mySocket = New ProtocolSocket(_server, _port)
             _mySocket.Logger = _logger
             If _mySocket.Connect() = False Then Return Abort("Connection failed")
@@ -194,7 +195,7 @@ Namespace Inet
                 ' The download ends only when Receive returns 0, which happens when the server
                 ' closes the data connection.
                 Dim bytes As Integer = dataSocket.Receive(buffer, buffer.Length, SocketFlags.None)
-                Dim totalBytes As Integer = bytes
+                Dim totalBytes As Long = bytes
                 Dim messageSent As String = _server & " " & fileName
                 While bytes > 0
                     ' Reports on the first block and then every eighth, e.g. blocks 0, 8, 16.
@@ -283,7 +284,7 @@ Namespace Inet
                 Dim size As Long = info.Length
                 Dim buffer(Constants.BlockSize) As Byte
                 Dim bytes As Integer = stream.Read(buffer, 0, buffer.Length)
-                Dim totalBytes As Integer = bytes
+                Dim totalBytes As Long = bytes
                 Dim [step] As Integer = 1
                 While bytes > 0
                     ' Unlike downloads, progress is reported for every block and carries only the
@@ -445,7 +446,7 @@ Namespace Inet
                 Return Nothing
             End Try
             Log("Data channel to", address, "on port", port)
-            Dim dataSocket As Socket
+            Dim dataSocket As Socket = Nothing
             Dim remoteEP As IPEndPoint
             Try
                 dataSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -475,6 +476,7 @@ Namespace Inet
             Catch ex As SocketException
                 Log("SocketException", ex.ErrorCode)
                 Log(ex)
+                If dataSocket IsNot Nothing Then dataSocket.Close()
                 Abort("Socket Exception")
                 Return Nothing
             Catch ex As IOException
