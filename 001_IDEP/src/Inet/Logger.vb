@@ -110,12 +110,12 @@ Namespace Inet
                     Log("=============================")
                 Catch ex As IOException
                     ' An IO failure leaves the logger without a file but does not throw.
-                    _writer = Nothing
+                    DiscardWriter()
                     'NOTE Need to use "Regular" reporting, since handling requires logfile.
                     'These places are the last ones that use central handler.
                     EH.Handler.Report(ex, _logFile)
                 Catch ex As Exception
-                    _writer = Nothing
+                    DiscardWriter()
                     EH.Handler.Report(ex, _logFile)
                     ' Only critical exceptions are rethrown, wrapped with the log file name.
                     If Handler.IsCritical(ex) Then
@@ -124,6 +124,15 @@ Namespace Inet
                 End Try
             End Set
         End Property
+
+        Private Sub DiscardWriter()
+            If _writer Is Nothing Then Return
+            Try
+                _writer.Dispose()
+            Catch ex As IOException
+            End Try
+            _writer = Nothing
+        End Sub
 
         Private Sub StopLogger()
             If _writer IsNot Nothing Then
