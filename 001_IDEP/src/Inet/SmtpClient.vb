@@ -152,6 +152,7 @@ Public Class SmtpClient
         End If
 
         Log("Logging in", _server, _port)
+        If _mySocket IsNot Nothing Then _mySocket.Dispose()
         _mySocket = New ProtocolSocket(_server, _port)
         _mySocket.Logger = _logger
 
@@ -336,8 +337,8 @@ Public Class SmtpClient
         ' Ensure final CrLf
         If Not body.EndsWith(vbCrLf) Then _sb.Append(vbCrLf)
 
-        ' A line holding a single full stop (.) gets a double full stop (..), otherwise the mailserver will interpret the message end too soon.
-        _sb.Replace(vbLf & "." & vbCr, vbLf & ".." & vbCr)
+        ' A line starting with a full stop (.) gets a double full stop (..), otherwise the mailserver will strip it or interpret the message end too soon.
+        _sb.Replace(vbLf & ".", vbLf & "..")
 
         ' Start the message
         Log("Start message")
