@@ -140,7 +140,21 @@ Public Class PritalorDataAdapter
     End Function
 
     Public Overridable Function Fill(ByVal dataSet As DataSet) As Integer Implements IDbDataAdapter.Fill
-        Return _dataAdapter.Fill(dataSet)
+        ' Up to four attempts, 200 ms apart, while the lock error persists.
+        For retry As Integer = 0 To 3
+            Try
+                Return _dataAdapter.Fill(dataSet)
+            Catch ex As OleDbException
+                If ex.Errors.Count > 0 AndAlso ex.Errors(0).NativeError = _currentlyLocked AndAlso retry < 3 Then
+                    ' Wait a little to avoid busy waiting.
+                    Threading.Thread.Sleep(200)
+                Else
+                    Throw
+                End If
+            End Try
+        Next
+
+        Return 0
     End Function
 
     Public Overridable Function FillSchema(ByVal dataSet As DataSet, ByVal schemaType As SchemaType) As DataTable() Implements IDbDataAdapter.FillSchema
@@ -224,6 +238,9 @@ Public Class PritalorDataAdapter
         Dim column As DataColumn
         Dim whereClause As String = "WHERE "
         Dim first As Boolean
+        Dim lockTableName As String = _tableName
+
+        If lockTableName Is Nothing OrElse lockTableName.Length = 0 Then lockTableName = table.TableName
 
         If table.Columns("IsLocked") Is Nothing Then
             Exit Sub
@@ -233,7 +250,7 @@ Public Class PritalorDataAdapter
         With _lockingCommand
             .Connection = _dataAdapter.SelectCommand.Connection
             .CommandType = CommandType.Text
-            .CommandText = "UPDATE " & _tableName & " SET IsLocked = ? "
+            .CommandText = "UPDATE " & lockTableName & " SET IsLocked = ? "
             .Parameters.Add(New OleDbParameter("New_Lock", OleDbType.Boolean))
 
             first = True
