@@ -257,9 +257,9 @@ Public NotInheritable Class ResourceManager
     If _captionsCache Is Nothing Then Return
 
     Dim caption As String = _captionsCache.GetString(mnemonic, context)
-    Dim existing As String = _captionsCache.GetString(mnemonic, newMnemonic)
+    Dim existing As String = _captionsCache.GetString(newMnemonic, context)
     If Not NoTranslation(caption) AndAlso NoTranslation(existing) Then
-      _captionsCache.Add(newMnemonic, context, caption)
+      _captionsCache.SetText(newMnemonic, context, caption)
     End If
   End Sub
 
@@ -270,7 +270,7 @@ Public NotInheritable Class ResourceManager
     If _captionsCache Is Nothing Then Return
     If Not NoTranslation(_captionsCache.GetString(mnemonic, context)) Then Return
 
-    _captionsCache.Add(mnemonic, context, text)
+    _captionsCache.SetText(mnemonic, context, text)
   End Sub
 
 #Region " Callback functions "
@@ -393,6 +393,15 @@ Public NotInheritable Class ResourceManager
 
       If _list.ContainsKey(mnemonic) Then Exit Sub
       _list.Add(mnemonic, New GuiCacheEntry(number, text))
+    End Sub
+
+    Public Sub SetText( _
+        ByVal mnemonic As String, _
+        ByVal context As String, _
+        ByVal text As String)
+
+      If """""".Equals(context) Then context = Nothing
+      _list(GetKey(mnemonic, context)) = New GuiCacheEntry(text)
     End Sub
 
     Public Function GetString( _
