@@ -533,7 +533,7 @@ Public NotInheritable Class Message
             title = String.Format(CultureInfo.InvariantCulture, title, nr)
         End If
         ' Remove double ampersand for shortcut
-        title = title.Replace("&", String.Empty)
+        title = title.Replace("&&", "/\").Replace("&", String.Empty).Replace("/\", "&")
 
         Return Gui.MessageBox.Utility.Show(message, title, icon, buttons, buttonMnemonics, defaultButton)
 
