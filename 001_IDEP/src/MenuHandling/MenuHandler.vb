@@ -55,6 +55,8 @@ Namespace MenuHandling
 
     Private Shared _underlineMenuFont As Font
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
 #Region "Painting Menu Constants"
     'Class should be used globally since these pens and brushes are
     'obtained from the system and are shared resources.
@@ -139,9 +141,10 @@ Namespace MenuHandling
 
       ' ClearMenu removes the actions menu through _mainMenu, so it has to run before _mainMenu is
       ' released below.
+      Dim actionsMenu As MenuItem = _actionsMenu
       ClearMenu()
-      If Not _actionsMenu Is Nothing Then
-        _actionsMenu.Dispose()
+      If Not actionsMenu Is Nothing Then
+        actionsMenu.Dispose()
         _actionsMenu = Nothing
       End If
 
@@ -715,7 +718,7 @@ Namespace MenuHandling
       For Each itm As ToolBarButton In toolBar.Buttons
         ' Matching is case sensitive. A Nothing key never matches. Every button in the toolbar
         ' must be this namespace's ToolBarButton, or the loop's cast fails.
-        If itm.Key.Equals(key) Then
+        If itm.Key IsNot Nothing AndAlso itm.Key.Equals(key) Then
           ' Found it
           Return itm
         End If
@@ -818,8 +821,20 @@ Namespace MenuHandling
 
       If _imList Is Nothing Then Return Nothing
       If index > 0 AndAlso index < _imList.Images.Count Then
-        ' Each call makes a new Bitmap and icon handle from the list image.
-        Return Icon.FromHandle(New Bitmap(_imList.Images(CType(index, Integer))).GetHicon)
+        ' Each call makes a temporary Bitmap and icon handle; the returned icon is a copy that
+        ' owns its own handle.
+        Using src As System.Drawing.Image = _imList.Images(CType(index, Integer))
+          Using bmp As New Bitmap(src)
+            Dim hIcon As IntPtr = bmp.GetHicon()
+            Try
+              Using tmp As Icon = Icon.FromHandle(hIcon)
+                Return CType(tmp.Clone(), Icon)
+              End Using
+            Finally
+              If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(hIcon)
+            End Try
+          End Using
+        End Using
       Else
         Return Nothing
       End If
