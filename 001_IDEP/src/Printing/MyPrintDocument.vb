@@ -889,6 +889,7 @@ Namespace Printing
                         If ppis.Length > 0 Then
 
                             bitmap1 = New Bitmap(ppis(0).Image)
+                            Try
                             ' Starts a multi-page TIFF. Each later page is appended as a frame,
                             ' and Flush closes the file. Without Flush the file is left
                             ' incomplete.
@@ -903,7 +904,9 @@ Namespace Printing
                             m_eps.Param(0) = New EncoderParameter(m_encoder_object, EncoderValue.Flush)
                             bitmap1.SaveAdd(m_eps)
 
+                            Finally
                             bitmap1.Dispose()
+                            End Try
 
                             ' The name is cleared after a TIFF is written, so a later print of the
                             ' same document does not write it again.
@@ -960,7 +963,7 @@ Namespace Printing
                         ' The record just fetched is not printed here. It stays in _data and is
                         ' printed first on the next page, so the page count depends on this
                         ' fetch-ahead order.
-                        e.HasMorePages = more
+                        e.HasMorePages = more OrElse _data.Count > 0
                         Exit Sub
                     End If
                 End While
