@@ -147,6 +147,11 @@ Namespace Printing
     Private Sub PreviewDialog_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
       IDEP.Main.PreviewDialog = Nothing
     End Sub
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+      If disposing Then RemoveHandler Application.ThreadException, AddressOf ThreadException
+      MyBase.Dispose(disposing)
+    End Sub
 #End Region
 
 #Region "Private"
