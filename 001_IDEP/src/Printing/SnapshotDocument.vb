@@ -48,6 +48,7 @@ Namespace Printing
         Return _dump
       End Get
       Set(value As Image)
+        If _dump IsNot Nothing AndAlso _dump IsNot value Then _dump.Dispose
         _dump = value
       End Set
     End Property
@@ -72,12 +73,13 @@ Namespace Printing
 
       Dim formGraphics As Graphics = Nothing
       Dim memoryGraphics As Graphics = Nothing
+      Dim image As Bitmap = Nothing
 
       Try
         formGraphics = theForm.CreateGraphics()
         Dim size As Size = theForm.ClientRectangle.Size
 
-        Dim image As New Bitmap(size.Width, size.Height, formGraphics)
+        image = New Bitmap(size.Width, size.Height, formGraphics)
         memoryGraphics = Graphics.FromImage(image)
 
         ' CopyFromScreen takes whatever pixels are on screen, so the control is repainted first.
@@ -89,6 +91,11 @@ Namespace Printing
         memoryGraphics.CopyFromScreen(ulp, Point.Empty, size)
         Return image
       Catch fail As Exception
+        If memoryGraphics IsNot Nothing Then
+          memoryGraphics.Dispose
+          memoryGraphics = Nothing
+        End If
+        If image IsNot Nothing Then image.Dispose
         Report(fail)
         If IsCritical(fail) Then Throw New AppException(fail)
         Return Nothing
