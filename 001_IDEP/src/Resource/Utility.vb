@@ -70,7 +70,10 @@ Public NotInheritable Class Utility
             strm = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(name)
             ' The lookup gives Nothing when no resource has that name.
             If strm Is Nothing Then Return False
-            box.Image = New Bitmap(strm)
+            ' Copying detaches the image from the stream, so the Finally can close it.
+            Using bmp As New Bitmap(strm)
+                box.Image = New Bitmap(bmp)
+            End Using
             Return True
         Catch ex As Exception
             EH.Handler.Log(ex)
