@@ -92,7 +92,7 @@ Namespace Stemming
             Select Case Me.Length
                 Case 3
                     Select Case Me.Input
-                        Case "bar", "kol", "lim", "lin", "mynt", "rör" : Return True
+                        Case "bar", "kol", "lim", "lin", "rör" : Return True
                     End Select
 
                 Case 4
@@ -100,7 +100,7 @@ Namespace Stemming
                         Case "aska", "bara", "blad", "brom", "chip", "data", "dock", _
                              "ends", "koks", "kola", "leve", "lime"
                             Return True
-                        Case "löpe", "majs", "mask", "matte", "verk", "vide"
+                        Case "löpe", "majs", "mask", "mynt", "verk", "vide"
                             Return True
                     End Select
 
@@ -112,7 +112,7 @@ Namespace Stemming
                         Case "lager", "leder", "linor", "liter", "liten", "mjölk", "selar", _
                              "selen", "syror", "sågar", "ungar"
                             Return True
-                        Case "vågar", "motor"
+                        Case "vågar", "motor", "matte"
                             Return True
                     End Select
 
