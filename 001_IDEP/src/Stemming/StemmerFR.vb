@@ -728,7 +728,7 @@ Public NotInheritable Class StemmerFR
         ' iSSaIEnt
         If Me.Length >= 9 AndAlso Me.Rv <= (Me.Length - 8) AndAlso Me(Me.Length - 8) = "i"c AndAlso Me(Me.Length - 7) = "s"c AndAlso Me(Me.Length - 6) = "s"c AndAlso Me(Me.Length - 5) = "a"c AndAlso Me(Me.Length - 3) = "e"c AndAlso Me(Me.Length - 2) = "n"c AndAlso Me(Me.Length - 1) = "t"c AndAlso Me(Me.Length - 4) = "I"c Then
             ' A match that fails this inner test falls past End If to Step2B rather than exiting.
-            If Me.Rv <= (Me.Length - 7) AndAlso Not StringUtil.IsOneOf(Me(Me.Length - 9), FRENCH_VOWELS) Then
+            If Me.Rv <= (Me.Length - 9) AndAlso Not StringUtil.IsOneOf(Me(Me.Length - 9), FRENCH_VOWELS) Then
                 Me.TextErase(8)
                 Exit Sub
             End If
