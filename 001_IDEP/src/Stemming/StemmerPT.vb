@@ -65,7 +65,7 @@ Namespace Stemming
                                                        & "azoto bala bancas bancarias banha barbear cargo carris cascos castanho cavalas cereais cilindrada " _
                                                        & "cintar classificadores colares colha contínuo cordéis dentes desbastadoras desportivas " _
                                                        & "destilarias dobrar dobráveis docas dragas elásticos elementares elevadores eliminadores " _
-                                                       & "emulsionantes endireitar entrançar envernizar espessos espumantes facas fiado, fiados gradis " _
+                                                       & "emulsionantes endireitar entrançar envernizar espessos espumantes facas fiado fiados gradis " _
                                                        & "gráficos hidróxi higiéne lam lava lavada lavagem levados linho livros malt meso modelar " _
                                                        & "mole molde mont motorista oriente panados parido par passa passe pastéis pasto patas pateras " _
                                                        & "pentes permuta pernos pesca picea pintar podar polo poli quadros raiado red rodos rosas selos " _
@@ -195,11 +195,11 @@ Namespace Stemming
                 Case "cana", "canas"
                     Word = "cana"
                     Return True
-                Case "canela", "canelas "
-                    Word = "cama"
+                Case "canela", "canelas"
+                    Word = "canela"
                     Return True
                 Case "canelados", "canelar"
-                    Word = "cama"
+                    Word = "canel"
                     Return True
                 Case "cardas", "cardos "
                     Word = "card"
@@ -526,9 +526,9 @@ Namespace Stemming
                     AndAlso Not DeleteIfIsInRV("a"c, "s"c, "s"c, "e"c, "m"c, False) _
                     AndAlso Not DeleteIfIsInRV("e"c, "s"c, "s"c, "e"c, "m"c, False) _
                     AndAlso Not DeleteIfIsInRV("i"c, "s"c, "s"c, "e"c, "m"c, False) _
-                    AndAlso Not DeleteIfIsInRV("a"c, "r"c, "a"c, "~"c, "~"c, "o"c, False) _
-                    AndAlso Not DeleteIfIsInRV("e"c, "r"c, "a"c, "~"c, "~"c, "o"c, False) _
-                    AndAlso Not DeleteIfIsInRV("i"c, "r"c, "a"c, "~"c, "~"c, "o"c, False) _
+                    AndAlso Not DeleteIfIsInRV("a"c, "r"c, "a"c, "~"c, "o"c, False) _
+                    AndAlso Not DeleteIfIsInRV("e"c, "r"c, "a"c, "~"c, "o"c, False) _
+                    AndAlso Not DeleteIfIsInRV("i"c, "r"c, "a"c, "~"c, "o"c, False) _
                     AndAlso Not DeleteIfIsInRV("a"c, "r"c, "i"c, "a"c, "s"c, False) _
                     AndAlso Not DeleteIfIsInRV("e"c, "r"c, "i"c, "a"c, "s"c, False) _
                     AndAlso Not DeleteIfIsInRV("i"c, "r"c, "i"c, "a"c, "s"c, False) _
