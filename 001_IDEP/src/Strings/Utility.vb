@@ -275,7 +275,7 @@ Public NotInheritable Class Utility
         If value Is Nothing OrElse value.Length = 0 Then Return False
         'This is not an easy function to derive - and is not 100% reliable
         'because some rarer and exotic formats are also allowed
-        Return Regex.IsMatch(value, "\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*")
+        Return Regex.IsMatch(value, "^\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*$")
     End Function
 
     'Helper function to return the left part of a string or else the whole string
@@ -329,6 +329,9 @@ Public NotInheritable Class Utility
         _rangeFormat.FormatFlags = _rangeFormat.FormatFlags Xor toggleFormat
         'Work out the bounds
         bounds = regions(0).GetBounds(g)
+        For Each r As Region In regions
+            r.Dispose()
+        Next
         Return bounds
     End Function
 
