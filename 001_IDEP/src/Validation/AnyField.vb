@@ -94,7 +94,7 @@ Namespace Validation
       Public Sub HandleNewValue()
          If _influenceGroup Is Nothing Then
             Influenced = True
-            Validator.Evaluate(Me)
+            Evaluate()
             If myControl IsNot Nothing Then
                myControl.UpdateDisplay()
             End If
