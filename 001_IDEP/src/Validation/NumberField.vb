@@ -123,10 +123,10 @@ Namespace Validation
                Else
                   ' Non-numeric text gives 0. Non-empty text marks the field cleared, while an
                   ' empty string leaves Cleared as it was.
-                  Me.Value = 0D
                   If value.ToString.Length > 0 Then
                      Cleared = True
                   End If
+                  Me.Value = 0D
                End If
             End If
          End Set
