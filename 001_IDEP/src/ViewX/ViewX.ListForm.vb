@@ -19,7 +19,7 @@ Namespace ViewX
         End Sub
 
         Public Overridable Sub MoveLast()
-            If grdList.DataView.Count - 1 > 0 Then
+            If grdList.DataView.Count > 0 Then
                 grdList.ForceSelect(grdList.DataView.Count - 1)
             End If
         End Sub
