@@ -91,7 +91,7 @@ Namespace Culture
             New MemberStateInfo("Hungary", "HUF", False), _
             New MemberStateInfo("Ireland", "IEP", True), _
             New MemberStateInfo("Italy", "LIT", True), _
-            New MemberStateInfo("Latvia", "EUR", False), _
+            New MemberStateInfo("Latvia", "EUR", True), _
             New MemberStateInfo("Lithuania", "EUR", True), _
             New MemberStateInfo("Luxembourg", "LUF", True), _
             New MemberStateInfo("Malta", "MTL", True), _
@@ -99,7 +99,7 @@ Namespace Culture
             New MemberStateInfo("Poland", "PLN", False), _
             New MemberStateInfo("Portugal", "ESC", True), _
             New MemberStateInfo("Slovakia", "SKK", True), _
-            New MemberStateInfo("Slovenia", "SIT", False), _
+            New MemberStateInfo("Slovenia", "SIT", True), _
             New MemberStateInfo("Spain", "ESP", True), _
             New MemberStateInfo("Sweden", "SEK", False), _
             New MemberStateInfo("UnitedKingdom", "GBP", False), _
