@@ -256,10 +256,11 @@ Namespace Configuration
         ''' <returns>True if successful, False otherwise</returns>
         ''' <remarks>Removing a key removes all of it's sub keys and values.</remarks>
         Public Shared Function Delete(ByVal section As String, ByVal name As String) As Boolean
+            Dim k As RegistryKey = Nothing
             Try
 
                 'open key
-                Dim k As RegistryKey = Registry.CurrentUser.OpenSubKey(section, True)
+                k = Registry.CurrentUser.OpenSubKey(section, True)
                 If (Not (k Is Nothing)) Then
 
                     'check if exists
@@ -290,6 +291,12 @@ Namespace Configuration
                     Throw New EH.AppException(ex, section, name)
                 Else
                     Return False
+                End If
+
+            Finally
+
+                If (Not k Is Nothing) Then
+                    k.Close()
                 End If
 
             End Try
