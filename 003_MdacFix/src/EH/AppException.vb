@@ -28,6 +28,7 @@ Public Class AppException
   End Sub
   Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
     MyBase.New(info, context)
+    _parameters = DirectCast(info.GetValue("Parameters", GetType(Object())), Object())
   End Sub
 
   <SecurityPermission(SecurityAction.Demand, SerializationFormatter:=True)> _
