@@ -17,11 +17,10 @@ Public NotInheritable Class Handler
       MyBase.New("Errors")
 
       Me._file = Handler.InternalEnsureAbsolutePath(file)
-      ' The whole match, key included, becomes "***", and it always covers exactly nine characters
-      ' after "=". For example "Server=a;Password=secret123;x" is written as "Server=a;***;x".
-      ' Shorter values also lose the characters that follow them.
+      ' The whole match, key included, becomes "***", and it covers everything after "=" up to the
+      ' next ";" or line end. For example "Server=a;Password=secret123;x" is written as "Server=a;***;x".
       Me._reCensor = New System.Text.RegularExpressions.Regex( _
-                                        "(Password|pwd)=.........", _
+                                        "(Password|pwd)=[^;\r\n]*", _
                                         Text.RegularExpressions.RegexOptions.IgnoreCase Or _
                                         Text.RegularExpressions.RegexOptions.Compiled)
     End Sub
@@ -32,10 +31,10 @@ Public NotInheritable Class Handler
       Try
 
         Dim tag As String = IO.Path.GetFileNameWithoutExtension(Me._file)
-        ' Every occurrence of the file-name stem in the path gets "_x" appended. For example
+        ' The file-name stem gets "_x" appended; the folder is left as it is. For example
         ' "C:\Logs\app.txt" becomes "C:\Logs\app_x.txt". The changed path stays in _file, so
         ' LogFile reports the fallback name.
-        Me._file = Me._file.Replace(tag, tag & "_x")
+        Me._file = IO.Path.Combine(IO.Path.GetDirectoryName(Me._file), tag & "_x" & IO.Path.GetExtension(Me._file))
 
         Dim mode As IO.FileMode
         If IO.File.Exists(Me._file) Then _
@@ -502,6 +501,8 @@ Public NotInheritable Class Handler
 
   Public Shared Sub Report(ByVal ex As Exception, ByVal ParamArray parameters() As Object)
 
+    ' _level counts nested Report calls within one outer call. The Finally block lowers it again.
+    _level += 1
     Try
 
       Dim showdlg As Boolean = True
@@ -511,8 +512,6 @@ Public NotInheritable Class Handler
         Trace.WriteLine("*** ErrorHandler is already Interacting with user at level #" & _level)
         showdlg = False
       End If
-      ' _level counts nested Report calls within one outer call. The Finally block resets it to 0.
-      _level += 1
 
       ' Calls nested at depth 2 or 3 show a plain "Internal Error" dialog, log the error, and
       ' return.
@@ -617,9 +616,9 @@ Public NotInheritable Class Handler
 
     Finally
 
-      ' Resetting here on every exit, including exceptions, means a later unrelated Report starts
+      ' Lowering here on every exit, including exceptions, means a later unrelated Report starts
       ' again at depth 1.
-      Handler._level = 0
+      Handler._level -= 1
 
     End Try
   End Sub
