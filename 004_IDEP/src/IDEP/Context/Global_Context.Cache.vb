@@ -187,7 +187,7 @@ Public Class TypedCache
           Return Xml.XmlConvert.ToDateTime(String.Concat(item.Description, "0"), Xml.XmlDateTimeSerializationMode.Local)
         Catch ex2 As Exception
           EH.Handler.Report(ex2, name)
-          If EH.Handler.IsCritical(ex) Then Throw
+          If EH.Handler.IsCritical(ex2) Then Throw
           Return Nothing
         End Try
       Catch ex As Exception
