@@ -1459,8 +1459,8 @@ Namespace IDEP.Import
                 Else
                     If _dataSet.HasChanges Then
                         _adapter.Update(_dataSet)
-                        _success = True
                     End If
+                    _success = True
                 End If
 
                 _logger.LogData.WriteXml(Deployment.Deploy("ImportLog"))
@@ -1504,13 +1504,13 @@ Namespace IDEP.Import
                         If _dataSet.HasChanges Then
                             _adapter.Update(_dataSet)
                         End If
+                        _success = True
 
                     Catch ex As Exception
+                        _success = False
                         EH.Handler.Report(ex)
                         If EH.Handler.IsCritical(ex) Then Throw
                     End Try
-
-                    _success = True
                 End If
             End If
 
