@@ -160,7 +160,7 @@ Namespace IDEP.Maintenance
 				End If
 				_info.Append(Environment.NewLine)
 
-				stream = New StreamWriter(_logFile, False, Encoding.Default)
+				stream = New StreamWriter(_logFile, True, Encoding.Default)
 				stream.WriteLine(_info.ToString)
 				stream.Close()
 				stream = Nothing
@@ -210,7 +210,7 @@ Namespace IDEP.Maintenance
 		''' </summary>
 		Public Shared Function ShowLog() As Boolean
 
-			Dim fileName As String = Deployment.Deploy("DownloadLog")
+			Dim fileName As String = Path.ChangeExtension(Deployment.Deploy("DownloadLog"), ".txt")
 
 			Try
 				If File.Exists(fileName) Then
@@ -337,7 +337,7 @@ Namespace IDEP.Maintenance
 
 		''' <summary>
 		''' Returns the new last return number for an existing declarant. It returns -1 when a file
-		''' is missing or an error occurs, and 0 when the declarant database cannot be opened.
+		''' is missing, the declarant database cannot be opened or an error occurs.
 		''' </summary>
 		Private Function MergePsi(psi As String, source As String, target As String) As Integer
 			If Not File.Exists(source) OrElse Not File.Exists(target) Then Return -1
@@ -379,7 +379,7 @@ Namespace IDEP.Maintenance
 
 				If connection.State <> ConnectionState.Open Then
 					Localisation.Message.ShowWarning("NoPermission", psi)
-					Return 0
+					Return -1
 				End If
 
 				obj = connection.Execute("SELECT MAX(ReturnNumber) FROM ReturnHeaders")
@@ -642,7 +642,7 @@ Namespace IDEP.Maintenance
 									fields += ", "
 								End If
 
-								fields += fld.ToString + "='" + reader.GetString(fld).Replace("'", "''") + "' "
+								fields += fld.ToString + "='" + SqlText(reader.GetString(fld)) + "' "
 							Next
 
 							sql = String.Format(CultureInfo.InvariantCulture, "UPDATE Declarants SET {1} WHERE Declarant='{0}'", SqlText(psi), fields)
@@ -717,7 +717,7 @@ Namespace IDEP.Maintenance
 
 				If connection.State <> ConnectionState.Open Then
 					Localisation.Message.ShowWarning("NoPermission", Path.Combine(_directory, "local.mdb"))
-					Return True
+					Return False
 				End If
 
 				command = New PritalorCommand
