@@ -39,7 +39,7 @@ Namespace IDEP.Output
         Public Sub New(ByVal diskette As Boolean, _
                 ByVal datedDirectory As Boolean)
             Me.New(diskette)
-            If datedDirectory Then
+            If datedDirectory AndAlso Not _diskette Then
                 ' InvariantCulture keeps the year-month folder name in the same digits whatever
                 ' the user's culture.
                 _subDir = Date.Now.ToString("yyyyMM", Globalization.CultureInfo.InvariantCulture)
@@ -133,7 +133,7 @@ Namespace IDEP.Output
                         If _numberOfDisks = 1 AndAlso Context.OverallContext.ExtraOutput Then
                             Dim zipFile As String = IO.Path.ChangeExtension(fileName, "zip")
                             If Compression.Utility.Compress(fileName, zipFile) AndAlso FileSystem.Utility.CopyFile(zipFile, _directory) Then
-                                FileSystem.Utility.DeleteFile(IO.Path.Combine(_directory, IO.Path.GetFileName(zipFile)))
+                                FileSystem.Utility.DeleteFile(zipFile)
                             End If
                         End If
                     Catch ex As Exception
