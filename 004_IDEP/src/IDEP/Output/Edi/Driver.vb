@@ -302,14 +302,19 @@ Namespace IDEP.Output.Edi
 													"SUM(INT(NetMass+0.5)) AS SumofNetMass",
 													returnNumber)
 					Dim command2 As New PritalorCommand With {.Connection = _connection, .CommandText = query}
-					Dim reader2 As PritalorDataReader = command2.ExecuteReader
+					Dim reader2 As PritalorDataReader = Nothing
+					Try
+						reader2 = command2.ExecuteReader
 
-					If reader2.Read Then
-						_data.HeaderContext.InvoiceTotal -= Convert.ToDecimal(reader2.GetDouble(0))
-						_data.HeaderContext.StatisticalTotal -= Convert.ToDecimal(reader2.GetDouble(1))
-						_data.HeaderContext.NetMassTotal -= Convert.ToDecimal(reader2.GetDouble(2))
-					End If
-					command2.Dispose()
+						If reader2.Read Then
+							_data.HeaderContext.InvoiceTotal -= Convert.ToDecimal(reader2.GetDouble(0))
+							_data.HeaderContext.StatisticalTotal -= Convert.ToDecimal(reader2.GetDouble(1))
+							_data.HeaderContext.NetMassTotal -= Convert.ToDecimal(reader2.GetDouble(2))
+						End If
+					Finally
+						If reader2 IsNot Nothing Then reader2.Close()
+						command2.Dispose()
+					End Try
 				End If
 
 				If ExPT_DisallowSimplified() Then
@@ -357,6 +362,7 @@ Namespace IDEP.Output.Edi
 				Else
 					officialCount = CInt(rst.Fields(0).Value)
 				End If
+				If rst IsNot Nothing Then rst.Close()
 
 				Dim o As Object = _connection.Execute(sql)
 				If o Is Nothing OrElse o Is Convert.DBNull Then
@@ -513,6 +519,7 @@ Namespace IDEP.Output.Edi
 					Return True
 				End If
 
+				noRows = True
 				For Each row As DataRow In ds.Tables(0).Rows
 					' A row whose lock fails is skipped without error.
 					If _viesMode OrElse adapter.LockRecord(True, row) Then
