@@ -84,6 +84,7 @@ Namespace IDEP.Output.Edi
             If fieldName = "OriginCountry" Then
                 If _data.HeaderContext.Year >= 2019 AndAlso _data.HeaderContext.ReturnFlow = IDEP.Types.ReturnFlow.Dispatch Then
                     WriteElement(elementName, o.ToString())
+                    Return
                 End If
             End If
 
