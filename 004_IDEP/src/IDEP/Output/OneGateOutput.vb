@@ -128,13 +128,13 @@ Public Class OneGateOutput
 
         ' Each pass appends a single digit to the base name, giving a set name like
         ' OneGate_yyMMdd_HHmm0. A name counts as taken if any .xml file starting with it already
-        ' exists. Once the counter passes 9 the method returns False before anything is copied.
+        ' exists. If all ten names are taken the method returns False before anything is copied.
         Do
             cRemoteFileName = remoteFileName2 & num.ToString(CultureInfo.InvariantCulture)
             pFileName = Path.Combine(outputDir, cRemoteFileName)
             e = System.IO.Directory.GetFiles(outputDir, String.Concat(cRemoteFileName, "*.xml"))
             num += 1
-            If num > 9 Then Return False
+            If num > 9 AndAlso (e IsNot Nothing) AndAlso (e.Length <> 0) Then Return False
         Loop While ((e IsNot Nothing) AndAlso (e.Length <> 0))
 
         ' This gives per-file names of the form OneGate_yyMMdd_HHmm0_<key>.xml, one for each
@@ -182,7 +182,7 @@ Public Class OneGateOutput
 
         ' The logger exists only for this call and is disposed in the Finally below. Without it,
         ' PostHttp writes to Trace instead.
-        If _logging Then
+        If _logging AndAlso _url IsNot Nothing Then
             _logger = New Inet.Logger
             _logger.LogFile = Path.Combine(Path.GetDirectoryName(Handler.Instance.LogFile), "inet.txt")
         End If
@@ -261,9 +261,9 @@ Public Class OneGateOutput
             ' outcome is only logged, and the upload below goes ahead regardless.
             If (Not String.IsNullOrEmpty(_CertLocation)) AndAlso (Not String.IsNullOrEmpty(_CertPassword)) Then
                 Try
-                    ' PersistKeySet keeps the imported private key in the machine key store after
-                    ' the certificate is disposed. MachineKeySet needs rights to that store.
-                    cert = New X509Certificate2(_CertLocation, _CertPassword, X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
+                    ' The imported private key is removed from the machine key store when the
+                    ' certificate is disposed. MachineKeySet needs rights to that store.
+                    cert = New X509Certificate2(_CertLocation, _CertPassword, X509KeyStorageFlags.MachineKeySet)
                     ' NotAfter and NotBefore are returned in local time, so they are compared with
                     ' local Now.
                     If DateTime.Now > cert.NotAfter OrElse DateTime.Now < cert.NotBefore Then
@@ -330,7 +330,7 @@ Public Class OneGateOutput
             End If
             Return success
 
-        Catch exc As Exception
+        Catch exc As Exception When Not Handler.IsCritical(exc)
             If _logger IsNot Nothing Then
                 _logger.LogException(exc)
             End If
