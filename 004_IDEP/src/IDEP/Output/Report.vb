@@ -333,7 +333,7 @@ Namespace IDEP.Output
         Dim statisticalValue As Decimal = _headerContext.StatisticalTotal
 
         If reportRow Is Nothing Then
-          _reportData.Report.AddReportRow(_headerContext.ReturnPeriod, _headerContext.ReturnNumber, _headerContext.ReturnPeriod, invoiceValue, statisticalValue, 0D, 0D, 0D, 0D, Nothing)
+          _reportData.Report.AddReportRow(_headerContext.ReturnPeriod, 0, _headerContext.ReturnPeriod, invoiceValue, statisticalValue, 0D, 0D, 0D, 0D, Nothing)
         Else
           reportRow.InvoiceValue += _headerContext.InvoiceTotal
           reportRow.StatisticalValue += _headerContext.StatisticalTotal
@@ -749,7 +749,10 @@ Namespace IDEP.Output
       Dim psiId As String = PsiContext.CurrentId
 
       ' GetData reads rows through DefaultView by index, so the sort must be set before printing.
-      _reportData.Report.DefaultView.Sort = "Value, ReturnNumber"
+      ' The totals row, marked by return number 99999, is kept last whatever its caption.
+      If Not _reportData.Report.Columns.Contains("TotalsLast") Then _
+        _reportData.Report.Columns.Add("TotalsLast", GetType(Integer), "IIF(ReturnNumber = 99999, 1, 0)")
+      _reportData.Report.DefaultView.Sort = "TotalsLast, Value, ReturnNumber"
       ProgressBar.Configure(0, _reportData.Report.DefaultView.Count, 1, Nothing)
 
       Dim printer As New ListPrinter(CONTEXT_NAME, _dialog)
