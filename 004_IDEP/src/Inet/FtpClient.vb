@@ -57,6 +57,7 @@ Namespace Inet
 			Log("Current directory", Environment.CurrentDirectory)
 			Log("Logging in", _server, _port)
 
+			CloseConnection()
 			_mySocket = New ProtocolSocket(_server, _port)
 			_mySocket.Logger = _logger
 			If Not _mySocket.Connect() Then Return Abort("Connection failed")
@@ -139,7 +140,7 @@ Namespace Inet
 
 			If Not LogOn() Then Return False
 
-			SetBinaryMode(True)
+			If Not SetBinaryMode(True) Then Return False
 
 			' With no local name given, the remote name is used as the local path.
 			If toFile Is Nothing OrElse toFile.Length = 0 Then
@@ -464,7 +465,7 @@ Namespace Inet
 
 			Log("Data channel to", ipstring, "on port", dataport)
 
-			Dim newSocket As Socket
+			Dim newSocket As Socket = Nothing
 			Dim endpoint As IPEndPoint
 			Try
 				newSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -493,6 +494,7 @@ Namespace Inet
 			Catch eSocket As SocketException
 				Log("SocketException", eSocket.ErrorCode)
 				Log(eSocket)
+				If Not newSocket Is Nothing Then newSocket.Close()
 				Abort("Socket Exception")
 				Return Nothing
 			Catch eIO As IOException
