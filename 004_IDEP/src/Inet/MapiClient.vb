@@ -277,6 +277,8 @@ Public Class MapiClient
         _message.MessageType = ""
         ' Exactly one recipient is sent; EndMessage copies _recipient to native memory for it.
         _message.RecipCount = 1
+        _message.FileCount = 0
+        _attachment = New MapiFile
 
         ' Set the recipient properties
         _recipient.RecipClass = MAPI_TO
@@ -299,6 +301,7 @@ Public Class MapiClient
                 End If
             Else
                 ' Kept in _dummyProcess so EndMessage and Dispose can end and release it.
+                If _dummyProcess IsNot Nothing Then _dummyProcess.Dispose()
                 _dummyProcess = New Process()
                 _dummyProcess.StartInfo.FileName = "notepad.exe"
                 _dummyProcess.StartInfo.WindowStyle = ProcessWindowStyle.Minimized
@@ -323,6 +326,16 @@ Public Class MapiClient
         Log("Ending message")
 
         Try
+            If Not _message.Files.Equals(IntPtr.Zero) Then
+                Marshal.DestroyStructure(_message.Files, _attachment.[GetType]())
+                Marshal.FreeHGlobal(_message.Files)
+                _message.Files = IntPtr.Zero
+            End If
+            If Not _message.Recips.Equals(IntPtr.Zero) Then
+                Marshal.DestroyStructure(_message.Recips, _recipient.[GetType]())
+                Marshal.FreeHGlobal(_message.Recips)
+                _message.Recips = IntPtr.Zero
+            End If
             ' Files stays a null pointer when nothing was attached, so Dispose has nothing to free
             ' there.
             If _message.FileCount <> 0 Then
@@ -343,7 +356,7 @@ Public Class MapiClient
 
 
             ' The message is passed ByRef with Recips and Files already pointing at native copies.
-            ' Those blocks stay allocated after the call and are freed only in Dispose.
+            ' Those blocks stay allocated after the call and are freed by the next EndMessage or in Dispose.
             result = SafeNativeMethods.MAPISendMail(_session, _hwnd, _message, MAPI_TO, 0)
             GC.KeepAlive(Me)
         Catch ex As Exception
@@ -393,7 +406,7 @@ Public Class MapiClient
         ' With no tag given, the attachment keeps the file's own name, e.g. "C:\data\report.pdf"
         ' gives "report.pdf".
         If attachmentName Is Nothing OrElse attachmentName.Length = 0 Then attachmentName = IO.Path.GetFileName(fileName)
-        _message.FileCount += 1
+        _message.FileCount = 1
         ' Places the attachment at the last character of the body, e.g. a five-character body
         ' gives position 4. Relies on StartMessage having run, since NoteText is set there and is
         ' never empty.
