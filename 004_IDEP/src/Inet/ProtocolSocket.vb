@@ -123,6 +123,7 @@ Public Class ProtocolSocket
 		Finally
 			' Always cleared, so after Close, Connect returns False and ReadLine throws; the
 			' instance cannot reconnect.
+			If _socket IsNot Nothing Then _socket.Close()
 			_socket = Nothing
 		End Try
 	End Sub
@@ -143,8 +144,8 @@ Public Class ProtocolSocket
 				Log("Could not resolve")
 				Return False
 			End If
-			' Falls back to the first address when none is a non-loopback IPv4 address, which the
-			' IPv4-only socket needs.
+			' Falls back to the first IPv4 address (or the first address if there is none) when none
+			' is a non-loopback IPv4 address, which the IPv4-only socket needs.
 			Dim dnsAddr As IPAddress = hostEntry.AddressList(0)
 			For i As Integer = 0 To hostEntry.AddressList.Length - 1
 				Dim address As IPAddress = hostEntry.AddressList(i)
@@ -153,6 +154,8 @@ Public Class ProtocolSocket
 						dnsAddr = address
 						Exit For
 					End If
+				ElseIf address.AddressFamily = AddressFamily.InterNetwork AndAlso dnsAddr.AddressFamily <> AddressFamily.InterNetwork Then
+					dnsAddr = address
 				End If
 			Next i
     		Log(_server, "resolved", dnsAddr)
@@ -209,10 +212,10 @@ Public Class ProtocolSocket
                 ' Buffer is zero-filled before each read
                 Array.Clear(_buffer, 0, 512)
                 ' A read that fills the whole buffer may leave more data waiting, so the loop
-                ' reads again; a shorter read ends the message.
+                ' reads again; it also reads again until the data received ends with a line feed.
                 _byteCount = _socket.Receive(_buffer, _buffer.Length, SocketFlags.None)
                 _protocolMessage += _encoding.GetString(_buffer, 0, _byteCount)
-            Loop While _byteCount >= _buffer.Length
+            Loop While _byteCount >= _buffer.Length OrElse (_byteCount > 0 AndAlso Not _protocolMessage.EndsWith(ControlChars.Lf.ToString(), StringComparison.Ordinal))
             Log("REPLY", _protocolMessage, "(", _byteCount, "bytes)")
 
             ' Protocol messages on reply can be multi-line. Read all lines
