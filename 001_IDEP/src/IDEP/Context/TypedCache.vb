@@ -185,7 +185,7 @@ Namespace IDEP.Context
                         Return XmlConvert.ToDateTime(item.Description & "0", XmlDateTimeSerializationMode.Local)
                     Catch e As Exception
                         EH.Handler.Report(e, name)
-                        If EH.Handler.IsCritical(ex) Then Throw
+                        If EH.Handler.IsCritical(e) Then Throw
                         Return Nothing
                     End Try
                 Catch e As Exception
