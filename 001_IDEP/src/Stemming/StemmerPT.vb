@@ -201,7 +201,7 @@ Namespace Stemming
                 Case "canelados", "canelar"
                     Word = "canel"
                     Return True
-                Case "cardas", "cardos "
+                Case "cardas", "cardos"
                     Word = "card"
                     Return True
                 Case "cardada", "cardadas", _
@@ -241,10 +241,10 @@ Namespace Stemming
                 Case "cozinhadas", "cozinhar"
                     Word = "cozinha*"
                     Return True
-                Case "dourada", "douradas", "douro "
+                Case "dourada", "douradas", "douro"
                     Word = "dour"
                     Return True
-                Case "dourado", "dourados "
+                Case "dourado", "dourados"
                     Word = "dourado"
                     Return True
                 Case "bordo", "bordos"
