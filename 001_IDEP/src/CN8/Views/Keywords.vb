@@ -369,6 +369,7 @@ Public Class Keywords
     Dim excludeEnd As Integer = -1
 
     If XmlLoadSave.FindExcludedParts(description, excludeStart, excludeEnd) Then
+      If excludeEnd < 0 Then excludeEnd = description.Length
       ' Both bounds are exclusive, so a match exactly at excludeStart is not excluded.
       Return pos > excludeStart AndAlso pos < excludeEnd
     Else
