@@ -69,6 +69,8 @@ Namespace Idep
       Dim synonyms As New Hashtable(StringComparer.InvariantCultureIgnoreCase) From {{"Cars", "Automobiles"}}
       CN8.XmlLoadSave.LookupKeywords("Live horses (excl. for slaughter) 10% horse", keywords, synonyms, CN8.XmlLoadSave.LookupAction.Browser, 0)
       CN8.XmlLoadSave.LookupKeywords("New motor cars", keywords, synonyms, CN8.XmlLoadSave.LookupAction.Browser, 0)
+      ' An excluded part that the description doesn't close runs to its end.
+      CN8.XmlLoadSave.LookupKeywords("Live mules (excl. for slaughter", keywords, synonyms, CN8.XmlLoadSave.LookupAction.Browser, 0)
       Assert.False(keywords.ContainsKey("Slaughter"))
       Assert.Equal("Cars", keywords("Automobiles"))
       Dim droplist As New Hashtable(StringComparer.InvariantCultureIgnoreCase)
