@@ -211,10 +211,11 @@ Namespace Configuration
         ''' <returns>True when the value has been successfully stored.</returns>
         ''' <remarks>Passing Nothing for the value will remove the setting.</remarks>
         Public Shared Function SaveSetting(ByVal section As String, ByVal name As String, ByVal value As Object) As Boolean
+            Dim k As RegistryKey = Nothing
             Try
 
                 ' Try and open existing key, otherwise create a new key.
-                Dim k As RegistryKey = Registry.CurrentUser.OpenSubKey(section, True)
+                k = Registry.CurrentUser.OpenSubKey(section, True)
                 ' CreateSubKey builds any missing parent keys and returns the key opened for
                 ' writing.
                 If (k Is Nothing) Then
@@ -235,7 +236,6 @@ Namespace Configuration
                     End If
                     ' SetValue without a kind picks it from the type. An Integer is stored as a
                     ' DWord and a String as REG_SZ, so convert colours with ColourToString first.
-                    k.Close()
                 End If
 
                 ' return success
@@ -246,6 +246,10 @@ Namespace Configuration
                     Throw New EH.AppException(ex, section, name, value)
                 Else
                     Return False
+                End If
+            Finally
+                If (Not k Is Nothing) Then
+                    k.Close()
                 End If
             End Try
         End Function
