@@ -414,6 +414,22 @@ Namespace Idep
       End Using
     End Sub
 
+    ' Job 36 (DK with ETS): Export > CN8 codes as text marks a code without supplementary units
+    ' (ZZZ) as not requiring units and a code with units as requiring them, as the XML export does.
+    <Fact>
+    Public Sub ErpCn8CodesExportedAsText()
+      Using s As New Session()
+        File.Copy(Path.Combine(s.BaseFolder, "Variants", "DK-ETS", "DK", "ms.xml"), Path.Combine(s.BaseFolder, "DK", "ms.xml"), True)
+        Prepare(s, "DK")
+        Dim exported As String = ExportFile("CN8Codes.txt")
+        AnswerFileDialogs(s, New Queue(Of String)({exported}))
+        s.Run(Sub() s.Menu("CN8Codes"))
+        Dim lines As String() = File.ReadAllLines(exported)
+        Assert.Contains(lines, Function(l) l.StartsWith("2;99500000;") AndAlso l.EndsWith(";N;ZZZ"))
+        Assert.Contains(lines, Function(l) l.StartsWith("2;84713000;") AndAlso l.EndsWith(";Y;NAR"))
+      End Using
+    End Sub
+
     ' Job 32: PSI lists > PSI partners (DK: the partner VAT number applies). The VAT component
     ' can't load here, so a new partner's VAT number checks invalid and is refused; partners the
     ' declarant already has are listed and one is deleted.

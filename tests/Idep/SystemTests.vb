@@ -97,6 +97,32 @@ Namespace Idep
     End Sub
 
     ''' <summary>
+    ''' Job 44, LU: edits in System > Edit views that are cancelled (the cancel confirmed) are
+    ''' dropped: the lines list's view (ViewManager.GetView) stays without the columns added.
+    ''' </summary>
+    <Fact>
+    Public Sub LuCancelledViewEditsAreDropped()
+      Using s As New Session()
+        Prepare(s, "LU", "LU")
+        s.OnDialog(Of Global.IDEP.Extensions.View.ViewEditor)(
+          Sub(f)
+            DirectCast(Session.FindControl(Of Control)(f, "btnAddAll"), IButtonControl).PerformClick()
+            s.Answers.Enqueue(DialogResult.Yes)
+            DirectCast(f.CancelButton, IButtonControl).PerformClick()
+          End Sub)
+        s.Run(Sub()
+                s.Menu("EditViews")
+                Assert.Contains(s.Dialogs, Function(d) d.StartsWith("ViewEditor|"))
+                Dim fields As New List(Of String)
+                For Each item As Global.IDEP.Extensions.View.ViewItem In Global.IDEP.Extensions.View.ViewManager.GetView(Global.IDEP.Types.ReturnCategory.Detailed, Date.Today.Year)
+                  fields.Add(item.FieldName)
+                Next
+                Assert.DoesNotContain("GoodsDescription", fields)
+              End Sub)
+      End Using
+    End Sub
+
+    ''' <summary>
     ''' Job 45: Window > Cascade, Tile vertical and Close all on the open lists; Exit keeps the work
     ''' area (the lists open at the end) for the next start.
     ''' </summary>
