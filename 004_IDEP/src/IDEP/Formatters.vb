@@ -85,8 +85,9 @@ Public NotInheritable Class Formatters
 
   Private Shared Function FormatDateTime(value As Object, pattern As String) As String
     If value Is Nothing OrElse value Is DBNull.Value Then Return String.Empty
+    Dim dateValue As DateTime
     Try
-      Dim dateValue As DateTime = CType(value, DateTime)
+      dateValue = CType(value, DateTime)
       ' Year 1899 and DateTime.MinValue count as no date and give Nothing. A null or DBNull gives
       ' an empty string instead.
       If dateValue.Year() = 1899 OrElse dateValue = DateTime.MinValue Then
@@ -96,7 +97,7 @@ Public NotInheritable Class Formatters
       Return vbNullString
     End Try
     ' In these patterns "/" is the date separator of the local culture, not a fixed slash.
-    Return String.Format(Culture.Settings.LocalCulture, pattern, value)
+    Return String.Format(Culture.Settings.LocalCulture, pattern, dateValue)
   End Function
 
   Public Shared Function FormatReturnNumber(value As Object) As String
@@ -298,9 +299,9 @@ Public NotInheritable Class Formatters
 
   Public Shared Function FormatReturnPeriod(year As Int32, month As Int32) As String
     ' A negative month is built into a hyphenated string so the ETS quarter path can handle it.
-    ' For example, (2023, -2) gives "2023--2".
+    ' For example, (2023, -2) gives "2023-2".
     If month < 0 Then
-      Return FormatReturnPeriod(year & "-" & month)
+      Return FormatReturnPeriod(String.Format(CultureInfo.InvariantCulture, QuarterFormat, year, -month))
     End If
     Return String.Format(CultureInfo.InvariantCulture, PeriodFormat, year, month)
   End Function
