@@ -198,6 +198,8 @@ Namespace Idep
                 Dim log As String = File.ReadAllText(Path.Combine(ms, "log", "DownloadLog.txt"))
                 Assert.Contains("33333333", log)
                 Assert.Contains("Download: " & Localisation.Constants.Yes, log)
+                ' The progress log written during the merge is kept ahead of the summary.
+                Assert.Contains("STARTED at", log)
                 Assert.False(File.Exists(Path.Combine(other, "download.mem")))
                 ' Maintenance > Download log opens the log (through explorer, the stand-in on PATH).
                 s.Menu("DownloadLog")
