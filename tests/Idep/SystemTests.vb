@@ -343,6 +343,8 @@ Namespace Idep
         Dim out As String = Path.Combine(s.BaseFolder, "OUT")
         Directory.CreateDirectory(out)
         File.WriteAllText(Path.Combine(out, "SKAT_1.XML"), "x")
+        ' No underscore in its name, while the base folder's path holds one (idep_...).
+        File.WriteAllText(Path.Combine(out, "INTRA.XML"), "x")
         File.WriteAllText(Path.Combine(out, Psi & "_AA261200.xml"), "x")
         Dim listed As New List(Of String)
         s.OnDialog(Of Global.IDEP.Views.DeleteFiles)(
@@ -359,8 +361,9 @@ Namespace Idep
         Assert.Empty(listed)
         s.Run(Sub()
               End Sub)
-        Assert.Equal(New String() {"SKAT_1.XML"}, listed.ToArray())
+        Assert.Equal(New String() {"INTRA.XML", "SKAT_1.XML"}, listed.OrderBy(Function(n) n).ToArray())
         Assert.False(File.Exists(Path.Combine(out, "SKAT_1.XML")))
+        Assert.False(File.Exists(Path.Combine(out, "INTRA.XML")))
         Assert.True(File.Exists(Path.Combine(out, Psi & "_AA261200.xml")))
       End Using
     End Sub
