@@ -561,6 +561,7 @@ Namespace IDEP.Output.Edi
           Return True
         End If
 
+        succeeded = True
         For Each row As DataRow In ds.Tables(0).Rows
           ' When VIES, no need to lock row since it's been locked already.
           If _viesMode OrElse da.LockRecord(True, row) Then
