@@ -346,6 +346,7 @@ Namespace IDEP.Output
 				End If
 
 			Catch ex As Exception
+				result = False
 				EH.Handler.Report(ex, allPsis, fromReturn, toReturn, recipient, media)
 				If EH.Handler.IsCritical(ex) Then
 					Throw New EH.AppException(ex, allPsis, fromReturn, toReturn, recipient, media)
