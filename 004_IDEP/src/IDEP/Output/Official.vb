@@ -275,6 +275,7 @@ Namespace IDEP.Output
             Lcs.Message.ShowWarning("ErrorAction", Lcs.ResourceManager.GetCaption("OfficialOutput"), ediDriver.ErrorMessage)
           ElseIf ediDriver.MessageCount = 0 Then
             Lcs.Message.ShowWarning("NoOutput", Lcs.ResourceManager.GetCaption("OfficialOutput"))
+            result = False
           Else
             If OutputFile(ediDriver, media, False, True) Then
               result = True
@@ -403,6 +404,7 @@ Namespace IDEP.Output
     Private Function OutputFile(ByVal ediDriver As Edi.Driver, ByVal viesDriver As Edi.Driver, ByVal media As OutputBitmap) As Boolean
       Dim fileName As String = Nothing
       Dim infoMessage As String = Nothing
+      Dim ediMnemonic As String = Nothing
       _aborted = False
       Dim result As Boolean = True
       ' Official file first, without concluding, so logging and messages happen once for both
@@ -411,6 +413,7 @@ Namespace IDEP.Output
         result = OutputFile(ediDriver, media, False, False)
         fileName = _outputFilename
         infoMessage = _outputInfo
+        ediMnemonic = _outputMnemonic
       End If
       Dim viesMedia As OutputBitmap = OutputBitmap.Email
       ' An abort in the official send skips the VIES file as well.
@@ -437,7 +440,7 @@ Namespace IDEP.Output
       ' official session uncommitted.
       If result AndAlso Not _aborted Then
         If ediDriver.MessageCount <> 0 Then
-          ediDriver.Logger.LogSession(_outputMnemonic, result, _outputFilename, _outputInfo)
+          ediDriver.Logger.LogSession(ediMnemonic, result, _outputFilename, _outputInfo)
           ediDriver.Logger.Commit(result, media)
         End If
         If viesDriver.Data.TotalLineCount <> 0 Then
