@@ -255,7 +255,7 @@ Namespace IDEP.Output
                     If loopCount = 25 Then  ' 25 blocks of 57200 bytes = 1430000 bytes
                         Exit While
                     End If
-                    wrote = oInput.Read(block, 0, wrote)
+                    wrote = oInput.Read(block, 0, block.Length)
                 End While
                 ' Closed here so the data is flushed before reporting success; Finally then sees
                 ' Nothing and skips.
