@@ -19,6 +19,8 @@ Namespace IDEP.Output
 
 		Private _aborted As Boolean
 		Private _remoteFileName As String
+		' The remote name was taken from the local file name
+		Private _remoteFileNameDerived As Boolean
 
 		Private _logging As Boolean
 
@@ -61,10 +63,11 @@ Namespace IDEP.Output
 				Return False
 			End If
 
-			' Defaults to the local name, e.g. C:\out\decl.xml gives decl.xml. The default stays
-			' in the field, so later calls on this instance reuse it.
-			If _remoteFileName Is Nothing OrElse _remoteFileName.Length = 0 Then
+			' Defaults to the local name, e.g. C:\out\decl.xml gives decl.xml. A default taken
+			' from an earlier local file is replaced.
+			If _remoteFileName Is Nothing OrElse _remoteFileName.Length = 0 OrElse _remoteFileNameDerived Then
 				_remoteFileName = IO.Path.GetFileName(fileName)
+				_remoteFileNameDerived = True
 			End If
 
 			If _logging Then
@@ -304,6 +307,7 @@ Namespace IDEP.Output
 			End Get
 			Set(ByVal value As String)
 				_remoteFileName = value
+				_remoteFileNameDerived = False
 			End Set
 		End Property
 
