@@ -114,6 +114,22 @@ Namespace Idep
     End Sub
 
     ''' <summary>
+    ''' A dispatch declaration (from 2019 the country of origin goes out for dispatches): each
+    ''' item of the XML message holds its country of origin once.
+    ''' </summary>
+    <Fact>
+    Public Sub DispatchItemHoldsItsCountryOfOriginOnce()
+      Using s As New Session()
+        Dim folder As String = Prepare(s, "DK")
+        Session.Sql(Path.Combine(folder, "psi", Psi & ".mdb"), "UPDATE ReturnHeaders SET ReturnFlow='D';")
+        s.Run(Sub() OfficialOutput(s, "optEmail"))
+        Dim sent As String = Newest(Path.Combine(s.BaseFolder, "OUT"), "*.xml")
+        Assert.True(sent IsNot Nothing, String.Join(" / ", s.Dialogs.Concat(s.Messages)))
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(File.ReadAllText(sent), "<countryOfOriginCode>").Count)
+      End Using
+    End Sub
+
+    ''' <summary>
     ''' FTP, also through the SFTP batch file FTP.bat (job 18), HTTP post (19), a dated folder for
     ''' upload by the user, telecom and diskette (20), SMTP e-mail (17): the message reaches the
     ''' server's folder (or the drive) and the log marks it correct.
