@@ -145,7 +145,7 @@ Namespace Inet
                 Return False
             End If
             If LogOn() = False Then Return False
-            SetBinaryMode(True)
+            If SetBinaryMode(True) = False Then Return False
             If toFile Is Nothing OrElse toFile.Length = 0 Then
                 toFile = fileName
             End If
@@ -466,6 +466,8 @@ Namespace Inet
                     If IPAddress.IsLoopback(listAddress) = False AndAlso listAddress.AddressFamily = AddressFamily.InterNetwork Then
                         address2 = listAddress
                         Exit For
+                    ElseIf listAddress.AddressFamily = AddressFamily.InterNetwork AndAlso address2.AddressFamily <> AddressFamily.InterNetwork Then
+                        address2 = listAddress
                     End If
                 Next idx
                 remoteEP = New IPEndPoint(address2, port)
