@@ -205,7 +205,7 @@ Namespace Inet
 				' Receive returns 0 only when the server closes the data channel. That is what
 				' ends the loop.
 				Dim read As Integer = dataSocket.Receive(buffer, buffer.Length, SocketFlags.None)
-				Dim size As Integer = read
+				Dim size As Long = read
 				Dim progressInfo As String = _server & " " & fileName 'Keep host & filename
 
 				'Loop to read from stream and write to file
@@ -308,7 +308,7 @@ Namespace Inet
                 Dim blocksCopied As Integer = 1
                 Dim i As Integer = fromStream.Read(buffer, 0, buffer.Length)
 				Dim bytes As Integer = i
-				Dim total As Integer = bytes
+				Dim total As Long = bytes
 				While i > 0
 					If Not _progressCallback Is Nothing Then
 						' Upload progress is reported after every block, not every ProgressStep.
@@ -482,6 +482,8 @@ Namespace Inet
 						curAddr.AddressFamily = AddressFamily.InterNetwork Then
 						ipadd = curAddr
 						Exit For
+					ElseIf curAddr.AddressFamily = AddressFamily.InterNetwork AndAlso ipadd.AddressFamily <> AddressFamily.InterNetwork Then
+						ipadd = curAddr
 					End If
 				Next loop1
 
