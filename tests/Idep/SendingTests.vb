@@ -176,6 +176,21 @@ Namespace Idep
     End Sub
 
     ''' <summary>
+    ''' SMTP e-mail (17): a line of the body that starts with a full stop arrives as written.
+    ''' </summary>
+    <Fact>
+    Public Sub EmailBodyLineStartingWithAFullStopArrivesWhole()
+      Dim subject As String = "Dots " & Guid.NewGuid().ToString("N")
+      Using smtp As New Inet.SmtpClient("127.0.0.1", 2525)
+        Assert.True(smtp.LogOn())
+        Assert.True(smtp.StartMessage("intrastat@127.0.0.1", "jens@127.0.0.1", Nothing, Nothing, subject, "Attached." & vbCrLf & ".NET version" & vbCrLf))
+        Assert.True(smtp.EndMessage())
+      End Using
+      Dim mail As String = Directory.GetFiles(Environment.GetEnvironmentVariable("IDEP_MAIL_DIR"), "*", SearchOption.AllDirectories).First(Function(f) File.ReadAllText(f).Contains(subject))
+      Assert.Contains(vbLf & ".NET version" & vbLf, File.ReadAllText(mail))
+    End Sub
+
+    ''' <summary>
     ''' The text of a message file; BE's is compressed (zip) and then encrypted: the stand-in for
     ''' encrypt.dll wraps the zip between its header (ending in a blank line) and footer lines.
     ''' </summary>
