@@ -575,6 +575,26 @@ Namespace Idep
       End Using
     End Sub
 
+    ' Job 12: with the end period cleared, the start period still limits the list.
+    <Fact>
+    Public Sub OverviewFromPeriodOnly()
+      Using s As New Session()
+        AddDeclarants(s, "11111111")
+        Psi(s, "11111111", "INSERT INTO ReturnHeaders (ReturnNumber, ReturnPeriod, ReturnFlow, ReturnType, IsCorrect, IsApproved) VALUES (1, '202609', 'A', '1', -1, -1), (2, '202610', 'A', '1', -1, -1), (3, '202611', 'A', '1', -1, -1);")
+        s.Run(Sub()
+                s.Menu("ListDeclarations")
+                Dim list As Actors.OverviewListActor = Overview(s)
+                Dim rows As Func(Of String) = Function() String.Join(",", list.DataSet.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) r("ReturnNumber").ToString()))
+                Session.Type(list.View, "pckFromPeriod", "202610")
+                Session.Type(list.View, "pckToPeriod", "202610")
+                Assert.Equal("2", rows())
+                Session.Type(list.View, "pckToPeriod", "")
+                Assert.Equal("2,3", rows())
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
     ''' <summary>The Mono file dialogs: the user types the next name and clicks Save or Open.</summary>
     Private Shared Sub AnswerFileDialogs(ByVal s As Session, ByVal names As Queue(Of String))
       s.OnDialog(Of Form)(
