@@ -183,6 +183,24 @@ Namespace Idep
       End Using
     End Sub
 
+    ' Job 5: each declarant's details open in a window of their own.
+    <Fact>
+    Public Sub ConsultTwoDeclarants()
+      Using s As New Session()
+        AddDeclarants(s, "11111111", "22222222")
+        s.Run(Sub()
+                s.Menu("Psis")
+                Dim psis As Global.IDEP.Actors.PsiListActor = s.ListActor(Of Global.IDEP.Actors.PsiListActor)()
+                For Each id As String In {"11111111", "22222222"}
+                  SelectRow(CType(psis.View, ViewX.ListForm).Grid, id)
+                  Command(psis.View, "Consult")
+                Next
+                Assert.Equal({"11111111", "22222222"}, Application.OpenForms.OfType(Of Global.IDEP.Views.PsiDetails)().Select(Function(f) CType(f.Actor, Global.IDEP.Actors.PsiActor).FieldSet.KeyField.Value).OrderBy(Function(id) id).ToArray())
+              End Sub)
+        Assert.True(s.LoggedIn)
+      End Using
+    End Sub
+
     ' Job 6: PSI lists > PSI copy into the current declarant: without "discard duplicates" only
     ' new keys are added, with it the source's rows replace those with the same key.
     <Fact>
