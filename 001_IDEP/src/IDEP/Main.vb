@@ -698,22 +698,22 @@ Public NotInheritable Class Main
 
       _splash.ShowInfo2("6")
 
-      Dim localLayoutPresent As Boolean = _
+      Dim noFullLoad As Boolean = _
         _cn8Mode AndAlso _
         Not Maintenance.UpgradePsi.NeedUpgrade
 
       If freshLocalDatabase Then
-        localLayoutPresent = False
-      ElseIf localLayoutPresent Then
-        ' Only checked when the layout would otherwise count as present. A read-only Local.mdb is
+        noFullLoad = False
+      ElseIf noFullLoad Then
+        ' Only checked when the full load would otherwise be skipped. A read-only Local.mdb is
         ' one that UnzipAll has just inflated, so it is bootstrapped like a fresh database.
         If (File.GetAttributes(Deployment.Deploy("Local")) And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
           freshLocalDatabase = True
-          localLayoutPresent = False
+          noFullLoad = False
         End If
       End If
 
-      Context.OverallContext.Initialise(_memberState, _username, _superUser, _consultOnly, localLayoutPresent)
+      Context.OverallContext.Initialise(_memberState, _username, _superUser, _consultOnly, noFullLoad)
 
       _splash.ShowInfo2("4")
 
