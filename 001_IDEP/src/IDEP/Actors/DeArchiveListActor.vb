@@ -353,11 +353,11 @@ Namespace IDEP.Actors
                     If iTableName.StartsWith("ReturnHeaders_") Then
                         Dim iHeaders As New ArrayList()
                         Dim iPsi As String = Strings.Utility.AfterFirst(iTableName, "_")
-                        Using iCombo As New Jalvedor.Database.PritalorCommand
-                            iCombo.Connection = iImportConnection.Connection
-                            iCombo.CommandText = String.Format(System.Globalization.CultureInfo.InvariantCulture, _
+                        Using iCommand As New Jalvedor.Database.PritalorCommand
+                            iCommand.Connection = iImportConnection.Connection
+                            iCommand.CommandText = String.Format(System.Globalization.CultureInfo.InvariantCulture, _
                                 "SELECT ReturnNumber FROM [{0}]", iTableName)
-                            Using iDataReader As Jalvedor.Database.PritalorDataReader = iCombo.ExecuteReader()
+                            Using iDataReader As Jalvedor.Database.PritalorDataReader = iCommand.ExecuteReader()
                                 While iDataReader.Read()
                                     iHeaders.Add(CInt(iDataReader(0)))
                                 End While
