@@ -149,14 +149,14 @@ Partial Public Class PrinterSetup
 
 		e.Graphics.DrawString(info, Font, SystemBrushes.WindowText, e.MarginBounds.Left + 10, e.MarginBounds.Top + 10)
 
-		Dim rocketSize As System.Drawing.Size = e.Graphics.MeasureString("*", Font).ToSize
+		Dim starSize As System.Drawing.Size = e.Graphics.MeasureString("*", Font).ToSize
 
 		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Left, drawingArea.Top)
 		' Right-hand stars mirror the left offset: width 800, left 0 and star width 10 give x =
 		' 790.
-		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Width - drawingArea.Left - rocketSize.Width, drawingArea.Top)
-		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Left, drawingArea.Height - drawingArea.Top - rocketSize.Height)
-		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Width - drawingArea.Left - rocketSize.Width, drawingArea.Height - drawingArea.Top - rocketSize.Height)
+		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Width - drawingArea.Left - starSize.Width, drawingArea.Top)
+		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Left, drawingArea.Height - drawingArea.Top - starSize.Height)
+		e.Graphics.DrawString("*", Font, Brushes.Black, drawingArea.Width - drawingArea.Left - starSize.Width, drawingArea.Height - drawingArea.Top - starSize.Height)
 
 		e.Graphics.DrawRectangle(Pens.Black, drawingArea)
 		e.Graphics.DrawRectangle(Pens.Black, e.MarginBounds)
@@ -176,7 +176,7 @@ Partial Public Class PrinterSetup
 			picture.Dispose() : picture = Nothing
 		End If
 
-		e.Graphics.DrawString(rapport, Font, Brushes.Black, drawingArea.Left + 10, drawingArea.Height - drawingArea.Top - 2 * rocketSize.Height)
+		e.Graphics.DrawString(rapport, Font, Brushes.Black, drawingArea.Left + 10, drawingArea.Height - drawingArea.Top - 2 * starSize.Height)
 
 		' Two sizes times two fonts give four lines; offset moves down before each one is drawn.
 		Dim pointSizes() As Single = {7.8F, 6.5F}
