@@ -12,7 +12,7 @@ Public Class Gui
 
     End Sub
 
-    Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFix.Click
+    Private Sub btnFix_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFix.Click
 
         ' This runs on the UI thread, so the window does not respond until CheckAndFix returns.
         Core.CheckAndFix()

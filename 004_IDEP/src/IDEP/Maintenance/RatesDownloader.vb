@@ -252,23 +252,23 @@ Namespace IDEP.Maintenance
                     Return True
                 End If
 
-                Dim major1 As New Version(v1)
-                Dim major2 As New Version(v2)
+                Dim version1 As New Version(v1)
+                Dim version2 As New Version(v2)
 
                 If _duringStart Then
                     allowGE = True
-                    If Not major1 >= major2 AndAlso major1.Build = major2.Build AndAlso major1.Major = major2.Major AndAlso major1.MajorRevision = major2.MajorRevision AndAlso major1.Minor = major2.Minor Then
+                    If Not version1 >= version2 AndAlso version1.Build = version2.Build AndAlso version1.Major = version2.Major AndAlso version1.MajorRevision = version2.MajorRevision AndAlso version1.Minor = version2.Minor Then
                         Return True
                     End If
                 End If
 
                 If allowGE Then
-                    Return major1 >= major2
+                    Return version1 >= version2
                 End If
-                If major1 = major2 Then
+                If version1 = version2 Then
                     Return False
                 End If
-                Return major1 > major2
+                Return version1 > version2
             Catch ex As Exception
                 EH.Handler.Report(ex)
                 If EH.Handler.IsCritical(ex) Then

@@ -120,7 +120,7 @@ Public Class OneGateOutput
         DeleteFile(Path.ChangeExtension(t, ".tch"))
 
         ' Constant part of filename 
-        Dim remoteFileName2 As String = String.Format(CultureInfo.InvariantCulture, "OneGate_{0:yyMMdd_HHmm}", DateTime.Now)
+        Dim baseFileName As String = String.Format(CultureInfo.InvariantCulture, "OneGate_{0:yyMMdd_HHmm}", DateTime.Now)
         Dim num As Integer = 0
         Dim fileSpec As String
         Dim e() As String
@@ -130,7 +130,7 @@ Public Class OneGateOutput
         ' OneGate_yyMMdd_HHmm0. A name counts as taken if any .xml file starting with it already
         ' exists. If all ten names are taken the method returns False before anything is copied.
         Do
-            cRemoteFileName = remoteFileName2 & num.ToString(CultureInfo.InvariantCulture)
+            cRemoteFileName = baseFileName & num.ToString(CultureInfo.InvariantCulture)
             pFileName = Path.Combine(outputDir, cRemoteFileName)
             e = System.IO.Directory.GetFiles(outputDir, String.Concat(cRemoteFileName, "*.xml"))
             num += 1
@@ -255,7 +255,7 @@ Public Class OneGateOutput
             Main.ProgressBar.Show(1, " => " + _url.ToString())
 
             Dim cert As X509Certificate2 = Nothing
-            Dim chainPolicy As X509Chain = Nothing
+            Dim chain As X509Chain = Nothing
 
             ' The certificate check runs only when both a location and a password are set. Its
             ' outcome is only logged, and the upload below goes ahead regardless.
@@ -273,30 +273,30 @@ Public Class OneGateOutput
                             _logger.Log("CERTIFICATE", "Certificate is expired or not yet valid.")
                         End If
                     Else
-                        chainPolicy = New X509Chain()
+                        chain = New X509Chain()
 
                         'include revocation check
-                        chainPolicy.ChainPolicy.RevocationMode = X509RevocationMode.Online
+                        chain.ChainPolicy.RevocationMode = X509RevocationMode.Online
 
-                        chainPolicy.ChainPolicy.RevocationFlag = X509RevocationFlag.EntireChain
+                        chain.ChainPolicy.RevocationFlag = X509RevocationFlag.EntireChain
 
                         'try to download it for 1 minute
-                        chainPolicy.ChainPolicy.UrlRetrievalTimeout = New TimeSpan(0, 1, 0)
+                        chain.ChainPolicy.UrlRetrievalTimeout = New TimeSpan(0, 1, 0)
 
                         'disable flags
-                        chainPolicy.ChainPolicy.VerificationFlags = X509VerificationFlags.NoFlag
+                        chain.ChainPolicy.VerificationFlags = X509VerificationFlags.NoFlag
 
                         ' Online revocation checking can wait up to the one-minute retrieval
                         ' timeout. When Build returns False, ChainStatus lists the reasons.
-                        Dim x As Boolean = chainPolicy.Build(cert)
+                        Dim chainIsValid As Boolean = chain.Build(cert)
 
-                        If Not x Then
+                        If Not chainIsValid Then
                             If _logger Is Nothing Then
                                 Trace.WriteLine("Certificate chain validation failed.")
                             Else
                                 _logger.Log("CERTIFICATE", "Certificate chain validation failed.")
                             End If
-                            For Each status As X509ChainStatus In chainPolicy.ChainStatus
+                            For Each status As X509ChainStatus In chain.ChainStatus
                                 If _logger Is Nothing Then
                                     Trace.WriteLine(String.Format("Status: {0}", status.StatusInformation))
                                 Else
@@ -315,7 +315,7 @@ Public Class OneGateOutput
                     End If
                 Finally
                     If cert IsNot Nothing Then cert.Dispose()
-                    If chainPolicy IsNot Nothing Then chainPolicy.Dispose()
+                    If chain IsNot Nothing Then chain.Dispose()
                 End Try
             End If
 
