@@ -311,7 +311,6 @@ Public NotInheritable Class Core
       If (Not File.Exists(filename)) Then Return
       _gui.Indent()
 
-      Dim extra As String = Nothing
       proc = New Process()
       proc.StartInfo.WorkingDirectory = Environment.CurrentDirectory
       proc.StartInfo.FileName = "regsvr32"
@@ -325,9 +324,9 @@ Public NotInheritable Class Core
       ' code 0 means success.
       proc.WaitForExit()
       If (proc.ExitCode = 0) Then
-        _gui.Log(extra + "REGISTER OK")
+        _gui.Log("REGISTER OK")
       Else
-        _gui.Log(extra & "REGSVR32 returned " & proc.ExitCode)
+        _gui.Log("REGSVR32 returned " & proc.ExitCode)
       End If
       _gui.Log(String.Empty)
       _gui.Exdent()

@@ -63,10 +63,8 @@ Namespace ActorX
         ''' </summary>
         Public Sub InternalInitialise()
             OnInitialise()
-            Dim l As ListForm
             If (Mode <> Mode.Consult) AndAlso (Not TypeOf Me Is ListActor) Then
-                l = ListView
-                l?.IncrementUsers()
+                ListView?.IncrementUsers()
             End If
         End Sub
 
@@ -391,8 +389,7 @@ Namespace ActorX
             ' This must run before _listActor is cleared below, because ListView reaches the list
             ' form through it.
             If (Mode <> Mode.Consult) AndAlso (Not TypeOf Me Is ListActor) Then
-                Dim l As ListForm = ListView
-                l?.DecrementUsers()
+                ListView?.DecrementUsers()
             End If
             _formatter = Nothing
             _view = Nothing

@@ -451,16 +451,15 @@ Namespace IDEP.Output
               If supplementaryUnits <> 0D Then price2 = invoiceValue / supplementaryUnits
             End If
 
-            Dim returnNumber2 As Integer = _headerContext.ReturnNumber
             ' Report rows are keyed by value and return number, so lines from both passes with the
             ' same key go into one row.
-            Dim reportRow As ReportDataSet.ReportRow = _reportData.Report.FindByValueReturnNumber(value, returnNumber2)
+            Dim reportRow As ReportDataSet.ReportRow = _reportData.Report.FindByValueReturnNumber(value, _headerContext.ReturnNumber)
 
             ' A Procedure report without an order field adds no detail rows. Its lines count only
             ' towards the totals.
             If _orderField IsNot Nothing OrElse _reportType <> ReportType.Procedure Then
               If reportRow Is Nothing Then
-                reportRow = _reportData.Report.AddReportRow(value, returnNumber2, _headerContext.ReturnPeriod, multiplier * invoiceValue,
+                reportRow = _reportData.Report.AddReportRow(value, _headerContext.ReturnNumber, _headerContext.ReturnPeriod, multiplier * invoiceValue,
                                                             multiplier * statisticalValue, multiplier * netMass,
                                                             multiplier * supplementaryUnits, price1, price2, cn8)
               Else
