@@ -197,8 +197,8 @@ Namespace Printing
         Private Const LEGEND_POINT_SIZE As Single = 6.5
         Private Const VERTICAL_SPACING As Integer = 4
         Private Const HORIZONTAL_SPACING As Integer = 4
-        Private Const SJOEJA As Integer = 1
-        Private Const LA_SJOEJA As Integer = 5
+        Private Const PADDING As Integer = 1
+        Private Const LEFT_ALIGNED_PADDING As Integer = 5
 
         Private ReadOnly BLACK_BRUSH As Brush = Brushes.Black
         Private _blackPen As Pen
@@ -280,9 +280,9 @@ Namespace Printing
                 ' becomes -45 and prints 47 wide.
                 If position = Positioning.Left Then
                     If _width < 0 Then
-                        _width -= LA_SJOEJA
+                        _width -= LEFT_ALIGNED_PADDING
                     Else
-                        _width += SJOEJA
+                        _width += PADDING
                     End If
                 End If
 
@@ -672,7 +672,7 @@ Namespace Printing
                 If align = Positioning.Left Then
                     printArea = New RectangleF(CSng(_x + HORIZONTAL_SPACING + 1), CSng(_y), CSng(w), CSng(h))
                 Else
-                    printArea = New RectangleF(CSng(_x + SJOEJA), CSng(_y), CSng(w), CSng(h))
+                    printArea = New RectangleF(CSng(_x + PADDING), CSng(_y), CSng(w), CSng(h))
                 End If
                 ' The Positioning value is used directly as an index into _format, so its values
                 ' must stay within 0 to 3.
