@@ -33,7 +33,7 @@ Public Class Keywords
   'True when acting on words to be added
   Private _addingWords As Boolean
 
-  Private Const xx As Integer = 32
+  Private Const SP As Integer = 32
 
   Public Sub New()
     MyBase.New()
@@ -642,24 +642,24 @@ Public Class Keywords
   Private ReadOnly _seperatorA() As Char = _separator.ToCharArray
 
   Private Shared ReadOnly UNOB As Byte() = {0, _
-    xx, xx, xx, xx, xx, xx, xx, xx, xx, xx, _
-    xx, xx, xx, xx, xx, xx, xx, xx, xx, xx, _
-    xx, xx, xx, xx, xx, xx, xx, xx, xx, xx, _
-    xx, xx, &H21, &H22, xx, xx, &H25, &H26, &H27, &H28, &H29, &H2A, &H2B, _
+    SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
+    SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
+    SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
+    SP, SP, &H21, &H22, SP, SP, &H25, &H26, &H27, &H28, &H29, &H2A, &H2B, _
     &H2C, &H2D, &H2E, &H2F, &H30, &H31, &H32, &H33, &H34, &H35, &H36, &H37, &H38, &H39, &H3A, &H3B, &H3C, &H3D, &H3E, &H3F, _
-    xx, &H41, &H42, &H43, &H44, &H45, &H46, &H47, &H48, &H49, &H4A, &H4B, &H4C, &H4D, &H4E, &H4F, &H50, &H51, &H52, &H53, _
-    &H54, &H55, &H56, &H57, &H58, &H59, &H5A, &H28, xx, &H29, xx, &H2D, xx, _
+    SP, &H41, &H42, &H43, &H44, &H45, &H46, &H47, &H48, &H49, &H4A, &H4B, &H4C, &H4D, &H4E, &H4F, &H50, &H51, &H52, &H53, _
+    &H54, &H55, &H56, &H57, &H58, &H59, &H5A, &H28, SP, &H29, SP, &H2D, SP, _
     &H61, &H62, &H63, &H64, &H65, &H66, &H67, &H68, &H69, &H6A, &H6B, &H6C, &H6D, &H6E, &H6F, &H70, &H71, &H72, &H73, &H74, _
-    &H75, &H76, &H77, &H78, &H79, &H7A, &H28, xx, &H29, _
-    xx, xx, xx, xx, xx, xx, xx, xx, xx, xx, _
-    xx, xx, xx, xx, xx, xx, xx, xx, xx, xx, _
-    xx, xx, xx, xx, xx, xx, xx, xx, xx, xx, _
-    xx, xx, xx, &H59, xx, &H21, xx, xx, xx, xx, xx, xx, &H22, xx, xx, &H3C, xx, &H2D, xx, _
-    &H2D, xx, xx, &H32, &H33, xx, xx, xx, &H2E, xx, &H31, xx, &H3E, xx, xx, xx, &H3F, _
+    &H75, &H76, &H77, &H78, &H79, &H7A, &H28, SP, &H29, _
+    SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
+    SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
+    SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
+    SP, SP, SP, &H59, SP, &H21, SP, SP, SP, SP, SP, SP, &H22, SP, SP, &H3C, SP, &H2D, SP, _
+    &H2D, SP, SP, &H32, &H33, SP, SP, SP, &H2E, SP, &H31, SP, &H3E, SP, SP, SP, &H3F, _
     &H41, &H41, &H41, &H41, &H41, &H41, &H41, &H43, &H45, &H45, &H45, &H45, &H49, &H49, &H49, &H49, _
-    &H44, &H4E, &H4F, &H4F, &H4F, &H4F, &H4F, &H2A, &H30, &H55, &H55, &H55, &H55, &H59, xx, xx, _
+    &H44, &H4E, &H4F, &H4F, &H4F, &H4F, &H4F, &H2A, &H30, &H55, &H55, &H55, &H55, &H59, SP, SP, _
     &H61, &H61, &H61, &H61, &H61, &H61, &H61, &H63, &H65, &H65, &H65, &H65, &H69, &H69, &H69, &H69, _
-    &H64, &H6E, &H6F, &H6F, &H6F, &H6F, &H6F, &H2F, &H30, &H75, &H75, &H75, &H75, &H79, xx, &H79}
+    &H64, &H6E, &H6F, &H6F, &H6F, &H6F, &H6F, &H2F, &H30, &H75, &H75, &H75, &H75, &H79, SP, &H79}
 
     Private Shared ReadOnly _codec As System.Text.Encoding = System.Text.Encoding.Unicode
 
