@@ -350,10 +350,10 @@ Public Class Keywords
       If pos = -1 OrElse FoundInExcludedPhase(description, pos) Then Return False
       ' Rejects a hit in the middle of a word, so "rap" is not found inside "arap".
       If pos <> 0 AndAlso _separator.IndexOf(ndesc(pos - 1)) < 0 Then pos += 1 : Continue Do
-      Dim tgtL As Integer = ndesc.IndexOfAny(_seperatorA, pos + cp.Length)
+      Dim wordEnd As Integer = ndesc.IndexOfAny(_separatorChars, pos + cp.Length)
       Dim inDesc As String
-      If tgtL >= 0 Then
-        inDesc = description.Substring(pos, tgtL - pos)
+      If wordEnd >= 0 Then
+        inDesc = description.Substring(pos, wordEnd - pos)
       Else
         inDesc = description.Substring(pos)
       End If
@@ -639,7 +639,7 @@ Public Class Keywords
   ''' same chars.
   ''' </summary>
   Private _separator As String = New String(XmlLoadSave.SeparationChars) & New String(XmlLoadSave.MukChars) & vbTab & Environment.NewLine
-  Private ReadOnly _seperatorA() As Char = _separator.ToCharArray
+  Private ReadOnly _separatorChars() As Char = _separator.ToCharArray
 
   Private Shared ReadOnly UNOB As Byte() = {0, _
     SP, SP, SP, SP, SP, SP, SP, SP, SP, SP, _
