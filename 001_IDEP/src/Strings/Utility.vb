@@ -254,15 +254,15 @@ Public NotInheritable Class Utility
         If mask Is Nothing Then Return True
         If valueToTest Is Nothing Then Return False
         'Build the character buffers...
-        Dim vva() As Char = valueToTest.ToCharArray
+        Dim valueChars() As Char = valueToTest.ToCharArray
         ' Removing '.' and '~' shifts positions: mask "99.99" becomes "9999", so "1234" fits and
         ' "12.34" fails at the period.
         mask = mask.Replace(".", "") : mask = mask.Replace("~", "")
-        Dim vvm() As Char = mask.ToCharArray
+        Dim maskChars() As Char = mask.ToCharArray
         'Search the list
-        For i As Integer = 0 To System.Math.Min(vvm.Length, valueToTest.Length) - 1
+        For i As Integer = 0 To System.Math.Min(maskChars.Length, valueToTest.Length) - 1
             ' Only the shorter length is compared: "12" fits "9999", and "12345" fits "99".
-            If Not FitsTheMaskChar(vva(i), vvm(i)) Then Return False
+            If Not FitsTheMaskChar(valueChars(i), maskChars(i)) Then Return False
         Next
         Return True 'Matches
     End Function
