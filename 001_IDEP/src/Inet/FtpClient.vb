@@ -172,7 +172,7 @@ Namespace Inet
             Dim success As Boolean
             Dim outStream As FileStream = Nothing
             Dim dataSocket As Socket = Nothing
-            Dim onshot As Boolean
+            Dim oneShot As Boolean
             Dim [step] As Integer
             Try
                 outStream = New FileStream(toFile, FileMode.Create)
@@ -185,7 +185,7 @@ Namespace Inet
                 ' Some servers send the final 226 directly to RETR; that reply is then kept and
                 ' not read again after the transfer.
                 If _reply = 226 Then '=>Special oneshot command.
-                    onshot = True
+                    oneShot = True
                     Log("Oneshot!")
                     'Do nothing - Reply is Ok, and is read in at end.
                 ElseIf _reply <> 125 And _reply <> 150 Then
@@ -243,7 +243,7 @@ Namespace Inet
             End Try
             ' After a one-shot 226 the completion reply has already been consumed; reading again
             ' would wait for a reply that never comes.
-            If onshot = False Then
+            If oneShot = False Then
                 _reply = _mySocket.ReadReply
             End If
             If _reply <> 226 And _reply <> 250 Then
