@@ -384,21 +384,21 @@ Public Class SmtpClient
         ' Clears the shared buffer. Whatever was in it must already have been sent.
         _sb.Length = 0
 
-        Dim ips As Integer = 0
+        Dim pos As Integer = 0
         ' 76 characters is the MIME line limit for base64. Example: 136 characters give one line
         ' of 76 and one of 60, each ended by CRLF. An empty value leaves the buffer empty.
-        Dim nps As Integer = value.Length
-        Do While ips < nps
-            If nps - ips > 76 Then
-                _sb.Append(value.Substring(ips, 76))
+        Dim valueLength As Integer = value.Length
+        Do While pos < valueLength
+            If valueLength - pos > 76 Then
+                _sb.Append(value.Substring(pos, 76))
 
             Else
-                _sb.Append(value.Substring(ips, nps - ips))
+                _sb.Append(value.Substring(pos, valueLength - pos))
 
             End If
             _sb.Append(vbCrLf)
 
-            ips += 76
+            pos += 76
 
         Loop
 
