@@ -274,7 +274,7 @@ Public Class CN8Actor
                 ' This is true once the previous step was already 1. After one more single-row
                 ' move the loop stops on the nearest row instead of bouncing between two rows
                 ' forever.
-                Dim bingo As Boolean = (i <= 1)
+                Dim lastStep As Boolean = (i <= 1)
 
                 i = (i + 1) \ 2
 
@@ -297,7 +297,7 @@ Public Class CN8Actor
                         If j <= 0 Then
                             j = 0
                             ' last resort, loop
-                            If bingo Then Exit While
+                            If lastStep Then Exit While
                         End If
                     Case 0
                         If _viewMode = ViewMode.Official Then
@@ -322,7 +322,7 @@ Public Class CN8Actor
                         j = Math.Min(j, _grid.DataView.Count - 1)
 
                         ' last resort, loop
-                        If bingo Then Exit While
+                        If lastStep Then Exit While
                 End Select
             End While
             _grid.ScrollToRow(j, False)
