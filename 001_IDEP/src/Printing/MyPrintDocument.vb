@@ -419,9 +419,9 @@ Namespace Printing
             If TypeOf value Is Decimal Then
                 ' Decimals print with at most two decimals. For example, 3.456 gives "3.46" and 5
                 ' gives "5".
-                _data.Add(CType(value, Decimal).ToString("#0.##", Culture.Settings.LocalCulture))
+                _data.Add(CType(value, Decimal).ToString(Culture.Settings.PrintNumberFormat, Culture.Settings.LocalCulture))
             ElseIf TypeOf value Is Double Then
-                _data.Add(CType(value, Double).ToString("#0.#####0", Culture.Settings.LocalCulture))
+                _data.Add(CType(value, Double).ToString(Culture.Settings.PrintExchangeRateFormat, Culture.Settings.LocalCulture))
             Else
                 _data.Add(value)
             End If
