@@ -277,7 +277,7 @@ Namespace Idep
 
     ''' <summary>
     ''' Minimal hierarchy (F5) on a code far down the list shows the code and its parents; a click
-    ''' then selects the row clicked (issue 30: Mono's grid kept the long list's selected row).
+    ''' then selects the row clicked (Mono's grid kept the long list's selected row).
     ''' </summary>
     <Fact>
     Public Sub MinimalHierarchyOfACodeFarDownTheList()
@@ -347,7 +347,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' CN8 > Chapter (issue 7's SelectChapters): the dialog lists the chapters of the nomenclature
+    ''' CN8 > Chapter (SelectChapters): the dialog lists the chapters of the nomenclature
     ''' and the choice is saved to Chp.xml; the reload that follows stops where FilterCn8 creates
     ''' its CryptoIO (placeholder key, by design), reported by Browser.SelectChapters.
     ''' </summary>

@@ -480,7 +480,7 @@ Namespace Idep
     End Sub
 
     ' F7 deletes the last header; a click on another then makes it current, and the window's
-    ' menu follows it (issue 30: Mono's grid stayed on the deleted row until Refresh).
+    ' menu follows it (Mono's grid stayed on the deleted row until Refresh).
     <Fact>
     Public Sub ClickAfterDeletingTheLastHeader()
       Using s As New Session()
