@@ -3,7 +3,7 @@ Imports System.Reflection
 Namespace Idep
 
   ''' <summary>
-  ''' The CN8 browser (jobs 2 and 37) on the shipped Cn8Data (EN, this year and last), started
+  ''' The CN8 browser on the shipped Cn8Data (EN, this year and last), started
   ''' through the login dialog's CN8 choice. Every load of the nomenclature reports the error of
   ''' XmlLoadSave.FilterCn8 (CryptoIO's placeholder key); the browser then shows what it loaded.
   ''' </summary>
@@ -80,7 +80,7 @@ Namespace Idep
       Assert.False(droplist.ContainsKey("Horse"))
     End Sub
 
-    ' ---- Jobs 37 in the program (helper H5): the browser from the main window's CN8 menu, as ADMIN.
+    ' ---- In the program: the browser from the main window's CN8 menu, as ADMIN.
     ' The error box of each load (CryptoIO, see above) is answered by the harness.
 
     ''' <summary>Runs a command of a window's own menu (its tool bar and context menu).</summary>

@@ -100,7 +100,7 @@ Namespace Idep
       Application.DoEvents()
     End Sub
 
-    ' Job 8: Main > Edit opens the returns list; Add (a second header of a flow and period is
+    ' Main > Edit opens the returns list; Add (a second header of a flow and period is
     ' announced and may be left unsaved), View header, Modify header, Modify, Consult.
     <Fact>
     Public Sub HeadersAddViewModify()
@@ -155,7 +155,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 9: line entry with its checks, copy line, clear, CN8 look-up (F2), models, the error
+    ' Line entry with its checks, copy line, clear, CN8 look-up (F2), models, the error
     ' view (a line mended there), totals, copy lines from another return, the aggregated and
     ' detailed views of an approved return.
     <Fact>
@@ -242,7 +242,7 @@ Namespace Idep
                 ' The error view shows only the wrong line; the totals group by reference.
                 Dim list As Actors.ReturnListActor = s.ListActor(Of Actors.ReturnListActor)()
                 SelectRow(list, 1)
-                ' Job 10's mistake: a return with a wrong line can't be approved.
+                ' A return with a wrong line can't be approved.
                 Assert.False(Enabled(list.View, "Approve"))
                 Command(list.View, "Modify")
                 Dim lines As Actors.LineListActor = s.ListActor(Of Actors.LineListActor)()
@@ -294,7 +294,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 9: Tab in the still empty lines list of a new return does nothing.
+    ' Tab in the still empty lines list of a new return does nothing.
     <Fact>
     Public Sub TabInEmptyLinesList()
       Using s As New Session()
@@ -312,7 +312,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 9: the line window's title names the line by its number and its return's.
+    ' The line window's title names the line by its number and its return's.
     <Fact>
     Public Sub LineWindowTitleShowsLineNumber()
       Using s As New Session()
@@ -358,7 +358,7 @@ Namespace Idep
       Return Psi(s, id, "SELECT ReturnNumber, IsApproved, IsSent FROM ReturnHeaders ORDER BY 1;")
     End Function
 
-    ' Job 10: Approve (F8), DisApprove (Alt+F8), Unlock (F9) a sent return, and Parties > ApproveAll
+    ' Approve (F8), DisApprove (Alt+F8), Unlock (F9) a sent return, and Parties > ApproveAll
     ' over every declarant.
     <Fact>
     Public Sub ApproveDisapproveUnlockApproveAll()
@@ -422,7 +422,7 @@ Namespace Idep
       Application.DoEvents()
     End Sub
 
-    ' Job 10 and 11 by their shortcuts in the returns list (the list opens with a message box):
+    ' Approve and Delete by their shortcuts in the returns list (the list opens with a message box):
     ' Alt+F8 disapproves, F7 deletes.
     <Fact>
     Public Sub ShortcutsDisapproveDelete()
@@ -443,7 +443,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 10 by its shortcuts, the keys down and up as the user's come: F8 approves, Alt+F8
+    ' Approve by its shortcuts, the keys down and up as the user's come: F8 approves, Alt+F8
     ' disapproves, and then F8 approves again and, where Approve isn't offered, leaves the Window
     ' menu closed (Mono's main menu stayed in the keyboard mode of the Alt press; F8 has W's code).
     ' After each box the keys go on without a click (Mono gave the keyboard back to no control).
@@ -506,7 +506,7 @@ Namespace Idep
       Return s.ListActor(Of Actors.OverviewListActor)()
     End Function
 
-    ' Job 11: Delete in the returns list (header and lines), and Maintenance > DeleteHeaders over
+    ' Delete in the returns list (header and lines), and Maintenance > DeleteHeaders over
     ' the archived headers of every declarant.
     <Fact>
     Public Sub DeleteOneAndInBulk()
@@ -547,7 +547,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 12: Main > ListDeclarations, for the current declarant or all, with the status filters.
+    ' Main > ListDeclarations, for the current declarant or all, with the status filters.
     <Fact>
     Public Sub OverviewAllDeclarantsAndFilter()
       Using s As New Session()
@@ -575,7 +575,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 12: with the end period cleared, the start period still limits the list.
+    ' With the end period cleared, the start period still limits the list.
     <Fact>
     Public Sub OverviewFromPeriodOnly()
       Using s As New Session()
@@ -609,7 +609,7 @@ Namespace Idep
         End Sub)
     End Sub
 
-    ' Job 13: Maintenance > Archive moves sent returns into a chosen file (headers stay, marked),
+    ' Maintenance > Archive moves sent returns into a chosen file (headers stay, marked),
     ' never into the program's folder; DeArchive brings them back; AnalyseArchive registers
     ' another archive file.
     <Fact>
@@ -657,7 +657,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 13 from the returns list: Context > Archive moves the selected sent return; the list
+    ' Archive from the returns list: Context > Archive moves the selected sent return; the list
     ' then shows every return again, with no error.
     <Fact>
     Public Sub ArchiveFromReturnsList()

@@ -4,7 +4,7 @@ Imports System.Runtime.CompilerServices
 Namespace Idep
 
   ''' <summary>
-  ''' Jobs 26-30: import formats, imports of lines into a declaration (text, Excel, Access, XML in
+  ''' Import formats, imports of lines into a declaration (text, Excel, Access, XML in
   ''' BE, and a file read over ftp), the multi-declarant import, the master data imports and the
   ''' last import log. Test files are in tests/data/import.
   ''' </summary>
@@ -167,7 +167,7 @@ Namespace Idep
         End Sub)
     End Sub
 
-    ' ---- job 26 --------------------------------------------------------------------------------
+    ' ---- import formats ------------------------------------------------------------------------
 
     ''' <summary>
     ''' Import > Formats > Add: a format for a delimited file; the preview reads the sample file,
@@ -419,7 +419,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' ---- job 27 --------------------------------------------------------------------------------
+    ' ---- imports of lines ----------------------------------------------------------------------
 
     ''' <summary>
     ''' Import > Import in current declaration, on the declaration selected in the list: every
@@ -592,7 +592,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' ---- job 28 --------------------------------------------------------------------------------
+    ' ---- multi-declarant import ----------------------------------------------------------------
 
     ''' <summary>
     ''' Import > Multi PSI import: one file makes a declaration per declarant, period and flow; a
@@ -622,7 +622,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' ---- job 29 --------------------------------------------------------------------------------
+    ' ---- master data imports -------------------------------------------------------------------
 
     ''' <summary>
     ''' Import > Import PSI goods codes, exchange rates and partner VATs, each into its list; the
@@ -652,7 +652,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' ---- job 30 --------------------------------------------------------------------------------
+    ' ---- import log ----------------------------------------------------------------------------
 
     ''' <summary>Import > Import log shows the last import's log (DK/log/ImportLog.xml); Print prints it.</summary>
     <Fact>

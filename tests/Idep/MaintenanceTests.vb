@@ -7,7 +7,7 @@ Imports IDEP.Maintenance
 Namespace Idep
 
   ''' <summary>
-  ''' Jobs 38-42 (Maintenance menu, super user): backup (manual, automatic at start, reminder),
+  ''' The Maintenance menu (super user): backup (manual, automatic at start, reminder),
   ''' restore, compact and repair, download from another installation, check for upgrades and
   ''' install features. Declarants are put in the base folder before the start, as Maintenance >
   ''' Download leaves them: a Declarants row in local.mdb and a psi database with one return.
@@ -66,7 +66,7 @@ Namespace Idep
       Return File.ReadAllText(log)
     End Function
 
-    ' Job 38: the automatic backup at start (once a day, into the backup folder), Maintenance >
+    ' The automatic backup at start (once a day, into the backup folder), Maintenance >
     ' Backup into a chosen file (not into the base folder itself), and the reminder the start
     ' gives when automatic backups are off (again only after its interval).
     <Fact>
@@ -109,7 +109,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 39: Maintenance > Restore lists the backups of the maintenance log; restoring one puts
+    ' Maintenance > Restore lists the backups of the maintenance log; restoring one puts
     ' the databases back as they were (a return deleted since comes back) and the program goes on
     ' with them (only an older-generation backup asks for an exit).
     <Fact>
@@ -142,7 +142,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 40: Maintenance > Compact and Repair rebuild local.mdb and every psi database (keeping a
+    ' Maintenance > Compact and Repair rebuild local.mdb and every psi database (keeping a
     ' .bak copy; repair also keeps the damaged one as .sav) with their data; in safe mode too
     ' (here: ms.xml's years do not match ms_YYYY.xml), where every psi database of the folder is taken.
     <Fact>
@@ -171,7 +171,7 @@ Namespace Idep
       Next
     End Sub
 
-    ' Job 41: Maintenance > Download from another installation's member state folder: a new
+    ' Maintenance > Download from another installation's member state folder: a new
     ' declarant comes with its database, a known one gets the other's returns under new numbers;
     ' its log tells what was done, and Maintenance > Download log shows it.
     <Fact>
@@ -209,7 +209,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 42: Maintenance > Check for upgrades and Install features against the upgrade site. The
+    ' Maintenance > Check for upgrades and Install features against the upgrade site. The
     ' installed release (DK/setup/idep.ini) is the site's: no upgrade; installing features runs the
     ' site's installer with /f, then the program exits. An older installation is offered the
     ' upgrade at start, with the site's message (Message_EN.txt); it installs it (the installer

@@ -4,7 +4,7 @@ Imports IDEP.Actors
 Namespace Idep
 
   ''' <summary>
-  ''' Jobs 14 and 31-36: deadlines and recipients, the PSI lists (goods codes, partners, line
+  ''' Deadlines and recipients, the PSI lists (goods codes, partners, line
   ''' models, min/max ranges, net mass factors, statistical formulas), exchange rates with SE's
   ''' download at start (from the rates server .ci/run starts on 127.0.0.1:8081, serving
   ''' tests/data/rates) and the ERP code lists. Declarants are put in the base folder before the
@@ -100,7 +100,7 @@ Namespace Idep
       Return form.Text & ": " & form.Message
     End Function
 
-    ' Job 14: File > View deadlines and System > Recipient show the year's deadlines and the
+    ' File > View deadlines and System > Recipient show the year's deadlines and the
     ' collection centre of ms.xml.
     <Fact>
     Public Sub DeadlinesAndRecipient()
@@ -128,7 +128,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 35: SE downloads Rates.xml at start and stores the latest period's rates; the user adds
+    ' SE downloads Rates.xml at start and stores the latest period's rates; the user adds
     ' a currency from its euro rate, is refused a duplicate, modifies and deletes one.
     <Fact>
     Public Sub ExchangeRatesDownloadedAndKept()
@@ -191,7 +191,7 @@ Namespace Idep
         End Sub)
     End Sub
 
-    ' Job 31: PSI lists > PSI goods codes: add (a code twice refused), modify, delete and export
+    ' PSI lists > PSI goods codes: add (a code twice refused), modify, delete and export
     ' the declarant's codes (text, XML, database). A code known only last year is valid but flagged; the transposition button offers this
     ' year's codes of DK/Trans_<year>.xml and the chosen one replaces it.
     <Fact>
@@ -268,7 +268,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 33: PSI lists > Line models: a dispatch model with its goods code is saved (incomplete
+    ' PSI lists > Line models: a dispatch model with its goods code is saved (incomplete
     ' models may be kept); its name is taken for that flow, another is saved. Min/max ranges: one range per goods
     ' code, a second range for the same code refused.
     <Fact>
@@ -310,7 +310,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 33: a line model's description, saved, shows again when the model is modified.
+    ' A line model's description, saved, shows again when the model is modified.
     <Fact>
     Public Sub LineModelDescriptionShownInModify()
       Using s As New Session()
@@ -331,7 +331,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 34 (SE, where statistical values apply): PSI lists > Net mass factors and Statistical
+    ' SE, where statistical values apply: PSI lists > Net mass factors and Statistical
     ' formulas: a factor and a formula (an expression of the invoice value A) are saved, a formula
     ' with a syntax error refused; on a dispatch line the chosen formula computes the statistical
     ' value from the invoice value.
@@ -387,7 +387,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 36 (DK with ETS: the DK-ETS variant's ms.xml): Export > Country codes and Transaction
+    ' DK with ETS (the DK-ETS variant's ms.xml): Export > Country codes and Transaction
     ' codes write this year's code lists for ERP systems, as XML or as text, but not into the
     ' program's own folder.
     <Fact>
@@ -414,7 +414,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 36 (DK with ETS): Export > CN8 codes as text marks a code without supplementary units
+    ' DK with ETS: Export > CN8 codes as text marks a code without supplementary units
     ' (ZZZ) as not requiring units and a code with units as requiring them, as the XML export does.
     <Fact>
     Public Sub ErpCn8CodesExportedAsText()
@@ -430,7 +430,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 32: PSI lists > PSI partners (DK: the partner VAT number applies). The VAT component
+    ' PSI lists > PSI partners (DK: the partner VAT number applies). The VAT component
     ' can't load here, so a new partner's VAT number checks invalid and is refused; partners the
     ' declarant already has are listed and one is deleted.
     <Fact>

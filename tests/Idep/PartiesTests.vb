@@ -3,7 +3,7 @@ Imports IDEP.Context
 Namespace Idep
 
   ''' <summary>
-  ''' Jobs 3-7 (Parties and PSI lists menus): the current declarant, the third-party declarant,
+  ''' The Parties and PSI lists menus: the current declarant, the third-party declarant,
   ''' the declarants and their psi databases, the PSI copy of master data, the users.
   ''' VAT numbers check invalid here (VatCheck.ell does not load), so a declarant is never saved
   ''' through its details; the tests' declarants are put in the base folder before the start,
@@ -53,7 +53,7 @@ Namespace Idep
       view.OkButton.PerformClick()
     End Sub
 
-    ' Job 3: Parties > Change PSI, its tool bar button, the work area's context menu and the
+    ' Parties > Change PSI, its tool bar button, the work area's context menu and the
     ' declarants list's Change PSI.
     <Fact>
     Public Sub ChangeCurrentDeclarant()
@@ -101,7 +101,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 4: Parties > Set TPD. With the switch off the details are kept without the VAT check;
+    ' Parties > Set TPD. With the switch off the details are kept without the VAT check;
     ' switched on, the TPD number must pass it (refused here) and the organisation is mandatory.
     <Fact>
     Public Sub ThirdPartyDeclarant()
@@ -142,7 +142,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 5: Parties > PSIs. A new declarant is refused (an existing key, an empty organisation,
+    ' Parties > PSIs. A new declarant is refused (an existing key, an empty organisation,
     ' and here the VAT check): OK stays disabled. Deleting one deletes its psi database and the
     ' next declarant becomes current.
     <Fact>
@@ -183,7 +183,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 5: each declarant's details open in a window of their own.
+    ' Each declarant's details open in a window of their own.
     <Fact>
     Public Sub ConsultTwoDeclarants()
       Using s As New Session()
@@ -201,7 +201,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 6: PSI lists > PSI copy into the current declarant: without "discard duplicates" only
+    ' PSI lists > PSI copy into the current declarant: without "discard duplicates" only
     ' new keys are added, with it the source's rows replace those with the same key.
     <Fact>
     Public Sub CopyMasterData()
@@ -242,7 +242,7 @@ Namespace Idep
       End Using
     End Sub
 
-    ' Job 7: Parties > Users. A user is added with a default declarant, modified, refused under
+    ' Parties > Users. A user is added with a default declarant, modified, refused under
     ' an id that exists or is empty, deleted; the new user logs in on its default declarant.
     <Fact>
     Public Sub ManageUsers()

@@ -3,7 +3,7 @@ Imports IDEP.Context
 Namespace Idep
 
   ''' <summary>
-  ''' Job 43: the licence registration of FR, PT and BE. The VAT and licence component
+  ''' The licence registration of FR, PT and BE. The VAT and licence component
   ''' (bin/VatCheck.ell) can't load, so the start warns that the package must be registered, the
   ''' Registration dialog never gets a valid registration code, and the online registration and
   ''' payment checks are refused: the proxy preference points them at the local stand-in (the upgrade

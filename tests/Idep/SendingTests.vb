@@ -3,7 +3,7 @@ Imports IDEP.Context
 Namespace Idep
 
   ''' <summary>
-  ''' The official message and its sending (jobs 16-22), run from the main window as the super user
+  ''' The official message and its sending, run from the main window as the super user
   ''' does: File > Official output, the media chosen in its dialog. The collection centre's servers
   ''' are those .ci/run starts on 127.0.0.1 (IDEP_MAIL_DIR, IDEP_FTP_DIR, IDEP_POST_DIR).
   ''' </summary>
@@ -83,7 +83,7 @@ Namespace Idep
     End Function
 
     ''' <summary>
-    ''' Job 17, e-mail without Auto email: the message is left in OUT for the user's mail program,
+    ''' E-mail without Auto email: the message is left in OUT for the user's mail program,
     ''' logged and marked sent; the link of the window of sent messages opens (xdg-open) the
     ''' centre's web site (ms.xml URL) or, without one (Variants/DK-MAILTO), a mailto: link to the
     ''' centre's address.
@@ -130,8 +130,8 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' FTP, also through the SFTP batch file FTP.bat (job 18), HTTP post (19), a dated folder for
-    ''' upload by the user, telecom and diskette (20), SMTP e-mail (17): the message reaches the
+    ''' FTP, also through the SFTP batch file FTP.bat, HTTP post, a dated folder for
+    ''' upload by the user, telecom and diskette, SMTP e-mail: the message reaches the
     ''' server's folder (or the drive) and the log marks it correct.
     ''' </summary>
     <Theory>
@@ -145,7 +145,7 @@ Namespace Idep
     Public Sub EachMediaSendsToItsServer(ByVal media As String, ByVal server As String, ByVal ftpBatch As Boolean)
       Using s As New Session()
         Dim folder As String = Prepare(s, "DK")
-        ' The diskette (20): a folder stands in for drive A: (IDEP_DRIVE_A).
+        ' The diskette: a folder stands in for drive A: (IDEP_DRIVE_A).
         If media = "optDisk" Then Environment.SetEnvironmentVariable(server, Directory.CreateDirectory(Path.Combine(s.BaseFolder, "A")).FullName)
         Dim since As DateTime = DateTime.Now.AddSeconds(-1)
         s.Run(Sub()
@@ -176,7 +176,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' SMTP e-mail (17): a line of the body that starts with a full stop arrives as written.
+    ''' SMTP e-mail: a line of the body that starts with a full stop arrives as written.
     ''' </summary>
     <Fact>
     Public Sub EmailBodyLineStartingWithAFullStopArrivesWhole()
@@ -271,7 +271,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' BE sends by HTTP post through OneGate (job 19): the declaration's OneGate XML is kept in
+    ''' BE sends by HTTP post through OneGate: the declaration's OneGate XML is kept in
     ''' the output folder and posted with the declarant's agreement id and authentication code to
     ''' the collection centre's site (ms.xml URL, the address the program uses with the setting
     ''' AdditionalSettings ScreenScrape); what arrives is the file the generator wrote.
@@ -329,7 +329,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 16 for a range of declarations and for all declarants (DK offers both): From 2 To 2
+    ''' The official message for a range of declarations and for all declarants (DK offers both): From 2 To 2
     ''' sends the declarant's declaration 2 alone; All declarants then sends what each declarant
     ''' still has to send, in one message.
     ''' </summary>
@@ -371,7 +371,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 17 by MAPI: where Windows has a mail client (HKLM Windows Messaging Subsystem Mapi=1),
+    ''' E-mail by MAPI: where Windows has a mail client (HKLM Windows Messaging Subsystem Mapi=1),
     ''' the EDI settings offer MAPI; the message goes as an attachment to the mail client (the
     ''' stand-in MAPI32 puts each attachment in MAPI_OUTBOX), addressed to the collection centre.
     ''' </summary>
@@ -403,7 +403,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 21: Main > Log lists the message just sent; its DeleteFiles command shows the files still
+    ''' Main > Log lists the message just sent; its DeleteFiles command shows the files still
     ''' waiting in the output folder for the user's mail program, and deletes the ticked ones.
     ''' </summary>
     <Fact>
@@ -441,7 +441,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 22: System > EDI settings, e-mail by SMTP to the server and port typed in; the next
+    ''' System > EDI settings, e-mail by SMTP to the server and port typed in; the next
     ''' official output by e-mail goes through that server.
     ''' </summary>
     <Fact>

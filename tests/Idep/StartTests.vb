@@ -1,6 +1,6 @@
 Namespace Idep
 
-  ' Job 1, start and log in: IDEP.exe starts on the shipped base folder and logs the user in
+  ' Start and log in: IDEP.exe starts on the shipped base folder and logs the user in
   ' through the login dialog (LoginHandler against Users.xml); the main window shows the user's
   ' rights in its status bar and offers official output to super users only.
   Public Class StartTests

@@ -3,8 +3,8 @@ Imports System.Diagnostics
 Namespace Idep
 
   ''' <summary>
-  ''' System > Preferences and Edit views (job 44), the Window and Help menus, the interface
-  ''' language and Exit (job 45), and the work the main window starts in the background, run from
+  ''' System > Preferences and Edit views, the Window and Help menus, the interface
+  ''' language and Exit, and the work the main window starts in the background, run from
   ''' the program's start as the user runs them. Variants (LU, DA) are copied over the base folder
   ''' and the other member states removed, so the login offers one member state.
   ''' </summary>
@@ -31,7 +31,7 @@ Namespace Idep
       Return folder
     End Function
 
-    ''' <summary>Job 44: System > Preferences; the choices are stored and take effect at once.</summary>
+    ''' <summary>System > Preferences; the choices are stored and take effect at once.</summary>
     <Fact>
     Public Sub PreferencesAreStoredAndApplied()
       Using s As New Session()
@@ -55,7 +55,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 44, LU: System > Edit views moves the unused columns into the user's view of category 2;
+    ''' LU: System > Edit views moves the unused columns into the user's view of category 2;
     ''' OK writes Config/ADMIN-Views.xml and the lines list's view (ViewManager.GetView) has them.
     ''' </summary>
     <Fact>
@@ -97,7 +97,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 44, LU: edits in System > Edit views that are cancelled (the cancel confirmed) are
+    ''' LU: edits in System > Edit views that are cancelled (the cancel confirmed) are
     ''' dropped: the lines list's view (ViewManager.GetView) stays without the columns added.
     ''' </summary>
     <Fact>
@@ -123,7 +123,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 45: Window > Cascade, Tile vertical and Close all on the open lists; Exit keeps the work
+    ''' Window > Cascade, Tile vertical and Close all on the open lists; Exit keeps the work
     ''' area (the lists open at the end) for the next start.
     ''' </summary>
     <Fact>
@@ -148,7 +148,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 45: the interface language switches through Window > UI language (DK in Danish and
+    ''' The interface language switches through Window > UI language (DK in Danish and
     ''' English, Variants/DA): captions change, the open lists come back and the choice is the next
     ''' login's language.
     ''' </summary>
@@ -175,7 +175,7 @@ Namespace Idep
     End Sub
 
     ''' <summary>
-    ''' Job 45: the Help menu opens the help file (EN/EN_IDEP.chm) in the help viewer (the stand-in
+    ''' The Help menu opens the help file (EN/EN_IDEP.chm) in the help viewer (the stand-in
     ''' chmsee records its calls in STUB_LOG): Contents at its contents page, This form at the page
     ''' of the active window's topic (Topics.xml), Support, and help.xml's entry for a topic of the
     ''' help file (@H) at its anchor; help.xml's entries for a document and a web address reach the
@@ -228,7 +228,7 @@ Namespace Idep
     End Function
 
     ''' <summary>
-    ''' Job 45, safe mode (no local database): Help offers MdacFix (bin/MdacFix.exe, program 003),
+    ''' Safe mode (no local database): Help offers MdacFix (bin/MdacFix.exe, program 003),
     ''' which starts after the confirmation.
     ''' </summary>
     <Fact>
