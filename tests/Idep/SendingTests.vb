@@ -167,7 +167,7 @@ Namespace Idep
         Dim received As String = Newest(target, If(media = "optPost" OrElse media = "optDisk", "*.xml", "*"))
         Assert.NotNull(received)
         Assert.True(File.GetLastWriteTime(received) >= since, received)
-        Assert.Contains("12345678", File.ReadAllText(received))
+        Assert.Contains(Psi, File.ReadAllText(received))
         Assert.Equal("-1", IsSent(folder))
         Assert.Equal("-1", Session.Sql(Path.Combine(folder, "local.mdb"), "SELECT IsCorrect FROM EdiLog;"))
         ' The result box names the media in words, not by a text key the language file lacks.
@@ -222,7 +222,7 @@ Namespace Idep
         Assert.NotNull(sent)
         Dim text As String = Unwrap(sent)
         Assert.Contains(expected.Replace("202601", Date.Today.Year & "01"), text)
-        Assert.Contains("12345678", text)
+        Assert.Contains(Psi, text)
         Assert.Equal("-1", IsSent(folder))
       End Using
     End Sub
