@@ -112,7 +112,7 @@ Namespace Idep
       Dim types As ComboBox = Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList)
       Dim wanted As Object = types.Items.Cast(Of Object)().FirstOrDefault(Function(i) i.ToString().Contains("*" & Path.GetExtension(name)))
       If wanted IsNot Nothing Then types.SelectedItem = wanted
-      DirectCast(f.AcceptButton, Button).PerformClick()
+      f.AcceptButton.PerformClick()
     End Sub
 
     ''' <summary>

@@ -604,7 +604,7 @@ Namespace Idep
             f.DialogResult = DialogResult.Cancel
           Else
             Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = names.Dequeue()
-            DirectCast(f.AcceptButton, Button).PerformClick()
+            f.AcceptButton.PerformClick()
           End If
         End Sub)
     End Sub

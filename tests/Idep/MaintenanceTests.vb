@@ -41,7 +41,7 @@ Namespace Idep
             Session.Controls(Of Button)(f).First(Function(b) b.Text = "OK").PerformClick()
           Else
             Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = names.Dequeue()
-            DirectCast(f.AcceptButton, Button).PerformClick()
+            f.AcceptButton.PerformClick()
           End If
         End Sub)
     End Sub

@@ -178,7 +178,7 @@ Namespace Idep
             If browse AndAlso Path.IsPathRooted(name) Then
               Dim folders As ListView = Session.Controls(Of ListView)(f).First()
               folders.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = Path.GetFileName(Path.GetDirectoryName(name))).Selected = True
-              DirectCast(f.AcceptButton, Button).PerformClick()
+              f.AcceptButton.PerformClick()
               name = Path.GetFileName(name)
             End If
             nameBox.Text = name
@@ -186,7 +186,7 @@ Namespace Idep
             Dim types As ComboBox = Session.Controls(Of ComboBox)(f).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList)
             Dim wanted As Object = types.Items.Cast(Of Object)().FirstOrDefault(Function(i) i.ToString().Contains("*" & Path.GetExtension(name)))
             If wanted IsNot Nothing Then types.SelectedItem = wanted
-            DirectCast(f.AcceptButton, Button).PerformClick()
+            f.AcceptButton.PerformClick()
           End If
         End Sub)
     End Sub

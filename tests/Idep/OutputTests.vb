@@ -142,7 +142,7 @@ Namespace Idep
                                                         s.Answers.Enqueue(DialogResult.No)
                                                         d.OkButton.PerformClick()
                                                         openAfterOk = d.Visible AndAlso Not d.IsDisposed
-                                                        DirectCast(d.CancelButton, Button).PerformClick()
+                                                        d.CancelButton.PerformClick()
                                                       End Sub)
         s.Run(Sub()
                 Prepare(s)
@@ -170,7 +170,7 @@ Namespace Idep
                                                            opened += 1
                                                            If opened = 1 Then
                                                              s.Answers.Enqueue(DialogResult.Yes)
-                                                             DirectCast(d.CancelButton, IButtonControl).PerformClick()
+                                                             d.CancelButton.PerformClick()
                                                              Return
                                                            End If
                                                            Dim ok As Control = d.OkButton

@@ -59,7 +59,7 @@ Namespace Idep
         End Sub)
       ' The log of what was just sent closes with its Close button (setting DialogResult alone
       ' does not close it).
-      s.OnDialog(Of Global.IDEP.Views.SentMessages)(Sub(f) DirectCast(f.CancelButton, Button).PerformClick())
+      s.OnDialog(Of Global.IDEP.Views.SentMessages)(Sub(f) f.CancelButton.PerformClick())
       Try
         s.Menu("OfficialOutput")
       Catch ex As InvalidOperationException
@@ -98,7 +98,7 @@ Namespace Idep
           Sub(f)
             Dim label As LinkLabel = Session.FindControl(Of LinkLabel)(f, "lnkInfo2")
             label.GetType().GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(label, {New LinkLabelLinkClickedEventArgs(label.Links(0))})
-            DirectCast(f.CancelButton, Button).PerformClick()
+            f.CancelButton.PerformClick()
           End Sub)
         s.Run(Sub() OfficialOutput(s, "optEmail"))
         Dim log As String = Environment.GetEnvironmentVariable("STUB_LOG")
@@ -346,7 +346,7 @@ Namespace Idep
             choose(d)
             d.OkButton.PerformClick()
           End Sub)
-        s.OnDialog(Of Global.IDEP.Views.SentMessages)(Sub(f) DirectCast(f.CancelButton, Button).PerformClick())
+        s.OnDialog(Of Global.IDEP.Views.SentMessages)(Sub(f) f.CancelButton.PerformClick())
         Dim range, all, sentAfterRange As String
         s.Run(Sub()
                 choose = Sub(d)

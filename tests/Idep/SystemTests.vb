@@ -108,7 +108,7 @@ Namespace Idep
           Sub(f)
             DirectCast(Session.FindControl(Of Control)(f, "btnAddAll"), IButtonControl).PerformClick()
             s.Answers.Enqueue(DialogResult.Yes)
-            DirectCast(f.CancelButton, IButtonControl).PerformClick()
+            f.CancelButton.PerformClick()
           End Sub)
         s.Run(Sub()
                 s.Menu("EditViews")
