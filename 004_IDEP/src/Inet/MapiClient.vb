@@ -152,19 +152,7 @@ Public Class MapiClient
             Environment.CurrentDirectory = _startupDirectory
             Log("Current directory", Environment.CurrentDirectory)
             ' Destroy allocated memory
-            If Not _message.Files.Equals(IntPtr.Zero) Then
-                ' DestroyStructure frees the strings that StructureToPtr copied into native
-                ' memory, then FreeHGlobal frees the block itself. Zeroing the pointer makes a
-                ' second Dispose skip this block.
-                Marshal.DestroyStructure(_message.Files, _attachment.[GetType]())
-                Marshal.FreeHGlobal(_message.Files)
-                _message.Files = IntPtr.Zero
-            End If
-            If Not _message.Recips.Equals(IntPtr.Zero) Then
-                Marshal.DestroyStructure(_message.Recips, _recipient.[GetType]())
-                Marshal.FreeHGlobal(_message.Recips)
-                _message.Recips = IntPtr.Zero
-            End If
+            FreeNativeBlocks()
             If _dummyProcess IsNot Nothing Then
                 _dummyProcess.Dispose()
                 _dummyProcess = Nothing
@@ -316,6 +304,26 @@ Public Class MapiClient
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' Frees the native copies of the attachment and the recipient that EndMessage made.
+    ''' </summary>
+    Private Sub FreeNativeBlocks()
+        If Not _message.Files.Equals(IntPtr.Zero) Then
+            ' DestroyStructure frees the strings that StructureToPtr copied into native
+            ' memory, then FreeHGlobal frees the block itself. Zeroing the pointer makes a
+            ' second call skip this block.
+            Marshal.DestroyStructure(_message.Files, _attachment.[GetType]())
+            Marshal.FreeHGlobal(_message.Files)
+            _message.Files = IntPtr.Zero
+        End If
+        If Not _message.Recips.Equals(IntPtr.Zero) Then
+            Marshal.DestroyStructure(_message.Recips, _recipient.[GetType]())
+            Marshal.FreeHGlobal(_message.Recips)
+            _message.Recips = IntPtr.Zero
+        End If
+    End Sub
+
     ''' <summary>
     ''' Ends processing a message.
     ''' </summary>
@@ -326,16 +334,7 @@ Public Class MapiClient
         Log("Ending message")
 
         Try
-            If Not _message.Files.Equals(IntPtr.Zero) Then
-                Marshal.DestroyStructure(_message.Files, _attachment.[GetType]())
-                Marshal.FreeHGlobal(_message.Files)
-                _message.Files = IntPtr.Zero
-            End If
-            If Not _message.Recips.Equals(IntPtr.Zero) Then
-                Marshal.DestroyStructure(_message.Recips, _recipient.[GetType]())
-                Marshal.FreeHGlobal(_message.Recips)
-                _message.Recips = IntPtr.Zero
-            End If
+            FreeNativeBlocks()
             ' Files stays a null pointer when nothing was attached, so Dispose has nothing to free
             ' there.
             If _message.FileCount <> 0 Then
