@@ -282,9 +282,7 @@ Namespace IDEP.Views
                     Exit Sub
                 End If
                 If (Not Operations.Support.AcquireLock("MultiPsiImport")) Then
-                    Main.MainWindow.SuppressWarnings = True
-                    Main.MainWindow.SwitchPsi(_activePsi)
-                    Main.MainWindow.SuppressWarnings = False
+                    SwitchBackToActivePsi()
                     MayClose = True
                     Exit Sub
                 End If
@@ -341,9 +339,7 @@ Namespace IDEP.Views
                     _importHandler.ConnectedGrid.ResumeUpdating()
                 End If
                 If (_multiPsiMode) Then
-                    Main.MainWindow.SuppressWarnings = True
-                    Main.MainWindow.SwitchPsi(_activePsi)
-                    Main.MainWindow.SuppressWarnings = False
+                    SwitchBackToActivePsi()
                     FileSystem.LockManager.ReleaseLock("MultiPsiImport")
                 End If
             End Try
@@ -369,6 +365,16 @@ Namespace IDEP.Views
                     Throw New EH.AppException(ex)
                 End If
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' Switches back to the PSI that was current before the multi-PSI import, with warnings
+        ''' suppressed for that switch only.
+        ''' </summary>
+        Private Sub SwitchBackToActivePsi()
+            Main.MainWindow.SuppressWarnings = True
+            Main.MainWindow.SwitchPsi(_activePsi)
+            Main.MainWindow.SuppressWarnings = False
         End Sub
 
         Private Sub AfterImport()
@@ -416,9 +422,7 @@ Namespace IDEP.Views
                 If (_multiPsiMode) Then
                     ' Warnings are suppressed only for the switch back to the saved PSI. The lock
                     ' is released after that switch.
-                    Main.MainWindow.SuppressWarnings = True
-                    Main.MainWindow.SwitchPsi(_activePsi)
-                    Main.MainWindow.SuppressWarnings = False
+                    SwitchBackToActivePsi()
                     FileSystem.LockManager.ReleaseLock("MultiPsiImport")
                 End If
 
