@@ -729,7 +729,6 @@ Public Class XmlLoadSave
                 xmlProc.Read(fullFile)
             Finally
                 _chapterData = Nothing
-                xmlProc.Close()
                 xmlProc.Dispose()
             End Try
             SaveChapters(chapters, Cn8Type.Chapters)
