@@ -137,14 +137,20 @@ Namespace Idep
     <Theory>
     <InlineData("optFtp", "IDEP_FTP_DIR", False)>
     <InlineData("optFtp", "IDEP_FTP_DIR", True)>
+    <InlineData("optFtp", "IDEP_FTP_DIR", True, "in box")>
     <InlineData("optPost", "IDEP_POST_DIR", False)>
     <InlineData("optInternet", Nothing, False)>
     <InlineData("optTelecom", Nothing, False)>
     <InlineData("optEmail", "IDEP_MAIL_DIR", False)>
     <InlineData("optDisk", "IDEP_DRIVE_A", False)>
-    Public Sub EachMediaSendsToItsServer(ByVal media As String, ByVal server As String, ByVal ftpBatch As Boolean)
+    Public Sub EachMediaSendsToItsServer(ByVal media As String, ByVal server As String, ByVal ftpBatch As Boolean, Optional ByVal remoteFolder As String = Nothing)
       Using s As New Session()
         Dim folder As String = Prepare(s, "DK")
+        ' A remote folder (inet.xml's Ftp Directory) whose name holds a space.
+        If remoteFolder IsNot Nothing Then
+          Directory.CreateDirectory(Path.Combine(Environment.GetEnvironmentVariable(server), remoteFolder))
+          File.WriteAllText(Path.Combine(folder, "inet.xml"), File.ReadAllText(Path.Combine(folder, "inet.xml")).Replace("</Ftp>", "<Directory>" & remoteFolder & "</Directory></Ftp>"))
+        End If
         ' The diskette: a folder stands in for drive A: (IDEP_DRIVE_A).
         If media = "optDisk" Then Environment.SetEnvironmentVariable(server, Directory.CreateDirectory(Path.Combine(s.BaseFolder, "A")).FullName)
         Dim since As DateTime = DateTime.Now.AddSeconds(-1)
@@ -158,7 +164,7 @@ Namespace Idep
               End Sub)
         Dim target As String
         If server IsNot Nothing Then
-          target = Environment.GetEnvironmentVariable(server)
+          target = Path.Combine(Environment.GetEnvironmentVariable(server), If(remoteFolder, ""))
         ElseIf media = "optTelecom" Then
           target = Path.Combine(folder, "Euterm", "sent")
         Else

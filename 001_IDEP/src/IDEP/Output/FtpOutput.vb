@@ -297,11 +297,10 @@ Public Class FtpOutput
             End If
 
             ' Parameters for batchfile
-            Dim parameters As String = (String.Format(CultureInfo.InvariantCulture, "{0} {1} ""{2}"" {3} {4} {5}", "Log\ftp_log.txt", _server, _fileToSend, _userName, _password, _directory))
+            Dim parameters As String = (String.Format(CultureInfo.InvariantCulture, "{0} {1} ""{2}"" ""{3}"" ""{4}"" ""{5}""", "Log\ftp_log.txt", _server, _fileToSend, _userName, _password, _directory))
 
-            ' The arguments are log, server, quoted local file, user name, password and directory.
-            ' Only the file path is quoted, so the other values must not contain spaces or the
-            ' script receives shifted arguments.
+            ' The arguments are log, server, then local file, user name, password and directory,
+            ' each quoted so that a space in one of them does not shift the arguments that follow.
             Dim exitCode As Integer
             Dim success As Boolean = SystemSupport.Utility.CreateProcess(batchFile, parameters, exitCode)
             ' A failed start or a non-zero exit code only shows a warning; the result still comes

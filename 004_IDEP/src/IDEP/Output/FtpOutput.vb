@@ -231,7 +231,7 @@ Namespace IDEP.Output
 				End If
 
 				' run batch file
-				Dim batchArgs As String = String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} ""{2}"" {3} {4} {5}","Log\ftp_log.txt" , _server, _fileToSend, _userName, _password, _directory)
+				Dim batchArgs As String = String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} ""{2}"" ""{3}"" ""{4}"" ""{5}""","Log\ftp_log.txt" , _server, _fileToSend, _userName, _password, _directory)
 
 				Dim exitCode As Integer
 				
