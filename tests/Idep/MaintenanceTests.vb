@@ -213,7 +213,7 @@ Namespace Idep
     ' installed release (DK/setup/idep.ini) is the site's: no upgrade; installing features runs the
     ' site's installer with /f, then the program exits. An older installation is offered the
     ' upgrade at start, with the site's message (Message_EN.txt); it installs it (the installer
-    ' with /u) and starts again.
+    ' with /u) and starts again. A newer release on the safety site only is offered too.
     <Fact>
     Public Sub CheckForUpgradesAndInstallFeatures()
       Using s As New Session()
@@ -240,6 +240,17 @@ Namespace Idep
               End Sub)
         Assert.True(s.LoggedIn)
         Assert.Contains("GetRelease /l EN /t " & s.BaseFolder & " /u", StubLog())
+      End Using
+      Dim safety As String = Path.Combine(Environment.GetEnvironmentVariable("IDEP_UPGRADE_DIR"), "safety", "DK", "idep.ini")
+      Using s As New Session()
+        Directory.CreateDirectory(Path.GetDirectoryName(safety))
+        File.WriteAllText(safety, "[IDEP]" & vbCrLf & "IniVersion=V1-1-0" & vbCrLf)
+        s.Answers.Enqueue(DialogResult.No)
+        Try
+          s.Run(Sub() Assert.Contains(s.Messages, Function(m) m.IndexOf("Install upgrade", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso m.Contains("1.1.0")))
+        Finally
+          File.Delete(safety)
+        End Try
       End Using
     End Sub
 

@@ -395,7 +395,7 @@ Namespace IDEP.Maintenance
 
                         Dim file = IO.Path.Combine(IO.Path.GetTempPath, "idep.ini")
 
-                        If _connector.DownloadFile(New Uri(SafetyUrl & "idep.ini"), file, False) Then
+                        If _connector.DownloadFile(New Uri(SafetyUrl & "idep.ini"), file, True) Then
                             Dim safetyNetVersion = IniVersion(file)
                             If safetyNetVersion IsNot Nothing AndAlso Not FirstVersionIsHigher(curVersion, safetyNetVersion, True) Then
                                 _url = New Uri(SafetyUrl)
