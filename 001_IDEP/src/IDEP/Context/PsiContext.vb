@@ -564,13 +564,13 @@ Namespace IDEP.Context
                 sqlStatement = "SELECT ReturnNumber FROM ReturnHeaders " & _
                           " WHERE {0} ReturnPeriod ='" & QuoteSql(period) & "'"
 
-                ' A period of 4 characters or fewer counts as monthly. A longer one counts as
-                ' annual when its fifth character is "-".
-                Dim isMonthly As Boolean = period.Length <= 4
-                Dim isAnnual As Boolean = Not (isMonthly) AndAlso _
+                ' A period of 4 characters or fewer is a year. A longer one is an ETS quarter
+                ' when its fifth character is "-" (see Formatters.FormatReturnPeriod).
+                Dim isAnnual As Boolean = period.Length <= 4
+                Dim isQuarterly As Boolean = Not (isAnnual) AndAlso _
                     period.Substring(4, 1) = "-"
                 ' Get required category
-                requiredCategory = GetRequiredCat(hasServiceCode, hasCn8Code, flow, isAnnual, isMonthly)
+                requiredCategory = GetRequiredCat(hasServiceCode, hasCn8Code, flow, isQuarterly, isAnnual)
                 If requiredCategory = ReturnCategory.ETS Then
                     ' An ETS header is matched on period and category alone, whatever the flow.
                     sqlStatement = String.Format(CultureInfo.InvariantCulture, sqlStatement, _
